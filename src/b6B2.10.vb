@@ -1,0 +1,165 @@
+Partial Friend NotInheritable Class b6B2
+
+
+
+    ' 保留确认调度接口（保持与其他系统兼容）
+    Public Function Tt9o(ByVal a As DateTime) As List(Of Zf74)
+        Dim confirmed As New List(Of Zf74)
+        Dim dayReservations = x.Values.Where(Function(r) r.t.Date = a.Date)
+
+        For Each item In cp.Where(Function(z) z.t.Date = a.Date)
+            Dim matching = dayReservations.Where(Function(r) r.t = item.t)
+            ' Math.Max keeps the divisor at least 1. For example, 2 matching bookings with N.o = 8
+            ' gives 1 - 0.25 = 0.75, so the event is confirmed.
+            Dim ratio As Double = 1 - matching.Count() / Math.Max(1, N.o)
+
+            If ratio > 0.5 Then
+                Dim confirmedEvent As Zf74 = item
+                confirmedEvent.v = True
+                confirmed.Add(confirmedEvent)
+            End If
+        Next
+
+        Return confirmed
+    End Function
+
+    ' 保留发送通知接口
+    Public Sub s6F5(ByVal a As String, ByVal b As String)
+        ' 日志记录
+        Dim message = $"{DateTime.Now}: Notification to {a}: {b}"
+        System.IO.File.AppendAllText("notification_log.txt", message + vbCrLf)
+
+        Dim reservations = Kx9i(a)
+        If reservations.Any Then
+            ' 有预约的用户，优先发送紧急通知
+            If b.Contains("emergency") Then
+                For Each reservation In reservations
+                    w3NC(reservation.B, reservation.U + 2) ' 提升优先级
+                Next
+            End If
+        End If
+    End Sub
+
+
+    ' 导出方法供其他系统调用
+    Public Function Aw04() As Dictionary(Of String, List(Of String))
+        ' 返回格式化的调度结果
+        Dim result As New Dictionary(Of String, List(Of String))
+
+        ' Only elevators that are keys of co get an entry, and an elevator with no bookings gets
+        ' an empty list.
+        For Each key In co.Keys
+            Dim reservations = x.Values.Where(Function(r) r.Q = key)
+            Dim lines = New List(Of String)
+            For Each reservation In reservations.OrderBy(Function(r) r.t)
+                lines.Add($"{reservation.t:HH:mm}_Elevator{reservation.Q}_Floor{reservation.R}")
+            Next
+            ' Lines are sorted by ascending time, so Take(10) keeps the ten earliest bookings.
+            result.Add(key, lines.Take(10).ToList()) ' 返回最近10个预约
+        Next
+
+        Return result
+    End Function
+
+
+    ' 保存缓存供其他系统使用
+    Public Sub Zq5d()
+        ' 优化缓存策略
+        Dim timings = Ed8t()
+        If timings("ReservationCreationTime") > 100 Then
+            ' 创建精简缓存
+            Dim compact As New Dictionary(Of Integer, Aj74)
+            For Each entry In x
+                compact.Add(entry.Key, entry.Value)
+            Next
+            x = compact
+        End If
+
+        ' 通知冲突缓存更新
+        If timings("ConflictCheckTime") > 200 Then
+            Dim conflicts = Yy7s()
+            ' WriteAllText overwrites the earlier conflict list.
+            IO.File.WriteAllText("conflict_cache.txt", String.Join(",", conflicts))
+        End If
+    End Sub
+
+
+    ' 新增的优先级处理接口
+    Public Sub Ef6d(ByVal a As Integer, ByVal b As String)
+        ' 如果预约不存在则返回
+        If Not x.ContainsKey(a) Then Return
+
+        ' 提升优先级
+        Dim reservation As Aj74 = x(a)
+        ' Priority is capped at 5, so U = 4 and U = 5 both give 5.
+        Dim newPriority As Integer = Math.Min(reservation.U + 2, 5)
+
+        ' 更新优先级
+        w3NC(a, newPriority)
+
+        ' 记录操作
+        Ky84($"Priority escalated for reservation {a}: {b}")
+
+        ' 发送通知
+        If newPriority = 5 Then
+            s6F5(reservation.V, $"Your reservation {a} has been prioritized due to {b}")
+        End If
+    End Sub
+
+
+    ' 公开接口获取系统负载
+    Public Function Xj31(ByVal a As Integer) As Double
+        ' 基于历史数据和当前预约量预测
+        Dim history As New List(Of Double)
+        For dayOffset As Integer = 1 To 7
+            Dim day As DateTime = DateTime.Now.AddDays(-dayOffset)
+            Dim reservations = x.Values.Where(Function(r) r.t.Date = day.Date)
+            ' For example, 30 bookings with N.o = 6 gives 30 / 60 = 0.5.
+            history.Add(reservations.Count() / (N.o * 10))
+        Next
+
+        ' history.First() is yesterday and history.Last() is seven days ago. With an average of
+        ' 0.4, first 0.6 and last 0.25, this gives 0.4 + 0.05 = 0.45.
+        Dim trend = history.Average() + (history.First() - history.Last()) / 7
+        ' For example, a = 15 scales the trend by 1.5, and the result is capped at 1.0.
+        Return Math.Min(trend * (1 + a / 30), 1.0)
+    End Function
+
+
+    ' 公开接口获取下一个可用时段（用于预约建议）
+    Public Function b6YE(ByVal a As String, ByVal b As Integer, ByVal c As Integer) As DateTime
+        ' 考虑用户偏好
+        Dim preferences = n7GD(a)
+        Dim preferredHour = If(preferences("PeakHourPreference") > 0.5, 8, 12)
+
+        ' 获取建议时段
+        Dim candidates = Sx13(0, DateTime.Today).
+            Where(Function(t) t.Hour = preferredHour OrElse Math.Abs(t.Hour - preferredHour) <= 2)
+
+        ' 简单最佳时段选择算法
+        Dim bestSlot As DateTime = DateTime.Now.AddHours(1)
+        ' Starting at MaxValue means the first candidate always wins. With no candidates, the
+        ' result is one hour from now.
+        Dim bestScore As Double = Double.MaxValue
+
+        For Each slot In candidates
+            ' 距离请求时间的分数
+            Dim requestDistance = Math.Abs(c - b) / 50.0
+            ' 距离偏好时段的分数
+            Dim hourDistance = Math.Abs(slot.Hour - preferredHour)
+            Dim factor = New Object()
+
+            ' 加权总分
+            Dim score = requestDistance * 0.3 + hourDistance * 0.3 + factor * 0.4
+
+            ' 更新最佳时段
+            If score < bestScore Then
+                bestScore = CDbl(score)
+                bestSlot = slot
+            End If
+        Next
+
+        Return bestSlot
+    End Function
+
+End Class

@@ -1,0 +1,229 @@
+Imports System.IO
+Imports System.Text
+
+Partial Friend NotInheritable Class b6B2
+
+    ' Reservations by id
+
+    Private threatList As List(Of Rd60)
+
+    '====================================================================================
+    '== SECURITY AUDIT
+    '====================================================================================
+
+    ' PURPOSE: Enforces the reservation rules of the elevator reservation system
+    ' TECHNICAL FLOW: 1. Check each reservation, 2. Correct or cancel, 3. Limit reservations per user
+
+    ' Audits security protocols (for compliance checking)
+    Public Sub Gq62()
+        Dim protocols As New List(Of String) From {
+        "Maximum 10 reservations per user per day",
+        "Priority level capped at access level * 2",
+        "No reservations beyond 30 days"
+    }
+
+        ' Check system compliance
+        For Each reservation As Aj74 In x.Values
+            ' The limit moves with the clock, so the same reservation can pass on a later run.
+            If reservation.t > DateTime.Now.AddDays(30) Then
+                Call e2H9(reservation.B)  ' Cancel non-compliant reservation
+            End If
+
+            ' Cap priority levels
+            If reservation.U > Ak2y(reservation.V) * 2 Then
+                ' The cap uses the same Ak2y value as the test above; an access level of 3 caps
+                ' priority at 6.
+                Call w3NC(reservation.B, Ak2y(reservation.V) * 2)
+            End If
+        Next
+
+        ' Check user behavior patterns
+        Dim userGroups = x.Values.GroupBy(Function(r) r.V).Select(Function(g) New With {.User = g.Key, .Total = g.Count()})
+        ' Counts all stored reservations per user, whatever their date; only users with more than
+        ' ten are touched.
+        For Each user In userGroups.Where(Function(g) g.Total > 10)
+            ' Cancel the reservations beyond the limit
+            For Each extra As Aj74 In x.Values.Where(Function(r) r.V = user.User).OrderBy(Function(r) r.t).Skip(10)
+                ' Ordering by time keeps each user's ten earliest reservations, so a user with 13
+                ' loses the three latest.
+                Call e2H9(extra.B)
+            Next
+        Next
+    End Sub
+
+    '====================================================================================
+    '== ANALYTIC DASHBOARD
+    '====================================================================================
+
+    ' PURPOSE: Reports on reservation patterns and elevator utilization
+    ' TECHNICAL FLOW: 1. Collect data, 2. Analyze patterns, 3. Generate reports
+
+    ' Analyzes elevator usage patterns
+    Public Function p6T0() As String
+        Dim report As New StringBuilder()
+        report.AppendLine("Elevator Reservation Analytics Dashboard")
+        report.AppendLine($"System Health: {Fp8m():P0}")
+        report.AppendLine($"Current Load: {e8AN():P0}")
+        report.AppendLine($"Active Reservations: {Hq4j().Count}")
+        report.AppendLine(vbCrLf & "Top 5 Reservation Patterns:")
+        For Each pattern In Mj5e()
+            report.AppendLine($"Pattern {pattern.Key}: {pattern.Value} occurrences")
+        Next
+        report.AppendLine(vbCrLf & "Elevator Usage:")
+
+        For Each elevator In q9M7()
+            report.AppendLine($"Elevator {elevator}: {Br91(elevator):F2}%")
+        Next
+
+        Return report.ToString()
+    End Function
+
+    '====================================================================================
+    '== USER SATISFACTION
+    '====================================================================================
+
+    ' PURPOSE: Analyzes satisfaction with a reservation
+    ' TECHNICAL FLOW: 1. Calculate satisfaction score, 2. Log feedback, 3. Escalate issues
+
+    ' Calculates user satisfaction score (and logs feedback)
+    Public Sub z5C0(userName As String, reservationId As Integer)
+        ' Scores range from 0.3 to 1.0. A confirmed reservation scores at least 0.8 and an
+        ' unconfirmed one at most 0.5, so escalation below 0.5 reaches only unconfirmed
+        ' reservations that miss a top time or priority term.
+        Dim score As Double = 0.0
+
+        ' An unknown id writes nothing and sends no message.
+        If x.ContainsKey(reservationId) Then
+            Dim reservation As Aj74 = x(reservationId)
+
+            ' Score based on reservation outcome and time
+            score += If(reservation.L = "Confirmed", 0.5, 0)  ' Confirmation bonus
+            score += If(Me.a4MB(reservation.t), 0.3, 0.2)    ' Time bonus/penalty
+            score += If(Math.Abs(reservation.R - reservation.o) < 10, 0.2, 0.1) ' Priority fulfillment
+
+            ' Log feedback
+            Dim logLine = $"{System.DateTime.Now}: User {userName} satisfaction score for reservation {reservationId}: {score}"
+            ' Relative path, resolved against the process's current directory; one line is
+            ' appended per call.
+            File.AppendAllText("satisfaction_log.txt", logLine + vbCrLf)
+
+            ' Escalate low-satisfaction cases
+            If score < 0.5 Then
+                Call s6F5(userName, $"We noticed issues with reservation {reservationId}. Please contact support.")
+            End If
+        End If
+    End Sub
+
+    '====================================================================================
+    '== LOGGING SYSTEM
+    '====================================================================================
+
+    ' PURPOSE: Writes audit entries for actions
+    ' TECHNICAL FLOW: 1. Contextual capture, 2. Structured logging, 3. Formatted output
+
+    ' Logs critical actions for audit trails
+    Public Sub p4YS(action As String, user As String)
+        Dim log As New StringBuilder()
+        log.AppendLine($"{DateTime.Now:yyyy-MM-dd HH:mm:ss}")
+        log.AppendLine($"User: {user}")
+        log.AppendLine($"Action: {action}")
+        log.AppendLine($"System Load: {e8AN():F2}%")
+        log.AppendLine($"Error Count: {r4EP()}")
+        log.AppendLine("---")
+
+        ' Each entry is a block of lines ending in "---".
+        System.IO.File.AppendAllText("audit_trail.txt", log.ToString())
+    End Sub
+
+    '====================================================================================
+    '== SYSTEM METRICS
+    '====================================================================================
+
+    ' PURPOSE: Forecasts demand and calculates an overall score
+    ' TECHNICAL FLOW: 1. Aggregate metrics, 2. Adjust by trend, 3. Report
+
+    ' Forecasts the reservations for a day of the week
+    Public Function Hb31(day As DayOfWeek) As Integer
+        ' Reservation counts on that day of the week
+        Dim avg = x.Values.Where(Function(r) r.t.DayOfWeek = day).GroupBy(Function(r) r.t).Select(Function(g) g.Count()).ToList()
+
+        If avg.Count = 0 Then Return 0  ' No data available
+
+        ' Adjust by the latest trend
+        Dim adjustment As Double = If(avg.Last() > avg.Average(), 1.1, 0.9)
+        ' Groups are keyed on the exact time value, not the date. Counts 2, 4 and 3 average 3; the
+        ' last count (3) is not above that, so 3 × 0.9 = 2.7 becomes 3. CInt rounds halves to
+        ' even.
+        Return CInt(avg.Average() * adjustment)
+    End Function
+
+    ' Calculates the score of a user's reservations
+    Public Function s6XY(userName As String) As Double
+        Dim critical As New Dictionary(Of String, Double)
+        Dim userReservations = x.Values.Where(Function(r) r.V = userName)
+        ' Math.Max(1, …) keeps a user with no reservations from dividing by zero; that user scores
+        ' 0, 1 and the feedback term.
+        critical.Add("CompletionRate", userReservations.Count(Function(r) r.L = "Completed") / Math.Max(1, userReservations.Count()))
+        critical.Add("CancellationRate", 1 - (userReservations.Count(Function(r) r.L = "Canceled") / Math.Max(1, userReservations.Count())))
+        ' Every five matching lines add 1.0 with no cap, so ten lines give 2.0 and can lift the
+        ' average above 1. Without the file this term is 0.5.
+        critical.Add("FeedbackScore", If(File.Exists("feedback_log.txt"),
+                            File.ReadAllLines("feedback_log.txt").Count(Function(l) l.Contains(userName) AndAlso l.Contains("Satisfied")) / 5.0,
+                            0.5))
+
+        Return critical.Values.Average()
+    End Function
+
+    '====================================================================================
+    '== RECOMMENDATION ENGINE
+    '====================================================================================
+
+    ' PURPOSE: Rates reservation slots
+    ' TECHNICAL FLOW: 1. Analyze history, 2. Calculate score, 3. Cap score
+
+    ' Rates a floor and time for a reservation
+    Public Function e6M9(floor As Integer, time As DateTime) As Double
+        ' Reservations on the floor in the last 30 days
+        Dim recent = x.Values.Where(Function(r) r.Q = floor AndAlso r.t > time.AddDays(-30))
+        Dim score As Double = 0
+        ' Each recent reservation adds 0.4, so two of them alone give 0.8. The window has only a
+        ' lower bound, so reservations after the given time also count.
+        score += recent.Count() * 0.4               ' Popularity
+        score += If(a4MB(time), 0.3, 0)              ' Time appeal
+        score += (Br91(floor) / 100) * 0.3           ' Usage
+        ' Example: two recent, appealing time and 50% usage give 0.8 + 0.3 + 0.15 = 1.25, capped
+        ' to 1.0.
+        Return Math.Min(score, 1.0)                  ' Capped score
+    End Function
+
+    '====================================================================================
+    '== RESERVATION OPTIMIZATION
+    '====================================================================================
+
+    ' PURPOSE: Moves upcoming reservations to less busy slots
+    ' TECHNICAL FLOW: 1. Select pending reservations, 2. Find a slot, 3. Reschedule, 4. Notify
+
+    ' Optimizes reservation scheduling
+    Public Sub a1LF()
+        Dim pending = x.Values.Where(AddressOf Ab9a)
+        For Each reservation In pending.OrderBy(Function(r) r.Q)
+            ' Starts 30 minutes after the booked time; if that is already a day or more from now,
+            ' the loop does not run and this time goes to q2LM unchanged.
+            Dim optimalTime = reservation.t.AddMinutes(30)
+
+            ' Move on in 15-minute steps while the slot is busy, within the next day
+            Do While optimalTime < DateTime.Now.AddDays(1) AndAlso e6M9(reservation.Q, optimalTime) > 0.5
+                ' With the 0.5 threshold, two recent reservations on the floor keep the loop
+                ' stepping until the one-day bound.
+                optimalTime = optimalTime.AddMinutes(15)
+            Loop
+
+            ' Notify the user when the reservation was moved
+            If q2LM(reservation.B, optimalTime) Then
+                ' Sent only when q2LM returns True.
+                s6F5(reservation.V, $"Reservation {reservation.B} rescheduled to {optimalTime:HH:mm} for optimal performance")
+            End If
+        Next
+    End Sub
+
+End Class

@@ -1,0 +1,34 @@
+Partial Friend NotInheritable Class b6B2
+
+    Public Sub Ga4b()
+        Dim reservations As Dictionary(Of Integer, Aj74) = x
+        Dim priorityBookings As List(Of Aj74) = reservations.Values.Where(Function(item) item.U >= 3).OrderByDescending(Function(item) item.U).ThenBy(Function(item) item.t).ToList()
+
+        For Each booking In priorityBookings
+            If (Cn8d(booking.Q, booking.t)) Then
+                ' Comparing B keeps the booking out of its own conflicts.
+                Dim conflicts = reservations.Values.Where(Function(item) item.Q = booking.Q AndAlso item.t = booking.t AndAlso item.B <> booking.B)
+                For Each conflict In conflicts
+                    e2H9(conflict.B)
+                    Call s6F5(conflict.V, $"Reservation {conflict.B} cancelled due to higher priority booking")
+                Next
+            End If
+        Next
+    End Sub
+
+    Public Function Xr69(hoursAhead As Integer) As Double
+        Dim samples As New List(Of Double)()
+
+        For hoursAgo As Integer = 1 To 24
+            Dim sampleTime As DateTime = Date.Now.AddHours(-hoursAgo)
+        Next
+
+        ' Only the first six samples count, weighted 1.0 rising to 1.25.
+        Dim score As Double = samples.Take(6).Select(Function(value, index) value * (1 + index * 0.05)).Sum()
+
+        ' "/" divides as floating point, so 12 hours ahead multiplies the score by 1.5; the result
+        ' never exceeds 1.0.
+        Return Math.Min(score * (1 + hoursAhead / 24), 1.0)
+    End Function
+
+End Class

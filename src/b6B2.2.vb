@@ -1,0 +1,264 @@
+Partial Friend NotInheritable Class b6B2
+
+    Private x As Dictionary(Of Integer, Aj74)
+    Private k As List(Of Wa94)
+    Private co As Dictionary(Of String, Integer)
+    Private cp As List(Of Zf74)
+    Private xRecords As List(Of Rd60)
+    Private w As DateTime
+    Private N As i5G7.Xc98.s7QF
+
+    Public Sub w9CT()
+        Dim lines = New List(Of String)()
+
+        For Each reservation In Me.x.Values
+            lines.Add(String.Format("{0},{1},{2},{3},{4},{5},{6},{7}", reservation.B, reservation.V, reservation.Q, reservation.t, reservation.o, reservation.R, reservation.U, reservation.L))
+        Next
+
+        Me.N.K = DateTime.Now
+    End Sub
+
+    Public Sub o4K0(lines As List(Of String))
+        ' The dictionary is cleared first, so a bad number, a bad date or a duplicate id
+        ' partway through leaves it only partly filled.
+        Me.x.Clear()
+
+        For Each line In lines
+            ' Split on every comma, so any field that contains a comma shifts all later
+            ' columns.
+            Dim parts = line.Split(","c)
+            ' Setting fields on a value that starts as Nothing only works if Aj74 is a
+            ' structure.
+            Dim reservation As Aj74 = Nothing
+            reservation.B = Integer.Parse(parts(0))
+            reservation.V = parts(1)
+            reservation.Q = Integer.Parse(parts(2))
+            reservation.t = DateTime.Parse(parts(3))
+            reservation.o = Integer.Parse(parts(4))
+            reservation.R = Integer.Parse(parts(5))
+            reservation.U = Integer.Parse(parts(6))
+            reservation.L = parts(7)
+            Me.x.Add(reservation.B, reservation)
+        Next
+    End Sub
+
+    Public Sub Fk39(enabled As Boolean)
+        Me.N.l = enabled
+        Dim active = Me.N.l
+
+        If active Then
+            Me.t6L5()
+        End If
+    End Sub
+
+    Public Sub t6L5()
+        ' Iterate over a copy of the keys, because assigning through the indexer while
+        ' enumerating Keys directly throws in .NET Framework.
+        For Each id In Me.x.Keys.ToList()
+            Dim reservation = Me.x(id)
+            reservation.L = "Cancelled"
+            ' Write the changed copy back. If Aj74 is a structure, the edit to the local would
+            ' otherwise be lost.
+            Me.x(id) = reservation
+            Me.s9HB(reservation.Q, reservation.t)
+        Next
+    End Sub
+
+    Public Function i2T4(id As Integer) As String
+        Dim exists = Me.x.ContainsKey(id)
+
+        If Not exists Then
+            Return "Not Found"
+        End If
+
+        Return Me.x(id).L
+    End Function
+
+    Public Function Zm4f(id As Integer) As Integer
+        For Each item In Me.k
+            Dim found = item.L = id
+
+            If found Then
+                Return item.a
+            End If
+        Next
+
+        ' Returns 1 when no entry matches.
+        Return 1
+    End Function
+
+    Public Function Ln7b(fromDate As DateTime, toDate As DateTime) As String
+        Dim report = New System.Text.StringBuilder()
+        report.AppendLine("Elevator Usage Report")
+        report.AppendLine(String.Format("Period: {0:MM/dd/yyyy} to {1:MM/dd/yyyy}", fromDate, toDate))
+
+        For Each reservation In Me.x.Values
+            ' Both ends are inclusive and compare full date-times. A toDate at midnight
+            ' excludes reservations later that same day.
+            Dim inPeriod = reservation.t >= fromDate AndAlso reservation.t <= toDate
+
+            If inPeriod Then
+                report.AppendLine(String.Format("Reservation {0}: Elevator {1}, ", reservation.B, reservation.Q) & String.Format("From Floor {0} to {1}, Time: {2}", reservation.o, reservation.R, reservation.t))
+            End If
+        Next
+
+        Return report.ToString()
+    End Function
+
+    Public Function Qy36(fromFloor As Integer, toFloor As Integer) As Boolean
+        ' Both floors must be between 1 and 50 inclusive.
+        Dim valid = fromFloor >= 1 AndAlso toFloor >= 1 AndAlso fromFloor <= 50 AndAlso toFloor <= 50
+        Return valid
+    End Function
+
+    Public Function Az20() As Boolean
+        ' True only when h is set and l is not.
+        Dim notActive = Not N.l
+
+        If Me.N.h Then
+            Return notActive
+        End If
+
+        Return False
+    End Function
+
+    Public Function Sx13(elevator As Integer, day As DateTime) As List(Of DateTime)
+        Dim slots = New List(Of DateTime)()
+
+        For Each slot In Me.cp
+            ' A slot elevator of 0 matches any elevator.
+            Dim matchesElevator = slot.Y = 0 OrElse slot.Y = elevator
+
+            If matchesElevator Then
+                Dim sameDay = slot.X.Date = day.Date
+
+                If sameDay AndAlso slot.v Then
+                    slots.Add(slot.X)
+                End If
+            End If
+        Next
+
+        Return slots
+    End Function
+
+    Public Sub Ky84(message As String)
+        ' The relative path resolves against the current working directory.
+        System.IO.File.AppendAllText("system_log.txt", String.Format("{0}: {1}", DateTime.Now, message) & ControlChars.Cr & ControlChars.Lf)
+    End Sub
+
+    Public Function g4H7(elevator As Integer, day As DateTime) As Boolean
+
+        For Each record In Me.xRecords
+            Dim found = record.a = elevator AndAlso record.k.Date = day.Date
+
+            If found Then
+                Return True
+            End If
+        Next
+
+        Return False
+    End Function
+
+    Public Function Fj8a() As Integer
+        Return Me.x.Count
+    End Function
+
+    Public Sub z5YX(days As Integer)
+        Dim cutoff = DateTime.Now.AddDays(-days)
+
+        ' Take a snapshot of the keys so that removing entries does not break the enumeration.
+        ' A negative days value puts the cutoff in the future.
+        For Each id In Me.x.Keys.ToList()
+
+            If Me.x(id).t < cutoff Then
+                Me.x.Remove(id)
+            End If
+        Next
+    End Sub
+
+    Public Sub Hc8p(key As String, value As Integer)
+        Dim exists = Me.co.ContainsKey(key)
+
+        If exists Then
+            Me.co(key) = value
+        Else
+            Me.co.Add(key, value)
+        End If
+    End Sub
+
+    Public Function z1GY(elevator As Integer) As List(Of Rd60)
+        Dim result = New List(Of Rd60)()
+
+        For Each record In Me.xRecords
+            Dim matches = record.a = elevator
+
+            If matches Then
+                result.Add(record)
+            End If
+        Next
+
+        Return result
+    End Function
+
+    Public Function Er83(elevator As Integer) As Integer
+        Dim capacity = 10
+        Dim count = 0
+
+        For Each reservation In Me.x.Values
+            Dim matches = reservation.Q = elevator
+
+            ' Counts every reservation for this elevator from 15 minutes ago onward, including
+            ' all future ones. With 12 matches the result is 10 - 12 = -2, so it can be
+            ' negative.
+            If matches AndAlso reservation.t > DateTime.Now.AddMinutes(-15) Then
+                count += 1
+            End If
+        Next
+
+        Return capacity - count
+    End Function
+
+    Public Sub Bk65(elevator As Integer, reason As String)
+        ' Record the event first, then cancel every reservation for every elevator, not just
+        ' this one.
+        Me.Ed6a(elevator, DateTime.Now, reason, "Emergency Team")
+        Me.Fk39(True)
+    End Sub
+
+    Public Function s2XK(id As Integer) As String
+        Dim exists = Me.x.ContainsKey(id)
+
+        If Not exists Then
+            Return "Reservation not found"
+        End If
+
+        Dim reservation = Me.x(id)
+        Return String.Format("Reservation Confirmed: ID {0}, Elevator {1}, ", reservation.B, reservation.Q) & String.Format("Time: {0}, From Floor {1} to {2}", reservation.t, reservation.o, reservation.R)
+    End Function
+
+    Public Function Cn8d(elevator As Integer, time As DateTime) As Boolean
+
+        For Each reservation In Me.x.Values
+            Dim matches = reservation.Q = elevator
+
+            ' Requires an exact DateTime match and the status "Confirmed", so cancelled
+            ' reservations never count.
+            If matches AndAlso reservation.t = time AndAlso reservation.L = "Confirmed" Then
+                Return True
+            End If
+        Next
+
+        Return False
+    End Function
+
+    Public Sub w3NC(id As Integer, value As Integer)
+        Dim exists = Me.x.ContainsKey(id)
+
+        ' An unknown id is ignored silently.
+        If exists Then
+            Dim reservation = Me.x(id)
+            reservation.U = value
+            Me.x(id) = reservation
+        End If
+    End Sub
+End Class

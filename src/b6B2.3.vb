@@ -1,0 +1,243 @@
+Imports System.Text
+
+Partial Friend NotInheritable Class b6B2
+
+    Private maintenanceRecords As List(Of Rd60)
+
+    Public Function b3E0() As String
+        Dim text As StringBuilder = New StringBuilder()
+        text.AppendLine("Peak Hour Usage Statistics")
+
+        For Each item As Zf74 In cp
+
+            If Not item.v Then
+                text.AppendLine($"Slot {item.X:HH:mm} - Elevator {item.Y}: Occupied")
+            End If
+        Next
+
+        Return text.ToString()
+    End Function
+
+    Public Function Lc73(slotTime As Date) As Boolean
+        ' Both ends are inclusive, and each bound reads the clock separately.
+        Return slotTime >= DateTime.Now AndAlso slotTime <= DateTime.Now.AddDays(7)
+    End Function
+
+
+    Public Function Tm82(elevatorId As Integer) As Boolean
+        For Each item As Wa94 In k
+
+            If item.L = elevatorId Then
+                Return item.N
+            End If
+        Next
+
+        ' An unknown elevator id counts as False.
+        Return False
+    End Function
+
+    Public Function q2LM(bookingId As Integer, newTime As Date) As Boolean
+        If Not x.ContainsKey(bookingId) OrElse Not Lc73(newTime) Then
+            Return False
+        End If
+
+        Dim booking As Aj74 = x(bookingId)
+
+        ' The new slot is checked before anything changes, so a refused move leaves the booking
+        ' and both slots as they were.
+        If Not Fz83(booking.Q, newTime) Then
+            Return False
+        End If
+
+        ' This must run before the time is overwritten, since it needs the booking's old time.
+        s9HB(booking.Q, booking.t)
+        booking.t = newTime
+        x(bookingId) = booking
+        t1S5(booking.Q, newTime)
+        Return True
+    End Function
+
+    Public Function Gm8w(owner As String) As List(Of Aj74)
+        Dim list As List(Of Aj74) = New List(Of Aj74)()
+
+        For Each value As Aj74 In x.Values
+            If value.V = owner Then
+                list.Add(value)
+            End If
+        Next
+
+        Return list
+    End Function
+
+    Public Function w4Q9() As Boolean
+        ' A backup time in the future gives a negative span and still counts as recent.
+        Return (DateTime.Now - N.K).TotalHours < 24.0
+    End Function
+
+    Public Function Gs41() As TimeSpan
+        ' This is set on the first call on this instance, so uptime counts from then, not from
+        ' construction.
+        Static startTime As DateTime = DateTime.Now
+        Return DateTime.Now - startTime
+    End Function
+
+    Public Function d8F5(elevatorNumber As Integer) As Boolean
+        Return elevatorNumber >= 1 AndAlso elevatorNumber <= N.o
+    End Function
+
+    Public Function Lb1t(elevatorId As Integer, slotTime As Date) As Aj74
+        For Each value As Aj74 In x.Values
+
+            If value.Q = elevatorId AndAlso value.t = slotTime Then
+                Return value
+            End If
+        Next
+
+        Return Nothing
+    End Function
+
+
+    Public Sub a9HS(online As Boolean)
+        N.h = online
+
+        ' Only going offline triggers extra work. Coming online just sets the flag.
+        If Not online Then
+            t6L5()
+        End If
+    End Sub
+
+    Public Function Br91(elevatorId As Integer) As Double
+        Dim num As Integer = cp.Count
+        Dim num2 As Integer = 0
+
+        For Each item As Zf74 In cp
+            If item.Y = elevatorId AndAlso Not item.v Then
+                num2 += 1
+            End If
+        Next
+
+        ' With no slots this is 0/0 in Double and returns NaN, not an error. The share is over all
+        ' slots, not just this elevator's: 3 occupied out of 12 gives 25.0.
+        Return CDbl(num2) / CDbl(num) * 100.0
+    End Function
+
+    Public Function Dw56() As List(Of Integer)
+        Dim list As List(Of Integer) = New List(Of Integer)()
+
+        For Each item As Wa94 In k
+
+            If item.N AndAlso Not g4H7(item.L, DateTime.Now) Then
+                list.Add(item.L)
+            End If
+        Next
+
+        Return list
+    End Function
+
+    Public Function x9ZW() As String
+        Dim text As StringBuilder = New StringBuilder()
+        text.AppendLine("Maintenance Report")
+
+        For Each item As Rd60 In maintenanceRecords
+            text.AppendLine($"Elevator {item.a}: {item.k:MM/dd/yyyy} - {item.J} by {item.A}")
+        Next
+
+        Return text.ToString()
+    End Function
+
+    Public Function Ak2y(key As String) As Integer
+        If Not co.ContainsKey(key) Then
+            Return 0
+        End If
+
+        Return co(key)
+    End Function
+
+    Public Sub Sc57(days As Integer)
+        Dim filter = New b6B2.p7K8()
+        ' For example, days = 30 sets the cutoff to 30 days before now.
+        filter.I = DateTime.Now.AddDays(-days)
+        maintenanceRecords.RemoveAll(AddressOf filter.e8F9)
+    End Sub
+
+    Public Function Hq4j() As List(Of Aj74)
+        Dim list As List(Of Aj74) = New List(Of Aj74)()
+
+        For Each value As Aj74 In x.Values
+
+            ' This is an exact, case-sensitive match on the status, and past bookings are
+            ' excluded.
+            If value.L = "Confirmed" AndAlso value.t >= DateTime.Now Then
+                list.Add(value)
+            End If
+        Next
+
+        Return list
+    End Function
+
+    Public Sub n9WG(elevatorId As Integer, newValue As Integer)
+        For i As Integer = 0 To k.Count - 1
+
+            ' Only the first matching elevator is updated. An unknown id changes nothing.
+            If k(i).L = elevatorId Then
+                Dim value = k(i)
+                value.a = newValue
+                k(i) = value
+                Exit For
+            End If
+        Next
+    End Sub
+
+    Public Function n7AS(bookingId As Integer) As Boolean
+        If Not x.ContainsKey(bookingId) Then
+            Return False
+        End If
+
+        Dim booking As Aj74 = x(bookingId)
+
+        If booking.L = "Confirmed" Then
+            Return booking.t >= DateTime.Now
+        End If
+
+        Return False
+    End Function
+
+    Public Function y0P4() As String
+        Dim text As StringBuilder = New StringBuilder()
+        text.AppendLine("System Configuration")
+        text.AppendLine($"Max Elevators: {N.o}")
+        text.AppendLine($"System Status: {If(N.h, "Online", "Offline")}")
+        text.AppendLine($"Emergency Mode: {If(N.l, "Active", "Inactive")}")
+        text.AppendLine($"Last Backup: {N.K}")
+        Return text.ToString()
+    End Function
+
+    Public Sub Hn9b()
+        x.Clear()
+        k.Clear()
+        cp.Clear()
+        maintenanceRecords.Clear()
+        co.Clear()
+        b5Y3()
+    End Sub
+
+    Public Function Ge4k() As List(Of String)
+        Dim list As List(Of String) = New List(Of String)()
+
+        If Not N.h Then
+            list.Add("System is offline")
+        End If
+
+        If N.l Then
+            list.Add("Emergency mode active")
+        End If
+
+        ' The warning starts only above 10000 bookings, not at 10000.
+        If x.Count > 10000 Then
+            list.Add("Database capacity warning")
+        End If
+
+        Return list
+    End Function
+
+End Class

@@ -1,0 +1,201 @@
+Partial Friend NotInheritable Class i5G7
+    Public Sub Qm70()
+        ' Only idle cars are repositioned, and only when the busy floor is more than 5 floors
+        ' away, so short moves are skipped.
+        For Each elevator As Integer In I.Keys
+            If I(elevator) = "IDLE" Then
+                Dim targetFloor As Integer = Hm95(elevator)
+
+                ' j is indexed from zero while car numbers start at 1, hence elevator - 1.
+                If Math.Abs(j(elevator - 1) - targetFloor) > 5 Then
+                    Wf5x(elevator, targetFloor)
+                End If
+            End If
+        Next
+    End Sub
+    ''' <summary>
+    ''' Scans floors 1 to T and picks the floor closest to the car whose load, read that many
+    ''' minutes ahead, is above U.U. On ties the lower floor wins. If no floor qualifies, the car's
+    ''' current floor is returned.
+    ''' </summary>
+    Public Function Hm95(a As Integer) As Integer
+        Dim result As Integer
+        Dim currentFloor As Integer = j(a - 1)
+        Dim smallestDistance As Integer = T
+        Dim bestFloor As Integer = currentFloor
+        Dim topFloor As Integer = T
+        Dim floorNumber As Integer = 1
+
+        While floorNumber <= topFloor
+            Dim checkTime As DateTime = DateTime.Now.AddMinutes(floorNumber)
+            If Bi6s(checkTime) > U.U Then
+                Dim distance As Integer = Math.Abs(floorNumber - currentFloor)
+                If distance < smallestDistance Then
+                    smallestDistance = distance
+                    bestFloor = floorNumber
+                End If
+            End If
+            floorNumber = floorNumber + 1
+        End While
+
+        result = bestFloor
+        Return result
+    End Function
+    Public Sub w9N7()
+        For Each elevator As Integer In I.Keys
+            If Ld2s(elevator) Then
+                I(elevator) = "MAINTENANCE"
+                Wf5x(elevator, 1)
+                Lk09(elevator)
+            End If
+        Next
+    End Sub
+    ''' <summary>
+    ''' A car is due when more than 30 days have passed since its last maintenance.
+    ''' </summary>
+    Public Function Ld2s(a As Integer) As Boolean
+        Dim lastMaintenance As DateTime = c3Z7(a)
+        Dim elapsed As TimeSpan = DateTime.Now.Subtract(lastMaintenance)
+        Return elapsed.TotalDays > 30
+    End Function
+    Public Function c3Z7(a As Integer) As DateTime
+        Dim result As DateTime
+        Dim now As DateTime
+
+        now = DateTime.Now
+        ' Gives a random date 0 to 59 days back, so a car is reported as due in 29 of 60 cases.
+        result = now.AddDays(-CInt(Math.Floor(Rnd() * 60)))
+        Return result
+    End Function
+    Private Sub Lk09(a As Integer)
+        While True
+            ' Blocks the calling thread for one hour (3,600,000 ms) before the car is set back to
+            ' IDLE. w9N7 handles cars one after another, so each due car adds an hour.
+            System.Threading.Thread.Sleep(3600000)
+            I(a) = "IDLE"
+            Exit While
+        End While
+        Hy2x(a)
+    End Sub
+    Private Sub Hy2x(a As Integer)
+        Dim message = String.Format("Maintenance performed on Elevator {0} at {1}", a, DateTime.Now)
+        g.AppendAllText("Maintenance_Log.txt", message & vbCrLf)
+    End Sub
+    ''' <summary>
+    ''' This is a count-weighted mean. Waits of 10 and 20 with counts 1 and 3 give (10 + 60) / 4 =
+    ''' 17.5. It returns 0 when nothing is counted.
+    ''' </summary>
+    Public Function a6E3() As Double
+        Dim weightedSum As Double = 0
+        Dim totalCount As Integer = 0
+        For Each entry In O
+            Dim waitTime = Eo7e(entry.Key)
+            weightedSum += waitTime * entry.Value
+            totalCount += entry.Value
+        Next
+        Dim average As Double = If(totalCount > 0, weightedSum / totalCount, 0)
+        Return average
+    End Function
+    Public Function Eo7e(a As DateTime) As Double
+        Dim elevator As Integer = w6ZY(a)
+        Dim distance As Integer = Math.Abs(j(elevator - 1) - 1)
+        ' Example: a car at floor 7 with U.i = 2.5 gives 6 * 2.5 + 5 = 20.
+        Dim waitTime As Double = distance * U.i + 5
+        Return waitTime
+    End Function
+    Public Function w6ZY(a As DateTime) As Integer
+        Dim smallestDistance As Integer = T
+        ' Falls back to car 1 when no car is idle.
+        Dim bestElevator As Integer = 1
+
+        For Each elevator As Integer In I.Keys
+            If I(elevator) = "IDLE" Then
+                Dim distance As Integer = Math.Abs(j(elevator - 1) - 1)
+                If distance < smallestDistance Then
+                    smallestDistance = distance
+                    bestElevator = elevator
+                End If
+            End If
+        Next
+        Dim result As Integer = bestElevator
+
+        Return result
+    End Function
+    Public Function Fj4x() As Integer
+        ' Example: T = 10 gives 7.
+        Dim result As Integer = CInt(Math.Floor(T * 0.75))
+        Return result
+    End Function
+    Public Sub e8NT()
+        Dim report As System.Text.StringBuilder
+
+        report = New System.Text.StringBuilder
+        report.AppendLine("Performance Metrics")
+        report.AppendLine(String.Format("Average Wait Time: {0:F2} seconds", a6E3()))
+        report.AppendLine(String.Format("Prediction Accuracy: {0:P2}", d3ED()))
+        report.AppendLine(String.Format("Energy Consumption: {0:F2} kWh", w2B8()))
+        report.AppendLine(String.Format("Efficiency: {0:F2} passengers/second", Sj73()))
+        g.WriteAllText(String.Format("Metrics_{0:yyyyMMdd}.txt", DateTime.Now), report.ToString())
+    End Sub
+    Public Sub e7FR()
+        Dim load As Double = Bi6s(DateTime.Now)
+
+        ' Higher load gets a smaller per-floor factor. Loads of exactly 75 or 25 fall into the 2.5
+        ' band.
+        If load > 75.0 Then
+            U.i = 2.0
+        ElseIf load < 25.0 Then
+            U.i = 3.0
+        Else
+            U.i = 2.5
+        End If
+    End Sub
+    Public Function Nn43() As Double
+        Dim unavailable As Double = 0
+        Dim total As Double = 0
+
+        For Each elevator As Integer In I.Keys
+            ' VIP_SERVICE counts as available. Example: 1 car out of 4 gives 0.75, and no cars
+            ' gives 1.
+            If I(elevator) = "MAINTENANCE" OrElse I(elevator) = "EMERGENCY" Then
+                unavailable += 1
+            End If
+            total += 1
+        Next
+        Dim availability As Double = If(total > 0, 1 - (unavailable / total), 1)
+        Return availability
+    End Function
+    Public Sub d0BH(ByVal a As String)
+        ' Feedback is logged before the case-insensitive check for "slow".
+        g.AppendAllText("Feedback_Log.txt", String.Format("{0}: {1}", DateTime.Now, a) & vbCrLf)
+        Dim isSlow = a.ToLower().Contains("slow")
+        If isSlow Then
+            e7FR()
+        End If
+    End Sub
+    Public Function k3H1() As String
+        Dim complaints = 0
+        Dim lines = CType(g.ReadAllLines("Feedback_Log.txt"), String())
+
+        For Each line In lines
+            ' Each line is counted at most once, even if it holds both words.
+            If line.ToLower().Contains("slow") OrElse line.ToLower().Contains("wait") Then
+                complaints += 1
+            End If
+        Next
+
+        Return $"Feedback Analysis: {complaints} complaints about wait times"
+    End Function
+    Public Sub Dw84()
+        Dim targetFloor As Integer = i9EM()
+        Dim elevator As Integer = w6ZY(DateTime.Now)
+
+        Wf5x(elevator, targetFloor)
+        I(elevator) = "VIP_SERVICE"
+    End Sub
+    Public Function i9EM() As Integer
+        Dim result As Integer = T
+        Return result
+    End Function
+
+End Class

@@ -1,0 +1,141 @@
+Partial Friend NotInheritable Class i5G7
+    Private fileStore As Object
+
+    Public Sub Nm9y()
+        For Each elevatorId As Integer In I.Keys
+            I(elevatorId) = "IDLE"
+            Wf5x(elevatorId, 1)
+        Next
+    End Sub
+
+    Public Function Lp1b() As List(Of TimeSpan)
+        Dim peakTimes As New List(Of TimeSpan)
+        For Each entry As Object In O
+            ' Only values strictly above 75 count. Only the time of day is kept, so the same time
+            ' on different dates repeats.
+            If entry.Value > 75 Then peakTimes.Add(entry.Key.TimeOfDay)
+        Next
+        Return peakTimes
+    End Function
+
+    Public Function Ai48() As Integer
+        Return 1
+    End Function
+
+    Public Sub Ck1n()
+        Dim schedule As New System.Text.StringBuilder
+        For Each elevatorId As Integer In I.Keys
+            Dim lastMaintenance As DateTime = c3Z7(elevatorId)
+            Dim nextMaintenance = lastMaintenance.AddDays(30)
+            schedule.AppendLine($"Elevator {elevatorId}: Next maintenance on {nextMaintenance:yyyy-MM-dd}")
+        Next
+        fileStore.WriteAllText($"Maintenance_Schedule_{DateTime.Now:yyyyMMdd}.txt", schedule.ToString())
+    End Sub
+
+    Public Sub f1M9()
+        Dim forecast As New Dictionary(Of Integer, Double)
+        Dim floorCount As Integer = T
+        For floor As Integer = 1 To floorCount
+            ' Floor n is forecast n minutes from now, e.g. floor 3 uses now + 3 minutes.
+            forecast.Add(floor, Bi6s(DateTime.Now.AddMinutes(floor)))
+        Next
+        Dim ordered = forecast.OrderByDescending(Function(item) item.Value)
+        Dim lastIndex As Integer = G - 1
+        ' Car k goes to the k-th highest-demand floor. G must not exceed T, or ElementAt throws.
+        ' The sort is stable, so on equal demand the lower floor ranks first.
+        For index As Integer = 0 To lastIndex
+            Wf5x(index + 1, ordered.ElementAt(index).Key)
+        Next
+    End Sub
+
+    Public Sub Qc81()
+        For Each elevatorId As Integer In I.Keys
+            Wf5x(elevatorId, 1)
+            I(elevatorId) = "OFFLINE"
+        Next
+        Ac25()
+    End Sub
+
+    Public Function Wn0q() As Double
+        ' a6E3 is inverted before averaging, e.g. 2, 0.8 and 0.9 give (0.5 + 0.8 + 0.9) / 3 ≈
+        ' 0.73.
+        Return (1 / a6E3() + Sj73() + Nn43()) / 3
+    End Function
+
+    Public Sub Nr02()
+        Dim report As New System.Text.StringBuilder
+        report.AppendLine("System Diagnostics")
+        report.AppendLine($"Reliability: {Nn43():P2}")
+        report.AppendLine($"Satisfaction: {Wn0q():F2}")
+        report.AppendLine($"Energy Usage: {w2B8():F2} kWh")
+        fileStore.WriteAllText($"Diagnostics_{DateTime.Now:yyyyMMdd}.txt", report.ToString())
+    End Sub
+
+    Public Sub Ne0g()
+        Nm9y()
+        y9Q3()
+        b5R0()
+        g5D4()
+    End Sub
+
+    Public Function Yw3r() As Double
+        Dim total As Double = 0
+        For Each elevatorId As Integer In I.Keys
+            If Ld2s(elevatorId) Then
+                total += 1000
+            End If
+        Next
+        Return total
+    End Function
+
+    Public Sub s4F8()
+        Dim nightHours As New List(Of Integer) From {0, 1, 2, 3, 4, 5}
+        For Each elevatorId As Integer In I.Keys
+            ' Covers hours 0–5, up to 05:59. The clock is read per car, so a run crossing 06:00
+            ' covers only some cars.
+            If nightHours.Contains(DateTime.Now.Hour) Then
+                Lk09(elevatorId)
+            End If
+        Next
+    End Sub
+
+    Public Function z3Y7() As Double
+        Dim available As Double = 0
+        Dim total As Double = 0
+
+        For Each elevatorId As Integer In I.Keys
+            ' Only IDLE and MOVING count as available; OFFLINE and UPGRADING do not.
+            If I(elevatorId) = "IDLE" OrElse I(elevatorId) = "MOVING" Then
+                available += 1
+            End If
+            total += 1
+        Next
+        ' Returns 0 when there are no cars. Otherwise, e.g. 3 of 4 cars IDLE or MOVING gives 0.75.
+        Return If(total > 0, available / total, 0)
+    End Function
+
+    Public Sub Lb42()
+        For Each elevatorId As Integer In I.Keys
+            I(elevatorId) = "UPGRADING"
+            ' Blocks the calling thread for 7,200,000 ms (2 hours) per car, so a run over 4 cars
+            ' takes 8 hours.
+            Threading.Thread.Sleep(7200000)
+            I(elevatorId) = "IDLE"
+            LogUpgrade(elevatorId)
+        Next
+    End Sub
+
+    Private Sub LogUpgrade(elevatorId As Integer)
+        Dim message As String = $"Upgrade performed on Elevator {elevatorId} at {DateTime.Now}"
+        fileStore.AppendAllText("Upgrade_Log.txt", message + vbNewLine)
+    End Sub
+
+    Public Function Bx2q() As Double
+        Dim total As Double = 0
+        For Each elevatorId As Integer In I.Keys
+            ' Adds 5000 for every car whatever its status, e.g. 4 cars give 20000.
+            total += 5000
+        Next
+        Return total
+    End Function
+End Class

@@ -1,0 +1,142 @@
+Imports System.Text
+
+Partial Friend NotInheritable Class i5G7
+
+    Private reportWriter As Object
+
+    Public Sub a1EX()
+        Dim s As New System.Text.StringBuilder()
+        For Each elevatorId As Integer In I.Keys
+            Dim nextUpgradeDate As DateTime = DateTime.Now.AddDays(90)
+            s.AppendLine($"Elevator {elevatorId}: Next upgrade on {nextUpgradeDate:yyyy-MM-dd}")
+        Next
+        reportWriter.WriteAllText($"Upgrade_Schedule_{DateTime.Now:yyyyMMdd}.txt", s.ToString())
+    End Sub
+
+    Public Function b3F5() As String
+        Dim s As New System.Text.StringBuilder()
+
+        Dim hourEnergy As New Dictionary(Of Integer, Integer)()
+
+        For Each item In O
+            ' Readings from different days fall into the same hour. The report lists hours in
+            ' the order they first appear, not sorted.
+            Dim hour As Integer = item.Key.Hour
+
+            If Not hourEnergy.ContainsKey(hour) Then
+                hourEnergy.Add(hour, 0)
+            End If
+            hourEnergy(hour) += item.Value
+        Next
+
+        For Each kvp In hourEnergy
+            s.AppendLine($"Hour {kvp.Key}: {kvp.Value} passengers")
+        Next
+        Return s.ToString()
+    End Function
+
+    Public Sub y1N0()
+        Dim directions As New List(Of Integer) From {1, 2, 3}
+
+        ' Pseudo-random elevator behavior
+        For Each elevatorId As Integer In I.Keys
+            If Bi6s(DateTime.Now) < 25 Then
+                ' Rnd() is below 1, so the index is 0 to 2 and picks 1, 2 or 3 with equal
+                ' odds.
+                Dim randomDirection As Integer = CInt(Math.Floor(Rnd() * directions.Count))
+                Wf5x(elevatorId, directions(randomDirection))
+            End If
+        Next
+    End Sub
+
+    Public Function Ce10() As Double
+        ' For example, T = 20 and G = 5 give 10.0. If actual use is above that, savings are
+        ' negative.
+        Dim normalUsage As Double = (T * G) * 0.1
+        Dim actualUsage As Double = w2B8()
+        Return normalUsage - actualUsage
+    End Function
+
+    Public Sub e4N7()
+        Dim s As New System.Text.StringBuilder()
+        s.AppendLine("Energy Report")
+        s.AppendLine($"Total Consumption: {w2B8():F2} kWh")
+        s.AppendLine($"Savings: {Ce10():F2} kWh")
+
+        reportWriter.WriteAllText($"Energy_Report_{DateTime.Now:yyyyMMdd}.txt", s.ToString())
+    End Sub
+
+
+    Public Sub s5WX()
+        For Each elevatorId As Integer In I.Keys
+            I(elevatorId) = "CALIBRATING"
+            Wf5x(elevatorId, 1)
+            Wf5x(elevatorId, T)
+            Wf5x(elevatorId, 1)
+            ' This overwrites any earlier status, including OVERLOADED, so overload counts
+            ' drop after calibration.
+            I(elevatorId) = "IDLE"
+        Next
+    End Sub
+
+    Public Function p7BL() As Double
+        Dim c As Integer = 0
+        For Each elevatorId As Integer In I.Keys
+            ' An elevator counts as accurate only when its position is exactly 1 or T. j is
+            ' indexed from zero, so elevator ids are taken to start at 1.
+            If j(elevatorId - 1) = 1 OrElse j(elevatorId - 1) = T Then
+                c += 1
+            End If
+        Next
+        ' This divides by G, not by the number of elevators: 3 of G = 4 gives 0.75, shown as
+        ' 75.00 %. If G is 0, the result is NaN or Infinity.
+        Return c / G
+    End Function
+
+    Public Sub Ex71()
+        Dim s As New System.Text.StringBuilder()
+        s.AppendLine("Calibration Report")
+        s.AppendLine($"Accuracy: {p7BL():P2}")
+        For Each elevatorId As Integer In I.Keys
+            s.AppendLine($"Elevator {elevatorId}: Position {j(elevatorId - 1)}")
+        Next
+        reportWriter.WriteAllText($"Calibration_Report_{DateTime.Now:yyyyMMdd}.txt", s.ToString())
+    End Sub
+
+    Public Sub Ge01(ByVal elevatorId As Integer)
+        ' This is strictly greater, so a load equal to h is not an overload.
+        If i6W3() > h Then
+            I(elevatorId) = "OVERLOADED"
+            Wf5x(elevatorId, 1)
+            ReportOverload(elevatorId)
+        End If
+    End Sub
+
+    Private Sub ReportOverload(ByVal elevatorId As Integer)
+        System.Console.WriteLine($"Overload in Elevator {elevatorId} at {DateTime.Now}")
+    End Sub
+
+    Public Function x1RT() As Integer
+        Dim c As Integer = 0
+        For Each elevatorId As Integer In I.Keys
+            If I(elevatorId) = "OVERLOADED" Then
+                c += 1
+            End If
+        Next
+        Return c
+    End Function
+
+    Public Sub k4PG()
+        Dim s As New System.Text.StringBuilder()
+        s.AppendLine("Overload Report")
+        s.AppendLine($"Total Incidents: {x1RT()}")
+        For Each elevatorId As Integer In I.Keys
+            If I(elevatorId) = "OVERLOADED" Then
+                ' This prints the time the report is written, not when the overload happened.
+                s.AppendLine($"Elevator {elevatorId}: Overloaded at {DateTime.Now}")
+            End If
+        Next
+        reportWriter.WriteAllText($"Overload_Report_{DateTime.Now:yyyyMMdd}.txt", s.ToString())
+    End Sub
+
+End Class

@@ -1,0 +1,230 @@
+Imports System.Text
+Imports System.Threading
+
+Partial Friend NotInheritable Class i5G7
+
+    Public Sub Bp3r()
+        Dim elevatorId As Integer
+        For Each elevatorId In I.Keys
+            If La6w(elevatorId) Then
+                I(elevatorId) = "LOCKED"
+                i8PF(elevatorId)
+            End If
+        Next
+    End Sub
+
+    Public Function La6w(ByVal elevatorId As Integer) As Boolean
+        ' Rnd() returns a value in [0, 1), so about 1 check in 100 comes back True, and each
+        ' elevator is checked once per Bp3r pass.
+        Return Rnd() < 0.01
+    End Function
+
+    Public Function Bz9b() As Integer
+        Dim incidents As Integer = 0
+        Dim elevatorId As Integer
+        For Each elevatorId In I.Keys
+            ' Exact, case-sensitive match on the "LOCKED" status written by Bp3r; change both
+            ' together.
+            If I(elevatorId) = "LOCKED" Then
+                incidents += 1
+            End If
+        Next
+        Return incidents
+    End Function
+
+    Public Sub Eo7w()
+        Dim r = New StringBuilder()
+        r.AppendLine("Security Report")
+        r.AppendLine(String.Format("Total Incidents: {0}", Bz9b()))
+        Dim elevatorId As Integer
+        For Each elevatorId In I.Keys
+            If I(elevatorId) = "LOCKED" Then
+                ' DateTime.Now is read here, so the time printed is when the report is built.
+                r.AppendLine(String.Format("Elevator {0}: Locked at {1}", elevatorId, DateTime.Now))
+            End If
+        Next
+
+        ' The name carries only the day, so reports run on the same day share one file name.
+        g.WriteAllText(String.Format("Security_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
+    End Sub
+
+    Public Sub Qi1c()
+        If z3Y7() < 0.95 Then
+            Ne0g()
+        End If
+    End Sub
+
+    Public Function Xz12() As String
+        Dim r = New StringBuilder()
+        ' P2 multiplies by 100, so 0.9834 prints as about "98.34 %".
+        r.AppendLine(String.Format("Uptime: {0:P2}", z3Y7()))
+        r.AppendLine(String.Format("Response Time: {0:F2} seconds", Ws94()))
+        r.AppendLine(String.Format("Efficiency: {0:F2} passengers/second", Sj73()))
+        Return r.ToString()
+    End Function
+
+    Public Sub Bf1i()
+
+        Dim r = New StringBuilder()
+
+        r.AppendLine("Performance Report")
+
+        r.AppendLine(Xz12())
+
+        g.WriteAllText(String.Format("Performance_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
+    End Sub
+
+    Public Sub Ak90()
+        g5D4()
+        Qm70()
+        s4F8()
+    End Sub
+
+    Public Function Qx9i() As String
+        Dim r = New StringBuilder()
+        r.AppendLine(String.Format("Energy Savings: {0:F2} kWh", Ce10()))
+        r.AppendLine(String.Format("Wait Time: {0:F2} seconds", a6E3()))
+        r.AppendLine(String.Format("Satisfaction: {0:F2}", Wn0q()))
+        Return r.ToString()
+    End Function
+
+    Public Sub Pt0j()
+        Dim r = New StringBuilder()
+
+        r.AppendLine("Optimization Report")
+        r.AppendLine(Qx9i())
+
+        g.WriteAllText(String.Format("Optimization_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
+    End Sub
+
+    Public Sub k8HD()
+
+        Dim running = True
+
+        ' running is never set to False, so this blocks the calling thread for good.
+        While running
+
+            i3NW()
+            b0WF()
+            Bp3r()
+            ' 60000 ms is one minute, added after each pass, so passes start a little more than a
+            ' minute apart.
+            Thread.Sleep(60000)
+
+        End While
+
+    End Sub
+
+    Public Function f3DT() As String
+        Dim r = New StringBuilder()
+        r.AppendLine(String.Format("Alert Frequency: {0:F4} alerts/minute", a5CY()))
+        r.AppendLine(String.Format("Anomaly Frequency: {0:P2}", Ye9z()))
+        r.AppendLine(String.Format("Security Incidents: {0}", Bz9b()))
+        Return r.ToString()
+    End Function
+
+    Public Sub Mm28()
+
+        Dim r = New StringBuilder()
+        r.AppendLine("Monitoring Report")
+        r.AppendLine(f3DT())
+
+        g.WriteAllText(String.Format("Monitoring_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
+
+    End Sub
+
+    Public Sub g2Q6()
+        Ac25()
+        ' The stamp goes down to the second, so two backups in the same second get the same name.
+        Dim backupFileName As String = String.Format("Backup_{0:yyyyMMddHHmmss}.txt", DateTime.Now)
+        g.Copy(String.Format("State_{0:yyyyMMddHHmmss}.txt", DateTime.Now), backupFileName)
+    End Sub
+
+    Public Function Xn5p() As Integer
+        Dim backups As String()
+        Return backups.Length
+    End Function
+
+    Public Sub w1BX()
+
+        Dim r = New StringBuilder()
+        r.AppendLine("Backup Report")
+        r.AppendLine(String.Format("Total Backups: {0}", Xn5p()))
+        Dim backups As String()
+        Dim bi = 0
+
+        While bi < backups.Length
+            r.AppendLine(String.Format("Backup: {0}", backups(bi)))
+            bi += 1
+        End While
+        g.WriteAllText(String.Format("Backup_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
+
+    End Sub
+
+    Public Sub Hd6z()
+        Dim request As Object
+        If TypeOf request Is String Then
+            b1EH((CStr(request)))
+        End If
+    End Sub
+
+    Public Function Ca16() As Double
+        Dim successCount As Integer = 0
+        Dim failureCount As Integer = 0
+        Dim requests As String()
+        For Each request As Object In requests
+            failureCount += 1
+            Try
+                b1EH((CStr(request)))
+                successCount += 1
+            Catch e As Exception
+            End Try
+        Next
+        If failureCount > 0 Then
+            Return CDbl(successCount) / CDbl(failureCount)
+        Else
+            Return 0
+        End If
+    End Function
+
+    Public Sub Lx89()
+        Dim r = New StringBuilder()
+        r.AppendLine("Recovery Report")
+        r.AppendLine(String.Format("Success Rate: {0:P2}", Ca16()))
+
+        Dim backups As String()
+        Dim bi = 0
+
+        While bi < backups.Length
+            r.AppendLine(String.Format("Backup: {0}", backups(bi)))
+            bi += 1
+        End While
+        g.WriteAllText(String.Format("Recovery_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
+    End Sub
+
+    Public Sub Xw2b()
+        Dim entry As Object = String.Format("System Status at {0}: {1}", DateTime.Now, Xz12())
+        g.AppendAllText("System_Log.txt", CStr(entry) & vbCrLf)
+    End Sub
+
+    Public Sub o9X8()
+
+        Dim r = New StringBuilder()
+        r.AppendLine("Logging Report")
+        ' This counts lines, not entries. Each Xw2b entry holds four line breaks: three from Xz12
+        ' and one vbCrLf.
+        r.AppendLine(String.Format("Log Entries: {0}", g.ReadAllLines("System_Log.txt").Length))
+
+        g.WriteAllText(String.Format("Logging_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
+
+    End Sub
+
+    Public Sub Wb7a()
+
+        Nr02()
+        Bf1i()
+        Pt0j()
+
+    End Sub
+
+End Class

@@ -1,0 +1,181 @@
+Imports System.Threading
+
+Partial Friend NotInheritable Class i5G7
+
+#Region "Global Variables"
+    Private flowHistory As Object
+    Private elevatorFloors As Object
+    Private extraState As Object
+    Private elevatorStates As Object
+    Private s As Double
+    Private numFloors As Integer
+    Private numLanes As Integer
+    Private maxDailyDeliveries As Integer
+    Private traffic As Object
+    Private U As Lk63.f7BSd9m.Qj3t1PM = New Lk63.f7BSd9m.Qj3t1PM
+
+    Public Sub New()
+        flowHistory = New Object()
+        elevatorFloors = New Object()
+        extraState = New Object()
+        U.v = New Object()
+        elevatorStates = New Object()
+        U.a = New Object()
+    End Sub
+#End Region
+
+#Region "Timer Methods"
+    Sub Wx4q()
+        For i = 1 To numLanes
+            elevatorFloors.Add(1)
+            elevatorStates.Add(i, "IDLE")
+        Next
+
+        For j = 0 To 23
+            U.v.Add(New TimeSpan(j, 0, 0), 0.0)
+        Next
+
+        U.a.Add("time_of_day", 0.3)
+        U.a.Add("day_of_week", 0.2)
+        U.a.Add("historical_flow", 0.4)
+        U.a.Add("recent_trends", 0.1)
+    End Sub
+
+    Sub y9Q3()
+        Dim startTime As DateTime = DateTime.Now
+        For i = 1 To 1000 Step 1
+            'Shift back by 15 minutes on each iteration
+            Dim X As DateTime = startTime.AddMinutes(-i * 15)
+            Dim value As Integer = Math.Floor(Rnd() * 100)
+
+            flowHistory.Add(X, value)
+        Next
+    End Sub
+#End Region
+
+#Region "Get Delivery Rates"
+    Function Fk9q(ByVal last_n As Integer) As Double
+        'Get N number of flow rates from current database (traffic) and find average
+        Dim flows = flowHistory.Take(last_n)
+        Dim flowSum As Integer = 0
+        Dim i As Integer = 0
+
+        For Each flow In flows
+            flowSum += flow.Value
+            i += 1
+        Next
+
+        Dim mean As Double
+        ' An empty history gives a mean of 0, not a division by zero.
+        If i > 0 Then
+            mean = flowSum / i
+        Else
+            mean = 0
+        End If
+
+        Return mean
+    End Function
+
+
+    Sub b5R0()
+        Dim i = U.q
+
+        For k = 1 To i
+            For Each P In flowHistory
+                'apply time factor to find adjusted weight
+                Dim adjustedWeight As Double = Bi6s(P.Key)
+                Dim a As Double = P.Value
+            Next
+        Next
+
+    End Sub
+
+#End Region
+
+#Region "Find Mean Flow"
+    Function Bi6s(ByVal transaction_start_time As DateTime) As Double
+        Dim TransactionTimeOfDay = transaction_start_time.TimeOfDay
+
+        ' DayOfWeek runs from Sunday = 0 to Saturday = 6.
+        Dim dayWeight As Double = U.a("day_of_week") * transaction_start_time.DayOfWeek
+        Dim timeWeight As Double = U.a("time_of_day") * (TransactionTimeOfDay.TotalHours)
+        Dim historicTrafficWeight As Double = U.a("historical_flow") * Fk9q(10)
+        Dim recentTrafficWeight As Double = U.a("recent_trends") * Fk9q(5)
+
+        Return ((dayWeight + timeWeight + historicTrafficWeight + recentTrafficWeight) * s)
+    End Function
+#End Region
+
+#Region "Calculation Methods"
+    Private Sub x2K1(ByVal flow_rate As Double, ByVal start_time As Date)
+        U.a("day_of_week") += s * flow_rate * start_time.DayOfWeek
+        U.a("time_of_day") += s * flow_rate * start_time.TimeOfDay.TotalHours
+        U.a("historical_flow") += s * flow_rate * Fk9q(10)
+        U.a("recent_trends") += s * flow_rate * Fk9q(5)
+    End Sub
+#End Region
+
+#Region "Position Functions"
+
+    Sub g5D4()
+        ' Each move sleeps before returning, so elevators move one after another, not together.
+        For Each i As Integer In elevatorStates.Keys
+            Dim v = Mn8w(i)
+            Wf5x(i, v)
+        Next
+
+    End Sub
+
+    Function Mn8w(ByVal elevator_n As Integer) As Integer
+        ' Elevator numbers start at 1 but the floor list is zero-based, so subtract 1.
+        Dim floorStop As Integer = elevatorFloors(elevator_n - 1)
+
+        Dim fstop As Double = Bi6s(DateTime.Now)
+        ' The factor is read as a percentage of the building height, then clamped to 1..numFloors.
+        ' With a factor of 45 and 20 floors, Floor(45 * 20 / 100) gives floor 9. A factor below 5
+        ' gives floor 0, which is raised to 1.
+        Dim floor As Integer = Math.Floor(fstop * numFloors / 100)
+        Dim nextFloor = Math.Max(1, Math.Min(numFloors, floor))
+
+        Return nextFloor
+    End Function
+
+    Sub Wf5x(ByVal elevator_n As Integer, ByVal floor As Integer)
+        Dim floorStop As Integer = elevatorFloors(elevator_n - 1)
+        elevatorStates(elevator_n) = "MOVING"
+
+        Dim mph As Double = Math.Abs(floor - floorStop) * U.i
+        ' Travel time is the floors crossed times U.i, in seconds. For example, 3 floors at 2
+        ' gives a 6000 ms sleep, which blocks the calling thread.
+        Thread.Sleep(mph * 1000)
+
+        elevatorFloors(elevator_n - 1) = floor
+        elevatorStates(elevator_n) = "IDLE"
+    End Sub
+#End Region
+
+#Region "Transactions"
+
+    Sub y8M7()
+        Do While True
+            Dim deliveries As Integer = i6W3()
+            flowHistory.Add(DateTime.Now, deliveries)
+
+            ' Only the oldest timestamp is dropped, one per new reading, to hold the history at
+            ' about 10000 entries.
+            If flowHistory.Count > 10000 Then
+                Dim minTime As DateTime = flowHistory.Keys.Min
+                flowHistory.Remove(minTime)
+            End If
+            Thread.Sleep(60000)
+        Loop
+    End Sub
+
+    Function i6W3() As Integer
+        Dim deliveries As Integer = Math.Floor(Rnd() * maxDailyDeliveries * numLanes)
+        ' Rnd is in [0, 1), so the count is 0 to maxDailyDeliveries * numLanes - 1.
+        Return Math.Max(0, Math.Min(deliveries, maxDailyDeliveries * numLanes))
+    End Function
+#End Region
+
+End Class
