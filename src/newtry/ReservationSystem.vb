@@ -7,6 +7,12 @@ Partial Friend NotInheritable Class ReservationSystem
     Private reservationHistory As List(Of ReservationHistoryEntry)
     Private _lastUpdateTime As DateTime
     Private hotelSettings As Facility.Settings.HotelSettings
+    Public Sub New(reservations As Dictionary(Of Integer, Reservation), floorSchedules As List(Of FloorSchedule), hotelSettings As Facility.Settings.HotelSettings)
+        Me.Reservations = reservations
+        Me.floorSchedules = floorSchedules
+        Me.hotelSettings = hotelSettings
+        reservationHistory = New List(Of ReservationHistoryEntry)
+    End Sub
     Public Function AnalyzeGuestBehavior(guestName As String) As Dictionary(Of String, Double)
         Dim metrics As New Dictionary(Of String, Double)
 
@@ -62,7 +68,7 @@ Partial Friend NotInheritable Class ReservationSystem
     End Sub
     Public Sub ManageFloorCapacity()
         ' Sophisticated floor capacity management
-        Dim floorLoads = floorSchedules.ToDictionary(Function(f) f.FloorNumber, Function(f) Reservations.Values.Count(Function(r) r.Floor = f.FloorNumber))
+        Dim floorLoads = floorSchedules.ToDictionary(Function(f) f.FloorNumber, Function(f) Reservations.Values.Where(Function(r) r.Floor = f.FloorNumber).Count())
         Dim averageLoad = floorLoads.Values.Average()
         For Each res In Reservations.Values.Where(Function(r) r.Floor > 0)
             If floorLoads(res.Floor) > averageLoad * 1.2 Then
@@ -74,11 +80,12 @@ Partial Friend NotInheritable Class ReservationSystem
                 ' With no floor below average, FirstOrDefault yields a default pair whose Key is
                 ' 0, so nothing moves.
                 If leastOccupied > 0 Then
-                    BalanceFloorLoad(res.ReservationID, leastOccupied)
                     ' Adjust the counts so later guests on the same floor see the move and stop
                     ' once it drops to 1.2 times average.
                     floorLoads(res.Floor) -= 1
                     floorLoads(leastOccupied) += 1
+                    ' Moved after the counts: the move changes res.Floor itself.
+                    BalanceFloorLoad(res.ReservationID, leastOccupied)
                 End If
             End If
         Next
@@ -126,5 +133,30 @@ Partial Friend NotInheritable Class ReservationSystem
         Return statistics.OrderByDescending(Function(x) x.Value).Take(5).ToDictionary(Function(x) x.Key, Function(x) x.Value)
 
     End Function
+    ' June to August and December.
+    Public Function IsHighSeason(day As Date) As Boolean
+        Return {6, 7, 8, 12}.Contains(day.Month)
+    End Function
+    ' Expected guests as a percentage of the hotel's rooms, e.g. 90 guests in 100 rooms gives 90.
+    Public Function CalculateOccupancyRate(numGuests As Integer) As Double
+        Return numGuests / hotelSettings.TotalRooms * 100
+    End Function
+    ' Guests already checked in.
+    Public Function GetActiveReservations() As IEnumerable(Of Reservation)
+        Return Reservations.Values.Where(Function(r) r.CheckInDate <= DateTime.Now)
+    End Function
+    ' Each schedule of a floor is a way out of it; a floor with no schedule has none.
+    Public Function GetFloorExitCount(floor As Integer) As Integer
+        Return floorSchedules.Where(Function(f) f.FloorNumber = floor).Count()
+    End Function
+    Public Sub UpdateEvacuationPriority(reservationId As Integer, priority As Integer)
+        Reservations(reservationId).Priority = priority
+    End Sub
+    Public Sub LogAction(message As String)
+        reservationHistory.Add(New ReservationHistoryEntry With {.Time = DateTime.Now, .Message = message})
+    End Sub
+    Public Sub BalanceFloorLoad(reservationId As Integer, floor As Integer)
+        Reservations(reservationId).Floor = floor
+    End Sub
 End Class
 End Namespace
