@@ -8,6 +8,14 @@ Partial Friend NotInheritable Class ElevatorController
     Private lastUpdated As DateTime
     Private emergencyState As i5G7.Xc98.EmergencyState
 
+    Public Sub New(ByVal reservations As Dictionary(Of Integer, Reservation), ByVal maintenanceRecords As List(Of MaintenanceRecord))
+        Me.reservations = reservations
+        Me.maintenanceRecords = maintenanceRecords
+        accessLevels = New Dictionary(Of String, Integer)
+        activityLog = New List(Of ActivityEntry)
+        emergencyState = New i5G7.Xc98.EmergencyState
+    End Sub
+
     Public Function GetEmergencyReport() As String
         Dim report = New StringBuilder
         report.AppendLine("System Emergency Report")
@@ -261,5 +269,87 @@ Partial Friend NotInheritable Class ElevatorController
     Public Sub LogAccessCount()
         LogMessage(String.Format("Access count updated: {0}", GetAccessCount()))
     End Sub
+
+    ' The rules below are b6B2's (Ge4k, r4EP, d0D4, Qy36, Ak2y, Fk5m, Wc7o, Ky84) on this class's own data.
+    Public Function GetErrorLog() As List(Of String)
+        Dim list = New List(Of String)
+        If emergencyState.IsActive Then list.Add("Emergency mode active")
+        If reservations.Count > 10000 Then list.Add("Database capacity warning")
+        Return list
+    End Function
+
+    Public Function GetErrorCount() As Integer
+        Return GetErrorLog().Count
+    End Function
+
+    Public Function GetEmergencyCount() As Integer
+        Return If(emergencyState.IsActive, 1, 0)
+    End Function
+
+    Public Function IsElevatorOperational(ByVal elevatorId As Integer) As Boolean
+        ' An elevator is down while a maintenance record for it is due and not "Completed".
+        Return Not maintenanceRecords.Any(Function(record) record.ElevatorId = elevatorId AndAlso record.ScheduledDate <= DateTime.Now AndAlso record.Status <> "Completed")
+    End Function
+
+    Public Function CheckElevatorAvailability(ByVal elevatorId As Integer) As Boolean
+        Return Not emergencyState.IsActive AndAlso IsElevatorOperational(elevatorId)
+    End Function
+
+    Public Function GetTotalDowntime() As Double
+        ' Hours since each due, unfinished maintenance record's date.
+        Return maintenanceRecords.Where(Function(record) record.ScheduledDate <= DateTime.Now AndAlso record.Status <> "Completed").Sum(Function(record) (DateTime.Now - record.ScheduledDate).TotalHours)
+    End Function
+
+    Public Sub SetReservationStatus(ByVal reservationId As Integer, ByVal status As String)
+        If reservations.ContainsKey(reservationId) Then
+            Dim reservation = reservations(reservationId)
+            reservation.Status = status
+            reservations(reservationId) = reservation
+        End If
+    End Sub
+
+    Public Function IsValidRoute(ByVal fromFloor As Integer, ByVal toFloor As Integer) As Boolean
+        ' Both floors must be between 1 and 50 inclusive.
+        Return fromFloor >= 1 AndAlso toFloor >= 1 AndAlso fromFloor <= 50 AndAlso toFloor <= 50
+    End Function
+
+    Public Sub LogMessage(ByVal message As String)
+        ' The relative path resolves against the current working directory.
+        System.IO.File.AppendAllText("system_log.txt", String.Format("{0}: {1}", DateTime.Now, message) & ControlChars.CrLf)
+    End Sub
+
+    Public Function GetReservationsForUser(ByVal userName As String) As List(Of Reservation)
+        Return reservations.Values.Where(Function(reservation) reservation.UserName = userName).ToList()
+    End Function
+
+    Public Function GetAccessLevel(ByVal userName As String) As Integer
+        ' An unknown user has level 0.
+        If Not accessLevels.ContainsKey(userName) Then Return 0
+        Return accessLevels(userName)
+    End Function
+
+    Public Function IsReservationValid(ByVal reservation As Reservation) As Boolean
+        Return IsValidRoute(reservation.FromFloor, reservation.ToFloor) AndAlso GetAccessLevel(reservation.UserName) > 0
+    End Function
+
+    Public Function IsReservationComplete(ByVal reservation As Reservation) As Boolean
+        Return reservation.Status = "Completed"
+    End Function
+
+    Public Function GetAllReservations() As List(Of Reservation)
+        Return reservations.Values.ToList()
+    End Function
+
+    Public Function FindConflictingReservations(ByVal userName As String) As List(Of Integer)
+        ' As in b6B2.Fk5m: a user's active reservation conflicts when any "Confirmed" reservation
+        ' has the same elevator and exactly the same time, the reservation itself included.
+        Dim conflicts = New List(Of Integer)
+        For Each reservation As Reservation In GetReservationsForUser(userName).Where(AddressOf LambdaCache.Instance.IsActiveReservation)
+            If reservations.Values.Any(Function(other) other.ElevatorId = reservation.ElevatorId AndAlso other.Time = reservation.Time AndAlso other.Status = "Confirmed") Then
+                conflicts.Add(reservation.Id)
+            End If
+        Next
+        Return conflicts
+    End Function
 
 End Class
