@@ -42,6 +42,24 @@ Partial Friend NotInheritable Class Dashboard
     Private ReadOnly diagnosticsMonitor As Object
     Private state As i5G7.Xc98.o9K3
 
+    Public Sub New()
+        state = New i5G7.Xc98.o9K3 With {.Xy = New LightingSystem, .XR = New ProfileStore, .Xc = New LightRenderer, .Xw = New LightRenderer}
+        lightingState = New With {.CurrentColor = Color.Black, .Brightness = 0, .EffectActive = False}
+        logger = New LightingLog
+        systemMonitor = New With {.StartTime = Date.MinValue}
+        InitializeState()
+        InitializeMoodIntensities()
+        ' One profile per mood in the list, with Brightness 0–100 and Effect "None" or an effect name.
+        moodProfiles.Add("Happy", New With {.Color = Color.Yellow, .Brightness = 80, .Effect = "None"})
+        moodProfiles.Add("Calm", New With {.Color = Color.SkyBlue, .Brightness = 40, .Effect = "None"})
+        moodProfiles.Add("Energetic", New With {.Color = Color.OrangeRed, .Brightness = 90, .Effect = "Strobe"})
+        moodProfiles.Add("Sad", New With {.Color = Color.Blue, .Brightness = 30, .Effect = "None"})
+        moodProfiles.Add("Focused", New With {.Color = Color.White, .Brightness = 60, .Effect = "None"})
+        BuildUserInterface()
+        InitializeEffects()
+        StartSystem()
+    End Sub
+
 #Region "Methods"
 
     Private Sub BuildUserInterface()
@@ -55,10 +73,6 @@ Partial Friend NotInheritable Class Dashboard
             .Location = New Point(20, 20)
             .Size = New Size(200, 30)
             .Items.AddRange(New Object() {"Happy", "Calm", "Energetic", "Sad", "Focused"})
-            ' Assigning the WithEvents field attaches MoodComboBox_SelectedIndexChanged. Setting
-            ' SelectedIndex can therefore run that handler here, so moodLock, moodHistory and
-            ' state.P must already exist.
-            .SelectedIndex = 0
         End With
         Controls.Add(moodComboBox)
 
@@ -137,6 +151,11 @@ Partial Friend NotInheritable Class Dashboard
             .Text = "System Ready"
         End With
         Controls.Add(state.H)
+
+        ' Assigning the WithEvents field attaches MoodComboBox_SelectedIndexChanged. Setting
+        ' SelectedIndex can therefore run that handler here, so moodLock, moodHistory,
+        ' state.P, the track bar and the labels must already exist.
+        moodComboBox.SelectedIndex = 0
 
         state.o = New System.Timers.Timer(50)
         With state.o
@@ -249,7 +268,7 @@ Partial Friend NotInheritable Class Dashboard
     End Sub
 
     Private Sub SaveProfileButton_Click(sender As Object, e As EventArgs) Handles saveProfileButton.Click
-        Dim profile As New Object
+        Dim profile As Object = New With {.Color = state.F, .Brightness = brightness, .Effect = If(state.M, effectNames(CInt(Int(animationPhase * 1000 / state.u)) Mod effectNames.Count), "None")}
         state.XR.SaveProfile(state.L, profile)
         state.s.Add("Profile saved at " & Date.Now.ToString())
         UpdateStatus("Profile saved successfully")
@@ -259,6 +278,8 @@ Partial Friend NotInheritable Class Dashboard
         Dim profile As Object = state.XR.LoadProfile(state.L)
         If profile IsNot Nothing Then
             state.F = profile.Color
+            ' Each tick takes state.F back from the current mood's profile, so the loaded one takes its place.
+            moodProfiles(currentMood) = profile
             brightness = profile.Brightness
             ' Any Effect value other than "None" turns the effect on.
             state.M = profile.Effect <> "None"
@@ -298,6 +319,31 @@ Partial Friend NotInheritable Class Dashboard
         ' System.Timers.Timer raises Elapsed on a thread-pool thread, so drawing is marshalled
         ' with Invoke. Invoke blocks this thread until RenderFrame has finished on the UI thread.
         Me.Invoke(New MethodInvoker(AddressOf RenderFrame))
+    End Sub
+
+    Private Sub Kf24()
+        ' The names in effectNames play in turn, each for state.u milliseconds (animationPhase
+        ' counts seconds). state.I gives an effect's speed as the share of a cycle per tick, so
+        ' at 20 ticks per second Pulse (0.1) runs two cycles a second.
+        Dim effectName As String = effectNames(CInt(Int(animationPhase * 1000 / state.u)) Mod effectNames.Count)
+        Dim cycle As Double = animationPhase * 20 * state.I(effectName)
+        Dim position As Double = cycle - Int(cycle)
+        Dim paletteIndex As Integer = CInt(Int(cycle)) Mod state.G.Count
+        Select Case effectName
+            Case "Pulse"
+                ' The mood's colour swells from black and back.
+                state.F = BlendColors(Color.Black, moodProfiles(currentMood).Color, Math.Sin(position * 2 * Math.PI) * 0.5 + 0.5)
+            Case "Fade"
+                ' Each cycle fades from one palette colour to the next.
+                state.F = BlendColors(state.G(paletteIndex), state.G((paletteIndex + 1) Mod state.G.Count), position)
+            Case "Strobe"
+                ' A palette colour flashes for the first half of each cycle.
+                state.F = If(position < 0.5, state.G(paletteIndex), Color.Black)
+            Case "Wave"
+                ' The hue goes round the colour wheel once a cycle.
+                state.F = HslToColor(position * 360, 1, 1)
+        End Select
+        ApplyBrightness()
     End Sub
 
     Private Sub ApplyMoodProfile(mood As String)
@@ -367,7 +413,7 @@ Partial Friend NotInheritable Class Dashboard
         Dim r1 As Double, g1 As Double, b1 As Double
 
         ' Determine RGB values based on hue
-        Select Case CInt(hue / 60)
+        Select Case Int(hue / 60)
             Case 0
                 r1 = c1
                 g1 = x1
