@@ -5,6 +5,21 @@ Partial Friend NotInheritable Class ElevatorMonitor
     Private totalElevators As Integer
     Private fileSystem As Object
     Private timing As Simulation.Timing.ElevatorTiming
+    Private elevatorSystem As i5G7
+
+    ''' <summary>
+    ''' The monitor of an i5G7: the cars (their floors, index car - 1), their statuses, the file
+    ''' object and the timing are i5G7's own objects, shared, not copied; cars move through its Wf5x.
+    ''' </summary>
+    Public Sub New(elevatorSystem As i5G7, elevatorFloors As Object, elevatorStates As Object, totalElevators As Integer, fileSystem As Object, timing As Simulation.Timing.ElevatorTiming)
+        Me.elevatorSystem = elevatorSystem
+        elevators = elevatorFloors
+        Me.elevatorFloors = elevatorFloors
+        Me.elevatorStates = elevatorStates
+        Me.totalElevators = totalElevators
+        Me.fileSystem = fileSystem
+        Me.timing = timing
+    End Sub
 
     Public Sub CheckForAlerts()
         For Each elevatorId As Integer In elevatorStates.Keys
@@ -52,7 +67,7 @@ Partial Friend NotInheritable Class ElevatorMonitor
             If isIdle Then
                 ' Rnd() is in [0, 1), so the floored product is an index from 0 to Count - 1. For
                 ' example, 0.7 * 3 = 2.1 picks index 2, floor 20.
-                MoveElevator(elevatorId, TryCast(floors, List(Of Integer))(CInt(Math.Floor(Rnd() * TryCast(floors, List(Of Integer)).Count))))
+                elevatorSystem.Wf5x(elevatorId, TryCast(floors, List(Of Integer))(CInt(Math.Floor(Rnd() * TryCast(floors, List(Of Integer)).Count))))
             End If
         Next
     End Sub
@@ -90,7 +105,7 @@ Partial Friend NotInheritable Class ElevatorMonitor
         For Each elevatorId As Integer In elevatorStates.Keys
             Dim isIdle As Boolean = elevatorStates(elevatorId) = "IDLE"
             If isIdle Then
-                MoveElevator(elevatorId, TryCast(floors, List(Of Integer))(CInt(Math.Floor(Rnd() * TryCast(floors, List(Of Integer)).Count))))
+                elevatorSystem.Wf5x(elevatorId, TryCast(floors, List(Of Integer))(CInt(Math.Floor(Rnd() * TryCast(floors, List(Of Integer)).Count))))
             End If
         Next
     End Sub

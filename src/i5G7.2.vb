@@ -1,10 +1,39 @@
 Imports System.Text
 
 Partial Friend NotInheritable Class i5G7
-    Private O, j, I As Object ' Elevator State Variables
     Private F As Double
-    Private T, G, h As Integer
+    Private h As Integer, g As Object ' g: the file object, also held by fileSystem, fileStore, reportWriter
     Private fileSystem As Object ' System Report Variables
+
+    ' Elevator State Variables: O is flowHistory, j elevatorFloors, I elevatorStates, T numFloors.
+    Private ReadOnly Property O As Dictionary(Of Date, Integer)
+        Get
+            Return flowHistory
+        End Get
+    End Property
+
+    ' LoadState's positions go into the one list of floors the cars and ElevatorMonitor share.
+    Private Property j As List(Of Integer)
+        Get
+            Return elevatorFloors
+        End Get
+        Set(value As List(Of Integer))
+            elevatorFloors.Clear()
+            elevatorFloors.AddRange(value)
+        End Set
+    End Property
+
+    Private ReadOnly Property I As IDictionary(Of Integer, String)
+        Get
+            Return elevatorStates
+        End Get
+    End Property
+
+    Private ReadOnly Property T As Integer
+        Get
+            Return numFloors
+        End Get
+    End Property
 
     Public Function CalculateEfficiency() As Double
         Dim totalTime As Double = 0
@@ -54,7 +83,7 @@ Partial Friend NotInheritable Class i5G7
     End Sub
 
     Public Function ValidateConfiguration() As Boolean
-        If T < 1 OrElse G < 1 Then
+        If T < 1 OrElse numLanes < 1 Then
             Return False
         End If
         If h < 1 OrElse U.i <= 0 Then
@@ -134,7 +163,7 @@ Partial Friend NotInheritable Class i5G7
                 If line.StartsWith("Elevator Status:") Then
                     Dim statuses As String() = line.Split(":"c)(1).Split(","c)
                     For index As Integer = 0 To statuses.Length - 1
-                        I(index + 1) = statuses(index)
+                        I(index + 1) = statuses(index).Trim()
                     Next
                 End If
             Next

@@ -132,9 +132,9 @@ Partial Friend NotInheritable Class i5G7
         report = New System.Text.StringBuilder
         report.AppendLine("Performance Metrics")
         report.AppendLine(String.Format("Average Wait Time: {0:F2} seconds", a6E3()))
-        report.AppendLine(String.Format("Prediction Accuracy: {0:P2}", d3ED()))
-        report.AppendLine(String.Format("Energy Consumption: {0:F2} kWh", w2B8()))
-        report.AppendLine(String.Format("Efficiency: {0:F2} passengers/second", Sj73()))
+        report.AppendLine(String.Format("Prediction Accuracy: {0:P2}", CalculatePredictionAccuracy()))
+        report.AppendLine(String.Format("Energy Consumption: {0:F2} kWh", EstimateEnergyUsage()))
+        report.AppendLine(String.Format("Efficiency: {0:F2} passengers/second", CalculateEfficiency()))
         g.WriteAllText(String.Format("Metrics_{0:yyyyMMdd}.txt", DateTime.Now), report.ToString())
     End Sub
     Public Sub e7FR()

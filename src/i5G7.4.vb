@@ -40,8 +40,8 @@ Partial Friend NotInheritable Class i5G7
             forecast.Add(floor, Bi6s(DateTime.Now.AddMinutes(floor)))
         Next
         Dim ordered = forecast.OrderByDescending(Function(item) item.Value)
-        Dim lastIndex As Integer = G - 1
-        ' Car k goes to the k-th highest-demand floor. G must not exceed T, or ElementAt throws.
+        Dim lastIndex As Integer = numLanes - 1
+        ' Car k goes to the k-th highest-demand floor. numLanes must not exceed T, or ElementAt throws.
         ' The sort is stable, so on equal demand the lower floor ranks first.
         For index As Integer = 0 To lastIndex
             Wf5x(index + 1, ordered.ElementAt(index).Key)
@@ -53,13 +53,13 @@ Partial Friend NotInheritable Class i5G7
             Wf5x(elevatorId, 1)
             I(elevatorId) = "OFFLINE"
         Next
-        Ac25()
+        SaveState()
     End Sub
 
     Public Function Wn0q() As Double
         ' a6E3 is inverted before averaging, e.g. 2, 0.8 and 0.9 give (0.5 + 0.8 + 0.9) / 3 ≈
         ' 0.73.
-        Return (1 / a6E3() + Sj73() + Nn43()) / 3
+        Return (1 / a6E3() + CalculateEfficiency() + Nn43()) / 3
     End Function
 
     Public Sub Nr02()
@@ -67,7 +67,7 @@ Partial Friend NotInheritable Class i5G7
         report.AppendLine("System Diagnostics")
         report.AppendLine($"Reliability: {Nn43():P2}")
         report.AppendLine($"Satisfaction: {Wn0q():F2}")
-        report.AppendLine($"Energy Usage: {w2B8():F2} kWh")
+        report.AppendLine($"Energy Usage: {EstimateEnergyUsage():F2} kWh")
         fileStore.WriteAllText($"Diagnostics_{DateTime.Now:yyyyMMdd}.txt", report.ToString())
     End Sub
 

@@ -50,17 +50,17 @@ Partial Friend NotInheritable Class i5G7
     End Sub
 
     Public Function Ce10() As Double
-        ' For example, T = 20 and G = 5 give 10.0. If actual use is above that, savings are
+        ' For example, T = 20 and numLanes = 5 give 10.0. If actual use is above that, savings are
         ' negative.
-        Dim normalUsage As Double = (T * G) * 0.1
-        Dim actualUsage As Double = w2B8()
+        Dim normalUsage As Double = (T * numLanes) * 0.1
+        Dim actualUsage As Double = EstimateEnergyUsage()
         Return normalUsage - actualUsage
     End Function
 
     Public Sub e4N7()
         Dim s As New System.Text.StringBuilder()
         s.AppendLine("Energy Report")
-        s.AppendLine($"Total Consumption: {w2B8():F2} kWh")
+        s.AppendLine($"Total Consumption: {EstimateEnergyUsage():F2} kWh")
         s.AppendLine($"Savings: {Ce10():F2} kWh")
 
         reportWriter.WriteAllText($"Energy_Report_{DateTime.Now:yyyyMMdd}.txt", s.ToString())
@@ -88,9 +88,9 @@ Partial Friend NotInheritable Class i5G7
                 c += 1
             End If
         Next
-        ' This divides by G, not by the number of elevators: 3 of G = 4 gives 0.75, shown as
-        ' 75.00 %. If G is 0, the result is NaN or Infinity.
-        Return c / G
+        ' This divides by numLanes, not by the number of elevators: 3 of numLanes = 4 gives 0.75,
+        ' shown as 75.00 %. If numLanes is 0, the result is NaN or Infinity.
+        Return c / numLanes
     End Function
 
     Public Sub Ex71()

@@ -20,7 +20,7 @@ Partial Friend NotInheritable Class i5G7
 
     ''' <summary>
     ''' The reference car's own entry always matches, so the ratio counts it too; for example, 3
-    ''' matching of G = 4 gives 0.75, shown as 75.00%.
+    ''' matching of numLanes = 4 gives 0.75, shown as 75.00%.
     ''' </summary>
     Public Function k2Z7() As Double
         Dim referencePosition As Integer = CInt(j(0))
@@ -33,7 +33,7 @@ Partial Friend NotInheritable Class i5G7
                 matchCount += 1
             End If
         Next
-        Return CDbl(matchCount) / CDbl(G)
+        Return CDbl(matchCount) / CDbl(numLanes)
     End Function
 
 

@@ -13,6 +13,10 @@ Partial Friend NotInheritable Class i5G7
         Next
     End Sub
 
+    Private Sub i8PF(ByVal elevatorId As Integer)
+        Console.WriteLine(String.Format("Lock in Elevator {0} at {1}", elevatorId, DateTime.Now))
+    End Sub
+
     Public Function La6w(ByVal elevatorId As Integer) As Boolean
         ' Rnd() returns a value in [0, 1), so about 1 check in 100 comes back True, and each
         ' elevator is checked once per Bp3r pass.
@@ -58,8 +62,8 @@ Partial Friend NotInheritable Class i5G7
         Dim r = New StringBuilder()
         ' P2 multiplies by 100, so 0.9834 prints as about "98.34 %".
         r.AppendLine(String.Format("Uptime: {0:P2}", z3Y7()))
-        r.AppendLine(String.Format("Response Time: {0:F2} seconds", Ws94()))
-        r.AppendLine(String.Format("Efficiency: {0:F2} passengers/second", Sj73()))
+        r.AppendLine(String.Format("Response Time: {0:F2} seconds", monitor.GetAverageResponseTime()))
+        r.AppendLine(String.Format("Efficiency: {0:F2} passengers/second", CalculateEfficiency()))
         Return r.ToString()
     End Function
 
@@ -104,7 +108,7 @@ Partial Friend NotInheritable Class i5G7
         ' running is never set to False, so this blocks the calling thread for good.
         While running
 
-            i3NW()
+            monitor.CheckForAlerts()
             b0WF()
             Bp3r()
             ' 60000 ms is one minute, added after each pass, so passes start a little more than a
@@ -117,7 +121,7 @@ Partial Friend NotInheritable Class i5G7
 
     Public Function f3DT() As String
         Dim r = New StringBuilder()
-        r.AppendLine(String.Format("Alert Frequency: {0:F4} alerts/minute", a5CY()))
+        r.AppendLine(String.Format("Alert Frequency: {0:F4} alerts/minute", monitor.GetAlertFrequency()))
         r.AppendLine(String.Format("Anomaly Frequency: {0:P2}", Ye9z()))
         r.AppendLine(String.Format("Security Incidents: {0}", Bz9b()))
         Return r.ToString()
@@ -134,14 +138,14 @@ Partial Friend NotInheritable Class i5G7
     End Sub
 
     Public Sub g2Q6()
-        Ac25()
+        SaveState()
         ' The stamp goes down to the second, so two backups in the same second get the same name.
         Dim backupFileName As String = String.Format("Backup_{0:yyyyMMddHHmmss}.txt", DateTime.Now)
         g.Copy(String.Format("State_{0:yyyyMMddHHmmss}.txt", DateTime.Now), backupFileName)
     End Sub
 
     Public Function Xn5p() As Integer
-        Dim backups As String()
+        Dim backups As String() = g.FileSystem.Directory.GetFiles(".", "Backup_??????????????.txt")
         Return backups.Length
     End Function
 
@@ -150,7 +154,7 @@ Partial Friend NotInheritable Class i5G7
         Dim r = New StringBuilder()
         r.AppendLine("Backup Report")
         r.AppendLine(String.Format("Total Backups: {0}", Xn5p()))
-        Dim backups As String()
+        Dim backups As String() = g.FileSystem.Directory.GetFiles(".", "Backup_??????????????.txt")
         Dim bi = 0
 
         While bi < backups.Length
@@ -162,20 +166,21 @@ Partial Friend NotInheritable Class i5G7
     End Sub
 
     Public Sub Hd6z()
-        Dim request As Object
+        ' The latest backup: the names carry the time, so the greatest name is the newest.
+        Dim request As Object = CType(g.FileSystem.Directory.GetFiles(".", "Backup_??????????????.txt"), String()).Max()
         If TypeOf request Is String Then
-            b1EH((CStr(request)))
+            LoadState((CStr(request)))
         End If
     End Sub
 
     Public Function Ca16() As Double
         Dim successCount As Integer = 0
         Dim failureCount As Integer = 0
-        Dim requests As String()
+        Dim requests As String() = g.FileSystem.Directory.GetFiles(".", "Backup_??????????????.txt")
         For Each request As Object In requests
             failureCount += 1
             Try
-                b1EH((CStr(request)))
+                LoadState((CStr(request)))
                 successCount += 1
             Catch e As Exception
             End Try
@@ -192,7 +197,7 @@ Partial Friend NotInheritable Class i5G7
         r.AppendLine("Recovery Report")
         r.AppendLine(String.Format("Success Rate: {0:P2}", Ca16()))
 
-        Dim backups As String()
+        Dim backups As String() = g.FileSystem.Directory.GetFiles(".", "Backup_??????????????.txt")
         Dim bi = 0
 
         While bi < backups.Length

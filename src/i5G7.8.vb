@@ -194,7 +194,7 @@ Partial Friend NotInheritable Class i5G7
     End Sub
 
     Public Sub f1NM()
-        Dim flag3 As Boolean = Not Fx51()
+        Dim flag3 As Boolean = Not ValidateConfiguration()
         If flag3 Then
             n1E4(0)
         End If
@@ -205,7 +205,7 @@ Partial Friend NotInheritable Class i5G7
         Dim num As Integer = 0
         ' The denominator is 1, so the rate is only ever 0.00% or 100.00%.
         Dim num2 As Integer = 1
-        Dim flag3 As Boolean = Fx51()
+        Dim flag3 As Boolean = ValidateConfiguration()
         If flag3 Then
             num += 1
         End If
@@ -218,12 +218,12 @@ Partial Friend NotInheritable Class i5G7
         Dim builder As Object = New StringBuilder()
         TryCast(builder, StringBuilder).AppendLine("Validation Report")
         TryCast(builder, StringBuilder).AppendLine($"Success Rate: {d9PC():P2}")
-        DirectCast(builder, StringBuilder).AppendLine($"Configuration Valid: {Fx51()}")
+        DirectCast(builder, StringBuilder).AppendLine($"Configuration Valid: {ValidateConfiguration()}")
         g.WriteAllText($"Validation_Report_{DateTime.Now:yyyyMMdd}.txt", TryCast(builder, StringBuilder).ToString())
     End Sub
 
     Public Sub Wr8g()
-        Ac13()
+        GenerateDailyReport()
         Bf1i()
         Pt0j()
         e4N7()

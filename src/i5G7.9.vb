@@ -134,7 +134,7 @@ Partial Friend NotInheritable Class i5G7
     Public Sub Pg29()
         Dim file As String = "Integration_Sync.txt"
         If g.Exists(file) Then
-            Dim lines = g.ReadAllLines(file)
+            Dim lines As String() = g.ReadAllLines(file)
             Dim lastSync = CStr(lines.Last())
             If lastSync.Contains(DateTime.Now.ToString("yyyy-MM-dd")) Then
                 Console.WriteLine("Integration validated")
@@ -181,4 +181,18 @@ Partial Friend NotInheritable Class i5G7
     Public Function Am69() As Boolean
         Return Nn43() > 0.95 AndAlso Wn0q() > 0.8
     End Function
+
+    ''' <summary>
+    ''' The correction f1NM and n8C0 run: the seconds per floor are set again from the load (e7FR),
+    ''' which leaves U.i positive, and every car is put back into service at floor a, raised to 1
+    ''' as Mn8w raises floor 0 and kept within T, so the callers' 0 sends them to floor 1.
+    ''' </summary>
+    Private Sub n1E4(ByVal a As Integer)
+        e7FR()
+        Dim floor As Integer = Math.Max(1, Math.Min(T, a))
+        For Each elevatorId As Integer In I.Keys
+            I(elevatorId) = "IDLE"
+            Wf5x(elevatorId, floor)
+        Next
+    End Sub
 End Class

@@ -3,35 +3,57 @@ Imports System.Threading
 Partial Friend NotInheritable Class i5G7
 
 #Region "Global Variables"
-    Private flowHistory As Object
-    Private elevatorFloors As Object
+    Private flowHistory As Dictionary(Of Date, Integer)
+    Private elevatorFloors As List(Of Integer)
     Private extraState As Object
-    Private elevatorStates As Object
+    Private elevatorStates As IDictionary(Of Integer, String)
     Private s As Double
     Private numFloors As Integer
     Private numLanes As Integer
     Private maxDailyDeliveries As Integer
     Private traffic As Object
     Private U As Lk63.f7BSd9m.Qj3t1PM = New Lk63.f7BSd9m.Qj3t1PM
+    Private monitor As ElevatorMonitor
 
     Public Sub New()
-        flowHistory = New Object()
-        elevatorFloors = New Object()
+        flowHistory = New Dictionary(Of Date, Integer)
+        elevatorFloors = New List(Of Integer)
         extraState = New Object()
-        U.v = New Object()
-        elevatorStates = New Object()
-        U.a = New Object()
+        U.v = New Dictionary(Of TimeSpan, Double)
+        ' Its Keys is a copy, so the loops over I.Keys may set a car's status while they walk them.
+        elevatorStates = New System.Collections.Concurrent.ConcurrentDictionary(Of Integer, String)
+        U.a = New Dictionary(Of String, Double)
+
+        ' A building of 40 floors (GetRandomFloor and DistributeIdleElevators send cars up to 40)
+        ' with 4 cars of 20 passengers. i6W3 gives 0 to 25 * 4 - 1 passengers, the range y9Q3 gives.
+        numFloors = 40
+        numLanes = 4
+        maxDailyDeliveries = 25
+        h = 20
+        ' The weighted sum Bi6s takes reaches about 58 (Saturday, 24 h, flows of 99), so s = 1.7
+        ' makes it read as a load in percent.
+        s = 1.7
+        F = 0.1
+        U.i = 2.5
+        U.U = 0.1
+        U.q = 5
+        g = New System.IO.Abstractions.FileSystem().File
+        fileSystem = g
+        fileStore = g
+        reportWriter = g
+        Wx4q()
+        monitor = New ElevatorMonitor(Me, elevatorFloors, elevatorStates, numLanes, g, U)
     End Sub
 #End Region
 
 #Region "Timer Methods"
     Sub Wx4q()
-        For i = 1 To numLanes
+        For i As Integer = 1 To numLanes
             elevatorFloors.Add(1)
             elevatorStates.Add(i, "IDLE")
         Next
 
-        For j = 0 To 23
+        For j As Integer = 0 To 23
             U.v.Add(New TimeSpan(j, 0, 0), 0.0)
         Next
 
@@ -43,7 +65,7 @@ Partial Friend NotInheritable Class i5G7
 
     Sub y9Q3()
         Dim startTime As DateTime = DateTime.Now
-        For i = 1 To 1000 Step 1
+        For i As Integer = 1 To 1000 Step 1
             'Shift back by 15 minutes on each iteration
             Dim X As DateTime = startTime.AddMinutes(-i * 15)
             Dim value As Integer = Math.Floor(Rnd() * 100)
@@ -142,6 +164,9 @@ Partial Friend NotInheritable Class i5G7
 
     Sub Wf5x(ByVal elevator_n As Integer, ByVal floor As Integer)
         Dim floorStop As Integer = elevatorFloors(elevator_n - 1)
+        ' The car shows MOVING while it travels and then its status from before (EMERGENCY,
+        ' MAINTENANCE, OVERLOADED... stay until their job sets them back).
+        Dim status As String = elevatorStates(elevator_n)
         elevatorStates(elevator_n) = "MOVING"
 
         Dim mph As Double = Math.Abs(floor - floorStop) * U.i
@@ -150,7 +175,7 @@ Partial Friend NotInheritable Class i5G7
         Thread.Sleep(mph * 1000)
 
         elevatorFloors(elevator_n - 1) = floor
-        elevatorStates(elevator_n) = "IDLE"
+        elevatorStates(elevator_n) = status
     End Sub
 #End Region
 
