@@ -1,0 +1,80 @@
+Public Class ElevatorMonitorTests
+
+    Private Shared Function Monitor(sys As i5G7) As ElevatorMonitor
+        Return i5G7Tests.Field(sys, "monitor")
+    End Function
+
+    <Fact>
+    Public Sub Alerts_CountAndReportTheCarsInCriticalStates()
+        i5G7Tests.Delete(i5G7Tests.Today("Alert_Report"))
+        Dim sys = i5G7Tests.NewSystem(), m = Monitor(sys)
+        sys.y9Q3()
+        Assert.Equal(0.0, m.GetAlertFrequency())
+        sys.TriggerEmergency(2)
+        i5G7Tests.States(sys)(4) = "OVERLOADED"
+        m.CheckForAlerts()
+        Assert.Equal(0.5, m.GetAlertFrequency())
+        Assert.Contains("Alert Frequency: 0.5000", sys.f3DT())
+        m.GenerateAlertReport()
+        Dim report = File.ReadAllText(i5G7Tests.Today("Alert_Report"))
+        Assert.Contains("Elevator 2: Alert", report)
+        Assert.Contains("Elevator 4: Alert", report)
+        Assert.DoesNotContain("Elevator 1:", report)
+    End Sub
+
+    <Fact>
+    Public Sub Dispatch_MovesOnlyTheIdleCarsThroughTheSystem()
+        Dim sys = i5G7Tests.NewSystem(), m = Monitor(sys)
+        Dim f = i5G7Tests.Floors(sys), st = i5G7Tests.States(sys)
+        f(0) = 5
+        st(1) = "EMERGENCY"
+        For k = 1 To 20
+            m.DispatchIdleElevators()
+            Assert.All(f.Skip(1), Sub(x) Assert.Contains(x, {1, 10, 20}))
+        Next
+        Dim reached As New HashSet(Of Integer)
+        For k = 1 To 20
+            m.DistributeIdleElevators()
+            reached.UnionWith(f.Skip(1))
+        Next
+        Assert.Subset(New HashSet(Of Integer) From {1, 10, 20, 30, 40}, reached)
+        Assert.True(reached.Max() > 20)
+        Assert.Equal(5, f(0))
+        Assert.Equal("EMERGENCY", st(1))
+        Assert.All(st.Values.Skip(1), Sub(x) Assert.Equal("IDLE", x))
+    End Sub
+
+    <Fact>
+    Public Sub ResponseTimes_FollowTheSystemsTimingAndFloors()
+        i5G7Tests.Delete(i5G7Tests.Today("Emergency_Response_Report"), i5G7Tests.Today("Prioritization_Report"))
+        Dim sys = i5G7Tests.NewSystem(), m = Monitor(sys)
+        i5G7Tests.Par(sys).i = 2
+        i5G7Tests.Floors(sys)(1) = 7
+        Assert.Equal(3.0, m.GetAverageResponseTime())
+        Assert.Equal(0.75, m.GetPrioritizationEfficiency())
+        ' The seconds per floor e7FR sets (3 for an empty flow) are the monitor's.
+        For k = 1 To 10
+            i5G7Tests.History(sys).Add(DateTime.Now.AddMinutes(-k), 0)
+        Next
+        sys.e7FR()
+        Assert.Equal(4.5, m.GetAverageResponseTime())
+        ' So are the positions LoadState reads.
+        File.WriteAllText("Monitor_State.txt", "Elevator Positions: 10,20,30,40" & vbCrLf & "Elevator Status: IDLE,IDLE,IDLE,IDLE")
+        sys.LoadState("Monitor_State.txt")
+        Assert.Equal(1.0, m.GetPrioritizationEfficiency())
+        m.GenerateEmergencyResponseReport()
+        m.GeneratePrioritizationReport()
+        Assert.Contains("Elevator 4: Response Time 117.00 seconds", File.ReadAllText(i5G7Tests.Today("Emergency_Response_Report")))
+        Assert.Contains("Elevator 4: Position 40", File.ReadAllText(i5G7Tests.Today("Prioritization_Report")))
+    End Sub
+
+    <Fact>
+    Public Sub NoCars_GiveNoAlertsAndNoAverage()
+        Dim sys = i5G7Tests.NewSystem(), m = Monitor(sys)
+        i5G7Tests.States(sys).Clear()
+        i5G7Tests.Floors(sys).Clear()
+        Assert.Equal(0.0, m.GetAlertFrequency())
+        Assert.Throws(Of InvalidOperationException)(Sub() m.GetAverageResponseTime())
+    End Sub
+
+End Class

@@ -1,0 +1,361 @@
+Public Class i5G7Tests
+
+    ' A new system whose cars cross 10,000 floors a second (U.i is the seconds per floor).
+    Friend Shared Function NewSystem() As i5G7
+        Dim sys As New i5G7()
+        Par(sys).i = 0.0001
+        Return sys
+    End Function
+
+    Friend Shared Function Field(sys As Object, name As String) As Object
+        Return GetType(i5G7).GetField(name, System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).GetValue(sys)
+    End Function
+
+    Friend Shared Sub SetField(sys As Object, name As String, value As Object)
+        GetType(i5G7).GetField(name, System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).SetValue(sys, value)
+    End Sub
+
+    Friend Shared Function Par(sys As i5G7) As Lk63.f7BSd9m.Qj3t1PM
+        Return Field(sys, "U")
+    End Function
+
+    Friend Shared Function Floors(sys As i5G7) As List(Of Integer)
+        Return Field(sys, "elevatorFloors")
+    End Function
+
+    Friend Shared Function States(sys As i5G7) As IDictionary(Of Integer, String)
+        Return Field(sys, "elevatorStates")
+    End Function
+
+    Friend Shared Function History(sys As i5G7) As Dictionary(Of Date, Integer)
+        Return Field(sys, "flowHistory")
+    End Function
+
+    Friend Shared Function Today(name As String) As String
+        Return $"{name}_{DateTime.Now:yyyyMMdd}.txt"
+    End Function
+
+    Friend Shared Sub Delete(ParamArray names As String())
+        For Each name In names
+            File.Delete(name)
+        Next
+    End Sub
+
+    Friend Shared Function Until(condition As Func(Of Boolean)) As Boolean
+        Dim watch = Diagnostics.Stopwatch.StartNew()
+        Do Until condition() OrElse watch.ElapsedMilliseconds > 5000
+            Threading.Thread.Sleep(10)
+        Loop
+        Return condition()
+    End Function
+
+    Friend Shared Function Start(job As Action) As Threading.Thread
+        Dim thread As New Threading.Thread(Sub() job()) With {.IsBackground = True}
+        thread.Start()
+        Return thread
+    End Function
+
+    <Fact>
+    Public Sub FlowModel_LearnsFromTheHistoryAndForecasts()
+        Delete(Today("Forecast"), Today("Forecast_Accuracy_Report"))
+        Dim sys = NewSystem()
+        sys.y9Q3()
+        Dim flows = History(sys)
+        Assert.Equal(1000, flows.Count)
+        Assert.Equal(flows.Values.Take(10).Average(), sys.Fk9q(10), 6)
+        Assert.InRange(sys.Bi6s(DateTime.Now), 0.0, 100.0)
+        Assert.Equal(flows.Values.Where(Function(v) v > 75).Count(), sys.Lp1b().Count)
+        Dim tolerance = Par(sys).U
+        sys.OptimizeParameters()
+        Assert.True(Par(sys).U > tolerance)
+        Assert.InRange(sys.CalculatePredictionAccuracy(), 0.0, 1.0)
+        sys.Rj9s()
+        sys.Tn9r()
+        Assert.Equal(25, File.ReadAllLines(Today("Forecast")).Length)
+        Assert.Contains($"Accuracy: {sys.t5PN():P2}", File.ReadAllText(Today("Forecast_Accuracy_Report")))
+    End Sub
+
+    <Fact>
+    Public Sub EmptyHistory_GivesZeroesNotErrors()
+        Dim sys = NewSystem()
+        Assert.Equal(0.0, sys.Fk9q(10))
+        Assert.Equal(0.0, sys.CalculatePredictionAccuracy())
+        Assert.Equal(0.0, sys.t5PN())
+        Assert.Equal(0.0, sys.a6E3())
+        Assert.Equal(0.0, sys.CalculateEfficiency())
+        Assert.Empty(sys.Lp1b())
+    End Sub
+
+    <Theory>
+    <InlineData(0, 3.0)>
+    <InlineData(40, 2.5)>
+    <InlineData(99, 2.0)>
+    Public Sub LoadBands_SetTheSecondsPerFloor(flow As Integer, seconds As Double)
+        Dim sys = NewSystem()
+        For k = 1 To 10
+            History(sys).Add(DateTime.Now.AddMinutes(-k), flow)
+        Next
+        sys.e7FR()
+        Assert.Equal(seconds, Par(sys).i)
+    End Sub
+
+    <Fact>
+    Public Sub Dispatch_MovesTheCarsAndKeepsTheirStatuses()
+        Dim sys = NewSystem()
+        sys.y9Q3()
+        Dim f = Floors(sys), st = States(sys)
+        sys.Wf5x(2, 7)
+        Assert.Equal(7, f(1))
+        Assert.Equal("IDLE", st(2))
+        sys.g5D4()
+        Assert.Single(f.Distinct())
+        Assert.Equal(Math.Max(1, CInt(Math.Floor(sys.Bi6s(DateTime.Now) * 40 / 100))), f(0))
+        sys.f1M9()
+        Assert.Equal(4, f.Distinct().Count())
+        sys.Ri69()
+        Assert.Single(f.Distinct())
+        sys.Nm9y()
+        Assert.All(f, Sub(x) Assert.Equal(1, x))
+        sys.Dw84()
+        Assert.Equal(40, f(0))
+        Assert.Equal("VIP_SERVICE", st(1))
+        sys.HandlePeakHours()
+        sys.y1N0()
+        sys.Qm70()
+        Assert.InRange(sys.Hm95(1), 1, 40)
+        sys.Ne0g()
+        sys.Qi1c()
+        Assert.All(st.Values, Sub(x) Assert.Equal("IDLE", x))
+    End Sub
+
+    <Fact>
+    Public Sub Incidents_AreKeptCountedAndReported()
+        Delete(Today("Overload_Report"), Today("Security_Report"))
+        Dim sys = NewSystem()
+        Dim f = Floors(sys), st = States(sys)
+        sys.Wf5x(3, 9)
+        sys.TriggerEmergency(3)
+        Assert.Equal(1, f(2))
+        Assert.Equal("EMERGENCY", st(3))
+        Assert.Equal(0.75, sys.Nn43())
+        ' Every load is 0: equal to a capacity of 0 is no overload, above -1 is one.
+        SetField(sys, "maxDailyDeliveries", 0)
+        SetField(sys, "h", 0)
+        sys.Ge01(2)
+        Assert.Equal(0, sys.x1RT())
+        SetField(sys, "h", -1)
+        sys.Ge01(2)
+        Assert.Equal(1, sys.x1RT())
+        sys.k4PG()
+        Assert.Contains("Elevator 2: Overloaded", File.ReadAllText(Today("Overload_Report")))
+        Dim passes = 0
+        Do While sys.Bz9b() = 0 AndAlso passes < 5000
+            sys.Bp3r()
+            passes += 1
+        Loop
+        Assert.True(sys.Bz9b() > 0)
+        sys.Eo7w()
+        Assert.Contains($"Total Incidents: {sys.Bz9b()}", File.ReadAllText(Today("Security_Report")))
+        sys.Qc81()
+        Assert.All(st.Values, Sub(x) Assert.Equal("OFFLINE", x))
+        Assert.Equal(0.0, sys.z3Y7())
+    End Sub
+
+    <Fact>
+    Public Sub Maintenance_IsDueAfterThirtyDays()
+        Dim sys = NewSystem()
+        For seed = 1 To 60
+            Rnd(-1)
+            Randomize(seed)
+            Dim last = sys.c3Z7(1)
+            Rnd(-1)
+            Randomize(seed)
+            Assert.Equal((DateTime.Now - last).TotalDays > 30, sys.Ld2s(1))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub MaintenanceAndUpgrades_ScheduleCostAndTakeTheCars()
+        Delete(Today("Maintenance_Schedule"), Today("Upgrade_Schedule"), Today("Scheduling_Efficiency_Report"), Today("Maintenance_Efficiency_Report"))
+        Dim sys = NewSystem()
+        Assert.Equal(0.0, sys.Dx75())
+        sys.Ck1n()
+        sys.a1EX()
+        Assert.Equal(4, File.ReadAllLines(Today("Maintenance_Schedule")).Length)
+        Assert.Equal(1.0, sys.Dx75())
+        sys.k6SG()
+        Assert.Contains("Efficiency: 100.00", File.ReadAllText(Today("Scheduling_Efficiency_Report")))
+        Assert.Equal(20000.0, sys.Bx2q())
+        Assert.Equal(0.0, sys.Yw3r() Mod 1000)
+        Assert.InRange(sys.Ka7s(), 0.0, 1.0)
+        sys.Rq15()
+        Assert.Equal(6, File.ReadAllLines(Today("Maintenance_Efficiency_Report")).Length)
+        ' w9N7 (an hour for a due car) and Xw38 (two hours a car) on background threads: the
+        ' states they set first. Car 1 is made due by seeding Rnd.
+        Dim st = States(sys), f = Floors(sys)
+        sys.Wf5x(1, 5)
+        Start(Sub()
+                  Dim seed = 0
+                  Do
+                      seed += 1
+                      Rnd(-1)
+                      Randomize(seed)
+                  Loop Until Math.Floor(Rnd() * 60) > 30
+                  Rnd(-1)
+                  Randomize(seed)
+                  sys.w9N7()
+              End Sub)
+        Assert.True(Until(Function() st(1) = "MAINTENANCE" AndAlso f(0) = 1))
+        Dim other = NewSystem()
+        Start(AddressOf other.Xw38)
+        Assert.True(Until(Function() States(other)(1) = "UPGRADING"))
+        Assert.Equal(0.75, other.g8C1())
+        other.Zq1f()
+    End Sub
+
+    <Fact>
+    Public Sub Calibration_BringsTheCarsToTheEndsAndClearsOverloads()
+        Delete(Today("Testing_Report"), Today("Synchronization_Report"))
+        Dim sys = NewSystem()
+        Dim st = States(sys)
+        sys.Wf5x(2, 9)
+        Assert.Equal(0.75, sys.p7BL())
+        Assert.Equal(0.75, sys.Ho4i())
+        Assert.Equal(0.75, sys.k2Z7())
+        st(2) = "OVERLOADED"
+        sys.s5WX()
+        Assert.Equal(1.0, sys.p7BL())
+        Assert.Equal(0, sys.x1RT())
+        sys.Wf5x(3, 40)
+        Assert.Equal(1.0, sys.p7BL())
+        sys.Tj1z()
+        Assert.Equal(1.0, sys.Ho4i())
+        Assert.All(st.Values, Sub(x) Assert.Equal("IDLE", x))
+        sys.Ex71()
+        sys.b0TK()
+        sys.Pe6g()
+        Assert.Contains("Elevator 4: Position 1", File.ReadAllText(Today("Testing_Report")))
+        Assert.Contains("Accuracy: 100.00", File.ReadAllText(Today("Synchronization_Report")))
+    End Sub
+
+    <Fact>
+    Public Sub Metrics_FollowTheCarsAndTheReportsCoverEachOther()
+        Delete({"Report", "Performance_Report", "Optimization_Report", "Energy_Report", "Scalability_Report"}.Select(Function(n) Today(n)).ToArray())
+        Dim sys = NewSystem()
+        sys.y9Q3()
+        Par(sys).i = 2
+        Dim f = Floors(sys)
+        f(0) = 3
+        f(1) = 7
+        f(2) = 2
+        f(3) = 2
+        Assert.Equal(18.0, sys.CalculateTotalTravelTime())
+        Assert.Equal(0.9, sys.EstimateEnergyUsage(), 6)
+        Assert.Equal(16.0 - 0.9, sys.Ce10(), 6)
+        Assert.Equal(History(sys).Values.Sum() / (1000 * 18.0), sys.CalculateEfficiency(), 6)
+        ' Car 3 is the idle car nearest floor 1: 1 floor * 2 s + 5.
+        Assert.Equal(7.0, sys.a6E3(), 6)
+        Assert.Equal(0.0, sys.n4M1())
+        sys.Wr8g()
+        Assert.Equal(1.0, sys.n4M1())
+        Assert.Contains("Elevator 2 Status: IDLE at Floor 7", File.ReadAllText(Today("Report")))
+        sys.Mm28()
+        Assert.Equal(1.0, sys.d8QP())
+        sys.e8NT()
+        sys.Wb7a()
+        sys.St89()
+        sys.Qe1q()
+        sys.i3GL()
+        sys.q7A0()
+        sys.Dx5a()
+        Assert.Contains("Data Points: 1000", File.ReadAllText(Today("Scalability_Report")))
+        Assert.Equal(24, sys.b3F5().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries).Length)
+    End Sub
+
+    <Fact>
+    Public Sub Correction_RestoresTheTimingAndTheService()
+        Delete(Today("Validation_Report"))
+        Dim sys = NewSystem()
+        Par(sys).i = 0
+        Assert.False(sys.ValidateConfiguration())
+        Assert.Equal(0.0, sys.d9PC())
+        sys.Ww24()
+        Assert.Contains("Configuration Valid: False", File.ReadAllText(Today("Validation_Report")))
+        sys.f1NM()
+        Assert.True(sys.ValidateConfiguration())
+        sys.TriggerEmergency(2)
+        Assert.False(sys.Am69())
+        sys.n8C0()
+        Assert.All(States(sys).Values, Sub(x) Assert.Equal("IDLE", x))
+    End Sub
+
+    <Fact>
+    Public Sub State_IsSavedBackedUpAndRecovered()
+        For Each old In Directory.GetFiles(".", "Backup_*.txt").Concat(Directory.GetFiles(".", "State_*.txt"))
+            File.Delete(old)
+        Next
+        Dim sys = NewSystem()
+        Dim f = Floors(sys), st = States(sys)
+        sys.Wf5x(2, 6)
+        st(3) = "OFFLINE"
+        sys.LoadState("State_missing.txt")
+        Assert.Equal(6, f(1))
+        Assert.Equal(0, sys.Xn5p())
+        sys.g2Q6()
+        sys.w1BX()
+        Assert.Equal(1, sys.Xn5p())
+        sys.Wf5x(2, 1)
+        st(3) = "IDLE"
+        sys.Hd6z()
+        Assert.Equal(6, f(1))
+        Assert.Equal("OFFLINE", st(3))
+        Assert.Equal(1.0, sys.Ca16())
+        sys.Lx89()
+        Assert.Contains("Backup_2", File.ReadAllLines(Today("Recovery_Report")).Last())
+    End Sub
+
+    <Fact>
+    Public Sub Feedback_IsLoggedAndCounted()
+        Delete("Feedback_Log.txt", "System_Log.txt", "Integration_Sync.txt", Today("Logging_Report"), Today("Integration_Report"))
+        Dim sys = NewSystem()
+        sys.d0BH("Lift is fine")
+        Assert.Equal(0.0001, Par(sys).i)
+        sys.d0BH("Lift is SLOW")
+        Assert.True(Par(sys).i >= 2)
+        sys.d0BH("long wait")
+        Assert.Equal("Feedback Analysis: 2 complaints about wait times", sys.k3H1())
+        sys.Xw2b()
+        sys.o9X8()
+        Assert.Contains("Log Entries: 4", File.ReadAllText(Today("Logging_Report")))
+        sys.q0C1()
+        Assert.Equal(0.25, sys.Wc18())
+        sys.s0NE()
+        Assert.Contains("Sync Entries: 4", File.ReadAllText(Today("Integration_Report")))
+    End Sub
+
+    <Fact>
+    Public Sub Monitoring_FindsAnomaliesTrimsTheHistoryAndLoops()
+        Delete(Today("Anomaly_Report"))
+        Dim sys = NewSystem()
+        Dim flows = History(sys), now = DateTime.Now
+        For k = 1 To 99
+            flows.Add(now.AddMinutes(-k), 10)
+        Next
+        flows.Add(now.AddMinutes(-100), 100)
+        Assert.Equal(0.01, sys.Ye9z())
+        sys.b0WF()
+        sys.b2S7()
+        Assert.Contains(": 100 passengers", File.ReadAllText(Today("Anomaly_Report")))
+        Dim monitoring = Start(AddressOf sys.k8HD)
+        Start(AddressOf sys.y8M7)
+        Assert.True(Until(Function() flows.Count = 101))
+        Assert.True(Until(Function() (monitoring.ThreadState And Threading.ThreadState.WaitSleepJoin) <> 0))
+        For k = 1 To 5000
+            flows.Add(now.AddDays(-k), 1)
+        Next
+        sys.Lt42()
+        Assert.Equal(4101, flows.Count)
+        Assert.False(flows.ContainsKey(now.AddDays(-4001)))
+    End Sub
+
+End Class
