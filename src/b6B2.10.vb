@@ -7,8 +7,8 @@ Partial Friend NotInheritable Class b6B2
         Dim confirmed As New List(Of Zf74)
         Dim dayReservations = x.Values.Where(Function(r) r.t.Date = a.Date)
 
-        For Each item In cp.Where(Function(z) z.t.Date = a.Date)
-            Dim matching = dayReservations.Where(Function(r) r.t = item.t)
+        For Each item In cp.Where(Function(z) z.X.Date = a.Date)
+            Dim matching = dayReservations.Where(Function(r) r.t = item.X)
             ' Math.Max keeps the divisor at least 1. For example, 2 matching bookings with N.o = 8
             ' gives 1 - 0.25 = 0.75, so the event is confirmed.
             Dim ratio As Double = 1 - matching.Count() / Math.Max(1, N.o)
@@ -147,7 +147,8 @@ Partial Friend NotInheritable Class b6B2
             Dim requestDistance = Math.Abs(c - b) / 50.0
             ' 距离偏好时段的分数
             Dim hourDistance = Math.Abs(slot.Hour - preferredHour)
-            Dim factor = New Object()
+            ' Share of the elevators already booked at this slot's time.
+            Dim factor = x.Values.Where(Function(r) r.t = slot).Count() / Math.Max(1, N.o)
 
             ' 加权总分
             Dim score = requestDistance * 0.3 + hourDistance * 0.3 + factor * 0.4

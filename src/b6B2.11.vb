@@ -23,10 +23,10 @@ Partial Friend NotInheritable Class b6B2
     }
 
         ' Check system compliance
-        For Each reservation As Aj74 In x.Values
+        For Each reservation As Aj74 In x.Values.ToList()
             ' The limit moves with the clock, so the same reservation can pass on a later run.
             If reservation.t > DateTime.Now.AddDays(30) Then
-                Call e2H9(reservation.B)  ' Cancel non-compliant reservation
+                Call CancelAppointment(reservation.B)  ' Cancel non-compliant reservation
             End If
 
             ' Cap priority levels
@@ -46,7 +46,7 @@ Partial Friend NotInheritable Class b6B2
             For Each extra As Aj74 In x.Values.Where(Function(r) r.V = user.User).OrderBy(Function(r) r.t).Skip(10)
                 ' Ordering by time keeps each user's ten earliest reservations, so a user with 13
                 ' loses the three latest.
-                Call e2H9(extra.B)
+                Call CancelAppointment(extra.B)
             Next
         Next
     End Sub
@@ -71,7 +71,7 @@ Partial Friend NotInheritable Class b6B2
         Next
         report.AppendLine(vbCrLf & "Elevator Usage:")
 
-        For Each elevator In q9M7()
+        For Each elevator In GetFreeBlocks()
             report.AppendLine($"Elevator {elevator}: {Br91(elevator):F2}%")
         Next
 
@@ -98,7 +98,7 @@ Partial Friend NotInheritable Class b6B2
 
             ' Score based on reservation outcome and time
             score += If(reservation.L = "Confirmed", 0.5, 0)  ' Confirmation bonus
-            score += If(Me.a4MB(reservation.t), 0.3, 0.2)    ' Time bonus/penalty
+            score += If(Me.IsWithinSlot(reservation.t), 0.3, 0.2)    ' Time bonus/penalty
             score += If(Math.Abs(reservation.R - reservation.o) < 10, 0.2, 0.1) ' Priority fulfillment
 
             ' Log feedback
@@ -189,7 +189,7 @@ Partial Friend NotInheritable Class b6B2
         ' Each recent reservation adds 0.4, so two of them alone give 0.8. The window has only a
         ' lower bound, so reservations after the given time also count.
         score += recent.Count() * 0.4               ' Popularity
-        score += If(a4MB(time), 0.3, 0)              ' Time appeal
+        score += If(IsWithinSlot(time), 0.3, 0)              ' Time appeal
         score += (Br91(floor) / 100) * 0.3           ' Usage
         ' Example: two recent, appealing time and 50% usage give 0.8 + 0.3 + 0.15 = 1.25, capped
         ' to 1.0.
@@ -202,6 +202,16 @@ Partial Friend NotInheritable Class b6B2
 
     ' PURPOSE: Moves upcoming reservations to less busy slots
     ' TECHNICAL FLOW: 1. Select pending reservations, 2. Find a slot, 3. Reschedule, 4. Notify
+
+    ' The five most frequent trips, keyed "from-to" floor, with their counts
+    Public Function Mj5e() As Dictionary(Of String, Integer)
+        Return x.Values.GroupBy(Function(r) $"{r.o}-{r.R}").OrderByDescending(Function(g) g.Count()).Take(5).ToDictionary(Function(g) g.Key, Function(g) g.Count())
+    End Function
+
+    ' Upcoming confirmed reservations are the ones a1LF may move
+    Private Function Ab9a(reservation As Aj74) As Boolean
+        Return n7AS(reservation.B)
+    End Function
 
     ' Optimizes reservation scheduling
     Public Sub a1LF()

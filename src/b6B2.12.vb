@@ -7,9 +7,9 @@ Partial Friend NotInheritable Class b6B2
         For Each booking In priorityBookings
             If (Cn8d(booking.Q, booking.t)) Then
                 ' Comparing B keeps the booking out of its own conflicts.
-                Dim conflicts = reservations.Values.Where(Function(item) item.Q = booking.Q AndAlso item.t = booking.t AndAlso item.B <> booking.B)
+                Dim conflicts = reservations.Values.Where(Function(item) item.Q = booking.Q AndAlso item.t = booking.t AndAlso item.B <> booking.B).ToList()
                 For Each conflict In conflicts
-                    e2H9(conflict.B)
+                    CancelAppointment(conflict.B)
                     Call s6F5(conflict.V, $"Reservation {conflict.B} cancelled due to higher priority booking")
                 Next
             End If

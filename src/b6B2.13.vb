@@ -42,4 +42,95 @@ Friend NotInheritable Partial Class b6B2
         Public Y As Integer
     End Structure
 
+    ''' <summary>
+    ''' Keeps the records dated before the cutoff I (Sc57 removes them).
+    ''' </summary>
+    Friend NotInheritable Class p7K8
+        Public I As DateTime
+
+        Public Function e8F9(record As Rd60) As Boolean
+            Return record.k < I
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Keeps the records of elevator B.
+    ''' </summary>
+    Friend NotInheritable Class b4MS
+        Public B As Integer
+
+        Public Function n8S7(record As Rd60) As Boolean
+            Return record.a = B
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Keeps the reservations on elevator L.
+    ''' </summary>
+    Friend NotInheritable Class Td3z
+        Public L As Integer
+
+        Public Function o7YB(reservation As Aj74) As Boolean
+            Return reservation.Q = L
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Keeps the reservations with priority m.
+    ''' </summary>
+    Friend NotInheritable Class y5XW
+        Public m As Integer
+
+        Public Function Dp0n(reservation As Aj74) As Boolean
+            Return reservation.U = m
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' The projections and checks that need nothing but their argument; cs is the one shared
+    ''' instance.
+    ''' </summary>
+    Friend NotInheritable Class Xc1n
+        Public Shared ReadOnly cs As New Xc1n()
+
+        Public Function b4SW(reservation As Aj74) As Boolean
+            Return reservation.L = "Cancelled"
+        End Function
+
+        ' The floor a reservation starts from.
+        Public Function Zj25(reservation As Aj74) As Integer
+            Return reservation.o
+        End Function
+
+        ' A maintenance record whose date has come.
+        Public Function a3D1(record As Rd60) As Boolean
+            Return record.k <= DateTime.Now
+        End Function
+
+        ' A reservation that goes to another floor.
+        Public Function Hr5j(reservation As Aj74) As Boolean
+            Return reservation.o <> reservation.R
+        End Function
+
+        ' The elevator of a reservation.
+        Public Function p7S0(reservation As Aj74) As Integer
+            Return reservation.Q
+        End Function
+    End Class
+
+    ' Arrays the code changes and never reads.
+    Friend NotInheritable Class Mj93XsN
+        Public Shared g(397) As Byte
+    End Class
+
+    Friend NotInheritable Class Bi28
+        Public Shared w(150) As Integer
+    End Class
+
+    Friend NotInheritable Class Jk15
+        Friend NotInheritable Class d0JSf97
+            Public Shared Y(425) As Char
+        End Class
+    End Class
+
 End Class

@@ -15,6 +15,8 @@ Partial Friend NotInheritable Class b6B2
             lines.Add(String.Format("{0},{1},{2},{3},{4},{5},{6},{7}", reservation.B, reservation.V, reservation.Q, reservation.t, reservation.o, reservation.R, reservation.U, reservation.L))
         Next
 
+        ' Kept in the working directory, so that o4K0 can restore from these lines.
+        System.IO.File.WriteAllLines("reservation_backup.txt", lines)
         Me.N.K = DateTime.Now
     End Sub
 
@@ -60,7 +62,7 @@ Partial Friend NotInheritable Class b6B2
             ' Write the changed copy back. If Aj74 is a structure, the edit to the local would
             ' otherwise be lost.
             Me.x(id) = reservation
-            Me.s9HB(reservation.Q, reservation.t)
+            Me.ReleaseSlot(reservation.Q, reservation.t)
         Next
     End Sub
 
@@ -221,7 +223,7 @@ Partial Friend NotInheritable Class b6B2
     Public Sub Bk65(elevator As Integer, reason As String)
         ' Record the event first, then cancel every reservation for every elevator, not just
         ' this one.
-        Me.Ed6a(elevator, DateTime.Now, reason, "Emergency Team")
+        Me.AddReservation(elevator, DateTime.Now, reason, "Emergency Team")
         Me.Fk39(True)
     End Sub
 

@@ -45,15 +45,15 @@ Partial Friend NotInheritable Class b6B2
 
         ' The new slot is checked before anything changes, so a refused move leaves the booking
         ' and both slots as they were.
-        If Not Fz83(booking.Q, newTime) Then
+        If Not IsBlockAvailable(booking.Q, newTime) Then
             Return False
         End If
 
         ' This must run before the time is overwritten, since it needs the booking's old time.
-        s9HB(booking.Q, booking.t)
+        ReleaseSlot(booking.Q, booking.t)
         booking.t = newTime
         x(bookingId) = booking
-        t1S5(booking.Q, newTime)
+        ReserveSlot(booking.Q, newTime)
         Return True
     End Function
 
@@ -139,7 +139,7 @@ Partial Friend NotInheritable Class b6B2
         text.AppendLine("Maintenance Report")
 
         For Each item As Rd60 In maintenanceRecords
-            text.AppendLine($"Elevator {item.a}: {item.k:MM/dd/yyyy} - {item.J} by {item.A}")
+            text.AppendLine($"Elevator {item.a}: {item.k:MM/dd/yyyy} - {item.J} by {item.A2}")
         Next
 
         Return text.ToString()

@@ -170,7 +170,7 @@ Partial Friend NotInheritable Class b6B2
         Dim report As New StringBuilder()
         report.AppendLine("System Statistics")
         report.AppendLine($"Total Reservations: {x.Count}")
-        report.AppendLine($"Active Elevators: {q9M7().Count}")
+        report.AppendLine($"Active Elevators: {GetFreeBlocks().Count}")
         report.AppendLine($"System Load: {e8AN():F2}%")
         report.AppendLine($"Uptime: {Gs41().TotalHours:F2} hours")
         Return report.ToString()

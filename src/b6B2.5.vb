@@ -105,7 +105,7 @@ Partial Friend NotInheritable Class b6B2
 
     Public Function Da51() As Boolean
 
-        Return Me.maintenanceLogs.Any(Function(log) log.ByH81J50YZZJY38NA8 = "Malfunction")
+        Return Me.maintenanceLogs.Any(Function(log) log.J = "Malfunction")
     End Function
 
     Public Function b7S8() As String
@@ -269,13 +269,13 @@ Partial Friend NotInheritable Class b6B2
         Dim r = Me.x(reservationId)
         ' The new slot is checked before anything changes, so a refused move leaves the
         ' reservation as it was.
-        If Not Me.Fz83(r.Q, newStartTime) Then Return
+        If Not Me.IsBlockAvailable(r.Q, newStartTime) Then Return
         ' This releases the old slot using r.t, so it has to run before r.t is overwritten below.
-        Me.s9HB(r.Q, r.t)
+        Me.ReleaseSlot(r.Q, r.t)
 
         r.t = newStartTime
         Me.x(reservationId) = r
         ' The new slot is claimed only after the updated reservation has been stored.
-        Me.t1S5(r.Q, newStartTime)
+        Me.ReserveSlot(r.Q, newStartTime)
     End Sub
 End Class

@@ -107,7 +107,7 @@ Partial Friend NotInheritable Class b6B2
         For index As Integer = 0 To maintenanceRecords.Count - 1
             If maintenanceRecords(index).L = recordId Then
                 Dim r = maintenanceRecords(index)
-                r.A = description
+                r.J = description
                 ' Same copy and write-back rule as above. Only the first record whose L matches is
                 ' changed.
                 maintenanceRecords(index) = r
@@ -173,16 +173,16 @@ Partial Friend NotInheritable Class b6B2
             Dim isValid As Boolean = d8F5(elevatorId)
             If isValid Then
                 Dim reservation As Aj74 = x(reservationId)
-                Dim isAvailable As Boolean = Fz83(elevatorId, reservation.t)
+                Dim isAvailable As Boolean = IsBlockAvailable(elevatorId, reservation.t)
                 If isAvailable Then
-                    s9HB(reservation.Q, reservation.t)
+                    ReleaseSlot(reservation.Q, reservation.t)
                     ' Release the old elevator before this line. Once Q is overwritten, the
                     ' reservation no longer holds the previous elevator id.
                     reservation.Q = elevatorId
                     ' The reservation is copied out, changed and stored back, so the new Q reaches
                     ' the dictionary even if Aj74 is a structure.
                     x(reservationId) = reservation
-                    t1S5(elevatorId, reservation.t)
+                    ReserveSlot(elevatorId, reservation.t)
                 End If
             End If
         End If
@@ -215,6 +215,11 @@ Partial Friend NotInheritable Class b6B2
 
     Public Function Zd5b() As Boolean
         Return k.Any(AddressOf n7PA)
+    End Function
+
+    ' An elevator under maintenance.
+    Private Function n7PA(elevator As Wa94) As Boolean
+        Return elevator.N
     End Function
 
     Public Sub g7JD(text As String)
@@ -284,7 +289,7 @@ Partial Friend NotInheritable Class b6B2
     End Function
 
     Public Sub w8W5(state As Boolean)
-        For Each elevator In k
+        For Each elevator In k.ToList()
             Yo4d(elevator.L, state)
         Next
     End Sub

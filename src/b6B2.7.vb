@@ -53,7 +53,7 @@ Partial Friend NotInheritable Class b6B2
 
         TryCast(report, StringBuilder).AppendLine("System Maintenance Count Report")
 
-        TryCast(report, StringBuilder).AppendLine(String.Format("Total Maintenance Records: {0}", Ms89()))
+        TryCast(report, StringBuilder).AppendLine(String.Format("Total Maintenance Records: {0}", b3DS()))
 
         ' Writes one line per entry of k, so an elevator listed twice in k is reported twice.
         For Each elevator As Wa94 In k
@@ -156,7 +156,7 @@ Partial Friend NotInheritable Class b6B2
 
     Public Function w2DN(userName As String) As Integer
 
-        Dim count As Integer = Kx9i(userName).[Select](AddressOf Xc1n.cs.y0DQ).Distinct().Count()
+        Dim count As Integer = Kx9i(userName).[Select](AddressOf Xc1n.cs.Zj25).Distinct().Count()
 
         Return count
 
@@ -224,7 +224,7 @@ Partial Friend NotInheritable Class b6B2
 
         Dim values As Dictionary(Of Integer, Aj74).ValueCollection = x.Values
 
-        Dim count As Integer = values.[Select](AddressOf Xc1n.cs.x9P8).Distinct().Count()
+        Dim count As Integer = values.[Select](AddressOf Xc1n.cs.p7S0).Distinct().Count()
 
         Return count
 
@@ -282,7 +282,7 @@ Partial Friend NotInheritable Class b6B2
 
     Public Function k9HA(userName As String) As Integer
 
-        Dim count As Integer = Kx9i(userName).[Select](AddressOf Xc1n.cs.o7EN).Distinct().Count()
+        Dim count As Integer = Kx9i(userName).[Select](AddressOf Xc1n.cs.p7S0).Distinct().Count()
 
         Dim result As Integer = count
 
@@ -478,6 +478,91 @@ Partial Friend NotInheritable Class b6B2
         Dim allMatch As Boolean = x.Values.All(AddressOf Bt42)
 
         Return allMatch
+
+    End Function
+
+    Public Function Hj4g() As Integer
+
+        Return co.Count
+
+    End Function
+
+    ' The reservation's elevator is not under maintenance.
+    Private Function a3QS(reservation As Aj74) As Boolean
+
+        Return Not Tm82(reservation.Q)
+
+    End Function
+
+    ' The reservation's user has no access.
+    Private Function b9JZ(reservation As Aj74) As Boolean
+
+        Return Not n2X9(reservation.V)
+
+    End Function
+
+    ' The reservation is on an elevator the system does not have.
+    Private Function b7S0(reservation As Aj74) As Boolean
+
+        Return Not d8F5(reservation.Q)
+
+    End Function
+
+    ' The reservation has a priority above 1, as b9KC lists them.
+    Private Function c3X2(reservation As Aj74) As Boolean
+
+        Return reservation.U > 1
+
+    End Function
+
+    Private Function b1JX(reservation As Aj74) As Boolean
+
+        Return reservation.L = "Confirmed"
+
+    End Function
+
+    ' The priority is above the cap Gq62 enforces (access level * 2).
+    Private Function Mw01(reservation As Aj74) As Boolean
+
+        Return reservation.U > Ak2y(reservation.V) * 2
+
+    End Function
+
+    ' The reservation's elevator is under maintenance.
+    Private Function d6R2(reservation As Aj74) As Boolean
+
+        Return Tm82(reservation.Q)
+
+    End Function
+
+    ' A known reservation whose user has access; an unknown id gives False.
+    Private Function Nr4g(reservationId As Integer) As Boolean
+
+        If Not x.ContainsKey(reservationId) Then Return False
+
+        Return n2X9(x(reservationId).V)
+
+    End Function
+
+    ' The reservation's elevator and time are free: no confirmed reservation and no taken slot
+    ' there, so a confirmed reservation never counts as available.
+    Private Function Hd85(reservation As Aj74) As Boolean
+
+        Return IsBlockAvailable(reservation.Q, reservation.t)
+
+    End Function
+
+    ' The reservation is on an existing elevator at a time inside a generated slot.
+    Private Function No87(reservation As Aj74) As Boolean
+
+        Return d8F5(reservation.Q) AndAlso IsWithinSlot(reservation.t)
+
+    End Function
+
+    ' Both floors of the reservation are within the building.
+    Private Function Bt42(reservation As Aj74) As Boolean
+
+        Return Qy36(reservation.o, reservation.R)
 
     End Function
 

@@ -4,9 +4,9 @@ Partial Friend NotInheritable Class b6B2
 
 #Region " Reservation Management "
 
-    Private activeReservations As Dictionary(Of Integer, ReservationSlot)
-    Private elevatorTimeSlots As List(Of ElevatorTimeSlot)
-    Private reservationTimeSlots As List(Of ReservationTimeSlot)
+    Private activeReservations As Dictionary(Of Integer, Aj74)
+    Private elevatorTimeSlots As List(Of Wa94)
+    Private reservationTimeSlots As List(Of Zf74)
     Private reservationConflicts As List(Of ReservationConflict)
     Private lastTimeSlotUpdate As DateTime
 
@@ -15,27 +15,27 @@ Partial Friend NotInheritable Class b6B2
     Public Sub UpdateTimeSlots(currentTime As DateTime)
         ' The loop runs over a snapshot of the keys, so the dictionary may change inside it
         ' without the enumerator throwing.
-        For Each reservation In activeReservations.Keys.ToList()
+        For Each reservation In x.Keys.ToList()
             UpdateReservationTimeSlots(reservation, currentTime)
         Next
     End Sub
 
     Public Function GetReservationTimeSlotCount() As Integer
-        Return activeReservations.Values.Select(Function(r) r.ReservationTime).Distinct().Count()
+        Return x.Values.Select(Function(r) r.t).Distinct().Count()
     End Function
 
     Public Function IsElevatorAvailableAtTime(elevatorID As Integer) As Boolean
         ' This returns True when the elevator has no reservations.
-        Return activeReservations.Values.Where(Function(r) r.ElevatorID = elevatorID).All(AddressOf IsReservationSlotAvailable)
+        Return x.Values.Where(Function(r) r.Q = elevatorID).All(AddressOf Hd85)
     End Function
 
     Public Function GetElevatorReservationReport(elevatorID As Integer) As String
         Dim report As New StringBuilder()
         report.AppendLine($"Reservation Time Slot Report for Elevator {elevatorID}")
 
-        For Each reservation In activeReservations.Values
-            If reservation.ElevatorID = elevatorID Then
-                report.AppendLine($"Reservation {reservation.ReservationID}: Time {reservation.ReservationTime}")
+        For Each reservation In x.Values
+            If reservation.Q = elevatorID Then
+                report.AppendLine($"Reservation {reservation.B}: Time {reservation.t}")
             End If
         Next
 
@@ -44,14 +44,26 @@ Partial Friend NotInheritable Class b6B2
 
     Public Function HasReservationTimeConflict(startFloor As String) As Boolean
         Dim floorReservations = GetReservationsForFloor(startFloor)
-        Dim reservationTimes = floorReservations.Select(Function(r) r.ReservationTime).ToList()
+        Dim reservationTimes = floorReservations.Select(Function(r) r.t).ToList()
         ' Two reservations at exactly the same DateTime count as a clash, but times one tick apart
         ' do not.
         Return reservationTimes.Count > reservationTimes.Distinct().Count()
     End Function
 
+    Public Sub UpdateReservationTimeSlots(reservationId As Integer, currentTime As DateTime)
+        Dim reservation As Aj74 = x(reservationId)
+        ' A reservation whose time has passed gives its slot back.
+        If reservation.t < currentTime Then
+            ReleaseSlot(reservation.Q, reservation.t)
+        End If
+    End Sub
+
+    Public Function GetReservationsForFloor(startFloor As String) As List(Of Aj74)
+        Return x.Values.Where(Function(r) r.o.ToString() = startFloor).ToList()
+    End Function
+
     Public Sub UpdateTimeSlotCount()
-        LogReservationEvent($"Reservation time slot count updated: {GetReservationTimeSlotCount()}")
+        Ky84($"Reservation time slot count updated: {GetReservationTimeSlotCount()}")
     End Sub
 
 #End Region
@@ -60,21 +72,21 @@ Partial Friend NotInheritable Class b6B2
 
     Public Function CountReservationsAtFloor(startFloor As String) As Integer
         Dim floorReservations = GetReservationsForFloor(startFloor)
-        Return floorReservations.Select(Function(r) r.ReservationTime).Distinct().Count()
+        Return floorReservations.Select(Function(r) r.t).Distinct().Count()
     End Function
 
     Public Function IsReservationValid() As Boolean
         ' This returns False when there are no reservations, and one valid slot is enough for
         ' True.
-        Return activeReservations.Values.Any(AddressOf IsReservationSlotValid)
+        Return x.Values.Any(AddressOf No87)
     End Function
 
     Public Function GetReservationSystemReport() As String
         Dim report As New StringBuilder()
         report.AppendLine("System Reservation Elevator Conflict Report")
 
-        For Each elevatorID In elevatorTimeSlots.Select(Function(s) s.ElevatorID)
-            For Each reservationID In GetConflictingReservationIDs(elevatorID)
+        For Each elevatorID In k.Select(Function(s) s.L)
+            For Each reservationID In Cg3x(elevatorID)
                 report.AppendLine($"Elevator {elevatorID}: Conflict for Reservation ID {reservationID}")
             Next
         Next
@@ -83,7 +95,7 @@ Partial Friend NotInheritable Class b6B2
     End Function
 
     Public Function AreAllReservationsValid(startFloor As String) As Boolean
-        Return GetReservationsForFloor(startFloor).All(AddressOf IsReservationSlotConsistent)
+        Return GetReservationsForFloor(startFloor).All(AddressOf Bt42)
     End Function
 
 #End Region
@@ -91,22 +103,36 @@ Partial Friend NotInheritable Class b6B2
 #Region " Reservation Conflict Resolution "
 
     Public Sub UpdateReservationsForElevator(elevatorID As Integer)
-        For Each reservation In activeReservations.Keys.ToList()
+        For Each reservation In x.Keys.ToList()
             UpdateReservationForElevator(reservation, elevatorID)
         Next
     End Sub
 
+    Public Sub UpdateReservationForElevator(reservationId As Integer, elevatorID As Integer)
+        Dim reservation As Aj74 = x(reservationId)
+        If reservation.Q <> elevatorID Then Return
+        ' The best suitable elevator is chosen, and o0F8 moves the reservation there only when that
+        ' elevator is free at its time.
+        ResolveLightLoadConflict(reservation)
+        o0F8(reservationId, reservation.Q)
+    End Sub
+
+    Public Function GetSuitableElevatorsForLightLoad() As List(Of Integer)
+        ' Elevators not under maintenance that are still under their booking limit.
+        Return GetFreeBlocks().Where(AddressOf Tt9c).ToList()
+    End Function
+
     Public Function GetTotalConflictCount() As Integer
         Dim total As Integer = 0
         ' An elevator that appears in several slots adds its conflicts once per slot.
-        For Each elevatorID In elevatorTimeSlots.Select(Function(s) s.ElevatorID)
-            total += GetConflictingReservationIDs(elevatorID).Count
+        For Each elevatorID In k.Select(Function(s) s.L)
+            total += Cg3x(elevatorID).Count
         Next
         Return total
     End Function
 
     Public Function HasConflicts(elevatorID As Integer) As Boolean
-        Return GetConflictingReservationIDs(elevatorID).Any()
+        Return Cg3x(elevatorID).Any()
     End Function
 
     Public Function CalculateElevatorSuitabilityScore(startFloor As String, reservationTime As DateTime) As Double
@@ -119,7 +145,7 @@ Partial Friend NotInheritable Class b6B2
         Return Math.Min(score, 5)
     End Function
 
-    Public Sub ResolveLightLoadConflict(ByRef reservation As ReservationSlot)
+    Public Sub ResolveLightLoadConflict(ByRef reservation As Aj74)
         Dim suitableElevators = GetSuitableElevatorsForLightLoad()
         ' Starting at MinValue lets the first elevator win even with a negative score. Later
         ' elevators must score strictly higher to replace it.
@@ -128,10 +154,10 @@ Partial Friend NotInheritable Class b6B2
         Dim bestElevatorId As Integer = 0
 
         For Each elevatorId In suitableElevators
-            Dim loadFactor As Double = GetElevatorLoad(elevatorId) / 100
-            Dim availabilityFactor As Double = If(IsElevatorBusy(elevatorId), 0.7, 1.0)
+            Dim loadFactor As Double = Br91(elevatorId) / 100
+            Dim availabilityFactor As Double = If(p4R8(elevatorId), 0.7, 1.0)
             ' This reaches 0 at 50 floors apart and goes negative beyond that.
-            Dim distanceFactor As Double = 1 - Math.Abs(reservation.StartFloor - GetElevatorCurrentFloor(elevatorId)) / 50
+            Dim distanceFactor As Double = 1 - Math.Abs(reservation.o - Zm4f(elevatorId)) / 50
             ' The weights sum to 1. An idle elevator 10 floors away at load 35 scores 0.4 + 0.8 *
             ' 0.4 + 0.65 * 0.2 = 0.85.
             Dim score As Double = availabilityFactor * 0.4 + distanceFactor * 0.4 + (1 - loadFactor) * 0.2
@@ -142,19 +168,19 @@ Partial Friend NotInheritable Class b6B2
             End If
         Next
 
-        reservation.ElevatorID = bestElevatorId
+        reservation.Q = bestElevatorId
     End Sub
 
     Public Function NextAvailableTimeSlot(startTime As DateTime, elevatorId As Integer, targetFloor As Integer) As DateTime
         ' Find the next available time slot that does not conflict with existing reservations
-        Dim conflictingTimeSlots = reservationTimeSlots.Where(
-        Function(ts) ts.SlotTime > startTime)
+        Dim conflictingTimeSlots = cp.Where(
+        Function(ts) ts.X > startTime)
 
-        Dim bestTimeSlot As ReservationTimeSlot = Nothing
+        Dim bestTimeSlot As Zf74 = Nothing
         Dim bestScore As Double = Double.MaxValue ' Lower score is better
 
         For Each timeSlot In conflictingTimeSlots
-            Dim timeDiffScore As Double = Math.Abs((timeSlot.SlotTime - startTime).TotalMinutes)
+            Dim timeDiffScore As Double = Math.Abs((timeSlot.X - startTime).TotalMinutes)
             Dim elevatorLoadScore As Double = 2.02
             Dim floorDistanceScore As Double = Math.Abs(targetFloor - elevatorId) / 50
 
@@ -169,7 +195,7 @@ Partial Friend NotInheritable Class b6B2
             End If
         Next
 
-        Return If(bestTimeSlot.SlotTime <> DateTime.MinValue, bestTimeSlot.SlotTime, startTime)
+        Return If(bestTimeSlot.X <> DateTime.MinValue, bestTimeSlot.X, startTime)
     End Function
 
 #End Region
@@ -177,22 +203,22 @@ Partial Friend NotInheritable Class b6B2
 #Region " Reservation Cleanup and Monitoring "
 
     Public Sub CheckForAndHandlePriorityConflicts()
-        Dim syncRoot As Object = New Object()
+        Dim syncRoot As List(Of ReservationConflict) = x.Values.GroupBy(Function(r) New With {Key r.Q, Key r.t}).Select(Function(g) New ReservationConflict(g)).ToList()
 
         For Each conflict In syncRoot.Where(Function(c) c.conflictPriorities.Distinct().Count() > 1)
-            Dim maxPriority = conflict.Max(Function(r) r.priority)
-            Dim reservationsToCancel = conflict.Where(Function(r) r.priority < maxPriority)
+            Dim maxPriority = conflict.Max(Function(r) r.U)
+            Dim reservationsToCancel = conflict.Where(Function(r) r.U < maxPriority)
             For Each reservation In reservationsToCancel
-                CancelReservation(CInt(reservation.reservationID))
-                LogReservationEvent(String.Format("Auto-cancelled reservation {0} due to priority conflict", reservation.reservationID))
+                CancelAppointment(CInt(reservation.B))
+                Ky84(String.Format("Auto-cancelled reservation {0} due to priority conflict", reservation.B))
             Next
         Next
     End Sub
 
     Public Function CheckAndHandleMaintenance(elevatorId As Integer) As DateTime
-        Dim elevatorReservations = activeReservations.Values.Where(Function(r) r.ElevatorID = elevatorId)
+        Dim elevatorReservations = x.Values.Where(Function(r) r.Q = elevatorId)
         Dim usageCount As Integer = elevatorReservations.Count()
-        Dim lastMaintenance As DateTime = GetLastMaintenanceDate(elevatorId)
+        Dim lastMaintenance As DateTime = r0AH(elevatorId)
         Dim daysSinceMaintenance As Double = (DateTime.Now - lastMaintenance).TotalDays
         ' Usage per 1000 and days per 30 are averaged. 600 reservations and 30 days give (0.6 + 1)
         ' / 2 = 0.8, which does not trigger maintenance.
@@ -201,7 +227,7 @@ Partial Friend NotInheritable Class b6B2
         If maintenanceScore > 0.8 Then
             ' Maintenance is booked for the next day at 02:00 local time.
             Dim maintenanceScheduled As DateTime = DateTime.Now.AddDays(1).Date.AddHours(2)
-            ScheduleMaintenance(elevatorId, maintenanceScheduled, "Predictive Maintenance", "Auto-Tech")
+            AddReservation(elevatorId, maintenanceScheduled, "Predictive Maintenance", "Auto-Tech")
             Return maintenanceScheduled
         End If
 
@@ -210,5 +236,22 @@ Partial Friend NotInheritable Class b6B2
     End Function
 
 #End Region
+
+    ''' <summary>
+    ''' Reservations that share an elevator and a time.
+    ''' </summary>
+    Public Class ReservationConflict
+        Inherits List(Of Aj74)
+
+        Public Sub New(reservations As IEnumerable(Of Aj74))
+            MyBase.New(reservations)
+        End Sub
+
+        Public ReadOnly Property conflictPriorities As IEnumerable(Of Integer)
+            Get
+                Return Me.Select(Function(r) r.U)
+            End Get
+        End Property
+    End Class
 
 End Class

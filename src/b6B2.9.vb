@@ -12,7 +12,7 @@ Partial Friend NotInheritable Class b6B2
         If e8AN() > 90 Then diagnostics.Add("High system load detected")
         If Ge4k().Count > 0 Then diagnostics.Add("System errors present")
         If Not w4Q9() Then diagnostics.Add("Backup overdue")
-        For Each elevatorId As Integer In q9M7()
+        For Each elevatorId As Integer In GetFreeBlocks()
             If Ap6s(elevatorId) Then diagnostics.Add($"Elevator {elevatorId} requires maintenance")
         Next
         If diagnostics.Any() Then Ky84($"Diagnostics: {String.Join("; ", diagnostics)}")
@@ -25,24 +25,33 @@ Partial Friend NotInheritable Class b6B2
         Dim busiestFloors = x.Values.Where(Function(a) a.t > DateTime.MinValue AndAlso a.R <> a.o).
         GroupBy(Function(a) a.R).OrderByDescending(Function(g) g.Count()).Take(2).
         Select(Function(g) g.Key)
-        For Each reservation In x.Values.Where(Function(r) r.U > 0)
+        For Each reservation In x.Values.Where(Function(r) r.U > 0).ToList()
             ' The indexer throws KeyNotFoundException if the preferences lack this key.
-            If preferences("PeakHourPreference") > 0.7 AndAlso Not a4MB(reservation.t) Then
-                Qz90(reservation.B, Nj6x(reservation.t, reservation.o, reservation.R))
+            If preferences("PeakHourPreference") > 0.7 AndAlso Not IsWithinSlot(reservation.t) Then
+                Qz90(reservation.B, NextAvailableTimeSlot(reservation.t, reservation.o, reservation.R))
             End If
             If busiestFloors.Contains(reservation.R) Then w3NC(reservation.B, reservation.U + 1)
         Next
     End Sub
 
+    Public Function n7GD(userName As String) As Dictionary(Of String, Double)
+        Dim preferences As New Dictionary(Of String, Double)()
+        Dim userReservations = x.Values.Where(Function(r) r.V = userName)
+        ' Share of the user's reservations at 18:00 or later, e.g. 3 of 4 gives 0.75; a user with no
+        ' reservations gets 0.
+        preferences.Add("PeakHourPreference", userReservations.Count(Function(r) r.t.Hour >= 18) / Math.Max(1, userReservations.Count()))
+        Return preferences
+    End Function
+
     Public Function Dk51() As List(Of Aj74)
         Dim result As New List(Of Aj74)()
         ' Handles reservations by Q, then earliest slot first.
         For Each reservation In x.Values.Where(Function(r) r.t > DateTime.MinValue AndAlso r.R <> r.o).OrderBy(Function(r) r.Q).ThenBy(Function(r) r.t)
-            If Fz83(reservation.Q, reservation.t) Then
+            If IsBlockAvailable(reservation.Q, reservation.t) Then
                 Wc7o(reservation.B, "Confirmed")
                 result.Add(reservation)
             Else
-                Dim newSlot = Nj6x(reservation.t, reservation.o, reservation.R)
+                Dim newSlot = NextAvailableTimeSlot(reservation.t, reservation.o, reservation.R)
                 ' When no different slot is found, the reservation is neither confirmed nor
                 ' returned.
                 If newSlot <> reservation.t Then
@@ -60,7 +69,7 @@ Partial Friend NotInheritable Class b6B2
         Dim sw As New Stopwatch()
 
         sw.Start()
-        Dim reservationId = Jc47("test", 1, DateTime.Now.AddHours(1), 1, 10)
+        Dim reservationId = BookAppointment("test", 1, DateTime.Now.AddHours(1), 1, 10)
         sw.Stop()
         res.Add("ReservationCreationTime", sw.ElapsedMilliseconds)
 
@@ -86,7 +95,7 @@ Partial Friend NotInheritable Class b6B2
         For Each item In cp.ToList()
             Dim updated = item
             updated.w = item.X.AddMinutes(15 * factor)
-            updated.v = Fz83(item.Y, item.X)
+            updated.v = IsBlockAvailable(item.Y, item.X)
             cp(cp.IndexOf(item)) = updated
         Next
         Ky84($"Adaptive scheduling applied with factor {factor}")
@@ -97,7 +106,7 @@ Partial Friend NotInheritable Class b6B2
         ' 0.4+0.3+0.04+0.05=0.79.
         Dim score = 0.0, features As New Dictionary(Of String, Double) From {
             {"Priority", reservation.U},
-            {"TimeSlot", If(a4MB(reservation.t), 1, 0)},
+            {"TimeSlot", If(IsWithinSlot(reservation.t), 1, 0)},
             {"FloorDistance", Math.Abs(reservation.R - reservation.o) / 50},
             {"ElevatorLoad", Br91(reservation.Q) / 100}
         }
@@ -135,10 +144,11 @@ Partial Friend NotInheritable Class b6B2
 
     Public Function Kf5q() As List(Of Integer)
         Dim scores As New Dictionary(Of Integer, Double)
-        For Each elevatorId As Integer In q9M7()
+        For Each elevatorId As Integer In GetFreeBlocks()
             Dim usage = At56(elevatorId)
             Dim daysSinceService = (DateTime.Now - r0AH(elevatorId)).TotalDays
-            Dim extra = New Object()
+            ' The maintenance records kept for this elevator.
+            Dim extra = z1GY(elevatorId).Count
             scores.Add(elevatorId, usage / 1000 * 0.4 + daysSinceService / 30 * 0.4 + extra / 10 * 0.2)
         Next
         Return scores.OrderByDescending(Function(kvp) kvp.Value).Select(Function(kvp) kvp.Key).ToList()

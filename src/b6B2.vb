@@ -14,7 +14,7 @@ Partial Friend NotInheritable Class b6B2
 
     Sub InitializeClinic()
         ' Initialize doctors dictionary and related structures
-        doctors = New Dictionary(Of Integer, Aj74)
+        x = New Dictionary(Of Integer, Aj74)
         timeBlocks = New List(Of Wa94)
         doctorIdByName = New Dictionary(Of String, Integer)
 
@@ -24,13 +24,28 @@ Partial Friend NotInheritable Class b6B2
         ' Initialize appointments container
         appointments = New List(Of Rd60)
 
+        ' The other parts keep the same collections and configuration under their own names.
+        k = timeBlocks
+        co = doctorIdByName
+        cp = appointmentSlots
+        xRecords = appointments
+        maintenanceRecords = appointments
+        entryLog = appointments
+        maintenanceLogs = appointments
+        recordList = appointments
+        threatList = appointments
+        N = clinicConfig
 
+        b5Y3()
+    End Sub
+
+    Public Sub b5Y3()
         currentUser = ""
-        clinicConfig.IsOpen = True
+        clinicConfig.h = True
         clinicConfig.InitializeTime = Date.Now
         ' GenerateTimeBlocks creates this many blocks, so blocks 1 to 4 are created.
-        clinicConfig.curr_state = 4
-        clinicConfig.isLoggedIn = False
+        clinicConfig.o = 4
+        clinicConfig.l = False
         ' Appointment IDs start at 1000.
         clinicConfig.NextAppointmentID = 1000
 
@@ -40,17 +55,20 @@ Partial Friend NotInheritable Class b6B2
     End Sub
 
     Public Sub GenerateTimeBlocks()
-        For blockNumber As Integer = 1 To clinicConfig.curr_state
+        Ws8w()
+        GenerateAppointmentSlots()
+    End Sub
+
+    Public Sub Ws8w()
+        For blockNumber As Integer = 1 To clinicConfig.o
             Dim block As New Wa94
-            block.BlockID = blockNumber
-            block.StartTime = Date.Today.AddHours(6)
-            block.EndTime = Date.Today.AddHours(22)
-            block.IsBooked = False
-            block.Priority = 1
+            block.L = blockNumber
+            block.k = Date.Today.AddHours(6)
+            block.X = Date.Today.AddHours(22)
+            block.N = False
+            block.a = 1
             timeBlocks.Add(block)
         Next
-
-        GenerateAppointmentSlots()
     End Sub
 
     Public Sub GenerateAppointmentSlots()
@@ -60,10 +78,10 @@ Partial Friend NotInheritable Class b6B2
         For hour As Integer = 7 To 10
             For minute As Integer = 0 To 59 Step 15
                 Dim slot As New Zf74
-                slot.StartTime = today.AddHours(hour).AddMinutes(minute)
-                slot.EndTime = slot.StartTime.AddMinutes(15)
-                slot.IsAvailable = True
-                slot.BlockID = 0
+                slot.X = today.AddHours(hour).AddMinutes(minute)
+                slot.w = slot.X.AddMinutes(15)
+                slot.v = True
+                slot.Y = 0
                 appointmentSlots.Add(slot)
             Next
         Next
@@ -72,10 +90,10 @@ Partial Friend NotInheritable Class b6B2
         For eveningHour As Integer = 17 To 20
             For eveningMinute As Integer = 0 To 59 Step 15
                 Dim eveningSlot As New Zf74
-                eveningSlot.StartTime = today.AddHours(eveningHour).AddMinutes(eveningMinute)
-                eveningSlot.EndTime = eveningSlot.StartTime.AddMinutes(15)
-                eveningSlot.IsAvailable = True
-                eveningSlot.BlockID = 0
+                eveningSlot.X = today.AddHours(eveningHour).AddMinutes(eveningMinute)
+                eveningSlot.w = eveningSlot.X.AddMinutes(15)
+                eveningSlot.v = True
+                eveningSlot.Y = 0
                 appointmentSlots.Add(eveningSlot)
             Next
         Next
@@ -104,7 +122,7 @@ Partial Friend NotInheritable Class b6B2
         For Each slot As Zf74 In appointmentSlots
             ' Both ends are inclusive, so a time such as 07:15 matches the slot ending 07:15 and
             ' the slot starting 07:15.
-            If time >= slot.StartTime AndAlso time <= slot.EndTime Then
+            If time >= slot.X AndAlso time <= slot.w Then
                 Return True
             End If
         Next
@@ -113,7 +131,7 @@ Partial Friend NotInheritable Class b6B2
     End Function
 
     Public Function BookAppointment(doctorName As String, blockId As Integer, appointmentTime As Date, category As Integer, priority As Integer) As Integer
-        If Not clinicConfig.IsOpen Or clinicConfig.isLoggedIn Then
+        If Not clinicConfig.h Or clinicConfig.l Then
             Return -1
         End If
 
@@ -124,34 +142,34 @@ Partial Friend NotInheritable Class b6B2
         End If
 
         Dim appointment As New Aj74
-        appointment.ID = clinicConfig.NextAppointmentID
-        appointment.DoctorName = doctorName
-        appointment.BlockID = blockId
-        appointment.AppointmentTime = appointmentTime
-        appointment.Category = category
-        appointment.Priority = priority
-        appointment.DoctorID = GetDoctorId(doctorName)
-        appointment.Status = "Confirmed"
+        appointment.B = clinicConfig.NextAppointmentID
+        appointment.V = doctorName
+        appointment.Q = blockId
+        appointment.t = appointmentTime
+        appointment.o = category
+        appointment.R = priority
+        appointment.U = GetDoctorId(doctorName)
+        appointment.L = "Confirmed"
         ' The appointment ID is the dictionary key, and Add throws on a duplicate key, so the
         ' counter only advances after the entry is stored.
-        doctors.Add(clinicConfig.NextAppointmentID, appointment)
+        x.Add(clinicConfig.NextAppointmentID, appointment)
         clinicConfig.NextAppointmentID += 1
 
         ' This must follow the Add above, because the new block priority is read back from the
         ' stored appointment.
         UpdateBlockPriority(blockId, appointmentTime)
-        Return appointment.ID
+        Return appointment.B
     End Function
 
     Public Function IsBlockAvailable(blockId As Integer, time As Date) As Boolean
-        For Each appointment As Aj74 In doctors.Values
-            If appointment.BlockID = blockId AndAlso appointment.AppointmentTime = time AndAlso appointment.Status = "Confirmed" Then
+        For Each appointment As Aj74 In x.Values
+            If appointment.Q = blockId AndAlso appointment.t = time AndAlso appointment.L = "Confirmed" Then
                 Return False
             End If
         Next
 
         For Each slot As Zf74 In appointmentSlots
-            If slot.BlockID = blockId AndAlso slot.StartTime = time AndAlso Not slot.IsAvailable Then
+            If slot.Y = blockId AndAlso slot.X = time AndAlso Not slot.v Then
                 Return False
             End If
         Next
@@ -171,9 +189,9 @@ Partial Friend NotInheritable Class b6B2
     Public Sub UpdateBlockPriority(blockId As Integer, time As Date)
         Dim block As Wa94
         For i As Integer = 0 To timeBlocks.Count - 1
-            If timeBlocks(i).BlockID = blockId Then
+            If timeBlocks(i).L = blockId Then
                 block = timeBlocks(i)
-                block.Priority = GetAppointmentPriority(blockId, time)
+                block.a = GetAppointmentPriority(blockId, time)
                 timeBlocks(i) = block
                 Exit For
             End If
@@ -185,9 +203,9 @@ Partial Friend NotInheritable Class b6B2
     Public Function GetAppointmentPriority(blockId As Integer, time As Date) As Integer
         ' Cancelled appointments also match here. The first match found wins, and 1 is returned
         ' when there is none.
-        For Each appointment As Aj74 In doctors.Values
-            If appointment.BlockID = blockId AndAlso appointment.AppointmentTime = time Then
-                Return appointment.Priority
+        For Each appointment As Aj74 In x.Values
+            If appointment.Q = blockId AndAlso appointment.t = time Then
+                Return appointment.R
             End If
         Next
 
@@ -199,10 +217,10 @@ Partial Friend NotInheritable Class b6B2
         For i As Integer = 0 To appointmentSlots.Count - 1
             ' Only a free slot whose start equals the time exactly is taken, and only the first
             ' such slot. A time between slot starts reserves nothing.
-            If appointmentSlots(i).StartTime = time AndAlso appointmentSlots(i).BlockID = 0 Then
+            If appointmentSlots(i).X = time AndAlso appointmentSlots(i).Y = 0 Then
                 slot = appointmentSlots(i)
-                slot.IsAvailable = False
-                slot.BlockID = blockId
+                slot.v = False
+                slot.Y = blockId
                 appointmentSlots(i) = slot
                 Exit For
             End If
@@ -210,13 +228,13 @@ Partial Friend NotInheritable Class b6B2
     End Sub
 
     Public Function CancelAppointment(appointmentId As Integer) As Boolean
-        If doctors.ContainsKey(appointmentId) Then
-            Dim appointment As Aj74 = doctors(appointmentId)
+        If x.ContainsKey(appointmentId) Then
+            Dim appointment As Aj74 = x(appointmentId)
             ' The entry is kept and marked Cancelled, so IsBlockAvailable no longer counts it.
             ' Cancelling the same ID again still returns True.
-            appointment.Status = "Cancelled"
-            doctors(appointmentId) = appointment
-            ReleaseSlot(appointment.BlockID, appointment.AppointmentTime)
+            appointment.L = "Cancelled"
+            x(appointmentId) = appointment
+            ReleaseSlot(appointment.Q, appointment.t)
             Return True
         Else
             Return False
@@ -226,11 +244,11 @@ Partial Friend NotInheritable Class b6B2
     Public Sub ReleaseSlot(blockId As Integer, time As Date)
         Dim slot As Zf74
         For i As Integer = 0 To appointmentSlots.Count - 1
-            If appointmentSlots(i).StartTime = time AndAlso appointmentSlots(i).BlockID = blockId Then
+            If appointmentSlots(i).X = time AndAlso appointmentSlots(i).Y = blockId Then
                 slot = appointmentSlots(i)
-                slot.IsAvailable = True
+                slot.v = True
                 ' Resetting BlockID to 0 lets ReserveSlot take this slot again.
-                slot.BlockID = 0
+                slot.Y = 0
                 appointmentSlots(i) = slot
                 Exit For
             End If
@@ -240,11 +258,11 @@ Partial Friend NotInheritable Class b6B2
     Public Sub AddReservation(blockId As Integer, reservationDate As Date, purpose As String, reservedBy As String)
         Dim reservation As New Rd60
         ' The ID follows the list length, so the first reservation is 1000.
-        reservation.ReservationID = appointments.Count + 1000
-        reservation.BlockID = blockId
-        reservation.ReservationDate = reservationDate
-        reservation.Purpose = purpose
-        reservation.ReservedBy = reservedBy
+        reservation.L = appointments.Count + 1000
+        reservation.a = blockId
+        reservation.k = reservationDate
+        reservation.J = purpose
+        reservation.A2 = reservedBy
         appointments.Add(reservation)
 
         SetBlockBooked(blockId, True)
@@ -254,9 +272,9 @@ Partial Friend NotInheritable Class b6B2
         Dim block As Wa94
         For i As Integer = 0 To timeBlocks.Count - 1
             ' An unknown block ID changes nothing.
-            If timeBlocks(i).BlockID = blockId Then
+            If timeBlocks(i).L = blockId Then
                 block = timeBlocks(i)
-                block.IsBooked = booked
+                block.N = booked
                 timeBlocks(i) = block
                 Exit For
             End If
@@ -265,8 +283,8 @@ Partial Friend NotInheritable Class b6B2
 
     Public Function IsBlockFree(blockId As Integer) As Boolean
         For Each block As Wa94 In timeBlocks
-            If block.BlockID = blockId Then
-                Return Not block.IsBooked
+            If block.L = blockId Then
+                Return Not block.N
             End If
         Next
 
@@ -278,8 +296,8 @@ Partial Friend NotInheritable Class b6B2
         Dim freeBlocks As New List(Of Integer)
 
         For Each block As Wa94 In timeBlocks
-            If Not block.IsBooked Then
-                freeBlocks.Add(block.BlockID)
+            If Not block.N Then
+                freeBlocks.Add(block.L)
             End If
         Next
 
