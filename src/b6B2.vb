@@ -1,7 +1,15 @@
 Partial Friend NotInheritable Class b6B2
     Private clinicConfig As New i5G7.Xc98.s7QF ' Configuration
 
-    Private doctors As New Dictionary(Of Integer, Aj74)
+    ' The reservations by id: the same dictionary the other parts call x.
+    Private Property doctors As Dictionary(Of Integer, Aj74)
+        Get
+            Return x
+        End Get
+        Set(value As Dictionary(Of Integer, Aj74))
+            x = value
+        End Set
+    End Property
     Private doctorIdByName As New Dictionary(Of String, Integer)
 
     ' Timeblock generation
@@ -14,7 +22,7 @@ Partial Friend NotInheritable Class b6B2
 
     Sub InitializeClinic()
         ' Initialize doctors dictionary and related structures
-        x = New Dictionary(Of Integer, Aj74)
+        doctors = New Dictionary(Of Integer, Aj74)
         timeBlocks = New List(Of Wa94)
         doctorIdByName = New Dictionary(Of String, Integer)
 
@@ -152,7 +160,7 @@ Partial Friend NotInheritable Class b6B2
         appointment.L = "Confirmed"
         ' The appointment ID is the dictionary key, and Add throws on a duplicate key, so the
         ' counter only advances after the entry is stored.
-        x.Add(clinicConfig.NextAppointmentID, appointment)
+        doctors.Add(clinicConfig.NextAppointmentID, appointment)
         clinicConfig.NextAppointmentID += 1
 
         ' This must follow the Add above, because the new block priority is read back from the
@@ -162,7 +170,7 @@ Partial Friend NotInheritable Class b6B2
     End Function
 
     Public Function IsBlockAvailable(blockId As Integer, time As Date) As Boolean
-        For Each appointment As Aj74 In x.Values
+        For Each appointment As Aj74 In doctors.Values
             If appointment.Q = blockId AndAlso appointment.t = time AndAlso appointment.L = "Confirmed" Then
                 Return False
             End If
@@ -203,7 +211,7 @@ Partial Friend NotInheritable Class b6B2
     Public Function GetAppointmentPriority(blockId As Integer, time As Date) As Integer
         ' Cancelled appointments also match here. The first match found wins, and 1 is returned
         ' when there is none.
-        For Each appointment As Aj74 In x.Values
+        For Each appointment As Aj74 In doctors.Values
             If appointment.Q = blockId AndAlso appointment.t = time Then
                 Return appointment.R
             End If
@@ -228,12 +236,12 @@ Partial Friend NotInheritable Class b6B2
     End Sub
 
     Public Function CancelAppointment(appointmentId As Integer) As Boolean
-        If x.ContainsKey(appointmentId) Then
-            Dim appointment As Aj74 = x(appointmentId)
+        If doctors.ContainsKey(appointmentId) Then
+            Dim appointment As Aj74 = doctors(appointmentId)
             ' The entry is kept and marked Cancelled, so IsBlockAvailable no longer counts it.
             ' Cancelling the same ID again still returns True.
             appointment.L = "Cancelled"
-            x(appointmentId) = appointment
+            doctors(appointmentId) = appointment
             ReleaseSlot(appointment.Q, appointment.t)
             Return True
         Else
