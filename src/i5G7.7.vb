@@ -144,8 +144,14 @@ Partial Friend NotInheritable Class i5G7
         g.Copy(String.Format("State_{0:yyyyMMddHHmmss}.txt", DateTime.Now), backupFileName)
     End Sub
 
+    ' The backup files g2Q6 writes in the working directory (Backup_ and a 14-digit stamp, so
+    ' Backup_Report_ files are left out).
+    Private Function BackupFiles() As String()
+        Return g.FileSystem.Directory.GetFiles(".", "Backup_??????????????.txt")
+    End Function
+
     Public Function Xn5p() As Integer
-        Dim backups As String() = g.FileSystem.Directory.GetFiles(".", "Backup_??????????????.txt")
+        Dim backups As String() = BackupFiles()
         Return backups.Length
     End Function
 
@@ -154,7 +160,7 @@ Partial Friend NotInheritable Class i5G7
         Dim r = New StringBuilder()
         r.AppendLine("Backup Report")
         r.AppendLine(String.Format("Total Backups: {0}", Xn5p()))
-        Dim backups As String() = g.FileSystem.Directory.GetFiles(".", "Backup_??????????????.txt")
+        Dim backups As String() = BackupFiles()
         Dim bi = 0
 
         While bi < backups.Length
@@ -167,7 +173,7 @@ Partial Friend NotInheritable Class i5G7
 
     Public Sub Hd6z()
         ' The latest backup: the names carry the time, so the greatest name is the newest.
-        Dim request As Object = CType(g.FileSystem.Directory.GetFiles(".", "Backup_??????????????.txt"), String()).Max()
+        Dim request As Object = BackupFiles().Max()
         If TypeOf request Is String Then
             LoadState((CStr(request)))
         End If
@@ -176,7 +182,7 @@ Partial Friend NotInheritable Class i5G7
     Public Function Ca16() As Double
         Dim successCount As Integer = 0
         Dim failureCount As Integer = 0
-        Dim requests As String() = g.FileSystem.Directory.GetFiles(".", "Backup_??????????????.txt")
+        Dim requests As String() = BackupFiles()
         For Each request As Object In requests
             failureCount += 1
             Try
@@ -197,7 +203,7 @@ Partial Friend NotInheritable Class i5G7
         r.AppendLine("Recovery Report")
         r.AppendLine(String.Format("Success Rate: {0:P2}", Ca16()))
 
-        Dim backups As String() = g.FileSystem.Directory.GetFiles(".", "Backup_??????????????.txt")
+        Dim backups As String() = BackupFiles()
         Dim bi = 0
 
         While bi < backups.Length
