@@ -46,10 +46,10 @@ Partial Friend NotInheritable Class b6B2
         ' 返回格式化的调度结果
         Dim result As New Dictionary(Of String, List(Of String))
 
-        ' Only elevators that are keys of co get an entry, and an elevator with no bookings gets
-        ' an empty list.
+        ' Only users that are keys of co get an entry, and a user with no bookings gets an empty
+        ' list.
         For Each key In co.Keys
-            Dim reservations = x.Values.Where(Function(r) r.Q = key)
+            Dim reservations = x.Values.Where(Function(r) r.V = key)
             Dim lines = New List(Of String)
             For Each reservation In reservations.OrderBy(Function(r) r.t)
                 lines.Add($"{reservation.t:HH:mm}_Elevator{reservation.Q}_Floor{reservation.R}")

@@ -63,7 +63,7 @@ Partial Friend NotInheritable Class b6B2
         Dim report As New StringBuilder()
         report.AppendLine("Elevator Reservation Analytics Dashboard")
         report.AppendLine($"System Health: {Fp8m():P0}")
-        report.AppendLine($"Current Load: {e8AN():P0}")
+        report.AppendLine($"Current Load: {e8AN():F2}%")
         report.AppendLine($"Active Reservations: {Hq4j().Count}")
         report.AppendLine(vbCrLf & "Top 5 Reservation Patterns:")
         For Each pattern In Mj5e()
@@ -145,15 +145,14 @@ Partial Friend NotInheritable Class b6B2
     ' Forecasts the reservations for a day of the week
     Public Function Hb31(day As DayOfWeek) As Integer
         ' Reservation counts on that day of the week
-        Dim avg = x.Values.Where(Function(r) r.t.DayOfWeek = day).GroupBy(Function(r) r.t).Select(Function(g) g.Count()).ToList()
+        Dim avg = x.Values.Where(Function(r) r.t.DayOfWeek = day).GroupBy(Function(r) r.t.Date).Select(Function(g) g.Count()).ToList()
 
         If avg.Count = 0 Then Return 0  ' No data available
 
         ' Adjust by the latest trend
         Dim adjustment As Double = If(avg.Last() > avg.Average(), 1.1, 0.9)
-        ' Groups are keyed on the exact time value, not the date. Counts 2, 4 and 3 average 3; the
-        ' last count (3) is not above that, so 3 × 0.9 = 2.7 becomes 3. CInt rounds halves to
-        ' even.
+        ' Groups are keyed on the date. Counts 2, 4 and 3 average 3; the last count (3) is not
+        ' above that, so 3 × 0.9 = 2.7 becomes 3. CInt rounds halves to even.
         Return CInt(avg.Average() * adjustment)
     End Function
 
@@ -164,7 +163,7 @@ Partial Friend NotInheritable Class b6B2
         ' Math.Max(1, …) keeps a user with no reservations from dividing by zero; that user scores
         ' 0, 1 and the feedback term.
         critical.Add("CompletionRate", userReservations.Count(Function(r) r.L = "Completed") / Math.Max(1, userReservations.Count()))
-        critical.Add("CancellationRate", 1 - (userReservations.Count(Function(r) r.L = "Canceled") / Math.Max(1, userReservations.Count())))
+        critical.Add("CancellationRate", 1 - (userReservations.Count(Function(r) r.L = "Cancelled") / Math.Max(1, userReservations.Count())))
         ' Every five matching lines add 1.0 with no cap, so ten lines give 2.0 and can lift the
         ' average above 1. Without the file this term is 0.5.
         critical.Add("FeedbackScore", If(File.Exists("feedback_log.txt"),

@@ -6,8 +6,9 @@ Partial Friend NotInheritable Class b6B2
 
         For Each booking In priorityBookings
             If (Cn8d(booking.Q, booking.t)) Then
-                ' Comparing B keeps the booking out of its own conflicts.
-                Dim conflicts = reservations.Values.Where(Function(item) item.Q = booking.Q AndAlso item.t = booking.t AndAlso item.B <> booking.B).ToList()
+                ' Comparing B keeps the booking out of its own conflicts, and only lower priorities
+                ' give way.
+                Dim conflicts = reservations.Values.Where(Function(item) item.Q = booking.Q AndAlso item.t = booking.t AndAlso item.B <> booking.B AndAlso item.U < booking.U).ToList()
                 For Each conflict In conflicts
                     CancelAppointment(conflict.B)
                     Call s6F5(conflict.V, $"Reservation {conflict.B} cancelled due to higher priority booking")
@@ -21,6 +22,8 @@ Partial Friend NotInheritable Class b6B2
 
         For hoursAgo As Integer = 1 To 24
             Dim sampleTime As DateTime = Date.Now.AddHours(-hoursAgo)
+            ' That hour's reservations per elevator.
+            samples.Add(x.Values.Where(Function(r) r.t >= sampleTime AndAlso r.t < sampleTime.AddHours(1)).Count() / N.o)
         Next
 
         ' Only the first six samples count, weighted 1.0 rising to 1.25.

@@ -118,7 +118,7 @@ Friend NotInheritable Partial Class b6B2
         End Function
     End Class
 
-    ' Arrays the code changes and never reads.
+    ' Arrays that only their own updates read; nothing else uses their values.
     Friend NotInheritable Class Mj93XsN
         Public Shared g(397) As Byte
     End Class

@@ -75,10 +75,8 @@ Partial Friend NotInheritable Class b6B2
     End Function
 
     Public Function Gs41() As TimeSpan
-        ' This is set on the first call on this instance, so uptime counts from then, not from
-        ' construction.
-        Static startTime As DateTime = DateTime.Now
-        Return DateTime.Now - startTime
+        ' Uptime counts from InitializeClinic (b5Y3 sets InitializeTime).
+        Return DateTime.Now - N.InitializeTime
     End Function
 
     Public Function d8F5(elevatorNumber As Integer) As Boolean

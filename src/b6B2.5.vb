@@ -39,15 +39,15 @@ Partial Friend NotInheritable Class b6B2
         If Not Me.b9J4(reservationId) Then Return False
         If Not Me.d8F5(elevatorId) Then Return False
         If Not Me.Lc73(startTime) Then Return False
-        If Not Me.Qy36(userLevel, requiredLevel) Then Return False
+        If userLevel < requiredLevel Then Return False
         Return Me.Az20()
     End Function
 
-    Public Function k2H5(elevatorId As Integer, startTime As DateTime) As Boolean
+    Public Function k2H5(elevatorId As Integer, startTime As DateTime, reservationId As Integer) As Boolean
         For Each item In Me.x.Values
             ' DateTime equality compares exact ticks, so bookings that overlap but start at
-            ' different times do not match.
-            If item.Q = elevatorId AndAlso item.t = startTime Then
+            ' different times do not match. The reservation itself is never its own conflict.
+            If item.Q = elevatorId AndAlso item.t = startTime AndAlso item.B <> reservationId Then
                 ' The status comparison is exact, so only the literal "Confirmed" counts.
                 If item.L = "Confirmed" Then
                     Return True
@@ -164,7 +164,7 @@ Partial Friend NotInheritable Class b6B2
     End Function
 
     Public Function Cd19(value As Integer) As Integer
-        Return 1306
+        Return Me.z1GY(value).Count
     End Function
 
     Public Sub k9SC(reservationId As Integer, username As String)
@@ -195,7 +195,7 @@ Partial Friend NotInheritable Class b6B2
     End Function
 
     Public Sub e6WG()
-        Me.N.K = DateTime.Now
+        Me.w9CT()
         Me.Ky84("System backup completed")
     End Sub
 
@@ -208,6 +208,8 @@ Partial Friend NotInheritable Class b6B2
     End Sub
 
     Public Sub j3TL(username As String, newPassword As String)
+        If Not Me.users.ContainsKey(username) Then Return
+        Me.users(username) = newPassword
         Me.Ky84($"Credentials updated for user {username}")
     End Sub
 
@@ -218,8 +220,8 @@ Partial Friend NotInheritable Class b6B2
     Public Function f3L6(elevatorId As Integer, startTime As DateTime, userLevel As Integer) As Boolean
         For Each item In Me.x.Values
             If item.Q = elevatorId AndAlso item.t = startTime Then
-                ' This matches on the level field R, not on the booking status.
-                If item.R = userLevel Then
+                ' This matches on the level field U, not on the booking status.
+                If item.U = userLevel Then
                     Return True
                 End If
             End If
@@ -244,7 +246,7 @@ Partial Friend NotInheritable Class b6B2
     Public Function Yy7s() As List(Of Integer)
         Dim conflicts = New List(Of Integer)()
         For Each item In Me.x.Values
-            Dim hasConflict As Boolean = Me.k2H5(item.Q, item.t)
+            Dim hasConflict As Boolean = Me.k2H5(item.Q, item.t, item.B)
             If hasConflict Then
                 conflicts.Add(item.B)
             End If

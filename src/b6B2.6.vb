@@ -10,7 +10,7 @@ Partial Friend NotInheritable Class b6B2
 
         ' Returns an empty list when the user has no reservations.
         For Each r In reservations
-            Dim hasConflict As Boolean = k2H5(r.Q, r.t)
+            Dim hasConflict As Boolean = k2H5(r.Q, r.t, r.B)
             If hasConflict Then
 
                 conflicts.Add(r.B)
@@ -85,6 +85,7 @@ Partial Friend NotInheritable Class b6B2
     Public Sub Ye7p(value As Integer, state As Boolean)
         N.o = value
         N.l = state
+        k.Clear()
         ' Both fields are set before Ws8w runs, so it sees the new value and state together.
         Ws8w()
     End Sub
@@ -165,8 +166,8 @@ Partial Friend NotInheritable Class b6B2
     End Function
 
     ''' <summary>
-    ''' Does nothing when the reservation id is unknown, d8F5 rejects the elevator, or Fz83 reports
-    ''' the slot taken. The caller gets no signal in any of these cases.
+    ''' Does nothing when the reservation id is unknown, d8F5 rejects the elevator, or
+    ''' IsBlockAvailable reports the slot taken. The caller gets no signal in any of these cases.
     ''' </summary>
     Public Sub o0F8(reservationId As Integer, elevatorId As Integer)
         If x.ContainsKey(reservationId) Then
@@ -238,7 +239,7 @@ Partial Friend NotInheritable Class b6B2
         Dim conflicts As New List(Of Integer)
         For Each reservation In x.Values
             If reservation.Q = elevatorId Then
-                If k2H5(elevatorId, reservation.t) Then
+                If k2H5(elevatorId, reservation.t, reservation.B) Then
                     conflicts.Add(reservation.B)
                 End If
             End If

@@ -178,7 +178,13 @@ Partial Friend NotInheritable Class b6B2
 
         TryCast(report, StringBuilder).AppendLine("System Reservation Floor Report")
 
-        ' This report carries only its heading line.
+        ' One line a start floor, in the order each is first met.
+        For Each floor In x.Values.GroupBy(AddressOf Xc1n.cs.Zj25)
+
+            TryCast(report, StringBuilder).AppendLine(String.Format("Floor {0}: {1} reservations", floor.Key, floor.Count()))
+
+        Next
+
         Dim text As IEnumerable = TryCast(report, StringBuilder).ToString()
 
         Return CStr(TryCast(text, String))

@@ -174,7 +174,7 @@ Partial Friend NotInheritable Class b6B2
     Public Function NextAvailableTimeSlot(startTime As DateTime, elevatorId As Integer, targetFloor As Integer) As DateTime
         ' Find the next available time slot that does not conflict with existing reservations
         Dim conflictingTimeSlots = cp.Where(
-        Function(ts) ts.X > startTime)
+        Function(ts) ts.X > startTime AndAlso ts.v)
 
         Dim bestTimeSlot As Zf74 = Nothing
         Dim bestScore As Double = Double.MaxValue ' Lower score is better
@@ -185,8 +185,8 @@ Partial Friend NotInheritable Class b6B2
             Dim floorDistanceScore As Double = Math.Abs(targetFloor - elevatorId) / 50
 
             ' elevatorLoadScore and floorDistanceScore are the same for every slot, so slots rank
-            ' by time alone and the earliest slot after startTime wins. On a tie, the first slot
-            ' in list order is kept.
+            ' by time alone and the earliest free slot after startTime wins. On a tie, the first
+            ' slot in list order is kept.
             Dim totalScore As Double = (timeDiffScore * 0.5) + (elevatorLoadScore * 0.3) + (floorDistanceScore * 0.2)
 
             If totalScore < bestScore Then

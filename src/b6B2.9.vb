@@ -47,7 +47,7 @@ Partial Friend NotInheritable Class b6B2
         Dim result As New List(Of Aj74)()
         ' Handles reservations by Q, then earliest slot first.
         For Each reservation In x.Values.Where(Function(r) r.t > DateTime.MinValue AndAlso r.R <> r.o).OrderBy(Function(r) r.Q).ThenBy(Function(r) r.t)
-            If IsBlockAvailable(reservation.Q, reservation.t) Then
+            If Not k2H5(reservation.Q, reservation.t, reservation.B) Then
                 Wc7o(reservation.B, "Confirmed")
                 result.Add(reservation)
             Else

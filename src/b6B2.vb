@@ -57,7 +57,8 @@ Partial Friend NotInheritable Class b6B2
         ' Appointment IDs start at 1000.
         clinicConfig.NextAppointmentID = 1000
 
-        ' Generation appends to the lists, so they are recreated above before it runs.
+        ' Generation appends to the lists, so its callers (InitializeClinic, Hn9b) recreate or
+        ' clear them first.
         GenerateTimeBlocks()
 
     End Sub
@@ -107,13 +108,13 @@ Partial Friend NotInheritable Class b6B2
         Next
     End Sub
 
-    Public Function Login(username As String, password As String) As Boolean
-        ' User credentials (username -> password)
-        Dim users As New Dictionary(Of String, String)
-        users.Add("admin", "<ADMIN_PASSWORD>")
-        users.Add("user1", "<USER1_PASSWORD>")
-        users.Add("manager", "<MANAGER_PASSWORD>")
+    ' User credentials (username -> password); j3TL changes a known user's password.
+    Private ReadOnly users As New Dictionary(Of String, String) From {
+        {"admin", "<ADMIN_PASSWORD>"},
+        {"user1", "<USER1_PASSWORD>"},
+        {"manager", "<MANAGER_PASSWORD>"}}
 
+    Public Function Login(username As String, password As String) As Boolean
         ' A Nothing username makes ContainsKey throw. The key match is case-sensitive, and a
         ' failed login leaves currentUser unchanged.
         If users.ContainsKey(username) Then
@@ -209,10 +210,10 @@ Partial Friend NotInheritable Class b6B2
     End Sub
 
     Public Function GetAppointmentPriority(blockId As Integer, time As Date) As Integer
-        ' Cancelled appointments also match here. The first match found wins, and 1 is returned
-        ' when there is none.
+        ' Only confirmed appointments match. The first match found wins, and 1 is returned when
+        ' there is none.
         For Each appointment As Aj74 In doctors.Values
-            If appointment.Q = blockId AndAlso appointment.t = time Then
+            If appointment.Q = blockId AndAlso appointment.t = time AndAlso appointment.L = "Confirmed" Then
                 Return appointment.R
             End If
         Next
@@ -255,7 +256,7 @@ Partial Friend NotInheritable Class b6B2
             If appointmentSlots(i).X = time AndAlso appointmentSlots(i).Y = blockId Then
                 slot = appointmentSlots(i)
                 slot.v = True
-                ' Resetting BlockID to 0 lets ReserveSlot take this slot again.
+                ' Resetting Y to 0 lets ReserveSlot take this slot again.
                 slot.Y = 0
                 appointmentSlots(i) = slot
                 Exit For

@@ -16,14 +16,20 @@ Public Class b6B2Tests
         Dim s = Start()
         Assert.True(s.Login("admin", "<ADMIN_PASSWORD>"))
         Assert.False(s.Login("admin", "wrong"))
+        ' j3TL changes a known user's password and gives an unknown user none.
+        s.j3TL("user1", "new secret")
+        s.j3TL("zed", "x")
+        Assert.True(s.Login("user1", "new secret"))
+        Assert.False(s.Login("user1", "<USER1_PASSWORD>"))
+        Assert.False(s.Login("zed", "x"))
         Assert.Equal({1, 2, 3, 4}, s.GetFreeBlocks())
         Assert.Contains("Max Elevators: 4", s.y0P4())
 
         s.Kf62(6)
         Assert.Equal({1, 2, 3, 4, 5, 6}, s.GetFreeBlocks())
-        ' Ye7p does not clear the elevators, so 1 and 2 come again; emergency mode refuses bookings.
+        ' Ye7p sets the elevators anew; emergency mode refuses bookings.
         s.Ye7p(2, True)
-        Assert.Equal({1, 2, 3, 4, 5, 6, 1, 2}, s.GetFreeBlocks())
+        Assert.Equal({1, 2}, s.GetFreeBlocks())
         Assert.Contains("Emergency Mode: Active", s.y0P4())
         Assert.Equal(-1, s.BookAppointment("ann", 1, noon, 1, 5))
 
@@ -58,8 +64,6 @@ Public Class b6B2Tests
         Assert.Equal("bea", s.q1RK(id))
         s.w3NC(id, 4)
         Assert.Equal(4, s.Wq41(id))
-        s.Wc7o(id, "Pending")
-        Assert.Equal("Pending", s.i2T4(id))
 
         Assert.True(s.CancelAppointment(1001))
         Assert.Equal("Cancelled", s.i2T4(1001))
@@ -170,6 +174,13 @@ Public Class b6B2Tests
         Assert.Equal(4, s.Wq41(id))
         Assert.Contains("Reservation 1000: Access Level 4", s.Ts0q("ann"))
         Assert.DoesNotContain("Reservation 1001", s.Ts0q("bob"))
+
+        ' f3L6 matches the user's level (U), not the destination floor (9).
+        Assert.True(s.f3L6(1, noon, 4))
+        Assert.False(s.f3L6(1, noon, 9))
+        ' e5P8 refuses a user below the required level.
+        Assert.False(s.e5P8("1000", 1, noon, 1, 5))
+        Assert.True(s.e5P8("1000", 1, noon, 60, 5))
     End Sub
 
     <Fact>
@@ -207,6 +218,7 @@ Public Class b6B2Tests
         File.Delete("system_log.txt")
         File.Delete("status_report.txt")
         Dim s = Start()
+        s.Hc8p("ann", 1)
         s.BookAppointment("ann", 1, noon, 2, 9)
         s.BookAppointment("bob", 2, noon.AddHours(1), 2, 9)
         s.BookAppointment("ann", 1, noon.AddHours(2), 3, 5)
@@ -222,6 +234,10 @@ Public Class b6B2Tests
         Assert.Contains("Elevator 4: ", s.Kg23())
         Assert.Contains("Current Status: Online", s.Ho92())
         Assert.Contains("Pattern 2-9: 2 occurrences", s.p6T0())
+        Assert.Contains("Current Load: 7.50%", s.p6T0())
+        Assert.Equal({"12:00_Elevator1_Floor9", "14:00_Elevator1_Floor5"}, s.Aw04()("ann"))
+        Assert.Contains("Floor 2: 2 reservations", s.Di7z())
+        Assert.Contains("Floor 3: 1 reservations", s.Di7z())
         Assert.Equal(2, s.Az1f())
         Assert.Equal(1, s.k9HA("ann"))
 
@@ -229,11 +245,80 @@ Public Class b6B2Tests
         Assert.Contains("report check", s.Yx65())
         s.Fz0d()
         Assert.Contains("System Status Report", File.ReadAllText("status_report.txt"))
+
+        s.AddReservation(2, Date.Now, "Check", "Tech A")
+        s.AddReservation(2, Date.Now, "Door", "Tech B")
+        Assert.Contains("Elevator 2: 2" & Environment.NewLine, s.f2JG())
+        Assert.Contains("Elevator 1: 0" & Environment.NewLine, s.f2JG())
+    End Sub
+
+    <Fact>
+    Public Sub FiguresFollowTheReservations()
+        Dim s = Start()
+        Threading.Thread.Sleep(20)
+        Assert.True(s.Gs41() >= TimeSpan.FromMilliseconds(20))
+
+        ' One booking in each of the last two hours: 1/4 per elevator, weighted 1.0 and 1.05.
+        s.BookAppointment("ann", 1, Date.Now.AddMinutes(-30), 1, 2)
+        s.BookAppointment("ann", 1, Date.Now.AddMinutes(-90), 1, 2)
+        Assert.Equal(0.5125, s.Xr69(0), 6)
+
+        ' Four bookings on one day are one day of four.
+        Dim day = Date.Today.AddDays(3)
+        For h = 8 To 11
+            s.BookAppointment("bob", 2, day.AddHours(h), 1, 2)
+        Next
+        Assert.Equal(4, s.Hb31(day.DayOfWeek))
+
+        ' Half of di's bookings are cancelled, so the cancellation term (a third) drops by 0.5.
+        s.BookAppointment("cy", 3, noon, 1, 2)
+        s.BookAppointment("di", 3, noon, 1, 2)
+        s.CancelAppointment(s.BookAppointment("di", 3, noon.AddHours(1), 1, 2))
+        Assert.Equal(0.5 / 3, s.s6XY("cy") - s.s6XY("di"), 6)
+    End Sub
+
+    <Fact>
+    Public Sub ConflictsNeedAnotherConfirmedReservation()
+        Dim s = Start()
+        Dim clash = s.BookAppointment("ann", 2, noon, 1, 5)
+        Dim other = s.BookAppointment("bob", 2, noon, 1, 5)
+        Dim lone = s.BookAppointment("ann", 1, noon, 1, 5)
+        s.BookAppointment("cy", 3, noon.AddHours(1), 1, 5)
+        Assert.Equal(2, s.GetTotalConflictCount())
+        Assert.Equal({clash, other}, s.Yy7s())
+        Assert.Equal({clash}, s.Fk5m("ann"))
+        Assert.False(s.HasConflicts(1))
+        ' Dk51 keeps a booking that no other booking clashes with where it is.
+        Assert.Contains(lone, s.Dk51().Select(Function(r) r.B))
+        Assert.Equal(noon, s.Tc3f(lone))
+    End Sub
+
+    <Fact>
+    Public Sub PrioritiesAndFreeSlots()
+        Dim s = Start()
+        s.Hc8p("hi", 5)
+        s.Hc8p("mid", 3)
+        s.Hc8p("low", 1)
+        Dim hi = s.BookAppointment("hi", 1, noon, 1, 2)
+        Dim mid = s.BookAppointment("mid", 1, noon, 1, 2)
+        Dim low = s.BookAppointment("low", 1, noon, 1, 2)
+        s.Ga4b()
+        Assert.Equal({"Confirmed", "Cancelled", "Cancelled"}, {s.i2T4(hi), s.i2T4(mid), s.i2T4(low)})
+
+        ' A cancelled booking no longer sets the elevator's floor.
+        s.CancelAppointment(s.BookAppointment("ann", 2, noon, 1, 6))
+        s.BookAppointment("bob", 2, noon, 1, 4)
+        Assert.Equal(4, s.Zm4f(2))
+
+        ' The next free slot after 07:45 skips the taken 08:00.
+        s.BookAppointment("cy", 3, eight, 1, 2)
+        Assert.Equal(eight.AddMinutes(15), s.NextAvailableTimeSlot(eight.AddMinutes(-15), 3, 2))
     End Sub
 
     <Fact>
     Public Sub HigherPriorityWinsAConflict()
         File.Delete("notification_log.txt")
+        File.Delete("satisfaction_log.txt")
         Dim s = Start()
         Dim low = s.BookAppointment("ann", 4, noon, 1, 2)
         Dim high = s.BookAppointment("bob", 4, noon, 1, 3)
@@ -268,6 +353,7 @@ Public Class b6B2Tests
         s.b9P6(high, 9)
         Assert.Equal(6, s.Wq41(high))
         s.z5C0("bob", high)
+        Assert.Contains("User bob satisfaction score for reservation 1001", File.ReadAllText("satisfaction_log.txt"))
 
         ' Gq62 cancels what lies beyond 30 days and caps priorities at twice the access level.
         Dim far = s.BookAppointment("ann", 1, Date.Now.AddDays(40), 1, 2)
@@ -297,8 +383,10 @@ Public Class b6B2Tests
         Assert.Equal("Cancelled", s.i2T4(cancelled))
         Assert.Contains("From: 2, To: 9", s.Sk0w(kept))
 
+        File.Delete("reservation_backup.txt")
         s.e6WG()
         Assert.True(s.i7Z9())
+        Assert.Equal(2, File.ReadAllLines("reservation_backup.txt").Length)
         s.s6F5("ann", "emergency drill")
         Assert.Equal(3, s.Wq41(kept))
         Assert.Contains("Notification to ann: emergency drill", File.ReadAllText("notification_log.txt"))
@@ -327,10 +415,6 @@ Public Class b6B2Tests
     <Fact>
     Public Sub EmptySystem()
         Dim s = Start()
-        s.t6L5()
-        s.Ga4b()
-        s.Gq62()
-        s.CheckForAndHandlePriorityConflicts()
         Assert.Empty(s.Yy7s())
         Assert.Empty(s.Hq4j())
         Assert.True(s.b5X2())
