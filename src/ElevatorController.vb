@@ -8,12 +8,12 @@ Partial Friend NotInheritable Class ElevatorController
     Private lastUpdated As DateTime
     Private emergencyState As i5G7.Xc98.EmergencyState
 
-    Public Sub New(ByVal reservations As Dictionary(Of Integer, Reservation), ByVal maintenanceRecords As List(Of MaintenanceRecord))
+    Public Sub New(ByVal reservations As Dictionary(Of Integer, Reservation), ByVal maintenanceRecords As List(Of MaintenanceRecord), ByVal emergencyState As i5G7.Xc98.EmergencyState)
         Me.reservations = reservations
         Me.maintenanceRecords = maintenanceRecords
         accessLevels = New Dictionary(Of String, Integer)
         activityLog = New List(Of ActivityEntry)
-        emergencyState = New i5G7.Xc98.EmergencyState
+        Me.emergencyState = emergencyState
     End Sub
 
     Public Function GetEmergencyReport() As String
@@ -341,11 +341,11 @@ Partial Friend NotInheritable Class ElevatorController
     End Function
 
     Public Function FindConflictingReservations(ByVal userName As String) As List(Of Integer)
-        ' As in b6B2.Fk5m: a user's active reservation conflicts when any "Confirmed" reservation
-        ' has the same elevator and exactly the same time, the reservation itself included.
+        ' As in b6B2.Fk5m: a user's active reservation conflicts when another "Confirmed"
+        ' reservation has the same elevator and exactly the same time.
         Dim conflicts = New List(Of Integer)
         For Each reservation As Reservation In GetReservationsForUser(userName).Where(AddressOf LambdaCache.Instance.IsActiveReservation)
-            If reservations.Values.Any(Function(other) other.ElevatorId = reservation.ElevatorId AndAlso other.Time = reservation.Time AndAlso other.Status = "Confirmed") Then
+            If reservations.Values.Any(Function(other) other.Id <> reservation.Id AndAlso other.ElevatorId = reservation.ElevatorId AndAlso other.Time = reservation.Time AndAlso other.Status = "Confirmed") Then
                 conflicts.Add(reservation.Id)
             End If
         Next

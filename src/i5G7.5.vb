@@ -88,8 +88,8 @@ Partial Friend NotInheritable Class i5G7
                 c += 1
             End If
         Next
-        ' This divides by numLanes, not by the number of elevators: 3 of numLanes = 4 gives 0.75,
-        ' shown as 75.00 %. If numLanes is 0, the result is NaN or Infinity.
+        ' 3 of numLanes = 4 gives 0.75, shown as 75.00 %. If numLanes is 0, the result is NaN or
+        ' Infinity.
         Return c / numLanes
     End Function
 

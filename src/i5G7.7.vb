@@ -214,7 +214,7 @@ Partial Friend NotInheritable Class i5G7
     End Sub
 
     Public Sub Xw2b()
-        Dim entry As Object = String.Format("System Status at {0}: {1}", DateTime.Now, Xz12())
+        Dim entry As Object = String.Format("System Status at {0}: {1}", DateTime.Now, Xz12().Replace(Environment.NewLine, " ").Trim())
         g.AppendAllText("System_Log.txt", CStr(entry) & vbCrLf)
     End Sub
 
@@ -222,8 +222,7 @@ Partial Friend NotInheritable Class i5G7
 
         Dim r = New StringBuilder()
         r.AppendLine("Logging Report")
-        ' This counts lines, not entries. Each Xw2b entry holds four line breaks: three from Xz12
-        ' and one vbCrLf.
+        ' Each Xw2b entry is one line, so this counts the entries.
         r.AppendLine(String.Format("Log Entries: {0}", g.ReadAllLines("System_Log.txt").Length))
 
         g.WriteAllText(String.Format("Logging_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())

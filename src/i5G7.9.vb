@@ -127,7 +127,8 @@ Partial Friend NotInheritable Class i5G7
     End Sub
 
     Private Sub Xt64()
-        Dim syncEntry As Object = $"Sync at {DateTime.Now}: {Xz12()}"
+        ' One line a sync, dated as Pg29 looks for it.
+        Dim syncEntry As Object = $"Sync at {DateTime.Now:yyyy-MM-dd HH:mm:ss}: {Xz12().Replace(Environment.NewLine, " ").Trim()}"
         g.AppendAllText("Integration_Sync.txt", CStr(syncEntry) & vbCrLf)
     End Sub
 

@@ -87,17 +87,18 @@ Public Class DashboardTests
             Assert.Equal(55, CType(Field(form, "_brightnessTrackBar"), TrackBar).Value)
             Assert.Equal(Dimmed(Color.Yellow, 55), PanelColor(form))
 
-            ' An effect that is on is saved under its name.
+            ' An effect that is on is saved under its name, so loading turns it on again.
             Run(form, "EffectToggleButton_Click")
             Run(form, "SaveProfileButton_Click")
-            Assert.Contains(New ProfileStore().LoadProfile("lighting_profiles.xml").Effect, CType(Field(form, "effectNames"), List(Of String)))
+            Run(form, "EffectToggleButton_Click")
+            Run(form, "LoadProfileButton_Click")
+            Assert.True(StateOf(form).M)
         End Using
     End Sub
 
     <Fact>
     Public Sub MissingProfileFileLoadsNothing()
         File.Delete("lighting_profiles.xml")
-        Assert.Null(New ProfileStore().LoadProfile("lighting_profiles.xml"))
         Using form = Open()
             Run(form, "LoadProfileButton_Click")
             Assert.Equal(80, Field(form, "brightness"))

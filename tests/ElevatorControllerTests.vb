@@ -1,15 +1,19 @@
 Public Class ElevatorControllerTests
 
-    ' Reservation 1: ann's active ride on elevator 1; 2: bob's pending ride with a floor out of
-    ' range; 3: ann's completed past ride. Elevator 1 ("A") is under due maintenance, 2 ("B") later.
-    Private Shared Function Make() As ElevatorController
+    ' Reservation 1: ann's active ride on elevator 1, which cy's 4 shares; 2: bob's pending ride
+    ' with a floor out of range; 3: ann's completed past ride; 5: ann's lone ride on elevator 3.
+    ' Elevator 1 ("A") is under due maintenance, 2 ("B") later.
+    Private Shared Function Make(Optional emergency As i5G7.Xc98.EmergencyState = Nothing) As ElevatorController
         Dim soon = DateTime.Now.AddDays(1)
         Dim list = {New Reservation With {.Id = 1, .ElevatorId = 1, .Time = soon, .FromFloor = 1, .ToFloor = 10, .UserName = "ann", .Status = "Confirmed"},
                     New Reservation With {.Id = 2, .ElevatorId = 2, .Time = soon, .FromFloor = 60, .ToFloor = 5, .UserName = "bob", .Status = "Pending"},
-                    New Reservation With {.Id = 3, .ElevatorId = 1, .Time = soon.AddDays(-2), .FromFloor = 2, .ToFloor = 3, .UserName = "ann", .Status = "Completed"}}
+                    New Reservation With {.Id = 3, .ElevatorId = 1, .Time = soon.AddDays(-2), .FromFloor = 2, .ToFloor = 3, .UserName = "ann", .Status = "Completed"},
+                    New Reservation With {.Id = 4, .ElevatorId = 1, .Time = soon, .FromFloor = 4, .ToFloor = 8, .UserName = "cy", .Status = "Confirmed"},
+                    New Reservation With {.Id = 5, .ElevatorId = 3, .Time = soon, .FromFloor = 4, .ToFloor = 8, .UserName = "ann", .Status = "Confirmed"}}
         Dim c = New ElevatorController(list.ToDictionary(Function(r) r.Id), New List(Of MaintenanceRecord) From {
             New MaintenanceRecord With {.ElevatorId = 1, .ElevatorName = "A", .Technician = "tom", .ScheduledDate = DateTime.Now.AddHours(-2), .Status = "Pending"},
-            New MaintenanceRecord With {.ElevatorId = 2, .ElevatorName = "B", .Technician = "sue", .ScheduledDate = soon, .Status = "Pending"}})
+            New MaintenanceRecord With {.ElevatorId = 2, .ElevatorName = "B", .Technician = "sue", .ScheduledDate = soon, .Status = "Pending"}},
+            If(emergency, New i5G7.Xc98.EmergencyState))
         c.LoadAccessLevels(New Dictionary(Of String, Integer) From {{"ann", 1}, {"bob", 0}, {"root", 3}})
         Return c
     End Function
@@ -17,7 +21,7 @@ Public Class ElevatorControllerTests
     <Fact>
     Public Sub ReservationQueriesAndReports()
         Dim c = Make()
-        Assert.Equal(3, c.GetReservationCount())
+        Assert.Equal(5, c.GetReservationCount())
         Assert.Contains("ID: 3, Elevator: 1", c.GetReservationReport())
         Dim report = c.GetElevatorReservationReport(1)
         Assert.True(report.Contains("ID: 1,") AndAlso Not report.Contains("ID: 3,"))
@@ -32,7 +36,7 @@ Public Class ElevatorControllerTests
         Assert.False(c.AllReservationsValid())
         Assert.False(c.AllReservationsComplete())
         report = c.GetConflictReport("ann")
-        Assert.True(report.Contains("Reservation ID: 1") AndAlso Not report.Contains("Reservation ID: 3"))
+        Assert.True(report.Contains("Reservation ID: 1") AndAlso Not report.Contains("Reservation ID: 3") AndAlso Not report.Contains("Reservation ID: 5"))
     End Sub
 
     <Fact>
@@ -44,7 +48,7 @@ Public Class ElevatorControllerTests
         c.SetAllReservationStatuses("Confirmed")
         Assert.DoesNotContain("Reservation ID: 3", c.GetConflictReport("ann"))
         ' A route from floor 1 to 50 is valid, so only the user's level decides: none (0), 0, then 1.
-        Dim d = New ElevatorController(New Dictionary(Of Integer, Reservation) From {{1, New Reservation With {.Id = 1, .FromFloor = 1, .ToFloor = 50, .UserName = "bob"}}}, New List(Of MaintenanceRecord))
+        Dim d = New ElevatorController(New Dictionary(Of Integer, Reservation) From {{1, New Reservation With {.Id = 1, .FromFloor = 1, .ToFloor = 50, .UserName = "bob"}}}, New List(Of MaintenanceRecord), New i5G7.Xc98.EmergencyState)
         Assert.False(d.IsReservationAuthorized(1) OrElse d.AllReservationsValid())
         d.LoadAccessLevels(New Dictionary(Of String, Integer) From {{"bob", 0}})
         Assert.False(d.IsReservationAuthorized(1) OrElse d.AllReservationsValid())
@@ -92,11 +96,11 @@ Public Class ElevatorControllerTests
 
     <Fact>
     Public Sub ErrorsEmergencyAndCountLogs()
-        Dim c = Make()
+        Dim emergency As New i5G7.Xc98.EmergencyState
+        Dim c = Make(emergency)
         Assert.Contains("Total Errors: 0", c.GetErrorStatistics())
         Assert.Contains("Emergency Mode: Inactive", c.GetEmergencyReport())
-        Dim state = GetType(ElevatorController).GetField("emergencyState", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(c)
-        state.IsActive = True
+        emergency.IsActive = True
         Assert.Contains("Total Errors: 1", c.GetErrorStatistics())
         Assert.Contains("Error: Emergency mode active" & Environment.NewLine & "Emergency Mode: Active", c.GetEmergencyReport())
         Assert.False(c.IsElevatorAvailable(2))
@@ -107,14 +111,14 @@ Public Class ElevatorControllerTests
         c.LogMaintenanceCount()
         c.LogAccessCount()
         Dim added = File.ReadAllText("system_log.txt").Substring(before)
-        For Each line In {"Emergency count updated: 1", "Reservation count updated: 3", "Maintenance count updated: 2", "Access count updated: 3"}
+        For Each line In {"Emergency count updated: 1", "Reservation count updated: 5", "Maintenance count updated: 2", "Access count updated: 3"}
             Assert.Contains(line, added)
         Next
     End Sub
 
     <Fact>
     Public Sub EmptyStore()
-        Dim c = New ElevatorController(New Dictionary(Of Integer, Reservation), New List(Of MaintenanceRecord))
+        Dim c = New ElevatorController(New Dictionary(Of Integer, Reservation), New List(Of MaintenanceRecord), New i5G7.Xc98.EmergencyState)
         Assert.True(c.AllReservationsValid())
         Assert.True(c.AllReservationsComplete())
         Assert.False(c.HasPendingReservations() OrElse c.HasMaintenanceRecords() OrElse c.HasDowntime() OrElse c.HasAdministrators())

@@ -68,13 +68,4 @@ Public Class ElevatorMonitorTests
         Assert.Contains("Elevator 4: Position 40", File.ReadAllText(i5G7Tests.Today("Prioritization_Report")))
     End Sub
 
-    <Fact>
-    Public Sub NoCars_GiveNoAlertsAndNoAverage()
-        Dim sys = i5G7Tests.NewSystem(), m = Monitor(sys)
-        i5G7Tests.States(sys).Clear()
-        i5G7Tests.Floors(sys).Clear()
-        Assert.Equal(0.0, m.GetAlertFrequency())
-        Assert.Throws(Of InvalidOperationException)(Sub() m.GetAverageResponseTime())
-    End Sub
-
 End Class

@@ -73,11 +73,11 @@ Public Class ReservationSystemTests
     End Sub
 
     <Fact>
-    Public Sub GetVisitorStatisticsKeepsTheFirstFiveGuestIdFloorGroups()
+    Public Sub GetVisitorStatisticsCountsEachGuestsReservationsUnderTheFirstFloor()
         Dim d = DateTime.Today
-        Dim s = Make(10, {1}, Enumerable.Range(1, 6).Select(Function(i) R(i, "G", i + 10, d)).ToArray()).GetVisitorStatistics()
-        Assert.Equal({"G_1_11", "G_2_12", "G_3_13", "G_4_14", "G_5_15"}, s.Keys.ToArray())
-        Assert.True(s.Values.All(Function(v) v = 1))
+        Dim s = Make(10, {1}, R(1, "Bob", 4, d), R(2, "Ann", 3, d), R(3, "Ann", 5, d), R(4, "Bob", 6, d), R(5, "Ann", 7, d)).GetVisitorStatistics()
+        Assert.Equal({"Ann_3", "Bob_4"}, s.Keys.ToArray())
+        Assert.Equal({3, 2}, s.Values.ToArray())
     End Sub
 
 End Class

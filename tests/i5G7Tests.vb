@@ -11,8 +11,16 @@ Public Class i5G7Tests
         Return GetType(i5G7).GetField(name, System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).GetValue(sys)
     End Function
 
-    Friend Shared Sub SetField(sys As Object, name As String, value As Object)
-        GetType(i5G7).GetField(name, System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).SetValue(sys, value)
+    ' Seeds Rnd on this thread so that its next value passes the test.
+    Friend Shared Sub SeedRnd(test As Func(Of Single, Boolean))
+        Dim seed = 0
+        Do
+            seed += 1
+            Rnd(-1)
+            Randomize(seed)
+        Loop Until test(Rnd())
+        Rnd(-1)
+        Randomize(seed)
     End Sub
 
     Friend Shared Function Par(sys As i5G7) As Lk63.f7BSd9m.Qj3t1PM
@@ -119,13 +127,11 @@ Public Class i5G7Tests
         sys.Dw84()
         Assert.Equal(40, f(0))
         Assert.Equal("VIP_SERVICE", st(1))
-        sys.HandlePeakHours()
-        sys.y1N0()
-        sys.Qm70()
         Assert.InRange(sys.Hm95(1), 1, 40)
-        sys.Ne0g()
+        ' Car 1 in VIP service leaves 3 of 4 cars available, so Qi1c resets the cars and the model.
         sys.Qi1c()
         Assert.All(st.Values, Sub(x) Assert.Equal("IDLE", x))
+        Assert.Equal(2000, History(sys).Count)
     End Sub
 
     <Fact>
@@ -138,12 +144,11 @@ Public Class i5G7Tests
         Assert.Equal(1, f(2))
         Assert.Equal("EMERGENCY", st(3))
         Assert.Equal(0.75, sys.Nn43())
-        ' Every load is 0: equal to a capacity of 0 is no overload, above -1 is one.
-        SetField(sys, "maxDailyDeliveries", 0)
-        SetField(sys, "h", 0)
+        ' A load of 0 to 99 passengers: 20, the capacity, is no overload; above it is one.
+        SeedRnd(Function(r) Math.Floor(r * 25 * 4) = 20)
         sys.Ge01(2)
         Assert.Equal(0, sys.x1RT())
-        SetField(sys, "h", -1)
+        SeedRnd(Function(r) Math.Floor(r * 25 * 4) > 20)
         sys.Ge01(2)
         Assert.Equal(1, sys.x1RT())
         sys.k4PG()
@@ -177,7 +182,7 @@ Public Class i5G7Tests
 
     <Fact>
     Public Sub MaintenanceAndUpgrades_ScheduleCostAndTakeTheCars()
-        Delete(Today("Maintenance_Schedule"), Today("Upgrade_Schedule"), Today("Scheduling_Efficiency_Report"), Today("Maintenance_Efficiency_Report"))
+        Delete(Today("Maintenance_Schedule"), Today("Upgrade_Schedule"), Today("Scheduling_Efficiency_Report"), Today("Maintenance_Efficiency_Report"), Today("Upgrade_Efficiency_Report"))
         Dim sys = NewSystem()
         Assert.Equal(0.0, sys.Dx75())
         sys.Ck1n()
@@ -196,14 +201,7 @@ Public Class i5G7Tests
         Dim st = States(sys), f = Floors(sys)
         sys.Wf5x(1, 5)
         Start(Sub()
-                  Dim seed = 0
-                  Do
-                      seed += 1
-                      Rnd(-1)
-                      Randomize(seed)
-                  Loop Until Math.Floor(Rnd() * 60) > 30
-                  Rnd(-1)
-                  Randomize(seed)
+                  SeedRnd(Function(r) Math.Floor(r * 60) > 30)
                   sys.w9N7()
               End Sub)
         Assert.True(Until(Function() st(1) = "MAINTENANCE" AndAlso f(0) = 1))
@@ -212,11 +210,12 @@ Public Class i5G7Tests
         Assert.True(Until(Function() States(other)(1) = "UPGRADING"))
         Assert.Equal(0.75, other.g8C1())
         other.Zq1f()
+        Assert.Contains("Efficiency: 75.00", File.ReadAllText(Today("Upgrade_Efficiency_Report")))
     End Sub
 
     <Fact>
     Public Sub Calibration_BringsTheCarsToTheEndsAndClearsOverloads()
-        Delete(Today("Testing_Report"), Today("Synchronization_Report"))
+        Delete(Today("Testing_Report"), Today("Synchronization_Report"), Today("Calibration_Report"))
         Dim sys = NewSystem()
         Dim st = States(sys)
         sys.Wf5x(2, 9)
@@ -233,6 +232,7 @@ Public Class i5G7Tests
         Assert.Equal(1.0, sys.Ho4i())
         Assert.All(st.Values, Sub(x) Assert.Equal("IDLE", x))
         sys.Ex71()
+        Assert.Contains("Accuracy: 100.00", File.ReadAllText(Today("Calibration_Report")))
         sys.b0TK()
         sys.Pe6g()
         Assert.Contains("Elevator 4: Position 1", File.ReadAllText(Today("Testing_Report")))
@@ -241,7 +241,8 @@ Public Class i5G7Tests
 
     <Fact>
     Public Sub Metrics_FollowTheCarsAndTheReportsCoverEachOther()
-        Delete({"Report", "Performance_Report", "Optimization_Report", "Energy_Report", "Scalability_Report"}.Select(Function(n) Today(n)).ToArray())
+        Delete({"Report", "Performance_Report", "Optimization_Report", "Energy_Report", "Scalability_Report", "Metrics", "Diagnostics", "Analytics",
+                "Reporting_Coverage_Report", "Analytics_Coverage_Report"}.Select(Function(n) Today(n)).ToArray())
         Dim sys = NewSystem()
         sys.y9Q3()
         Par(sys).i = 2
@@ -263,11 +264,15 @@ Public Class i5G7Tests
         sys.Mm28()
         Assert.Equal(1.0, sys.d8QP())
         sys.e8NT()
+        Assert.Contains("Energy Consumption: 0.90 kWh", File.ReadAllText(Today("Metrics")))
         sys.Wb7a()
+        Assert.Contains("Energy Usage: 0.90 kWh", File.ReadAllText(Today("Diagnostics")))
         sys.St89()
-        sys.Qe1q()
+        Assert.Contains($"Anomaly Frequency: {sys.Ye9z():P2}", File.ReadAllText(Today("Analytics")))
         sys.i3GL()
+        Assert.Contains("Coverage: 100.00", File.ReadAllText(Today("Reporting_Coverage_Report")))
         sys.q7A0()
+        Assert.Contains("Coverage: 100.00", File.ReadAllText(Today("Analytics_Coverage_Report")))
         sys.Dx5a()
         Assert.Contains("Data Points: 1000", File.ReadAllText(Today("Scalability_Report")))
         Assert.Equal(24, sys.b3F5().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries).Length)
@@ -305,6 +310,7 @@ Public Class i5G7Tests
         sys.g2Q6()
         sys.w1BX()
         Assert.Equal(1, sys.Xn5p())
+        Assert.Contains("Total Backups: 1", File.ReadAllText(Today("Backup_Report")))
         sys.Wf5x(2, 1)
         st(3) = "IDLE"
         sys.Hd6z()
@@ -326,12 +332,19 @@ Public Class i5G7Tests
         sys.d0BH("long wait")
         Assert.Equal("Feedback Analysis: 2 complaints about wait times", sys.k3H1())
         sys.Xw2b()
+        sys.Xw2b()
         sys.o9X8()
-        Assert.Contains("Log Entries: 4", File.ReadAllText(Today("Logging_Report")))
+        Assert.Contains("Log Entries: 2", File.ReadAllText(Today("Logging_Report")))
+        ' Each sync is one dated line, so Pg29 validates the one just written.
+        Dim printed As New StringWriter(), console = System.Console.Out
+        System.Console.SetOut(printed)
         sys.q0C1()
-        Assert.Equal(0.25, sys.Wc18())
+        sys.q0C1()
+        System.Console.SetOut(console)
+        Assert.Contains("Integration validated", printed.ToString())
+        Assert.Equal(1.0, sys.Wc18())
         sys.s0NE()
-        Assert.Contains("Sync Entries: 4", File.ReadAllText(Today("Integration_Report")))
+        Assert.Contains("Sync Entries: 2", File.ReadAllText(Today("Integration_Report")))
     End Sub
 
     <Fact>
@@ -344,7 +357,6 @@ Public Class i5G7Tests
         Next
         flows.Add(now.AddMinutes(-100), 100)
         Assert.Equal(0.01, sys.Ye9z())
-        sys.b0WF()
         sys.b2S7()
         Assert.Contains(": 100 passengers", File.ReadAllText(Today("Anomaly_Report")))
         Dim monitoring = Start(AddressOf sys.k8HD)

@@ -84,7 +84,7 @@ Partial Friend NotInheritable Class ReservationSystem
                     ' once it drops to 1.2 times average.
                     floorLoads(res.Floor) -= 1
                     floorLoads(leastOccupied) += 1
-                    ' Moved after the counts: the move changes res.Floor itself.
+                    ' This comes after the counts, which read res.Floor: BalanceFloorLoad changes it.
                     BalanceFloorLoad(res.ReservationID, leastOccupied)
                 End If
             End If
@@ -120,9 +120,8 @@ Partial Friend NotInheritable Class ReservationSystem
     Public Function GetVisitorStatistics() As Dictionary(Of String, Integer)
         Dim statistics As New Dictionary(Of String, Integer)
 
-        ' The key includes ReservationID, so a group holds only reservations sharing both name and
-        ' ID.
-        Dim GuestGroups = Reservations.Values.GroupBy(Function(r) $"{r.GuestName}_{r.ReservationID}")
+        ' One group a guest; its key keeps the floor of the guest's first reservation.
+        Dim GuestGroups = Reservations.Values.GroupBy(Function(r) r.GuestName)
         For Each item In GuestGroups
             Dim statisticKey As String = $"{item.Key}_{item.First().Floor}"
             statistics.Add(statisticKey, item.Count)
