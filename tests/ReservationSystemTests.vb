@@ -11,14 +11,14 @@ Public Class ReservationSystemTests
     End Function
 
     <Fact>
-    Public Sub AnalyzeGuestBehaviorMeasuresTheGuestsStaysAndThrowsForAGuestWithNone()
+    Public Sub AnalyzeGuestBehaviorMeasuresTheGuestsStaysAndGivesZerosForAGuestWithNone()
         Dim d = DateTime.Today.AddDays(-10)
         Dim rs = Make(10, {1}, R(1, "Ann", 2, d.AddHours(19)), R(2, "Ann", 4, d.AddHours(20)), R(3, "Ann", 4, d.AddHours(18)), R(4, "Ann", 6, d.AddHours(9)), R(5, "Bob", 9, d))
         Dim m = rs.AnalyzeGuestBehavior("Ann")
         Assert.Equal(4.0, m("AverageFloorDistance"))
         Assert.Equal(0.75, m("PeakHourPreference"))
         Assert.Equal(4 / (DateTime.Now - d.AddHours(9)).TotalDays, m("ReservationFrequency"), 4)
-        Assert.Throws(Of InvalidOperationException)(Sub() rs.AnalyzeGuestBehavior("Cy"))
+        Assert.Equal({0.0, 0.0, 0.0}, rs.AnalyzeGuestBehavior("Cy").Values.ToArray())
     End Sub
 
     <Fact>

@@ -20,13 +20,13 @@ Partial Friend NotInheritable Class ReservationSystem
         Dim stayPatterns = Reservations.Values _
             .Where(Function(r) r.GuestName = guestName)
 
-        ' Average and Min need at least one reservation for guestName; with none they throw.
-        metrics.Add("AverageFloorDistance", stayPatterns.Average(Function(r) r.Floor))
+        ' A guest with no reservations gets 0 for each metric.
+        metrics.Add("AverageFloorDistance", stayPatterns.Select(Function(r) r.Floor).DefaultIfEmpty().Average())
         ' Share of stays checked in at 18:00 or later, e.g. 3 of 4 stays gives 0.75.
         metrics.Add("PeakHourPreference", stayPatterns.Count(Function(r) r.CheckInDate.Hour Mod 24 >= 18) / Math.Max(1, stayPatterns.Count))
 
         ' Calculate frequency score
-        metrics.Add("ReservationFrequency", stayPatterns.Count / Math.Max(1.0, (DateTime.Now - stayPatterns.Min(Function(r) r.CheckInDate)).TotalDays))
+        metrics.Add("ReservationFrequency", stayPatterns.Count / Math.Max(1.0, (DateTime.Now - stayPatterns.Select(Function(r) r.CheckInDate).DefaultIfEmpty(DateTime.Now).Min()).TotalDays))
 
         Return metrics
     End Function
