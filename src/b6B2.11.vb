@@ -38,14 +38,14 @@ Partial Friend NotInheritable Class b6B2
         Next
 
         ' Check user behavior patterns
-        Dim userGroups = x.Values.GroupBy(Function(r) r.V).Select(Function(g) New With {.User = g.Key, .Total = g.Count()})
-        ' Counts all stored reservations per user, whatever their date; only users with more than
-        ' ten are touched.
+        Dim userGroups = x.Values.GroupBy(Function(r) New With {Key r.V, Key r.t.Date}).Select(Function(g) New With {.User = g.Key.V, .Day = g.Key.Date, .Total = g.Count()})
+        ' Counts the stored reservations per user and day; only days with more than ten are
+        ' touched.
         For Each user In userGroups.Where(Function(g) g.Total > 10)
             ' Cancel the reservations beyond the limit
-            For Each extra As Aj74 In x.Values.Where(Function(r) r.V = user.User).OrderBy(Function(r) r.t).Skip(10)
-                ' Ordering by time keeps each user's ten earliest reservations, so a user with 13
-                ' loses the three latest.
+            For Each extra As Aj74 In x.Values.Where(Function(r) r.V = user.User AndAlso r.t.Date = user.Day).OrderBy(Function(r) r.t).Skip(10)
+                ' Ordering by time keeps each user's ten earliest reservations that day, so 13 on
+                ' one day lose the three latest.
                 Call CancelAppointment(extra.B)
             Next
         Next
@@ -216,14 +216,13 @@ Partial Friend NotInheritable Class b6B2
     Public Sub a1LF()
         Dim pending = x.Values.Where(AddressOf Ab9a)
         For Each reservation In pending.OrderBy(Function(r) r.Q)
-            ' Starts 30 minutes after the booked time; if that is already a day or more from now,
-            ' the loop does not run and this time goes to q2LM unchanged.
-            Dim optimalTime = reservation.t.AddMinutes(30)
+            ' Starts at the booked time; a booking whose slot is not busy keeps it, as q2LM refuses
+            ' the slot the booking itself holds.
+            Dim optimalTime = reservation.t
 
             ' Move on in 15-minute steps while the slot is busy, within the next day
-            Do While optimalTime < DateTime.Now.AddDays(1) AndAlso e6M9(reservation.Q, optimalTime) > 0.5
-                ' With the 0.5 threshold, two recent reservations on the floor keep the loop
-                ' stepping until the one-day bound.
+            Do While optimalTime < DateTime.Now.AddDays(1) AndAlso k2H5(reservation.Q, optimalTime, reservation.B)
+                ' Busy means another confirmed reservation on the same elevator at that time.
                 optimalTime = optimalTime.AddMinutes(15)
             Loop
 

@@ -231,7 +231,7 @@ Partial Friend NotInheritable Class b6B2
 
     ' Check elevator availability
     Public Function Yx2f(elevatorId As Integer) As Boolean
-        ' Both N.l and the elevator's N flag must be set.
-        Return N.l AndAlso Si3p(elevatorId).N
+        ' Available while emergency mode is off and the elevator is not under maintenance.
+        Return Not N.l AndAlso Not Si3p(elevatorId).N
     End Function
 End Class

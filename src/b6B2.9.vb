@@ -82,6 +82,7 @@ Partial Friend NotInheritable Class b6B2
         Yy7s()
         sw.Stop()
         res.Add("ConflictCheckTime", sw.ElapsedMilliseconds)
+        x.Remove(reservationId)
 
         Return res
     End Function

@@ -140,7 +140,7 @@ Partial Friend NotInheritable Class b6B2
     End Function
 
     Public Function BookAppointment(doctorName As String, blockId As Integer, appointmentTime As Date, category As Integer, priority As Integer) As Integer
-        If Not clinicConfig.h Or clinicConfig.l Then
+        If Not clinicConfig.h Or clinicConfig.l Or currentUser = "" Then
             Return -1
         End If
 

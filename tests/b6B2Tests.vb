@@ -8,6 +8,7 @@ Public Class b6B2Tests
     Private Shared Function Start() As b6B2
         Dim system As New b6B2()
         system.InitializeClinic()
+        system.Login("admin", "<ADMIN_PASSWORD>")
         Return system
     End Function
 
@@ -37,6 +38,9 @@ Public Class b6B2Tests
         Assert.Equal({1, 2, 3, 4}, s.GetFreeBlocks())
         Assert.Equal(32, s.Sx13(1, Date.Today).Count)
         Assert.Contains("Emergency Mode: Inactive", s.y0P4())
+        ' The reset signs the user out, and booking needs a login.
+        Assert.Equal(-1, s.BookAppointment("ann", 1, noon, 1, 5))
+        s.Login("manager", "<MANAGER_PASSWORD>")
         Assert.Equal(1000, s.BookAppointment("ann", 1, noon, 1, 5))
     End Sub
 
@@ -73,12 +77,19 @@ Public Class b6B2Tests
     <Fact>
     Public Sub RescheduleMovesOnlyUpcomingConfirmedReservations()
         Dim s = Start()
-        Dim kept = s.BookAppointment("ann", 1, noon, 2, 9)
-        Dim cancelled = s.BookAppointment("bob", 2, noon, 2, 9)
+        ' Midnight tomorrow lies within the next day a1LF looks through.
+        Dim night = Date.Today.AddDays(1)
+        Dim moved = s.BookAppointment("ann", 1, night, 2, 9)
+        Dim kept = s.BookAppointment("cy", 1, night, 2, 9)
+        Dim lone = s.BookAppointment("di", 3, night, 2, 9)
+        Dim cancelled = s.BookAppointment("bob", 2, night, 2, 9)
         s.CancelAppointment(cancelled)
+        ' Of two on one slot, the first goes to the next free quarter hour; free slots stay.
         s.a1LF()
-        Assert.Equal(noon.AddMinutes(30), s.Tc3f(kept))
-        Assert.Equal(noon, s.Tc3f(cancelled))
+        Assert.Equal(night.AddMinutes(15), s.Tc3f(moved))
+        Assert.Equal(night, s.Tc3f(kept))
+        Assert.Equal(night, s.Tc3f(lone))
+        Assert.Equal(night, s.Tc3f(cancelled))
     End Sub
 
     <Fact>
@@ -109,6 +120,9 @@ Public Class b6B2Tests
         Assert.False(s.IsBlockFree(4))
         Assert.Equal({1, 2, 3}, s.GetFreeBlocks())
         Assert.True(s.Zd5b())
+        ' Available: not under maintenance and no emergency.
+        Assert.True(s.Yx2f(1))
+        Assert.False(s.Yx2f(4))
         s.Yo4d(4, False)
         s.w8W5(True)
         Assert.Empty(s.GetFreeBlocks())
@@ -362,6 +376,16 @@ Public Class b6B2Tests
         Assert.Equal("Cancelled", s.i2T4(far))
         Assert.Equal(0, s.Wq41(high))
         Assert.False(s.Zk6s())
+
+        ' Ten a day: eleven on eleven days all stay; eleven on one day lose the latest.
+        For d = 1 To 11
+            s.BookAppointment("eve", 3, noon.AddDays(d), 1, 2)
+            s.BookAppointment("fay", 4, noon.AddMinutes(d), 1, 2)
+        Next
+        s.Gq62()
+        Assert.Equal(11, s.Wq72("eve"))
+        Assert.Equal(10, s.Wq72("fay"))
+        Assert.Equal("Cancelled", s.i2T4(s.Gm8w("fay").Last().B))
     End Sub
 
     <Fact>
