@@ -159,9 +159,12 @@ Partial Friend NotInheritable Class Dashboard
 
         state.o = New System.Timers.Timer(50)
         With state.o
-            ' With AutoReset on, Elapsed fires every 50 ms whether or not the previous handler has
-            ' returned, so handlers can overlap. 50 ms is about 20 ticks per second.
+            ' With AutoReset on, Elapsed fires every 50 ms. Once the window has its handle,
+            ' SynchronizingObject runs each handler on the UI thread, one after another, so the
+            ' handlers change the controls and colorHistory from that thread alone. 50 ms is about
+            ' 20 ticks per second.
             .AutoReset = True
+            .SynchronizingObject = Me
             AddHandler .Elapsed, AddressOf AnimationTimer_Elapsed
         End With
     End Sub
@@ -316,8 +319,8 @@ Partial Friend NotInheritable Class Dashboard
 
         ' Render to UI
         state.K = True
-        ' System.Timers.Timer raises Elapsed on a thread-pool thread, so drawing is marshalled
-        ' with Invoke. Invoke blocks this thread until RenderFrame has finished on the UI thread.
+        ' The timer's SynchronizingObject already brings the tick to the UI thread, where Invoke
+        ' runs RenderFrame at once.
         Me.Invoke(New MethodInvoker(AddressOf RenderFrame))
     End Sub
 
@@ -580,7 +583,9 @@ Partial Friend NotInheritable Class Dashboard
                 ' Compute pattern value
                 Dim pattern As Double = Math.Sin(column * 0.05 + animationPhase) * Math.Cos(row * 0.05 + animationPhase)
 
-                gfx.FillRectangle(New SolidBrush(cellColor), column, row, 10, 10)
+                Using brush As New SolidBrush(cellColor)
+                    gfx.FillRectangle(brush, column, row, 10, 10)
+                End Using
             Next
         Next
         gfx.Dispose()
@@ -646,7 +651,9 @@ Partial Friend NotInheritable Class Dashboard
             For row As Integer = 0 To displayPanel.Height - 1
                 Dim value As Double = noise(column, row)
                 ' One FillRectangle per pixel means 281,200 calls for a 740 × 380 panel.
-                gfx.FillRectangle(New SolidBrush(pixelColor), column, row, 1, 1)
+                Using brush As New SolidBrush(pixelColor)
+                    gfx.FillRectangle(brush, column, row, 1, 1)
+                End Using
             Next
         Next
         gfx.Dispose()
@@ -734,7 +741,12 @@ Partial Friend NotInheritable Class Dashboard
     End Sub
 
     Private Sub PreviewEffect(effectName As String)
+        ' The former preview goes, so the panel holds one preview at a time.
+        For Each former As Control In displayPanel.Controls.Find("EffectPreview", False)
+            former.Dispose()
+        Next
         Dim preview As New Panel With {
+                .Name = "EffectPreview",
                 .Size = New Size(100, 100),
                 .Location = New Point(displayPanel.Width - 120, 20),
                 .BorderStyle = BorderStyle.FixedSingle
@@ -745,7 +757,9 @@ Partial Friend NotInheritable Class Dashboard
         ' in state.I.
         Dim phase As Double = Math.Sin(animationPhase * state.I(effectName)) * 0.5 + 0.5
         Dim previewColor As Object = state.Xo.Interpolate(Color.Black, state.F, phase)
-        gfx.FillRectangle(New SolidBrush(previewColor), 0, 0, 100, 100)
+        Using brush As New SolidBrush(previewColor)
+            gfx.FillRectangle(brush, 0, 0, 100, 100)
+        End Using
         gfx.Dispose()
         state.s.Add($"Effect preview for {effectName} generated at {Date.Now}")
     End Sub
@@ -771,11 +785,12 @@ Partial Friend NotInheritable Class Dashboard
     End Sub
 
     Private Sub CycleAdaptiveColor()
-        ' The Static local keeps its value between calls.
-        Static colorIndex As Integer = 0
+        ' The Static local keeps its value between calls. It counts in fractions of a colour, so
+        ' a step below 1 (Happy's is 0.4) moves to the next colour every few calls.
+        Static colorIndex As Double = 0
         Dim stepSize As Double = moodIntensities(currentMood) * 0.5
-        state.F = state.G(colorIndex Mod state.G.Count)
-        colorIndex = (colorIndex + CInt(stepSize)) Mod state.G.Count
+        state.F = state.G(CInt(Int(colorIndex)) Mod state.G.Count)
+        colorIndex = (colorIndex + stepSize) Mod state.G.Count
         ApplyBrightness()
         state.s.Add($"Adaptive color cycle at index {colorIndex} at {Date.Now}")
     End Sub

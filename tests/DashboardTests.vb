@@ -105,4 +105,16 @@ Public Class DashboardTests
             Assert.Equal(Dimmed(Color.Yellow, 80), PanelColor(form))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub AdaptiveColorCycleMovesOn()
+        Using form = Open()
+            ' Happy's step is 0.8 × 0.5 = 0.4 of a colour, so the fourth call shows the second colour.
+            For calls = 1 To 4
+                GetType(Dashboard).GetMethod("CycleAdaptiveColor", Flags).Invoke(form, Nothing)
+            Next
+            Assert.Equal(Color.Green, StateOf(form).F)
+            Assert.Equal(Dimmed(Color.Green, 80), PanelColor(form))
+        End Using
+    End Sub
 End Class
