@@ -6,7 +6,7 @@ Partial Friend NotInheritable Class i5G7
     Private fileSystem As Object ' System Report Variables
 
     ' Elevator State Variables: O is flowHistory, j elevatorFloors, I elevatorStates, T numFloors.
-    Private ReadOnly Property O As Dictionary(Of Date, Integer)
+    Private ReadOnly Property O As IDictionary(Of Date, Integer)
         Get
             Return flowHistory
         End Get
@@ -36,12 +36,10 @@ Partial Friend NotInheritable Class i5G7
     End Property
 
     Public Function CalculateEfficiency() As Double
-        Dim totalTime As Double = 0
+        Dim totalTime As Double = CalculateTotalTravelTime()
         Dim totalPassengers As Integer = 0
         For Each entry In O
             totalPassengers += entry.Value
-            ' The whole travel time is added again for each entry in O.
-            totalTime += CalculateTotalTravelTime()
         Next
         Return If(totalTime > 0, totalPassengers / totalTime, 0)
     End Function
@@ -158,7 +156,7 @@ Partial Friend NotInheritable Class i5G7
             Dim lines As String() = fileSystem.ReadAllLines(filePath)
             For Each line As String In lines
                 If line.StartsWith("Elevator Positions:") Then
-                    j = line.Split(":"c)(1).Split(","c).Select(Function(position) CInt(position)).ToList()
+                    j = line.Split(":"c)(1).Split({","c, " "c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(position) CInt(position)).ToList()
                 End If
                 If line.StartsWith("Elevator Status:") Then
                     Dim statuses As String() = line.Split(":"c)(1).Split(","c)

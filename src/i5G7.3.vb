@@ -67,16 +67,16 @@ Partial Friend NotInheritable Class i5G7
         result = now.AddDays(-CInt(Math.Floor(Rnd() * 60)))
         Return result
     End Function
-    Private Sub Lk09(a As Integer)
+    Private Async Function Lk09(a As Integer) As System.Threading.Tasks.Task
         While True
-            ' Blocks the calling thread for one hour (3,600,000 ms) before the car is set back to
-            ' IDLE. w9N7 handles cars one after another, so each due car adds an hour.
-            System.Threading.Thread.Sleep(3600000)
+            ' Waits one hour (3,600,000 ms) before the car is set back to IDLE, without blocking
+            ' the caller, so w9N7 and s4F8 return at once and due cars are serviced together.
+            Await System.Threading.Tasks.Task.Delay(3600000)
             I(a) = "IDLE"
             Exit While
         End While
         Hy2x(a)
-    End Sub
+    End Function
     Private Sub Hy2x(a As Integer)
         Dim message = String.Format("Maintenance performed on Elevator {0} at {1}", a, DateTime.Now)
         g.AppendAllText("Maintenance_Log.txt", message & vbCrLf)

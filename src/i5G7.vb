@@ -3,7 +3,7 @@ Imports System.Threading
 Partial Friend NotInheritable Class i5G7
 
 #Region "Global Variables"
-    Private flowHistory As Dictionary(Of Date, Integer)
+    Private flowHistory As IDictionary(Of Date, Integer)
     Private elevatorFloors As List(Of Integer)
     Private extraState As Object
     Private elevatorStates As IDictionary(Of Integer, String)
@@ -16,7 +16,8 @@ Partial Friend NotInheritable Class i5G7
     Private monitor As ElevatorMonitor
 
     Public Sub New()
-        flowHistory = New Dictionary(Of Date, Integer)
+        ' Kept newest first, whatever order the readings come in, so Take gives the latest.
+        flowHistory = New SortedDictionary(Of Date, Integer)(Comparer(Of Date).Create(Function(x, y) y.CompareTo(x)))
         elevatorFloors = New List(Of Integer)
         extraState = New Object()
         U.v = New Dictionary(Of TimeSpan, Double)
@@ -77,7 +78,7 @@ Partial Friend NotInheritable Class i5G7
 
 #Region "Get Delivery Rates"
     Function Fk9q(ByVal last_n As Integer) As Double
-        'Get N number of flow rates from current database (traffic) and find average
+        'Get the N latest flow rates from current database (traffic) and find average
         Dim flows = flowHistory.Take(last_n)
         Dim flowSum As Integer = 0
         Dim i As Integer = 0

@@ -35,7 +35,7 @@ Public Class i5G7Tests
         Return Field(sys, "elevatorStates")
     End Function
 
-    Friend Shared Function History(sys As i5G7) As Dictionary(Of Date, Integer)
+    Friend Shared Function History(sys As i5G7) As IDictionary(Of Date, Integer)
         Return Field(sys, "flowHistory")
     End Function
 
@@ -81,6 +81,12 @@ Public Class i5G7Tests
         sys.Tn9r()
         Assert.Equal(25, File.ReadAllLines(Today("Forecast")).Length)
         Assert.Contains($"Accuracy: {sys.t5PN():P2}", File.ReadAllText(Today("Forecast_Accuracy_Report")))
+        ' Readings appended in time order: the recent trend is the mean of the latest five.
+        Dim trend = NewSystem()
+        For k = 1 To 10
+            History(trend).Add(DateTime.Now.AddMinutes(k), k)
+        Next
+        Assert.Equal(8.0, trend.Fk9q(5))
     End Sub
 
     <Fact>
@@ -196,15 +202,16 @@ Public Class i5G7Tests
         Assert.InRange(sys.Ka7s(), 0.0, 1.0)
         sys.Rq15()
         Assert.Equal(6, File.ReadAllLines(Today("Maintenance_Efficiency_Report")).Length)
-        ' w9N7 (an hour for a due car) and Xw38 (two hours a car) on background threads: the
-        ' states they set first. Car 1 is made due by seeding Rnd.
+        ' w9N7 returns while a due car's hour of maintenance runs; Xw38 (two hours a car) on a
+        ' background thread: the states they set first. Car 1 is made due by seeding Rnd.
         Dim st = States(sys), f = Floors(sys)
         sys.Wf5x(1, 5)
-        Start(Sub()
-                  SeedRnd(Function(r) Math.Floor(r * 60) > 30)
-                  sys.w9N7()
-              End Sub)
-        Assert.True(Until(Function() st(1) = "MAINTENANCE" AndAlso f(0) = 1))
+        Dim check = Start(Sub()
+                              SeedRnd(Function(r) Math.Floor(r * 60) > 30)
+                              sys.w9N7()
+                          End Sub)
+        Assert.True(Until(Function() Not check.IsAlive))
+        Assert.True(st(1) = "MAINTENANCE" AndAlso f(0) = 1)
         Dim other = NewSystem()
         Start(AddressOf other.Xw38)
         Assert.True(Until(Function() States(other)(1) = "UPGRADING"))
@@ -254,7 +261,7 @@ Public Class i5G7Tests
         Assert.Equal(18.0, sys.CalculateTotalTravelTime())
         Assert.Equal(0.9, sys.EstimateEnergyUsage(), 6)
         Assert.Equal(16.0 - 0.9, sys.Ce10(), 6)
-        Assert.Equal(History(sys).Values.Sum() / (1000 * 18.0), sys.CalculateEfficiency(), 6)
+        Assert.Equal(History(sys).Values.Sum() / 18.0, sys.CalculateEfficiency(), 6)
         ' Car 3 is the idle car nearest floor 1: 1 floor * 2 s + 5.
         Assert.Equal(7.0, sys.a6E3(), 6)
         Assert.Equal(0.0, sys.n4M1())
