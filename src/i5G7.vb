@@ -78,7 +78,7 @@ Partial Friend NotInheritable Class i5G7
 
 #Region "Get Delivery Rates"
     Function Fk9q(ByVal last_n As Integer) As Double
-        'Get the N latest flow rates from current database (traffic) and find average
+        'Get N number of flow rates from current database (traffic) and find average
         Dim flows = flowHistory.Take(last_n)
         Dim flowSum As Integer = 0
         Dim i As Integer = 0
