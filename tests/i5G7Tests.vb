@@ -366,9 +366,10 @@ Public Class i5G7Tests
         Assert.Equal(0.01, sys.Ye9z())
         sys.b2S7()
         Assert.Contains(": 100 passengers", File.ReadAllText(Today("Anomaly_Report")))
-        Dim monitoring = Start(AddressOf sys.k8HD)
+        ' One loop at a time: k8HD reads the history that y8M7 adds to.
         Start(AddressOf sys.y8M7)
         Assert.True(Until(Function() flows.Count = 101))
+        Dim monitoring = Start(AddressOf sys.k8HD)
         Assert.True(Until(Function() (monitoring.ThreadState And Threading.ThreadState.WaitSleepJoin) <> 0))
         For k = 1 To 5000
             flows.Add(now.AddDays(-k), 1)
