@@ -79,7 +79,10 @@ Partial Friend NotInheritable Class i5G7
     End Function
     Private Sub Hy2x(a As Integer)
         Dim message = String.Format("Maintenance performed on Elevator {0} at {1}", a, DateTime.Now)
-        g.AppendAllText("Maintenance_Log.txt", message & vbCrLf)
+        ' Cars whose hours end together log one at a time, so no line is lost to a sharing violation.
+        SyncLock g
+            g.AppendAllText("Maintenance_Log.txt", message & vbCrLf)
+        End SyncLock
     End Sub
     ''' <summary>
     ''' This is a count-weighted mean. Waits of 10 and 20 with counts 1 and 3 give (10 + 60) / 4 =
