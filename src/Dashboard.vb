@@ -40,10 +40,10 @@ Partial Friend NotInheritable Class Dashboard
     Private ReadOnly sentimentAnalyzer As Object
     Private ReadOnly usageTracker As Object
     Private ReadOnly diagnosticsMonitor As Object
-    Private state As i5G7.Xc98.o9K3
+    Private state As ElevatorTrafficSystem.SharedState.LightingState
 
     Public Sub New()
-        state = New i5G7.Xc98.o9K3 With {.Xy = New LightingSystem, .XR = New ProfileStore, .Xc = New LightRenderer, .Xw = New LightRenderer}
+        state = New ElevatorTrafficSystem.SharedState.LightingState With {.Xy = New LightingSystem, .XR = New ProfileStore, .Xc = New LightRenderer, .Xw = New LightRenderer}
         lightingState = New With {.CurrentColor = Color.Black, .Brightness = 0, .EffectActive = False}
         logger = New LightingLog
         systemMonitor = New With {.StartTime = Date.MinValue}

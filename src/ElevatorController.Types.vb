@@ -44,12 +44,12 @@ Friend NotInheritable Class LambdaCache
     End Function
 
     Public Function IsActiveReservation(ByVal reservation As Reservation) As Boolean
-        ' The same rule as b6B2's active reservations: exactly "Confirmed" and not yet past.
+        ' The same rule as ReservationForm's active reservations: exactly "Confirmed" and not yet past.
         Return reservation.Status = "Confirmed" AndAlso reservation.Time >= DateTime.Now
     End Function
 
     Public Function IsAdministrator(ByVal pair As KeyValuePair(Of String, Integer)) As Boolean
-        ' Levels above 2 are the ones b6B2 gives the larger booking limit.
+        ' Levels above 2 are the ones ReservationForm gives the larger booking limit.
         Return pair.Value > 2
     End Function
 End Class

@@ -6,9 +6,9 @@ Partial Friend NotInheritable Class ElevatorController
     Private activityLog As List(Of ActivityEntry)
     Private maintenanceRecords As List(Of MaintenanceRecord)
     Private lastUpdated As DateTime
-    Private emergencyState As i5G7.Xc98.EmergencyState
+    Private emergencyState As ElevatorTrafficSystem.SharedState.EmergencyState
 
-    Public Sub New(ByVal reservations As Dictionary(Of Integer, Reservation), ByVal maintenanceRecords As List(Of MaintenanceRecord), ByVal emergencyState As i5G7.Xc98.EmergencyState)
+    Public Sub New(ByVal reservations As Dictionary(Of Integer, Reservation), ByVal maintenanceRecords As List(Of MaintenanceRecord), ByVal emergencyState As ElevatorTrafficSystem.SharedState.EmergencyState)
         Me.reservations = reservations
         Me.maintenanceRecords = maintenanceRecords
         accessLevels = New Dictionary(Of String, Integer)
@@ -270,7 +270,7 @@ Partial Friend NotInheritable Class ElevatorController
         LogMessage(String.Format("Access count updated: {0}", GetAccessCount()))
     End Sub
 
-    ' The rules below are b6B2's (Ge4k, r4EP, d0D4, Qy36, Ak2y, Fk5m, Wc7o, Ky84) on this class's own data.
+    ' The rules below are ReservationForm's (Ge4k, r4EP, d0D4, Qy36, Ak2y, Fk5m, Wc7o, Ky84) on this class's own data.
     Public Function GetErrorLog() As List(Of String)
         Dim list = New List(Of String)
         If emergencyState.IsActive Then list.Add("Emergency mode active")
@@ -341,7 +341,7 @@ Partial Friend NotInheritable Class ElevatorController
     End Function
 
     Public Function FindConflictingReservations(ByVal userName As String) As List(Of Integer)
-        ' As in b6B2.Fk5m: a user's active reservation conflicts when another "Confirmed"
+        ' As in ReservationForm.Fk5m: a user's active reservation conflicts when another "Confirmed"
         ' reservation has the same elevator and exactly the same time.
         Dim conflicts = New List(Of Integer)
         For Each reservation As Reservation In GetReservationsForUser(userName).Where(AddressOf LambdaCache.Instance.IsActiveReservation)

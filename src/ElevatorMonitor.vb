@@ -5,13 +5,13 @@ Partial Friend NotInheritable Class ElevatorMonitor
     Private totalElevators As Integer
     Private fileSystem As Object
     Private timing As Simulation.Timing.ElevatorTiming
-    Private elevatorSystem As i5G7
+    Private elevatorSystem As ElevatorTrafficSystem
 
     ''' <summary>
-    ''' The monitor of an i5G7: the cars (their floors, index car - 1), their statuses, the file
-    ''' object and the timing are i5G7's own objects, shared, not copied; cars move through its Wf5x.
+    ''' The monitor of an ElevatorTrafficSystem: the cars (their floors, index car - 1), their statuses, the file
+    ''' object and the timing are ElevatorTrafficSystem's own objects, shared, not copied; cars move through its Wf5x.
     ''' </summary>
-    Public Sub New(elevatorSystem As i5G7, elevatorFloors As Object, elevatorStates As Object, totalElevators As Integer, fileSystem As Object, timing As Simulation.Timing.ElevatorTiming)
+    Public Sub New(elevatorSystem As ElevatorTrafficSystem, elevatorFloors As Object, elevatorStates As Object, totalElevators As Integer, fileSystem As Object, timing As Simulation.Timing.ElevatorTiming)
         Me.elevatorSystem = elevatorSystem
         elevators = elevatorFloors
         Me.elevatorFloors = elevatorFloors

@@ -2,7 +2,7 @@ Namespace Simulation.Timing
 
     ''' <summary>
     ''' The cars' timing: the seconds a car takes per floor. ElevatorMonitor reads it for response
-    ''' times; i5G7's parameters (Lk63.f7BSd9m.Qj3t1PM) are the same object, their i this value.
+    ''' times; ElevatorTrafficSystem's parameters (Lk63.f7BSd9m.ModelParameters) are the same object, their i this value.
     ''' </summary>
     Friend Class ElevatorTiming
         Public SecondsPerFloor As Double
@@ -13,9 +13,9 @@ End Namespace
 Namespace Lk63.f7BSd9m
 
     ''' <summary>
-    ''' i5G7's model parameters (its field U).
+    ''' ElevatorTrafficSystem's model parameters (its field U).
     ''' </summary>
-    Friend NotInheritable Class Qj3t1PM
+    Friend NotInheritable Class ModelParameters
         Inherits Simulation.Timing.ElevatorTiming
 
         ' v: value per hour of day; a: weights by name; q: training rounds; U: relative tolerance of a

@@ -1,4 +1,4 @@
-Partial Friend NotInheritable Class b6B2
+Partial Friend NotInheritable Class ReservationForm
 
 
 

@@ -1,4 +1,4 @@
-Partial Friend NotInheritable Class b6B2
+Partial Friend NotInheritable Class ReservationForm
 
     Public Sub Ga4b()
         Dim reservations As Dictionary(Of Integer, Aj74) = x

@@ -1,4 +1,4 @@
-Friend NotInheritable Partial Class b6B2
+Friend NotInheritable Partial Class ReservationForm
     Inherits Form
 
     ''' <summary>

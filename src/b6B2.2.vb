@@ -1,4 +1,4 @@
-Partial Friend NotInheritable Class b6B2
+Partial Friend NotInheritable Class ReservationForm
 
     Private x As Dictionary(Of Integer, Aj74)
     Private k As List(Of Wa94)
@@ -6,7 +6,7 @@ Partial Friend NotInheritable Class b6B2
     Private cp As List(Of Zf74)
     Private xRecords As List(Of Rd60)
     Private w As DateTime
-    Private N As i5G7.Xc98.s7QF
+    Private N As ElevatorTrafficSystem.SharedState.ReservationConfig
 
     Public Sub w9CT()
         Dim lines = New List(Of String)()

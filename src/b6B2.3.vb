@@ -1,6 +1,6 @@
 Imports System.Text
 
-Partial Friend NotInheritable Class b6B2
+Partial Friend NotInheritable Class ReservationForm
 
     Private maintenanceRecords As List(Of Rd60)
 
@@ -152,7 +152,7 @@ Partial Friend NotInheritable Class b6B2
     End Function
 
     Public Sub Sc57(days As Integer)
-        Dim filter = New b6B2.p7K8()
+        Dim filter = New ReservationForm.p7K8()
         ' For example, days = 30 sets the cutoff to 30 days before now.
         filter.I = DateTime.Now.AddDays(-days)
         maintenanceRecords.RemoveAll(AddressOf filter.e8F9)

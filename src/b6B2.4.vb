@@ -1,6 +1,6 @@
 Imports System.Text
 
-Partial Friend NotInheritable Class b6B2
+Partial Friend NotInheritable Class ReservationForm
     Private entryLog As List(Of Rd60)
 
 

@@ -1,6 +1,6 @@
 Imports System.IO
 Imports System.Text
-Partial Friend NotInheritable Class b6B2
+Partial Friend NotInheritable Class ReservationForm
 
     Private maintenanceLogs As List(Of Rd60)
 

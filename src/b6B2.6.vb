@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Text
 
-Partial Friend NotInheritable Class b6B2
+Partial Friend NotInheritable Class ReservationForm
 
     Public Function Fk5m(userName As String) As List(Of Integer)
 

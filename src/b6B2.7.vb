@@ -1,7 +1,7 @@
 Imports System.Runtime.Serialization
 Imports System.Text
 
-Partial Friend NotInheritable Class b6B2
+Partial Friend NotInheritable Class ReservationForm
 
     Public Function r0AH(elevatorId As Integer) As Date
 

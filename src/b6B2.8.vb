@@ -1,6 +1,6 @@
 Imports System.Text
 
-Partial Friend NotInheritable Class b6B2
+Partial Friend NotInheritable Class ReservationForm
 
 #Region " Reservation Management "
 

@@ -1,6 +1,6 @@
 Imports System.IO
 
-Partial Friend NotInheritable Class b6B2
+Partial Friend NotInheritable Class ReservationForm
 
     Private recordList As List(Of Rd60)
 

@@ -1,5 +1,5 @@
-Partial Friend NotInheritable Class b6B2
-    Private clinicConfig As New i5G7.Xc98.s7QF ' Configuration
+Partial Friend NotInheritable Class ReservationForm
+    Private clinicConfig As New ElevatorTrafficSystem.SharedState.ReservationConfig ' Configuration
 
     ' The reservations by id: the same dictionary the other parts call x.
     Private Property doctors As Dictionary(Of Integer, Aj74)

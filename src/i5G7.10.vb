@@ -1,12 +1,12 @@
-Partial Friend NotInheritable Class i5G7
+Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     ''' <summary>
-    ''' State shared by the program's parts: o9K3 is the Dashboard window's lighting state, s7QF
+    ''' State shared by the program's parts: LightingState is the Dashboard window's lighting state, ReservationConfig
     ''' the reservation system's configuration and EmergencyState the controller's emergency mode.
     ''' </summary>
-    Friend NotInheritable Class Xc98
+    Friend NotInheritable Class SharedState
 
-        Friend NotInheritable Class o9K3
+        Friend NotInheritable Class LightingState
             Public J, w, R, H As Label
             Public o As System.Timers.Timer
             Public F As Color
@@ -25,7 +25,7 @@ Partial Friend NotInheritable Class i5G7
             Public Xy, XR, Xc, Xw, Xo As Object
         End Class
 
-        Friend NotInheritable Class s7QF
+        Friend NotInheritable Class ReservationConfig
             ' h: online; l: emergency mode; o: the number of elevators; K: the last backup.
             Public h, l As Boolean
             Public o As Integer

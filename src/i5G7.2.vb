@@ -1,6 +1,6 @@
 Imports System.Text
 
-Partial Friend NotInheritable Class i5G7
+Partial Friend NotInheritable Class ElevatorTrafficSystem
     Private F As Double
     Private h As Integer, g As Object ' g: the file object, also held by fileSystem, fileStore, reportWriter
     Private fileSystem As Object ' System Report Variables

@@ -1,4 +1,4 @@
-Partial Friend NotInheritable Class i5G7
+Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Sub Qm70()
         ' Only idle cars are repositioned, and only when the busy floor is more than 5 floors
         ' away, so short moves are skipped.

@@ -1,4 +1,4 @@
-Partial Friend NotInheritable Class i5G7
+Partial Friend NotInheritable Class ElevatorTrafficSystem
     Private fileStore As Object
 
     Public Sub Nm9y()

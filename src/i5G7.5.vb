@@ -1,6 +1,6 @@
 Imports System.Text
 
-Partial Friend NotInheritable Class i5G7
+Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Private reportWriter As Object
 

@@ -1,5 +1,5 @@
 Imports System.Text
-Partial Friend NotInheritable Class i5G7
+Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Sub Ri69()
         Dim referenceId As Integer = 1

@@ -1,7 +1,7 @@
 Imports System.Text
 Imports System.Threading
 
-Partial Friend NotInheritable Class i5G7
+Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Sub Bp3r()
         Dim elevatorId As Integer

@@ -1,7 +1,7 @@
 Imports System.Runtime.Serialization
 Imports System.Text
 
-Partial Friend NotInheritable Class i5G7
+Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Function Ns4d() As Double
         Dim flag3 As Boolean = False

@@ -1,6 +1,6 @@
 Imports System.Text
 
-Partial Friend NotInheritable Class i5G7
+Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Function n4M1() As Double
         Dim covered As Integer = 0

@@ -1,6 +1,6 @@
 Imports System.Threading
 
-Partial Friend NotInheritable Class i5G7
+Partial Friend NotInheritable Class ElevatorTrafficSystem
 
 #Region "Global Variables"
     Private flowHistory As IDictionary(Of Date, Integer)
@@ -12,7 +12,7 @@ Partial Friend NotInheritable Class i5G7
     Private numLanes As Integer
     Private maxDailyDeliveries As Integer
     Private traffic As Object
-    Private U As Lk63.f7BSd9m.Qj3t1PM = New Lk63.f7BSd9m.Qj3t1PM
+    Private U As Lk63.f7BSd9m.ModelParameters = New Lk63.f7BSd9m.ModelParameters
     Private monitor As ElevatorMonitor
 
     Public Sub New()

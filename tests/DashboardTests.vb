@@ -12,7 +12,7 @@ Public Class DashboardTests
         Return GetType(Dashboard).GetField(name, Flags).GetValue(form)
     End Function
 
-    Private Shared Function StateOf(form As Dashboard) As i5G7.Xc98.o9K3
+    Private Shared Function StateOf(form As Dashboard) As ElevatorTrafficSystem.SharedState.LightingState
         Return Field(form, "state")
     End Function
 

@@ -3,7 +3,7 @@ Public Class ElevatorControllerTests
     ' Reservation 1: ann's active ride on elevator 1, which cy's 4 shares; 2: bob's pending ride
     ' with a floor out of range; 3: ann's completed past ride; 5: ann's lone ride on elevator 3.
     ' Elevator 1 ("A") is under due maintenance, 2 ("B") later.
-    Private Shared Function Make(Optional emergency As i5G7.Xc98.EmergencyState = Nothing) As ElevatorController
+    Private Shared Function Make(Optional emergency As ElevatorTrafficSystem.SharedState.EmergencyState = Nothing) As ElevatorController
         Dim soon = DateTime.Now.AddDays(1)
         Dim list = {New Reservation With {.Id = 1, .ElevatorId = 1, .Time = soon, .FromFloor = 1, .ToFloor = 10, .UserName = "ann", .Status = "Confirmed"},
                     New Reservation With {.Id = 2, .ElevatorId = 2, .Time = soon, .FromFloor = 60, .ToFloor = 5, .UserName = "bob", .Status = "Pending"},
@@ -13,7 +13,7 @@ Public Class ElevatorControllerTests
         Dim c = New ElevatorController(list.ToDictionary(Function(r) r.Id), New List(Of MaintenanceRecord) From {
             New MaintenanceRecord With {.ElevatorId = 1, .ElevatorName = "A", .Technician = "tom", .ScheduledDate = DateTime.Now.AddHours(-2), .Status = "Pending"},
             New MaintenanceRecord With {.ElevatorId = 2, .ElevatorName = "B", .Technician = "sue", .ScheduledDate = soon, .Status = "Pending"}},
-            If(emergency, New i5G7.Xc98.EmergencyState))
+            If(emergency, New ElevatorTrafficSystem.SharedState.EmergencyState))
         c.LoadAccessLevels(New Dictionary(Of String, Integer) From {{"ann", 1}, {"bob", 0}, {"root", 3}})
         Return c
     End Function
@@ -48,7 +48,7 @@ Public Class ElevatorControllerTests
         c.SetAllReservationStatuses("Confirmed")
         Assert.DoesNotContain("Reservation ID: 3", c.GetConflictReport("ann"))
         ' A route from floor 1 to 50 is valid, so only the user's level decides: none (0), 0, then 1.
-        Dim d = New ElevatorController(New Dictionary(Of Integer, Reservation) From {{1, New Reservation With {.Id = 1, .FromFloor = 1, .ToFloor = 50, .UserName = "bob"}}}, New List(Of MaintenanceRecord), New i5G7.Xc98.EmergencyState)
+        Dim d = New ElevatorController(New Dictionary(Of Integer, Reservation) From {{1, New Reservation With {.Id = 1, .FromFloor = 1, .ToFloor = 50, .UserName = "bob"}}}, New List(Of MaintenanceRecord), New ElevatorTrafficSystem.SharedState.EmergencyState)
         Assert.False(d.IsReservationAuthorized(1) OrElse d.AllReservationsValid())
         d.LoadAccessLevels(New Dictionary(Of String, Integer) From {{"bob", 0}})
         Assert.False(d.IsReservationAuthorized(1) OrElse d.AllReservationsValid())
@@ -96,7 +96,7 @@ Public Class ElevatorControllerTests
 
     <Fact>
     Public Sub ErrorsEmergencyAndCountLogs()
-        Dim emergency As New i5G7.Xc98.EmergencyState
+        Dim emergency As New ElevatorTrafficSystem.SharedState.EmergencyState
         Dim c = Make(emergency)
         Assert.Contains("Total Errors: 0", c.GetErrorStatistics())
         Assert.Contains("Emergency Mode: Inactive", c.GetEmergencyReport())
@@ -118,7 +118,7 @@ Public Class ElevatorControllerTests
 
     <Fact>
     Public Sub EmptyStore()
-        Dim c = New ElevatorController(New Dictionary(Of Integer, Reservation), New List(Of MaintenanceRecord), New i5G7.Xc98.EmergencyState)
+        Dim c = New ElevatorController(New Dictionary(Of Integer, Reservation), New List(Of MaintenanceRecord), New ElevatorTrafficSystem.SharedState.EmergencyState)
         Assert.True(c.AllReservationsValid())
         Assert.True(c.AllReservationsComplete())
         Assert.False(c.HasPendingReservations() OrElse c.HasMaintenanceRecords() OrElse c.HasDowntime() OrElse c.HasAdministrators())

@@ -1,22 +1,22 @@
 Public Class ElevatorMonitorTests
 
-    Private Shared Function Monitor(sys As i5G7) As ElevatorMonitor
-        Return i5G7Tests.Field(sys, "monitor")
+    Private Shared Function Monitor(sys As ElevatorTrafficSystem) As ElevatorMonitor
+        Return ElevatorTrafficSystemTests.Field(sys, "monitor")
     End Function
 
     <Fact>
     Public Sub Alerts_CountAndReportTheCarsInCriticalStates()
-        i5G7Tests.Delete(i5G7Tests.Today("Alert_Report"))
-        Dim sys = i5G7Tests.NewSystem(), m = Monitor(sys)
+        ElevatorTrafficSystemTests.Delete(ElevatorTrafficSystemTests.Today("Alert_Report"))
+        Dim sys = ElevatorTrafficSystemTests.NewSystem(), m = Monitor(sys)
         sys.y9Q3()
         Assert.Equal(0.0, m.GetAlertFrequency())
         sys.TriggerEmergency(2)
-        i5G7Tests.States(sys)(4) = "OVERLOADED"
+        ElevatorTrafficSystemTests.States(sys)(4) = "OVERLOADED"
         m.CheckForAlerts()
         Assert.Equal(0.5, m.GetAlertFrequency())
         Assert.Contains("Alert Frequency: 0.5000", sys.f3DT())
         m.GenerateAlertReport()
-        Dim report = File.ReadAllText(i5G7Tests.Today("Alert_Report"))
+        Dim report = File.ReadAllText(ElevatorTrafficSystemTests.Today("Alert_Report"))
         Assert.Contains("Elevator 2: Alert", report)
         Assert.Contains("Elevator 4: Alert", report)
         Assert.DoesNotContain("Elevator 1:", report)
@@ -24,8 +24,8 @@ Public Class ElevatorMonitorTests
 
     <Fact>
     Public Sub Dispatch_MovesOnlyTheIdleCarsThroughTheSystem()
-        Dim sys = i5G7Tests.NewSystem(), m = Monitor(sys)
-        Dim f = i5G7Tests.Floors(sys), st = i5G7Tests.States(sys)
+        Dim sys = ElevatorTrafficSystemTests.NewSystem(), m = Monitor(sys)
+        Dim f = ElevatorTrafficSystemTests.Floors(sys), st = ElevatorTrafficSystemTests.States(sys)
         f(0) = 5
         st(1) = "EMERGENCY"
         For k = 1 To 20
@@ -46,15 +46,15 @@ Public Class ElevatorMonitorTests
 
     <Fact>
     Public Sub ResponseTimes_FollowTheSystemsTimingAndFloors()
-        i5G7Tests.Delete(i5G7Tests.Today("Emergency_Response_Report"), i5G7Tests.Today("Prioritization_Report"))
-        Dim sys = i5G7Tests.NewSystem(), m = Monitor(sys)
-        i5G7Tests.Par(sys).i = 2
-        i5G7Tests.Floors(sys)(1) = 7
+        ElevatorTrafficSystemTests.Delete(ElevatorTrafficSystemTests.Today("Emergency_Response_Report"), ElevatorTrafficSystemTests.Today("Prioritization_Report"))
+        Dim sys = ElevatorTrafficSystemTests.NewSystem(), m = Monitor(sys)
+        ElevatorTrafficSystemTests.Par(sys).i = 2
+        ElevatorTrafficSystemTests.Floors(sys)(1) = 7
         Assert.Equal(3.0, m.GetAverageResponseTime())
         Assert.Equal(0.75, m.GetPrioritizationEfficiency())
         ' The seconds per floor e7FR sets (3 for an empty flow) are the monitor's.
         For k = 1 To 10
-            i5G7Tests.History(sys).Add(DateTime.Now.AddMinutes(-k), 0)
+            ElevatorTrafficSystemTests.History(sys).Add(DateTime.Now.AddMinutes(-k), 0)
         Next
         sys.e7FR()
         Assert.Equal(4.5, m.GetAverageResponseTime())
@@ -64,8 +64,8 @@ Public Class ElevatorMonitorTests
         Assert.Equal(1.0, m.GetPrioritizationEfficiency())
         m.GenerateEmergencyResponseReport()
         m.GeneratePrioritizationReport()
-        Assert.Contains("Elevator 4: Response Time 117.00 seconds", File.ReadAllText(i5G7Tests.Today("Emergency_Response_Report")))
-        Assert.Contains("Elevator 4: Position 40", File.ReadAllText(i5G7Tests.Today("Prioritization_Report")))
+        Assert.Contains("Elevator 4: Response Time 117.00 seconds", File.ReadAllText(ElevatorTrafficSystemTests.Today("Emergency_Response_Report")))
+        Assert.Contains("Elevator 4: Position 40", File.ReadAllText(ElevatorTrafficSystemTests.Today("Prioritization_Report")))
     End Sub
 
 End Class

@@ -1,14 +1,14 @@
-Public Class i5G7Tests
+Public Class ElevatorTrafficSystemTests
 
     ' A new system whose cars cross 10,000 floors a second (U.i is the seconds per floor).
-    Friend Shared Function NewSystem() As i5G7
-        Dim sys As New i5G7()
+    Friend Shared Function NewSystem() As ElevatorTrafficSystem
+        Dim sys As New ElevatorTrafficSystem()
         Par(sys).i = 0.0001
         Return sys
     End Function
 
     Friend Shared Function Field(sys As Object, name As String) As Object
-        Return GetType(i5G7).GetField(name, System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).GetValue(sys)
+        Return GetType(ElevatorTrafficSystem).GetField(name, System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).GetValue(sys)
     End Function
 
     ' Seeds Rnd on this thread so that its next value passes the test.
@@ -23,19 +23,19 @@ Public Class i5G7Tests
         Randomize(seed)
     End Sub
 
-    Friend Shared Function Par(sys As i5G7) As Lk63.f7BSd9m.Qj3t1PM
+    Friend Shared Function Par(sys As ElevatorTrafficSystem) As Lk63.f7BSd9m.ModelParameters
         Return Field(sys, "U")
     End Function
 
-    Friend Shared Function Floors(sys As i5G7) As List(Of Integer)
+    Friend Shared Function Floors(sys As ElevatorTrafficSystem) As List(Of Integer)
         Return Field(sys, "elevatorFloors")
     End Function
 
-    Friend Shared Function States(sys As i5G7) As IDictionary(Of Integer, String)
+    Friend Shared Function States(sys As ElevatorTrafficSystem) As IDictionary(Of Integer, String)
         Return Field(sys, "elevatorStates")
     End Function
 
-    Friend Shared Function History(sys As i5G7) As IDictionary(Of Date, Integer)
+    Friend Shared Function History(sys As ElevatorTrafficSystem) As IDictionary(Of Date, Integer)
         Return Field(sys, "flowHistory")
     End Function
 

@@ -1,12 +1,12 @@
-Public Class b6B2Tests
+Public Class ReservationFormTests
 
     ' Generated slots are today's (07:00-10:45, 17:00-20:45); noon tomorrow lies outside them
     ' and inside the seven days moves accept.
     Private ReadOnly eight As Date = Date.Today.AddHours(8)
     Private ReadOnly noon As Date = Date.Today.AddDays(1).AddHours(12)
 
-    Private Shared Function Start() As b6B2
-        Dim system As New b6B2()
+    Private Shared Function Start() As ReservationForm
+        Dim system As New ReservationForm()
         system.InitializeClinic()
         system.Login("admin", "<ADMIN_PASSWORD>")
         Return system
