@@ -43,7 +43,7 @@ Partial Friend NotInheritable Class Dashboard
     Private state As ElevatorTrafficSystem.SharedState.LightingState
 
     Public Sub New()
-        state = New ElevatorTrafficSystem.SharedState.LightingState With {.Xy = New LightingSystem, .XR = New ProfileStore, .Xc = New LightRenderer, .Xw = New LightRenderer}
+        state = New ElevatorTrafficSystem.SharedState.LightingState With {.Lighting = New LightingSystem, .Profiles = New ProfileStore, .Dimmer = New LightRenderer, .Renderer = New LightRenderer}
         lightingState = New With {.CurrentColor = Color.Black, .Brightness = 0, .EffectActive = False}
         logger = New LightingLog
         systemMonitor = New With {.StartTime = Date.MinValue}
@@ -82,9 +82,7 @@ Partial Friend NotInheritable Class Dashboard
             .Size = New Size(200, 45)
             .Minimum = 0
             .Maximum = 100
-            ' The value 50 matches brightness = 50 in InitializeState and the "Brightness: 50"
-            ' label.
-            .Value = 50
+            .Value = brightness
         End With
         Controls.Add(brightnessTrackBar)
 
@@ -120,45 +118,45 @@ Partial Friend NotInheritable Class Dashboard
         End With
         Controls.Add(displayPanel)
 
-        state.J = New Label
-        With state.J
+        state.MoodLabel = New Label
+        With state.MoodLabel
             .Location = New Point(230, 20)
             .Size = New Size(100, 30)
             .Text = "Mood:"
         End With
-        Controls.Add(state.J)
+        Controls.Add(state.MoodLabel)
 
-        state.w = New Label
-        With state.w
+        state.BrightnessLabel = New Label
+        With state.BrightnessLabel
             .Location = New Point(230, 60)
             .Size = New Size(100, 30)
             .Text = "Brightness: 50"
         End With
-        Controls.Add(state.w)
+        Controls.Add(state.BrightnessLabel)
 
-        state.R = New Label
-        With state.R
+        state.EffectLabel = New Label
+        With state.EffectLabel
             .Location = New Point(230, 100)
             .Size = New Size(100, 30)
             .Text = "Effect: Off"
         End With
-        Controls.Add(state.R)
+        Controls.Add(state.EffectLabel)
 
-        state.H = New Label
-        With state.H
+        state.StatusLabel = New Label
+        With state.StatusLabel
             .Location = New Point(20, 550)
             .Size = New Size(740, 30)
             .Text = "System Ready"
         End With
-        Controls.Add(state.H)
+        Controls.Add(state.StatusLabel)
 
         ' Assigning the WithEvents field attaches MoodComboBox_SelectedIndexChanged. Setting
         ' SelectedIndex can therefore run that handler here, so moodLock, moodHistory,
-        ' state.P, the track bar and the labels must already exist.
+        ' state.MoodQueue, the track bar and the labels must already exist.
         moodComboBox.SelectedIndex = 0
 
-        state.o = New System.Timers.Timer(50)
-        With state.o
+        state.AnimationTimer = New System.Timers.Timer(50)
+        With state.AnimationTimer
             ' With AutoReset on, Elapsed fires every 50 ms. Once the window has its handle,
             ' SynchronizingObject runs each handler on the UI thread, one after another, so the
             ' handlers change the controls and colorHistory from that thread alone. 50 ms is about
@@ -173,38 +171,38 @@ Partial Friend NotInheritable Class Dashboard
         moodProfiles = New Dictionary(Of String, Object)
         currentMood = "Happy"
         brightness = 50
-        state.F = Color.Yellow
-        state.M = False
+        state.BaseColor = Color.Yellow
+        state.EffectEnabled = False
         animationPhase = 0
-        state.Q = New Random
+        state.RandomGenerator = New Random
         effectHistory = New List(Of Object)
         startTime = Date.Now
-        state.c = True
+        state.AnimationEnabled = True
         state.a = 10
         ' 100 is only the initial capacity. The limit is enforced in AnimationTimer_Elapsed.
         colorHistory = New Queue(Of Color)(100)
-        state.L = "lighting_profiles.xml"
+        state.ProfilePath = "lighting_profiles.xml"
         effectNames = New List(Of String)(New String() {"Pulse", "Fade", "Strobe", "Wave"})
         tickCount = 0
         moodLock = New Object
-        state.s = New List(Of String)
+        state.ActivityLog = New List(Of String)
         state.B = 0.05
         transitionSpeed = 0.1
         state.e = 10
         moodHistory = New Stack(Of String)
-        state.N = New Queue(Of String)
-        state.V = Guid.NewGuid().ToString()
-        state.D = TimeSpan.Zero
+        state.EffectQueue = New Queue(Of String)
+        state.SessionId = Guid.NewGuid().ToString()
+        state.Uptime = TimeSpan.Zero
         lastMoodChange = Date.Now
         moodIntensities = New Dictionary(Of String, Double)
-        state.u = 1000
+        state.EffectDuration = 1000
         state.t = 0.5
-        state.K = False
+        state.RenderPending = False
         renderLock = New Object
-        state.G = New List(Of Color)
-        state.I = New Dictionary(Of String, Double)
-        state.P = New Queue(Of String)
-        state.Z = New Object()
+        state.PaletteColors = New List(Of Color)
+        state.EffectSpeeds = New Dictionary(Of String, Double)
+        state.MoodQueue = New Queue(Of String)
+        state.StateLock = New Object()
     End Sub
 
     Private Sub InitializeMoodIntensities()
@@ -216,135 +214,135 @@ Partial Friend NotInheritable Class Dashboard
     End Sub
 
     Private Sub InitializeEffects()
-        state.I.Add("Pulse", 0.1)
-        state.I.Add("Fade", 0.05)
-        state.I.Add("Strobe", 0.2)
-        state.I.Add("Wave", 0.15)
-        state.G.Add(Color.Red)
-        state.G.Add(Color.Green)
-        state.G.Add(Color.Blue)
-        state.G.Add(Color.Yellow)
-        state.G.Add(Color.Purple)
-        ' The timer starts here, so BuildUserInterface must already have created state.o.
-        ' InitializeState must also have created state.I and state.G, which the tick path can
+        state.EffectSpeeds.Add("Pulse", 0.1)
+        state.EffectSpeeds.Add("Fade", 0.05)
+        state.EffectSpeeds.Add("Strobe", 0.2)
+        state.EffectSpeeds.Add("Wave", 0.15)
+        state.PaletteColors.Add(Color.Red)
+        state.PaletteColors.Add(Color.Green)
+        state.PaletteColors.Add(Color.Blue)
+        state.PaletteColors.Add(Color.Yellow)
+        state.PaletteColors.Add(Color.Purple)
+        ' The timer starts here, so BuildUserInterface must already have created state.AnimationTimer.
+        ' InitializeState must also have created state.EffectSpeeds and state.PaletteColors, which the tick path can
         ' read. Calling this twice throws, because Dictionary.Add rejects a duplicate key.
-        state.o.Start()
+        state.AnimationTimer.Start()
     End Sub
 
     Private Sub StartSystem()
-        state.D = TimeSpan.FromSeconds(0)
-        state.Xy.IsRunning = True
-        state.s.Add("System started at " & Date.Now.ToString())
+        state.Uptime = TimeSpan.FromSeconds(0)
+        state.Lighting.IsRunning = True
+        state.ActivityLog.Add("System started at " & Date.Now.ToString())
         systemMonitor.StartTime = Date.Now
     End Sub
 
     Private Sub MoodComboBox_SelectedIndexChanged(sender As Object, e As EventArgs) Handles moodComboBox.SelectedIndexChanged
-        ' The lock covers the whole mood change, so currentMood, moodHistory and state.P are
+        ' The lock covers the whole mood change, so currentMood, moodHistory and state.MoodQueue are
         ' updated together.
         SyncLock moodLock
             currentMood = moodComboBox.SelectedItem.ToString()
             moodHistory.Push(currentMood)
             lastMoodChange = Date.Now
-            state.P.Enqueue(currentMood)
+            state.MoodQueue.Enqueue(currentMood)
             ApplyMoodProfile(currentMood)
-            state.s.Add("Mood changed to " & currentMood & " at " & Date.Now.ToString())
+            state.ActivityLog.Add("Mood changed to " & currentMood & " at " & Date.Now.ToString())
             UpdateStatus("Mood set to " & currentMood)
         End SyncLock
     End Sub
 
     Private Sub BrightnessTrackBar_Scroll(sender As Object, e As EventArgs) Handles brightnessTrackBar.Scroll
         brightness = brightnessTrackBar.Value
-        state.w.Text = "Brightness: " & brightness
+        state.BrightnessLabel.Text = "Brightness: " & brightness
         ApplyBrightness()
-        state.s.Add("Brightness set to " & brightness & " at " & Date.Now.ToString())
+        state.ActivityLog.Add("Brightness set to " & brightness & " at " & Date.Now.ToString())
         UpdateStatus("Brightness adjusted to " & brightness)
     End Sub
 
     Private Sub EffectToggleButton_Click(sender As Object, e As EventArgs) Handles effectToggleButton.Click
-        state.M = Not state.M
-        state.R.Text = "Effect: " & If(state.M, "On", "Off")
+        state.EffectEnabled = Not state.EffectEnabled
+        state.EffectLabel.Text = "Effect: " & If(state.EffectEnabled, "On", "Off")
         ' Resetting the phase makes a re-enabled effect start from the beginning of its cycle.
         animationPhase = 0
-        state.N.Enqueue(If(state.M, "Start", "Stop"))
-        state.s.Add("Effect " & If(state.M, "enabled", "disabled") & " at " & Date.Now.ToString())
-        UpdateStatus("Effect " & If(state.M, "enabled", "disabled"))
+        state.EffectQueue.Enqueue(If(state.EffectEnabled, "Start", "Stop"))
+        state.ActivityLog.Add("Effect " & If(state.EffectEnabled, "enabled", "disabled") & " at " & Date.Now.ToString())
+        UpdateStatus("Effect " & If(state.EffectEnabled, "enabled", "disabled"))
     End Sub
 
     Private Sub SaveProfileButton_Click(sender As Object, e As EventArgs) Handles saveProfileButton.Click
-        Dim profile As Object = New With {.Color = state.F, .Brightness = brightness, .Effect = If(state.M, effectNames(CInt(Int(animationPhase * 1000 / state.u)) Mod effectNames.Count), "None")}
-        state.XR.SaveProfile(state.L, profile)
-        state.s.Add("Profile saved at " & Date.Now.ToString())
+        Dim profile As Object = New With {.Color = state.BaseColor, .Brightness = brightness, .Effect = If(state.EffectEnabled, effectNames(CInt(Int(animationPhase * 1000 / state.EffectDuration)) Mod effectNames.Count), "None")}
+        state.Profiles.SaveProfile(state.ProfilePath, profile)
+        state.ActivityLog.Add("Profile saved at " & Date.Now.ToString())
         UpdateStatus("Profile saved successfully")
     End Sub
 
     Private Sub LoadProfileButton_Click(sender As Object, e As EventArgs) Handles loadProfileButton.Click
-        Dim profile As Object = state.XR.LoadProfile(state.L)
+        Dim profile As Object = state.Profiles.LoadProfile(state.ProfilePath)
         If profile IsNot Nothing Then
-            state.F = profile.Color
-            ' Each tick takes state.F back from the current mood's profile, so the loaded one takes its place.
+            state.BaseColor = profile.Color
+            ' Each tick takes state.BaseColor back from the current mood's profile, so the loaded one takes its place.
             moodProfiles(currentMood) = profile
             brightness = profile.Brightness
             ' Any Effect value other than "None" turns the effect on.
-            state.M = profile.Effect <> "None"
+            state.EffectEnabled = profile.Effect <> "None"
             ' TrackBar.Value throws ArgumentOutOfRangeException outside 0–100, so a loaded
             ' brightness must lie in that range.
             brightnessTrackBar.Value = brightness
-            state.w.Text = "Brightness: " & brightness
-            state.R.Text = "Effect: " & If(state.M, "On", "Off")
+            state.BrightnessLabel.Text = "Brightness: " & brightness
+            state.EffectLabel.Text = "Effect: " & If(state.EffectEnabled, "On", "Off")
             ApplyBrightness()
-            state.s.Add("Profile loaded at " & Date.Now.ToString())
+            state.ActivityLog.Add("Profile loaded at " & Date.Now.ToString())
             UpdateStatus("Profile loaded successfully")
         End If
     End Sub
 
     Private Sub AnimationTimer_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs)
-        If Not state.c Then Return
+        If Not state.AnimationEnabled Then Return
 
         tickCount += 1
         ' At 20 ticks per second, animationPhase grows by 1.0 per second.
         animationPhase += 0.05
 
-        If state.M Then
-            Kf24()
+        If state.EffectEnabled Then
+            UpdateEffectColor()
         Else
             UpdateStaticColor()
         End If
 
         ' Capture color history
-        colorHistory.Enqueue(state.F)
+        colorHistory.Enqueue(state.BaseColor)
         ' The cap of 100 entries holds about 5 seconds of colours at 20 ticks per second.
         If colorHistory.Count > 100 Then
             colorHistory.Dequeue()
         End If
 
         ' Render to UI
-        state.K = True
+        state.RenderPending = True
         ' The timer's SynchronizingObject already brings the tick to the UI thread, where Invoke
         ' runs RenderFrame at once.
         Me.Invoke(New MethodInvoker(AddressOf RenderFrame))
     End Sub
 
-    Private Sub Kf24()
-        ' The names in effectNames play in turn, each for state.u milliseconds (animationPhase
-        ' counts seconds). state.I gives an effect's speed as the share of a cycle per tick, so
+    Private Sub UpdateEffectColor()
+        ' The names in effectNames play in turn, each for state.EffectDuration milliseconds (animationPhase
+        ' counts seconds). state.EffectSpeeds gives an effect's speed as the share of a cycle per tick, so
         ' at 20 ticks per second Pulse (0.1) runs two cycles a second.
-        Dim effectName As String = effectNames(CInt(Int(animationPhase * 1000 / state.u)) Mod effectNames.Count)
-        Dim cycle As Double = animationPhase * 20 * state.I(effectName)
+        Dim effectName As String = effectNames(CInt(Int(animationPhase * 1000 / state.EffectDuration)) Mod effectNames.Count)
+        Dim cycle As Double = animationPhase * 20 * state.EffectSpeeds(effectName)
         Dim position As Double = cycle - Int(cycle)
-        Dim paletteIndex As Integer = CInt(Int(cycle)) Mod state.G.Count
+        Dim paletteIndex As Integer = CInt(Int(cycle)) Mod state.PaletteColors.Count
         Select Case effectName
             Case "Pulse"
                 ' The mood's colour swells from black and back.
-                state.F = BlendColors(Color.Black, moodProfiles(currentMood).Color, Math.Sin(position * 2 * Math.PI) * 0.5 + 0.5)
+                state.BaseColor = BlendColors(Color.Black, moodProfiles(currentMood).Color, Math.Sin(position * 2 * Math.PI) * 0.5 + 0.5)
             Case "Fade"
                 ' Each cycle fades from one palette colour to the next.
-                state.F = BlendColors(state.G(paletteIndex), state.G((paletteIndex + 1) Mod state.G.Count), position)
+                state.BaseColor = BlendColors(state.PaletteColors(paletteIndex), state.PaletteColors((paletteIndex + 1) Mod state.PaletteColors.Count), position)
             Case "Strobe"
                 ' A palette colour flashes for the first half of each cycle.
-                state.F = If(position < 0.5, state.G(paletteIndex), Color.Black)
+                state.BaseColor = If(position < 0.5, state.PaletteColors(paletteIndex), Color.Black)
             Case "Wave"
                 ' The hue goes round the colour wheel once a cycle.
-                state.F = HslToColor(position * 360, 1, 1)
+                state.BaseColor = HslToColor(position * 360, 1, 1)
         End Select
         ApplyBrightness()
     End Sub
@@ -354,12 +352,12 @@ Partial Friend NotInheritable Class Dashboard
         ' only at run time.
         If moodProfiles.ContainsKey(mood) Then
             Dim profile As Object = moodProfiles(mood)
-            state.F = profile.Color
+            state.BaseColor = profile.Color
             brightness = profile.Brightness
-            state.M = profile.Effect <> "None"
+            state.EffectEnabled = profile.Effect <> "None"
             brightnessTrackBar.Value = brightness
-            state.w.Text = "Brightness: " & brightness
-            state.R.Text = "Effect: " & If(state.M, "On", "Off")
+            state.BrightnessLabel.Text = "Brightness: " & brightness
+            state.EffectLabel.Text = "Effect: " & If(state.EffectEnabled, "On", "Off")
             ApplyBrightness()
         End If
     End Sub
@@ -367,31 +365,31 @@ Partial Friend NotInheritable Class Dashboard
     Private Sub UpdateStaticColor()
         ' A profile must exist under currentMood. Otherwise dictionary indexing throws
         ' KeyNotFoundException.
-        state.F = moodProfiles(currentMood).Color
+        state.BaseColor = moodProfiles(currentMood).Color
         ApplyBrightness()
     End Sub
 
     Private Sub ApplyBrightness()
         ' VB's "/" always yields a Double, so brightness 50 becomes 0.5 rather than 0.
-        Dim adjusted As Object = state.Xc.AdjustBrightness(state.F, brightness / 100)
+        Dim adjusted As Object = state.Dimmer.AdjustBrightness(state.BaseColor, brightness / 100)
 
         displayPanel.BackColor = adjusted
         lightingState.CurrentColor = adjusted
         lightingState.Brightness = brightness
-        lightingState.EffectActive = state.M
+        lightingState.EffectActive = state.EffectEnabled
     End Sub
 
     Private Sub RenderFrame()
-        ' This draws only when a tick has set state.K, and clears the flag afterwards.
-        If state.K Then
-            state.Xw.RenderUI(displayPanel, state.F, brightness)
-            state.H.Text = state.Xy.GetStatusMessage()
-            state.K = False
+        ' This draws only when a tick has set state.RenderPending, and clears the flag afterwards.
+        If state.RenderPending Then
+            state.Renderer.RenderUI(displayPanel, state.BaseColor, brightness)
+            state.StatusLabel.Text = state.Lighting.GetStatusMessage()
+            state.RenderPending = False
         End If
     End Sub
 
     Private Sub UpdateStatus(message As String)
-        state.H.Text = message
+        state.StatusLabel.Text = message
         logger.Log(message)
     End Sub
 
@@ -408,54 +406,53 @@ Partial Friend NotInheritable Class Dashboard
     Private Function HslToColor(hue As Double, saturation As Double, lightness As Double) As Color
         ' With saturation and lightness both in 0–1, each channel lies between 0 and lightness ×
         ' 255. Example: hue 0, saturation 1, lightness 1 gives (255, 0, 0).
-        Dim c1 As Double = lightness * saturation
-        Dim x1 As Double = c1 * (1 - Math.Abs((hue / 60) Mod 2 - 1))
-        Dim m1 As Double = lightness - c1
+        Dim chroma As Double = lightness * saturation
+        Dim secondComponent As Double = chroma * (1 - Math.Abs((hue / 60) Mod 2 - 1))
+        Dim offset As Double = lightness - chroma
 
         ' Initialize RGB components
-        Dim r1 As Double, g1 As Double, b1 As Double
+        Dim redPart As Double, greenPart As Double, bluePart As Double
 
         ' Determine RGB values based on hue
         Select Case Int(hue / 60)
             Case 0
-                r1 = c1
-                g1 = x1
-                b1 = 0
+                redPart = chroma
+                greenPart = secondComponent
+                bluePart = 0
             Case 1
-                r1 = x1
-                g1 = c1
-                b1 = 0
+                redPart = secondComponent
+                greenPart = chroma
+                bluePart = 0
             Case 2
-                r1 = 0
-                g1 = c1
-                b1 = x1
+                redPart = 0
+                greenPart = chroma
+                bluePart = secondComponent
             Case 3
-                r1 = 0
-                g1 = x1
-                b1 = c1
+                redPart = 0
+                greenPart = secondComponent
+                bluePart = chroma
             Case 4
-                r1 = x1
-                g1 = 0
-                b1 = c1
+                redPart = secondComponent
+                greenPart = 0
+                bluePart = chroma
             Case Else
-                r1 = c1
-                g1 = 0
-                b1 = x1
+                redPart = chroma
+                greenPart = 0
+                bluePart = secondComponent
         End Select
 
         ' Convert to [0, 255] range
-        Dim r2 As Integer = CInt((r1 + m1) * 255)
-        Dim g2 As Integer = CInt((g1 + m1) * 255)
-        Dim b2 As Integer = CInt((b1 + m1) * 255)
+        Dim red As Integer = CInt((redPart + offset) * 255)
+        Dim green As Integer = CInt((greenPart + offset) * 255)
+        Dim blue As Integer = CInt((bluePart + offset) * 255)
 
-        Return Color.FromArgb(r2, g2, b2)
+        Return Color.FromArgb(red, green, blue)
     End Function
 
     Private Sub ScheduleEffect(effectName As String, priority As Integer)
         Dim entry As Object = New With {.Effect = effectName, .Priority = priority, .Timestamp = Date.Now}
-        Dim pending As New List(Of Object)()
-        pending.Add(entry)
-        Dim priorityQueue As List(Of Object) = pending
+        Dim priorityQueue As New List(Of Object)()
+        priorityQueue.Add(entry)
         ' Higher priority comes first, and ties go to the earlier timestamp.
         priorityQueue = priorityQueue.OrderByDescending(Function(item)
                                                             Return item.Priority
@@ -464,11 +461,11 @@ Partial Friend NotInheritable Class Dashboard
                                                                              End Function).ToList()
         ' Clear drops every queued name, including the Start/Stop entries from the toggle button.
         ' Afterwards the queue holds only this effect.
-        state.N.Clear()
+        state.EffectQueue.Clear()
         For Each item In priorityQueue
-            state.N.Enqueue(item.Effect)
+            state.EffectQueue.Enqueue(item.Effect)
         Next
-        state.s.Add($"Effect {effectName} scheduled with priority {priority} at {Date.Now}")
+        state.ActivityLog.Add($"Effect {effectName} scheduled with priority {priority} at {Date.Now}")
     End Sub
 
     Private Function AnalyzeMoodFeedback(feedback As String) As Double
@@ -490,20 +487,20 @@ Partial Friend NotInheritable Class Dashboard
         ' scores 0.2, and five positive words reach the cap.
         score = Math.Max(-1, Math.Min(1, score))
         sentimentAnalyzer.SentimentScore = score
-        state.s.Add($"Mood feedback sentiment score: {score} at {Date.Now}")
+        state.ActivityLog.Add($"Mood feedback sentiment score: {score} at {Date.Now}")
         Return score
     End Function
 
     Private Sub ModulateEffectParameters()
         For Each effectName As String In effectNames
-            Dim current As Double = state.I(effectName)
+            Dim current As Double = state.EffectSpeeds(effectName)
             ' The delta stays within ±0.05, and the result is clamped to 0.01–0.5. Example: phase
-            ' 100 gives sin(1) × 0.05 ≈ 0.042. Every name in effectNames needs a key in state.I,
+            ' 100 gives sin(1) × 0.05 ≈ 0.042. Every name in effectNames needs a key in state.EffectSpeeds,
             ' or the indexer throws KeyNotFoundException.
             Dim delta As Double = Math.Sin(animationPhase * 0.01) * 0.05
-            state.I(effectName) = Math.Max(0.01, Math.Min(0.5, current + delta))
+            state.EffectSpeeds(effectName) = Math.Max(0.01, Math.Min(0.5, current + delta))
         Next
-        state.s.Add($"Effect parameters modulated at {Date.Now}")
+        state.ActivityLog.Add($"Effect parameters modulated at {Date.Now}")
     End Sub
 
     Private Sub AdjustColorTemperature(mood As String)
@@ -511,9 +508,9 @@ Partial Friend NotInheritable Class Dashboard
         Dim kelvin As Integer = If(mood = "Calm", 3000, If(mood = "Energetic", 6500, 4500))
         Dim rgb As Object = ColorFromTemperature(kelvin)
 
-        state.F = Color.FromArgb(CInt(rgb.R), CInt(rgb.G), CInt(rgb.B))
+        state.BaseColor = Color.FromArgb(CInt(rgb.R), CInt(rgb.G), CInt(rgb.B))
         ApplyBrightness()
-        state.s.Add($"Color temperature adjusted to {kelvin}K for {mood} at {Date.Now}")
+        state.ActivityLog.Add($"Color temperature adjusted to {kelvin}K for {mood} at {Date.Now}")
     End Sub
 
     Private Function ColorFromTemperature(kelvin As Integer) As Object
@@ -546,9 +543,9 @@ Partial Friend NotInheritable Class Dashboard
         ' track bar's 0–100 range.
         brightness *= factor
         brightnessTrackBar.Value = brightness
-        state.w.Text = $"Brightness: {brightness} (Time)"
+        state.BrightnessLabel.Text = $"Brightness: {brightness} (Time)"
         ApplyBrightness()
-        state.s.Add($"Brightness adjusted for time of day at {Date.Now}")
+        state.ActivityLog.Add($"Brightness adjusted for time of day at {Date.Now}")
     End Sub
 
     Private Sub PlayMoodSequence(moods As List(Of String))
@@ -557,7 +554,7 @@ Partial Friend NotInheritable Class Dashboard
             ' seconds.
             Thread.Sleep(3000)
         Next
-        state.s.Add($"Mood sequence playback completed at {Date.Now}")
+        state.ActivityLog.Add($"Mood sequence playback completed at {Date.Now}")
         UpdateStatus("Mood sequence completed")
     End Sub
 
@@ -566,9 +563,9 @@ Partial Friend NotInheritable Class Dashboard
         ' An engagement level of 0–1 maps to 1000–3000 ms, e.g. 0.5 gives 2000. The 500–5000 clamp
         ' also bounds values outside that range.
         Dim duration As Integer = 1000 + CInt(engagement * 2000)
-        state.u = Math.Max(500, Math.Min(5000, duration))
-        state.s.Add($"Adaptive effect duration set to {state.u}ms at {Date.Now}")
-        Return state.u
+        state.EffectDuration = Math.Max(500, Math.Min(5000, duration))
+        state.ActivityLog.Add($"Adaptive effect duration set to {state.EffectDuration}ms at {Date.Now}")
+        Return state.EffectDuration
     End Function
 
     Private Sub ApplySpatialDistribution()
@@ -590,7 +587,7 @@ Partial Friend NotInheritable Class Dashboard
         Next
         gfx.Dispose()
 
-        state.s.Add($"Spatial color distribution applied at {Date.Now}")
+        state.ActivityLog.Add($"Spatial color distribution applied at {Date.Now}")
     End Sub
 
     Private Sub ModulateEffectIntensity()
@@ -598,16 +595,16 @@ Partial Friend NotInheritable Class Dashboard
         ' The keys are copied first because assigning through the indexer while enumerating Keys
         ' throws InvalidOperationException. Repeated calls compound: Calm (0.4) applied twice
         ' turns Pulse 0.1 into 0.016. Any "AnimationCurve" entry is scaled too.
-        For Each key As String In state.I.Keys.ToList()
-            state.I(key) *= intensity
+        For Each key As String In state.EffectSpeeds.Keys.ToList()
+            state.EffectSpeeds(key) *= intensity
         Next
-        state.s.Add($"Effect intensity modulated for {currentMood} at {Date.Now}")
+        state.ActivityLog.Add($"Effect intensity modulated for {currentMood} at {Date.Now}")
     End Sub
 
     Private Sub LearnUserPreferences()
         Dim counts = moodHistory.GroupBy(Function(mood) mood).ToDictionary(Function(moodGroup) moodGroup.Key, Function(moodGroup) moodGroup.Count())
         Dim total As Integer = counts.Values.Sum()
-        state.s.Add($"User preferences learned at {Date.Now}")
+        state.ActivityLog.Add($"User preferences learned at {Date.Now}")
     End Sub
 
     Private Sub GenerateDynamicProfile()
@@ -616,23 +613,22 @@ Partial Friend NotInheritable Class Dashboard
         ' The tick count makes each key distinct. Two calls within the same tick overwrite each
         ' other rather than throw, because indexer assignment replaces an existing entry.
         moodProfiles($"Dynamic_{DateTime.Now.Ticks}") = profile
-        state.s.Add($"Dynamic profile generated at {Date.Now}")
+        state.ActivityLog.Add($"Dynamic profile generated at {Date.Now}")
     End Sub
 
     Private Sub CheckSystemHealth()
         Dim healthScore As Object = systemMonitor.CalculateHealthScore()
         ' Scores below 0.8 stop the system, and any higher score restarts it on the next check.
         If healthScore < 0.8 Then
-            state.Xy.IsRunning = False
+            state.Lighting.IsRunning = False
             UpdateStatus("System health critical")
         Else
-            state.Xy.IsRunning = True
+            state.Lighting.IsRunning = True
         End If
-        state.s.Add($"System health score: {healthScore} at {Date.Now}")
+        state.ActivityLog.Add($"System health score: {healthScore} at {Date.Now}")
     End Sub
 
-    Private Function BezierBlend(fromColor As Color, toColor As Color, progress As Double) As Color
-        Dim startColor As Color = fromColor, endColor As Color = toColor
+    Private Function BezierBlend(startColor As Color, endColor As Color, progress As Double) As Color
         ' CInt widens before the sum, because adding two Bytes can exceed 255 (200 + 100). Since
         ' the control point is the midpoint, the curve reduces to a straight blend, (1 - p)·start
         ' + p·end, apart from the integer halving.
@@ -657,7 +653,7 @@ Partial Friend NotInheritable Class Dashboard
             Next
         Next
         gfx.Dispose()
-        state.s.Add($"Fractal effect pattern generated at {Date.Now}")
+        state.ActivityLog.Add($"Fractal effect pattern generated at {Date.Now}")
     End Sub
 
     Private Function GenerateNoiseField(fieldWidth As Integer, fieldHeight As Integer, seed As Double) As Double(,)
@@ -714,8 +710,8 @@ Partial Friend NotInheritable Class Dashboard
             ' Lower intensities cover less of the period, which gives a positive average.
             curve.Add(Math.Sin(index * Math.PI / 50 * intensity))
         Next
-        state.I("AnimationCurve") = curve.Average()
-        state.s.Add($"Animation curve generated for {currentMood} at {Date.Now}")
+        state.EffectSpeeds("AnimationCurve") = curve.Average()
+        state.ActivityLog.Add($"Animation curve generated for {currentMood} at {Date.Now}")
     End Sub
 
     Private Sub ScaleUserInterface()
@@ -729,15 +725,15 @@ Partial Friend NotInheritable Class Dashboard
         moodComboBox.Location = New Point(CInt(20 * scaleFactor), moodComboBox.Location.Y)
         brightnessTrackBar.Location = New Point(CInt(20 * scaleFactor), brightnessTrackBar.Location.Y)
         displayPanel.Location = New Point(CInt(20 * scaleFactor), CInt(160 * scaleFactor))
-        state.s.Add($"UI components scaled by factor {scaleFactor} at {Date.Now}")
+        state.ActivityLog.Add($"UI components scaled by factor {scaleFactor} at {Date.Now}")
     End Sub
 
     Private Sub BackupProfileSnapshot()
         Dim snapshot As New Object()
         Dim backupPath As String = $"backup_{Date.Now.Ticks}.xml"
 
-        state.XR.SaveProfile(backupPath, snapshot)
-        state.s.Add($"Profile snapshot backed up to {backupPath} at {Date.Now}")
+        state.Profiles.SaveProfile(backupPath, snapshot)
+        state.ActivityLog.Add($"Profile snapshot backed up to {backupPath} at {Date.Now}")
     End Sub
 
     Private Sub PreviewEffect(effectName As String)
@@ -754,14 +750,14 @@ Partial Friend NotInheritable Class Dashboard
         displayPanel.Controls.Add(preview)
         Dim gfx As Graphics = preview.CreateGraphics()
         ' Sin × 0.5 + 0.5 maps the phase into 0–1 for the interpolation. effectName must be a key
-        ' in state.I.
-        Dim phase As Double = Math.Sin(animationPhase * state.I(effectName)) * 0.5 + 0.5
-        Dim previewColor As Object = state.Xo.Interpolate(Color.Black, state.F, phase)
+        ' in state.EffectSpeeds.
+        Dim phase As Double = Math.Sin(animationPhase * state.EffectSpeeds(effectName)) * 0.5 + 0.5
+        Dim previewColor As Object = state.Interpolator.Interpolate(Color.Black, state.BaseColor, phase)
         Using brush As New SolidBrush(previewColor)
             gfx.FillRectangle(brush, 0, 0, 100, 100)
         End Using
         gfx.Dispose()
-        state.s.Add($"Effect preview for {effectName} generated at {Date.Now}")
+        state.ActivityLog.Add($"Effect preview for {effectName} generated at {Date.Now}")
     End Sub
 
     Private Sub AnalyzeMoodTransitions()
@@ -781,7 +777,7 @@ Partial Friend NotInheritable Class Dashboard
         ' With fewer than two moods there are no pairs. FirstOrDefault then returns a default pair
         ' whose Key is Nothing.
         Dim mostCommon = transitions.OrderByDescending(Function(pair) pair.Value).FirstOrDefault()
-        state.s.Add($"Most common mood transition: {mostCommon.Key} at {Date.Now}")
+        state.ActivityLog.Add($"Most common mood transition: {mostCommon.Key} at {Date.Now}")
     End Sub
 
     Private Sub CycleAdaptiveColor()
@@ -789,10 +785,10 @@ Partial Friend NotInheritable Class Dashboard
         ' a step below 1 (Happy's is 0.4) moves to the next colour every few calls.
         Static colorIndex As Double = 0
         Dim stepSize As Double = moodIntensities(currentMood) * 0.5
-        state.F = state.G(CInt(Int(colorIndex)) Mod state.G.Count)
-        colorIndex = (colorIndex + stepSize) Mod state.G.Count
+        state.BaseColor = state.PaletteColors(CInt(Int(colorIndex)) Mod state.PaletteColors.Count)
+        colorIndex = (colorIndex + stepSize) Mod state.PaletteColors.Count
         ApplyBrightness()
-        state.s.Add($"Adaptive color cycle at index {colorIndex} at {Date.Now}")
+        state.ActivityLog.Add($"Adaptive color cycle at index {colorIndex} at {Date.Now}")
     End Sub
 
     Private Sub UpdateEngagementLevel()
@@ -800,7 +796,7 @@ Partial Friend NotInheritable Class Dashboard
         ' Engagement saturates at 10 interactions, e.g. 4 interactions give 0.4.
         Dim level As Double = Math.Min(1.0, CDbl(interactions / 10.0))
         engagementTracker.EngagementLevel = level
-        state.s.Add($"User engagement level: {level} at {Date.Now}")
+        state.ActivityLog.Add($"User engagement level: {level} at {Date.Now}")
     End Sub
 
 #End Region

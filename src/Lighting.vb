@@ -1,5 +1,5 @@
-' The Dashboard window's collaborators, which it calls late-bound through state.Xy, state.XR,
-' state.Xc, state.Xw and logger.
+' The Dashboard window's collaborators, which it calls late-bound through state.Lighting, state.Profiles,
+' state.Dimmer, state.Renderer and logger.
 
 Friend NotInheritable Class LightingSystem
     Public IsRunning As Boolean

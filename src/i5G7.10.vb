@@ -7,22 +7,22 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Friend NotInheritable Class SharedState
 
         Friend NotInheritable Class LightingState
-            Public J, w, R, H As Label
-            Public o As System.Timers.Timer
-            Public F As Color
-            Public M, c, K As Boolean
-            Public Q As Random
-            Public a, e, u As Integer
+            Public MoodLabel, BrightnessLabel, EffectLabel, StatusLabel As Label
+            Public AnimationTimer As System.Timers.Timer
+            Public BaseColor As Color
+            Public EffectEnabled, AnimationEnabled, RenderPending As Boolean
+            Public RandomGenerator As Random
+            Public a, e, EffectDuration As Integer
             Public B, t As Double
-            Public L, V As String
-            Public s As List(Of String)
-            Public N, P As Queue(Of String)
-            Public D As TimeSpan
-            Public G As List(Of Color)
-            Public I As Dictionary(Of String, Double)
-            Public Z As Object
+            Public ProfilePath, SessionId As String
+            Public ActivityLog As List(Of String)
+            Public EffectQueue, MoodQueue As Queue(Of String)
+            Public Uptime As TimeSpan
+            Public PaletteColors As List(Of Color)
+            Public EffectSpeeds As Dictionary(Of String, Double)
+            Public StateLock As Object
             ' Collaborators, called late-bound.
-            Public Xy, XR, Xc, Xw, Xo As Object
+            Public Lighting, Profiles, Dimmer, Renderer, Interpolator As Object
         End Class
 
         Friend NotInheritable Class ReservationConfig

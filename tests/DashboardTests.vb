@@ -4,7 +4,7 @@ Public Class DashboardTests
     ' A real window with its 50 ms timer stopped, so each test runs the ticks itself.
     Private Shared Function Open() As Dashboard
         Dim form As New Dashboard()
-        StateOf(form).o.Stop()
+        StateOf(form).AnimationTimer.Stop()
         Return form
     End Function
 
@@ -43,7 +43,7 @@ Public Class DashboardTests
             CType(Field(form, "_brightnessTrackBar"), TrackBar).Value = 90
             Run(form, "BrightnessTrackBar_Scroll")
             Assert.Equal(Dimmed(Color.Blue, 90), PanelColor(form))
-            Assert.Equal("Brightness: 90", StateOf(form).w.Text)
+            Assert.Equal("Brightness: 90", StateOf(form).BrightnessLabel.Text)
         End Using
     End Sub
 
@@ -53,7 +53,7 @@ Public Class DashboardTests
             Dim handle = form.Handle
             Application.DoEvents()
             Run(form, "EffectToggleButton_Click")
-            Assert.Equal("Effect: On", StateOf(form).R.Text)
+            Assert.Equal("Effect: On", StateOf(form).EffectLabel.Text)
             Dim seen As New HashSet(Of Integer)
             For tick = 1 To 40
                 Run(form, "AnimationTimer_Elapsed")
@@ -63,7 +63,7 @@ Public Class DashboardTests
 
             Run(form, "EffectToggleButton_Click")
             Run(form, "AnimationTimer_Elapsed")
-            Assert.False(StateOf(form).M)
+            Assert.False(StateOf(form).EffectEnabled)
             Assert.Equal(Dimmed(Color.Yellow, 80), PanelColor(form))
         End Using
     End Sub
@@ -80,10 +80,10 @@ Public Class DashboardTests
 
             ' Energetic's effect is "Strobe", which turns the effect on; the saved "None" turns it off.
             CType(Field(form, "_moodComboBox"), ComboBox).SelectedIndex = 2
-            Assert.True(StateOf(form).M)
+            Assert.True(StateOf(form).EffectEnabled)
             Run(form, "LoadProfileButton_Click")
             Run(form, "AnimationTimer_Elapsed")
-            Assert.False(StateOf(form).M)
+            Assert.False(StateOf(form).EffectEnabled)
             Assert.Equal(55, CType(Field(form, "_brightnessTrackBar"), TrackBar).Value)
             Assert.Equal(Dimmed(Color.Yellow, 55), PanelColor(form))
 
@@ -92,7 +92,7 @@ Public Class DashboardTests
             Run(form, "SaveProfileButton_Click")
             Run(form, "EffectToggleButton_Click")
             Run(form, "LoadProfileButton_Click")
-            Assert.True(StateOf(form).M)
+            Assert.True(StateOf(form).EffectEnabled)
         End Using
     End Sub
 
@@ -113,7 +113,7 @@ Public Class DashboardTests
             For calls = 1 To 4
                 GetType(Dashboard).GetMethod("CycleAdaptiveColor", Flags).Invoke(form, Nothing)
             Next
-            Assert.Equal(Color.Green, StateOf(form).F)
+            Assert.Equal(Color.Green, StateOf(form).BaseColor)
             Assert.Equal(Dimmed(Color.Green, 80), PanelColor(form))
         End Using
     End Sub
