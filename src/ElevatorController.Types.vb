@@ -36,8 +36,8 @@ End Class
 ''' <summary>
 ''' The predicates ElevatorController hands to Any, kept on one shared instance.
 ''' </summary>
-Friend NotInheritable Class LambdaCache
-    Public Shared ReadOnly Instance As New LambdaCache
+Friend NotInheritable Class ControllerPredicates
+    Public Shared ReadOnly Instance As New ControllerPredicates
 
     Public Function IsPending(ByVal reservation As Reservation) As Boolean
         Return reservation.Status = "Pending"

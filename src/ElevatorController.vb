@@ -95,7 +95,7 @@ Partial Friend NotInheritable Class ElevatorController
     End Function
 
     Public Function HasPendingReservations() As Boolean
-        Return reservations.Values.Any(AddressOf LambdaCache.Instance.IsPending)
+        Return reservations.Values.Any(AddressOf ControllerPredicates.Instance.IsPending)
     End Function
 
     Public Sub LoadAccessLevels(ByVal levels As Dictionary(Of String, Integer))
@@ -142,7 +142,7 @@ Partial Friend NotInheritable Class ElevatorController
     End Function
 
     Public Function UserHasActiveReservations(ByVal userName As String) As Boolean
-        Return GetReservationsForUser(userName).Any(AddressOf LambdaCache.Instance.IsActiveReservation)
+        Return GetReservationsForUser(userName).Any(AddressOf ControllerPredicates.Instance.IsActiveReservation)
     End Function
 
     Public Function GetElevatorReservationReport(ByVal elevatorId As Integer) As String
@@ -159,7 +159,7 @@ Partial Friend NotInheritable Class ElevatorController
     End Function
 
     Public Function HasAdministrators() As Boolean
-        Return accessLevels.Any(AddressOf LambdaCache.Instance.IsAdministrator)
+        Return accessLevels.Any(AddressOf ControllerPredicates.Instance.IsAdministrator)
     End Function
 
     Public Sub UpdateMaintenanceStatus(ByVal elevatorId As Integer, ByVal status As String)
@@ -270,7 +270,7 @@ Partial Friend NotInheritable Class ElevatorController
         LogMessage(String.Format("Access count updated: {0}", GetAccessCount()))
     End Sub
 
-    ' The rules below are ReservationForm's (Ge4k, r4EP, d0D4, Qy36, Ak2y, Fk5m, Wc7o, Ky84) on this class's own data.
+    ' The rules below are ReservationForm's (GetErrorLog, GetErrorCount, GetEmergencyCount, IsValidRoute, GetAccessLevel, FindConflictingReservations, SetReservationStatus, LogMessage) on this class's own data.
     Public Function GetErrorLog() As List(Of String)
         Dim list = New List(Of String)
         If emergencyState.IsActive Then list.Add("Emergency mode active")
@@ -341,10 +341,10 @@ Partial Friend NotInheritable Class ElevatorController
     End Function
 
     Public Function FindConflictingReservations(ByVal userName As String) As List(Of Integer)
-        ' As in ReservationForm.Fk5m: a user's active reservation conflicts when another "Confirmed"
+        ' As in ReservationForm.FindConflictingReservations: a user's active reservation conflicts when another "Confirmed"
         ' reservation has the same elevator and exactly the same time.
         Dim conflicts = New List(Of Integer)
-        For Each reservation As Reservation In GetReservationsForUser(userName).Where(AddressOf LambdaCache.Instance.IsActiveReservation)
+        For Each reservation As Reservation In GetReservationsForUser(userName).Where(AddressOf ControllerPredicates.Instance.IsActiveReservation)
             If reservations.Values.Any(Function(other) other.Id <> reservation.Id AndAlso other.ElevatorId = reservation.ElevatorId AndAlso other.Time = reservation.Time AndAlso other.Status = "Confirmed") Then
                 conflicts.Add(reservation.Id)
             End If

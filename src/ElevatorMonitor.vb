@@ -9,7 +9,7 @@ Partial Friend NotInheritable Class ElevatorMonitor
 
     ''' <summary>
     ''' The monitor of an ElevatorTrafficSystem: the cars (their floors, index car - 1), their statuses, the file
-    ''' object and the timing are ElevatorTrafficSystem's own objects, shared, not copied; cars move through its Wf5x.
+    ''' object and the timing are ElevatorTrafficSystem's own objects, shared, not copied; cars move through its MoveElevator.
     ''' </summary>
     Public Sub New(elevatorSystem As ElevatorTrafficSystem, elevatorFloors As Object, elevatorStates As Object, totalElevators As Integer, fileSystem As Object, timing As Simulation.Timing.ElevatorTiming)
         Me.elevatorSystem = elevatorSystem
@@ -67,7 +67,7 @@ Partial Friend NotInheritable Class ElevatorMonitor
             If isIdle Then
                 ' Rnd() is in [0, 1), so the floored product is an index from 0 to Count - 1. For
                 ' example, 0.7 * 3 = 2.1 picks index 2, floor 20.
-                elevatorSystem.Wf5x(elevatorId, TryCast(floors, List(Of Integer))(CInt(Math.Floor(Rnd() * TryCast(floors, List(Of Integer)).Count))))
+                elevatorSystem.MoveElevator(elevatorId, TryCast(floors, List(Of Integer))(CInt(Math.Floor(Rnd() * TryCast(floors, List(Of Integer)).Count))))
             End If
         Next
     End Sub
@@ -105,7 +105,7 @@ Partial Friend NotInheritable Class ElevatorMonitor
         For Each elevatorId As Integer In elevatorStates.Keys
             Dim isIdle As Boolean = elevatorStates(elevatorId) = "IDLE"
             If isIdle Then
-                elevatorSystem.Wf5x(elevatorId, TryCast(floors, List(Of Integer))(CInt(Math.Floor(Rnd() * TryCast(floors, List(Of Integer)).Count))))
+                elevatorSystem.MoveElevator(elevatorId, TryCast(floors, List(Of Integer))(CInt(Math.Floor(Rnd() * TryCast(floors, List(Of Integer)).Count))))
             End If
         Next
     End Sub

@@ -25,7 +25,7 @@ Namespace Lk63.f7BSd9m
         Public q As Integer
         Public U As Double
 
-        ' i: seconds per floor, stored as SecondsPerFloor, so e7FR's changes reach ElevatorMonitor.
+        ' i: seconds per floor, stored as SecondsPerFloor, so AdjustSpeedForLoad's changes reach ElevatorMonitor.
         Public Property i As Double
             Get
                 Return SecondsPerFloor

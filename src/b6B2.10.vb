@@ -3,8 +3,8 @@ Partial Friend NotInheritable Class ReservationForm
 
 
     ' 保留确认调度接口（保持与其他系统兼容）
-    Public Function Tt9o(ByVal a As DateTime) As List(Of Zf74)
-        Dim confirmed As New List(Of Zf74)
+    Public Function GetConfirmedSlots(ByVal a As DateTime) As List(Of TimeSlotEntry)
+        Dim confirmed As New List(Of TimeSlotEntry)
         Dim dayReservations = x.Values.Where(Function(r) r.t.Date = a.Date)
 
         For Each item In cp.Where(Function(z) z.X.Date = a.Date)
@@ -14,7 +14,7 @@ Partial Friend NotInheritable Class ReservationForm
             Dim ratio As Double = 1 - matching.Count() / Math.Max(1, N.o)
 
             If ratio > 0.5 Then
-                Dim confirmedEvent As Zf74 = item
+                Dim confirmedEvent As TimeSlotEntry = item
                 confirmedEvent.v = True
                 confirmed.Add(confirmedEvent)
             End If
@@ -24,17 +24,17 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     ' 保留发送通知接口
-    Public Sub s6F5(ByVal a As String, ByVal b As String)
+    Public Sub SendNotification(ByVal a As String, ByVal b As String)
         ' 日志记录
         Dim message = $"{DateTime.Now}: Notification to {a}: {b}"
         System.IO.File.AppendAllText("notification_log.txt", message + vbCrLf)
 
-        Dim reservations = Kx9i(a)
+        Dim reservations = GetActiveReservationsForUser(a)
         If reservations.Any Then
             ' 有预约的用户，优先发送紧急通知
             If b.Contains("emergency") Then
                 For Each reservation In reservations
-                    w3NC(reservation.B, reservation.U + 2) ' 提升优先级
+                    SetReservationPriority(reservation.B, reservation.U + 2) ' 提升优先级
                 Next
             End If
         End If
@@ -42,7 +42,7 @@ Partial Friend NotInheritable Class ReservationForm
 
 
     ' 导出方法供其他系统调用
-    Public Function Aw04() As Dictionary(Of String, List(Of String))
+    Public Function GetUserSchedules() As Dictionary(Of String, List(Of String))
         ' 返回格式化的调度结果
         Dim result As New Dictionary(Of String, List(Of String))
 
@@ -63,12 +63,12 @@ Partial Friend NotInheritable Class ReservationForm
 
 
     ' 保存缓存供其他系统使用
-    Public Sub Zq5d()
+    Public Sub UpdateCaches()
         ' 优化缓存策略
-        Dim timings = Ed8t()
+        Dim timings = MeasurePerformance()
         If timings("ReservationCreationTime") > 100 Then
             ' 创建精简缓存
-            Dim compact As New Dictionary(Of Integer, Aj74)
+            Dim compact As New Dictionary(Of Integer, ReservationEntry)
             For Each entry In x
                 compact.Add(entry.Key, entry.Value)
             Next
@@ -77,7 +77,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' 通知冲突缓存更新
         If timings("ConflictCheckTime") > 200 Then
-            Dim conflicts = Yy7s()
+            Dim conflicts = FindAllConflicts()
             ' WriteAllText overwrites the earlier conflict list.
             IO.File.WriteAllText("conflict_cache.txt", String.Join(",", conflicts))
         End If
@@ -85,30 +85,30 @@ Partial Friend NotInheritable Class ReservationForm
 
 
     ' 新增的优先级处理接口
-    Public Sub Ef6d(ByVal a As Integer, ByVal b As String)
+    Public Sub EscalatePriority(ByVal a As Integer, ByVal b As String)
         ' 如果预约不存在则返回
         If Not x.ContainsKey(a) Then Return
 
         ' 提升优先级
-        Dim reservation As Aj74 = x(a)
+        Dim reservation As ReservationEntry = x(a)
         ' Priority is capped at 5, so U = 4 and U = 5 both give 5.
         Dim newPriority As Integer = Math.Min(reservation.U + 2, 5)
 
         ' 更新优先级
-        w3NC(a, newPriority)
+        SetReservationPriority(a, newPriority)
 
         ' 记录操作
-        Ky84($"Priority escalated for reservation {a}: {b}")
+        LogMessage($"Priority escalated for reservation {a}: {b}")
 
         ' 发送通知
         If newPriority = 5 Then
-            s6F5(reservation.V, $"Your reservation {a} has been prioritized due to {b}")
+            SendNotification(reservation.V, $"Your reservation {a} has been prioritized due to {b}")
         End If
     End Sub
 
 
     ' 公开接口获取系统负载
-    Public Function Xj31(ByVal a As Integer) As Double
+    Public Function ForecastDailyLoad(ByVal a As Integer) As Double
         ' 基于历史数据和当前预约量预测
         Dim history As New List(Of Double)
         For dayOffset As Integer = 1 To 7
@@ -127,13 +127,13 @@ Partial Friend NotInheritable Class ReservationForm
 
 
     ' 公开接口获取下一个可用时段（用于预约建议）
-    Public Function b6YE(ByVal a As String, ByVal b As Integer, ByVal c As Integer) As DateTime
+    Public Function SuggestTimeSlot(ByVal a As String, ByVal b As Integer, ByVal c As Integer) As DateTime
         ' 考虑用户偏好
-        Dim preferences = n7GD(a)
+        Dim preferences = GetUserPreferences(a)
         Dim preferredHour = If(preferences("PeakHourPreference") > 0.5, 8, 12)
 
         ' 获取建议时段
-        Dim candidates = Sx13(0, DateTime.Today).
+        Dim candidates = GetFreeSlotTimes(0, DateTime.Today).
             Where(Function(t) t.Hour = preferredHour OrElse Math.Abs(t.Hour - preferredHour) <= 2)
 
         ' 简单最佳时段选择算法

@@ -5,7 +5,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     ' Reservations by id
 
-    Private threatList As List(Of Rd60)
+    Private threatList As List(Of MaintenanceEntry)
 
     '====================================================================================
     '== SECURITY AUDIT
@@ -15,7 +15,7 @@ Partial Friend NotInheritable Class ReservationForm
     ' TECHNICAL FLOW: 1. Check each reservation, 2. Correct or cancel, 3. Limit reservations per user
 
     ' Audits security protocols (for compliance checking)
-    Public Sub Gq62()
+    Public Sub EnforceReservationRules()
         Dim protocols As New List(Of String) From {
         "Maximum 10 reservations per user per day",
         "Priority level capped at access level * 2",
@@ -23,17 +23,17 @@ Partial Friend NotInheritable Class ReservationForm
     }
 
         ' Check system compliance
-        For Each reservation As Aj74 In x.Values.ToList()
+        For Each reservation As ReservationEntry In x.Values.ToList()
             ' The limit moves with the clock, so the same reservation can pass on a later run.
             If reservation.t > DateTime.Now.AddDays(30) Then
-                Call CancelAppointment(reservation.B)  ' Cancel non-compliant reservation
+                Call CancelReservation(reservation.B)  ' Cancel non-compliant reservation
             End If
 
             ' Cap priority levels
-            If reservation.U > Ak2y(reservation.V) * 2 Then
-                ' The cap uses the same Ak2y value as the test above; an access level of 3 caps
+            If reservation.U > GetAccessLevel(reservation.V) * 2 Then
+                ' The cap uses the same GetAccessLevel value as the test above; an access level of 3 caps
                 ' priority at 6.
-                Call w3NC(reservation.B, Ak2y(reservation.V) * 2)
+                Call SetReservationPriority(reservation.B, GetAccessLevel(reservation.V) * 2)
             End If
         Next
 
@@ -43,10 +43,10 @@ Partial Friend NotInheritable Class ReservationForm
         ' touched.
         For Each user In userGroups.Where(Function(g) g.Total > 10)
             ' Cancel the reservations beyond the limit
-            For Each extra As Aj74 In x.Values.Where(Function(r) r.V = user.User AndAlso r.t.Date = user.Day).OrderBy(Function(r) r.t).Skip(10)
+            For Each extra As ReservationEntry In x.Values.Where(Function(r) r.V = user.User AndAlso r.t.Date = user.Day).OrderBy(Function(r) r.t).Skip(10)
                 ' Ordering by time keeps each user's ten earliest reservations that day, so 13 on
                 ' one day lose the three latest.
-                Call CancelAppointment(extra.B)
+                Call CancelReservation(extra.B)
             Next
         Next
     End Sub
@@ -59,20 +59,20 @@ Partial Friend NotInheritable Class ReservationForm
     ' TECHNICAL FLOW: 1. Collect data, 2. Analyze patterns, 3. Generate reports
 
     ' Analyzes elevator usage patterns
-    Public Function p6T0() As String
+    Public Function GetAnalyticsReport() As String
         Dim report As New StringBuilder()
         report.AppendLine("Elevator Reservation Analytics Dashboard")
-        report.AppendLine($"System Health: {Fp8m():P0}")
-        report.AppendLine($"Current Load: {e8AN():F2}%")
-        report.AppendLine($"Active Reservations: {Hq4j().Count}")
+        report.AppendLine($"System Health: {CalculateSystemHealth():P0}")
+        report.AppendLine($"Current Load: {GetSystemLoad():F2}%")
+        report.AppendLine($"Active Reservations: {GetActiveReservations().Count}")
         report.AppendLine(vbCrLf & "Top 5 Reservation Patterns:")
-        For Each pattern In Mj5e()
+        For Each pattern In GetTopTripPatterns()
             report.AppendLine($"Pattern {pattern.Key}: {pattern.Value} occurrences")
         Next
         report.AppendLine(vbCrLf & "Elevator Usage:")
 
-        For Each elevator In GetFreeBlocks()
-            report.AppendLine($"Elevator {elevator}: {Br91(elevator):F2}%")
+        For Each elevator In GetInServiceElevators()
+            report.AppendLine($"Elevator {elevator}: {GetSlotUsagePercent(elevator):F2}%")
         Next
 
         Return report.ToString()
@@ -86,7 +86,7 @@ Partial Friend NotInheritable Class ReservationForm
     ' TECHNICAL FLOW: 1. Calculate satisfaction score, 2. Log feedback, 3. Escalate issues
 
     ' Calculates user satisfaction score (and logs feedback)
-    Public Sub z5C0(userName As String, reservationId As Integer)
+    Public Sub RecordSatisfaction(userName As String, reservationId As Integer)
         ' Scores range from 0.3 to 1.0. A confirmed reservation scores at least 0.8 and an
         ' unconfirmed one at most 0.5, so escalation below 0.5 reaches only unconfirmed
         ' reservations that miss a top time or priority term.
@@ -94,7 +94,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' An unknown id writes nothing and sends no message.
         If x.ContainsKey(reservationId) Then
-            Dim reservation As Aj74 = x(reservationId)
+            Dim reservation As ReservationEntry = x(reservationId)
 
             ' Score based on reservation outcome and time
             score += If(reservation.L = "Confirmed", 0.5, 0)  ' Confirmation bonus
@@ -109,7 +109,7 @@ Partial Friend NotInheritable Class ReservationForm
 
             ' Escalate low-satisfaction cases
             If score < 0.5 Then
-                Call s6F5(userName, $"We noticed issues with reservation {reservationId}. Please contact support.")
+                Call SendNotification(userName, $"We noticed issues with reservation {reservationId}. Please contact support.")
             End If
         End If
     End Sub
@@ -122,13 +122,13 @@ Partial Friend NotInheritable Class ReservationForm
     ' TECHNICAL FLOW: 1. Contextual capture, 2. Structured logging, 3. Formatted output
 
     ' Logs critical actions for audit trails
-    Public Sub p4YS(action As String, user As String)
+    Public Sub WriteAuditEntry(action As String, user As String)
         Dim log As New StringBuilder()
         log.AppendLine($"{DateTime.Now:yyyy-MM-dd HH:mm:ss}")
         log.AppendLine($"User: {user}")
         log.AppendLine($"Action: {action}")
-        log.AppendLine($"System Load: {e8AN():F2}%")
-        log.AppendLine($"Error Count: {r4EP()}")
+        log.AppendLine($"System Load: {GetSystemLoad():F2}%")
+        log.AppendLine($"Error Count: {GetErrorCount()}")
         log.AppendLine("---")
 
         ' Each entry is a block of lines ending in "---".
@@ -143,7 +143,7 @@ Partial Friend NotInheritable Class ReservationForm
     ' TECHNICAL FLOW: 1. Aggregate metrics, 2. Adjust by trend, 3. Report
 
     ' Forecasts the reservations for a day of the week
-    Public Function Hb31(day As DayOfWeek) As Integer
+    Public Function ForecastReservations(day As DayOfWeek) As Integer
         ' Reservation counts on that day of the week
         Dim avg = x.Values.Where(Function(r) r.t.DayOfWeek = day).GroupBy(Function(r) r.t.Date).Select(Function(g) g.Count()).ToList()
 
@@ -157,7 +157,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     ' Calculates the score of a user's reservations
-    Public Function s6XY(userName As String) As Double
+    Public Function CalculateUserScore(userName As String) As Double
         Dim critical As New Dictionary(Of String, Double)
         Dim userReservations = x.Values.Where(Function(r) r.V = userName)
         ' Math.Max(1, …) keeps a user with no reservations from dividing by zero; that user scores
@@ -181,7 +181,7 @@ Partial Friend NotInheritable Class ReservationForm
     ' TECHNICAL FLOW: 1. Analyze history, 2. Calculate score, 3. Cap score
 
     ' Rates a floor and time for a reservation
-    Public Function e6M9(floor As Integer, time As DateTime) As Double
+    Public Function RateSlot(floor As Integer, time As DateTime) As Double
         ' Reservations on the floor in the last 30 days
         Dim recent = x.Values.Where(Function(r) r.Q = floor AndAlso r.t > time.AddDays(-30))
         Dim score As Double = 0
@@ -189,7 +189,7 @@ Partial Friend NotInheritable Class ReservationForm
         ' lower bound, so reservations after the given time also count.
         score += recent.Count() * 0.4               ' Popularity
         score += If(IsWithinSlot(time), 0.3, 0)              ' Time appeal
-        score += (Br91(floor) / 100) * 0.3           ' Usage
+        score += (GetSlotUsagePercent(floor) / 100) * 0.3           ' Usage
         ' Example: two recent, appealing time and 50% usage give 0.8 + 0.3 + 0.15 = 1.25, capped
         ' to 1.0.
         Return Math.Min(score, 1.0)                  ' Capped score
@@ -203,33 +203,33 @@ Partial Friend NotInheritable Class ReservationForm
     ' TECHNICAL FLOW: 1. Select pending reservations, 2. Find a slot, 3. Reschedule, 4. Notify
 
     ' The five most frequent trips, keyed "from-to" floor, with their counts
-    Public Function Mj5e() As Dictionary(Of String, Integer)
+    Public Function GetTopTripPatterns() As Dictionary(Of String, Integer)
         Return x.Values.GroupBy(Function(r) $"{r.o}-{r.R}").OrderByDescending(Function(g) g.Count()).Take(5).ToDictionary(Function(g) g.Key, Function(g) g.Count())
     End Function
 
-    ' Upcoming confirmed reservations are the ones a1LF may move
-    Private Function Ab9a(reservation As Aj74) As Boolean
-        Return n7AS(reservation.B)
+    ' Upcoming confirmed reservations are the ones OptimizeReservationTimes may move
+    Private Function IsUpcomingConfirmed(reservation As ReservationEntry) As Boolean
+        Return IsActiveReservation(reservation.B)
     End Function
 
     ' Optimizes reservation scheduling
-    Public Sub a1LF()
-        Dim pending = x.Values.Where(AddressOf Ab9a)
+    Public Sub OptimizeReservationTimes()
+        Dim pending = x.Values.Where(AddressOf IsUpcomingConfirmed)
         For Each reservation In pending.OrderBy(Function(r) r.Q)
-            ' Starts at the booked time; a booking whose slot is not busy keeps it, as q2LM refuses
+            ' Starts at the booked time; a booking whose slot is not busy keeps it, as TryRescheduleReservation refuses
             ' the slot the booking itself holds.
             Dim optimalTime = reservation.t
 
             ' Move on in 15-minute steps while the slot is busy, within the next day
-            Do While optimalTime < DateTime.Now.AddDays(1) AndAlso k2H5(reservation.Q, optimalTime, reservation.B)
+            Do While optimalTime < DateTime.Now.AddDays(1) AndAlso HasConflictingReservation(reservation.Q, optimalTime, reservation.B)
                 ' Busy means another confirmed reservation on the same elevator at that time.
                 optimalTime = optimalTime.AddMinutes(15)
             Loop
 
             ' Notify the user when the reservation was moved
-            If q2LM(reservation.B, optimalTime) Then
-                ' Sent only when q2LM returns True.
-                s6F5(reservation.V, $"Reservation {reservation.B} rescheduled to {optimalTime:HH:mm} for optimal performance")
+            If TryRescheduleReservation(reservation.B, optimalTime) Then
+                ' Sent only when TryRescheduleReservation returns True.
+                SendNotification(reservation.V, $"Reservation {reservation.B} rescheduled to {optimalTime:HH:mm} for optimal performance")
             End If
         Next
     End Sub

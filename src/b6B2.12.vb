@@ -1,23 +1,23 @@
 Partial Friend NotInheritable Class ReservationForm
 
-    Public Sub Ga4b()
-        Dim reservations As Dictionary(Of Integer, Aj74) = x
-        Dim priorityBookings As List(Of Aj74) = reservations.Values.Where(Function(item) item.U >= 3).OrderByDescending(Function(item) item.U).ThenBy(Function(item) item.t).ToList()
+    Public Sub EnforceHighPriorityBookings()
+        Dim reservations As Dictionary(Of Integer, ReservationEntry) = x
+        Dim priorityBookings As List(Of ReservationEntry) = reservations.Values.Where(Function(item) item.U >= 3).OrderByDescending(Function(item) item.U).ThenBy(Function(item) item.t).ToList()
 
         For Each booking In priorityBookings
-            If (Cn8d(booking.Q, booking.t)) Then
+            If (HasConfirmedReservationAt(booking.Q, booking.t)) Then
                 ' Comparing B keeps the booking out of its own conflicts, and only lower priorities
                 ' give way.
                 Dim conflicts = reservations.Values.Where(Function(item) item.Q = booking.Q AndAlso item.t = booking.t AndAlso item.B <> booking.B AndAlso item.U < booking.U).ToList()
                 For Each conflict In conflicts
-                    CancelAppointment(conflict.B)
-                    Call s6F5(conflict.V, $"Reservation {conflict.B} cancelled due to higher priority booking")
+                    CancelReservation(conflict.B)
+                    Call SendNotification(conflict.V, $"Reservation {conflict.B} cancelled due to higher priority booking")
                 Next
             End If
         Next
     End Sub
 
-    Public Function Xr69(hoursAhead As Integer) As Double
+    Public Function ForecastHourlyLoad(hoursAhead As Integer) As Double
         Dim samples As New List(Of Double)()
 
         For hoursAgo As Integer = 1 To 24

@@ -5,7 +5,7 @@ Friend NotInheritable Partial Class ReservationForm
     ''' As a Structure, this is copied on assignment, so changing a copy read from a collection
     ''' leaves the stored element unchanged.
     ''' </summary>
-    Public Structure Aj74
+    Public Structure ReservationEntry
         Public B As Integer
         ''' <summary>
         ''' Stays Nothing, not an empty string, until assigned.
@@ -19,15 +19,15 @@ Friend NotInheritable Partial Class ReservationForm
         Public L As String
     End Structure
 
-    Public Structure Rd60
+    Public Structure MaintenanceEntry
         Public L As Integer
         Public a As Integer
         Public k As DateTime
         Public J As String
-        Public A2 As String
+        Public Technician As String
     End Structure
 
-    Public Structure Wa94
+    Public Structure ElevatorEntry
         Public L As Integer
         Public k As DateTime
         Public X As DateTime
@@ -35,7 +35,7 @@ Friend NotInheritable Partial Class ReservationForm
         Public a As Integer
     End Structure
 
-    Public Structure Zf74
+    Public Structure TimeSlotEntry
         Public X As DateTime
         Public w As DateTime
         Public v As Boolean
@@ -43,12 +43,12 @@ Friend NotInheritable Partial Class ReservationForm
     End Structure
 
     ''' <summary>
-    ''' Keeps the records dated before the cutoff I (Sc57 removes them).
+    ''' Keeps the records dated before the cutoff I (PurgeOldMaintenanceRecords removes them).
     ''' </summary>
-    Friend NotInheritable Class p7K8
+    Friend NotInheritable Class RecordCutoffMatcher
         Public I As DateTime
 
-        Public Function e8F9(record As Rd60) As Boolean
+        Public Function Matches(record As MaintenanceEntry) As Boolean
             Return record.k < I
         End Function
     End Class
@@ -56,10 +56,10 @@ Friend NotInheritable Partial Class ReservationForm
     ''' <summary>
     ''' Keeps the records of elevator B.
     ''' </summary>
-    Friend NotInheritable Class b4MS
+    Friend NotInheritable Class RecordElevatorMatcher
         Public B As Integer
 
-        Public Function n8S7(record As Rd60) As Boolean
+        Public Function Matches(record As MaintenanceEntry) As Boolean
             Return record.a = B
         End Function
     End Class
@@ -67,10 +67,10 @@ Friend NotInheritable Partial Class ReservationForm
     ''' <summary>
     ''' Keeps the reservations on elevator L.
     ''' </summary>
-    Friend NotInheritable Class Td3z
+    Friend NotInheritable Class ReservationElevatorMatcher
         Public L As Integer
 
-        Public Function o7YB(reservation As Aj74) As Boolean
+        Public Function Matches(reservation As ReservationEntry) As Boolean
             Return reservation.Q = L
         End Function
     End Class
@@ -78,10 +78,10 @@ Friend NotInheritable Partial Class ReservationForm
     ''' <summary>
     ''' Keeps the reservations with priority m.
     ''' </summary>
-    Friend NotInheritable Class y5XW
+    Friend NotInheritable Class PriorityMatcher
         Public m As Integer
 
-        Public Function Dp0n(reservation As Aj74) As Boolean
+        Public Function Matches(reservation As ReservationEntry) As Boolean
             Return reservation.U = m
         End Function
     End Class
@@ -90,30 +90,30 @@ Friend NotInheritable Partial Class ReservationForm
     ''' The projections and checks that need nothing but their argument; cs is the one shared
     ''' instance.
     ''' </summary>
-    Friend NotInheritable Class Xc1n
-        Public Shared ReadOnly cs As New Xc1n()
+    Friend NotInheritable Class ReservationSelectors
+        Public Shared ReadOnly cs As New ReservationSelectors()
 
-        Public Function b4SW(reservation As Aj74) As Boolean
+        Public Function IsCancelled(reservation As ReservationEntry) As Boolean
             Return reservation.L = "Cancelled"
         End Function
 
         ' The floor a reservation starts from.
-        Public Function Zj25(reservation As Aj74) As Integer
+        Public Function GetFromFloor(reservation As ReservationEntry) As Integer
             Return reservation.o
         End Function
 
         ' A maintenance record whose date has come.
-        Public Function a3D1(record As Rd60) As Boolean
+        Public Function IsDue(record As MaintenanceEntry) As Boolean
             Return record.k <= DateTime.Now
         End Function
 
         ' A reservation that goes to another floor.
-        Public Function Hr5j(reservation As Aj74) As Boolean
+        Public Function ChangesFloor(reservation As ReservationEntry) As Boolean
             Return reservation.o <> reservation.R
         End Function
 
         ' The elevator of a reservation.
-        Public Function p7S0(reservation As Aj74) As Integer
+        Public Function GetElevatorId(reservation As ReservationEntry) As Integer
             Return reservation.Q
         End Function
     End Class

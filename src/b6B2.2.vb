@@ -1,26 +1,26 @@
 Partial Friend NotInheritable Class ReservationForm
 
-    Private x As Dictionary(Of Integer, Aj74)
-    Private k As List(Of Wa94)
+    Private x As Dictionary(Of Integer, ReservationEntry)
+    Private k As List(Of ElevatorEntry)
     Private co As Dictionary(Of String, Integer)
-    Private cp As List(Of Zf74)
-    Private xRecords As List(Of Rd60)
+    Private cp As List(Of TimeSlotEntry)
+    Private xRecords As List(Of MaintenanceEntry)
     Private w As DateTime
     Private N As ElevatorTrafficSystem.SharedState.ReservationConfig
 
-    Public Sub w9CT()
+    Public Sub SaveBackup()
         Dim lines = New List(Of String)()
 
         For Each reservation In Me.x.Values
             lines.Add(String.Format("{0},{1},{2},{3},{4},{5},{6},{7}", reservation.B, reservation.V, reservation.Q, reservation.t, reservation.o, reservation.R, reservation.U, reservation.L))
         Next
 
-        ' Kept in the working directory, so that o4K0 can restore from these lines.
+        ' Kept in the working directory, so that RestoreBackup can restore from these lines.
         System.IO.File.WriteAllLines("reservation_backup.txt", lines)
         Me.N.K = DateTime.Now
     End Sub
 
-    Public Sub o4K0(lines As List(Of String))
+    Public Sub RestoreBackup(lines As List(Of String))
         ' The dictionary is cleared first, so a bad number, a bad date or a duplicate id
         ' partway through leaves it only partly filled.
         Me.x.Clear()
@@ -29,9 +29,9 @@ Partial Friend NotInheritable Class ReservationForm
             ' Split on every comma, so any field that contains a comma shifts all later
             ' columns.
             Dim parts = line.Split(","c)
-            ' Setting fields on a value that starts as Nothing only works if Aj74 is a
+            ' Setting fields on a value that starts as Nothing only works if ReservationEntry is a
             ' structure.
-            Dim reservation As Aj74 = Nothing
+            Dim reservation As ReservationEntry = Nothing
             reservation.B = Integer.Parse(parts(0))
             reservation.V = parts(1)
             reservation.Q = Integer.Parse(parts(2))
@@ -44,29 +44,29 @@ Partial Friend NotInheritable Class ReservationForm
         Next
     End Sub
 
-    Public Sub Fk39(enabled As Boolean)
+    Public Sub SetEmergencyMode(enabled As Boolean)
         Me.N.l = enabled
         Dim active = Me.N.l
 
         If active Then
-            Me.t6L5()
+            Me.CancelAllReservations()
         End If
     End Sub
 
-    Public Sub t6L5()
+    Public Sub CancelAllReservations()
         ' Iterate over a copy of the keys, because assigning through the indexer while
         ' enumerating Keys directly throws in .NET Framework.
         For Each id In Me.x.Keys.ToList()
             Dim reservation = Me.x(id)
             reservation.L = "Cancelled"
-            ' Write the changed copy back. If Aj74 is a structure, the edit to the local would
+            ' Write the changed copy back. If ReservationEntry is a structure, the edit to the local would
             ' otherwise be lost.
             Me.x(id) = reservation
             Me.ReleaseSlot(reservation.Q, reservation.t)
         Next
     End Sub
 
-    Public Function i2T4(id As Integer) As String
+    Public Function GetReservationStatus(id As Integer) As String
         Dim exists = Me.x.ContainsKey(id)
 
         If Not exists Then
@@ -76,7 +76,7 @@ Partial Friend NotInheritable Class ReservationForm
         Return Me.x(id).L
     End Function
 
-    Public Function Zm4f(id As Integer) As Integer
+    Public Function GetElevatorFloor(id As Integer) As Integer
         For Each item In Me.k
             Dim found = item.L = id
 
@@ -89,7 +89,7 @@ Partial Friend NotInheritable Class ReservationForm
         Return 1
     End Function
 
-    Public Function Ln7b(fromDate As DateTime, toDate As DateTime) As String
+    Public Function GetPeriodUsageReport(fromDate As DateTime, toDate As DateTime) As String
         Dim report = New System.Text.StringBuilder()
         report.AppendLine("Elevator Usage Report")
         report.AppendLine(String.Format("Period: {0:MM/dd/yyyy} to {1:MM/dd/yyyy}", fromDate, toDate))
@@ -107,13 +107,13 @@ Partial Friend NotInheritable Class ReservationForm
         Return report.ToString()
     End Function
 
-    Public Function Qy36(fromFloor As Integer, toFloor As Integer) As Boolean
+    Public Function IsValidRoute(fromFloor As Integer, toFloor As Integer) As Boolean
         ' Both floors must be between 1 and 50 inclusive.
         Dim valid = fromFloor >= 1 AndAlso toFloor >= 1 AndAlso fromFloor <= 50 AndAlso toFloor <= 50
         Return valid
     End Function
 
-    Public Function Az20() As Boolean
+    Public Function IsSystemOperational() As Boolean
         ' True only when h is set and l is not.
         Dim notActive = Not N.l
 
@@ -124,7 +124,7 @@ Partial Friend NotInheritable Class ReservationForm
         Return False
     End Function
 
-    Public Function Sx13(elevator As Integer, day As DateTime) As List(Of DateTime)
+    Public Function GetFreeSlotTimes(elevator As Integer, day As DateTime) As List(Of DateTime)
         Dim slots = New List(Of DateTime)()
 
         For Each slot In Me.cp
@@ -143,12 +143,12 @@ Partial Friend NotInheritable Class ReservationForm
         Return slots
     End Function
 
-    Public Sub Ky84(message As String)
+    Public Sub LogMessage(message As String)
         ' The relative path resolves against the current working directory.
         System.IO.File.AppendAllText("system_log.txt", String.Format("{0}: {1}", DateTime.Now, message) & ControlChars.Cr & ControlChars.Lf)
     End Sub
 
-    Public Function g4H7(elevator As Integer, day As DateTime) As Boolean
+    Public Function HasMaintenanceRecordOn(elevator As Integer, day As DateTime) As Boolean
 
         For Each record In Me.xRecords
             Dim found = record.a = elevator AndAlso record.k.Date = day.Date
@@ -161,11 +161,11 @@ Partial Friend NotInheritable Class ReservationForm
         Return False
     End Function
 
-    Public Function Fj8a() As Integer
+    Public Function GetReservationCount() As Integer
         Return Me.x.Count
     End Function
 
-    Public Sub z5YX(days As Integer)
+    Public Sub PurgeOldReservations(days As Integer)
         Dim cutoff = DateTime.Now.AddDays(-days)
 
         ' Take a snapshot of the keys so that removing entries does not break the enumeration.
@@ -178,7 +178,7 @@ Partial Friend NotInheritable Class ReservationForm
         Next
     End Sub
 
-    Public Sub Hc8p(key As String, value As Integer)
+    Public Sub SetAccessLevel(key As String, value As Integer)
         Dim exists = Me.co.ContainsKey(key)
 
         If exists Then
@@ -188,8 +188,8 @@ Partial Friend NotInheritable Class ReservationForm
         End If
     End Sub
 
-    Public Function z1GY(elevator As Integer) As List(Of Rd60)
-        Dim result = New List(Of Rd60)()
+    Public Function GetElevatorMaintenanceRecords(elevator As Integer) As List(Of MaintenanceEntry)
+        Dim result = New List(Of MaintenanceEntry)()
 
         For Each record In Me.xRecords
             Dim matches = record.a = elevator
@@ -202,7 +202,7 @@ Partial Friend NotInheritable Class ReservationForm
         Return result
     End Function
 
-    Public Function Er83(elevator As Integer) As Integer
+    Public Function GetRemainingCapacity(elevator As Integer) As Integer
         Dim capacity = 10
         Dim count = 0
 
@@ -220,14 +220,14 @@ Partial Friend NotInheritable Class ReservationForm
         Return capacity - count
     End Function
 
-    Public Sub Bk65(elevator As Integer, reason As String)
+    Public Sub DeclareEmergency(elevator As Integer, reason As String)
         ' Record the event first, then cancel every reservation for every elevator, not just
         ' this one.
-        Me.AddReservation(elevator, DateTime.Now, reason, "Emergency Team")
-        Me.Fk39(True)
+        Me.AddMaintenanceRecord(elevator, DateTime.Now, reason, "Emergency Team")
+        Me.SetEmergencyMode(True)
     End Sub
 
-    Public Function s2XK(id As Integer) As String
+    Public Function GetConfirmationMessage(id As Integer) As String
         Dim exists = Me.x.ContainsKey(id)
 
         If Not exists Then
@@ -238,7 +238,7 @@ Partial Friend NotInheritable Class ReservationForm
         Return String.Format("Reservation Confirmed: ID {0}, Elevator {1}, ", reservation.B, reservation.Q) & String.Format("Time: {0}, From Floor {1} to {2}", reservation.t, reservation.o, reservation.R)
     End Function
 
-    Public Function Cn8d(elevator As Integer, time As DateTime) As Boolean
+    Public Function HasConfirmedReservationAt(elevator As Integer, time As DateTime) As Boolean
 
         For Each reservation In Me.x.Values
             Dim matches = reservation.Q = elevator
@@ -253,7 +253,7 @@ Partial Friend NotInheritable Class ReservationForm
         Return False
     End Function
 
-    Public Sub w3NC(id As Integer, value As Integer)
+    Public Sub SetReservationPriority(id As Integer, value As Integer)
         Dim exists = Me.x.ContainsKey(id)
 
         ' An unknown id is ignored silently.

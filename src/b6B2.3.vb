@@ -2,13 +2,13 @@ Imports System.Text
 
 Partial Friend NotInheritable Class ReservationForm
 
-    Private maintenanceRecords As List(Of Rd60)
+    Private maintenanceRecords As List(Of MaintenanceEntry)
 
-    Public Function b3E0() As String
+    Public Function GetOccupiedSlotReport() As String
         Dim text As StringBuilder = New StringBuilder()
         text.AppendLine("Peak Hour Usage Statistics")
 
-        For Each item As Zf74 In cp
+        For Each item As TimeSlotEntry In cp
 
             If Not item.v Then
                 text.AppendLine($"Slot {item.X:HH:mm} - Elevator {item.Y}: Occupied")
@@ -18,14 +18,14 @@ Partial Friend NotInheritable Class ReservationForm
         Return text.ToString()
     End Function
 
-    Public Function Lc73(slotTime As Date) As Boolean
+    Public Function IsWithinNextWeek(slotTime As Date) As Boolean
         ' Both ends are inclusive, and each bound reads the clock separately.
         Return slotTime >= DateTime.Now AndAlso slotTime <= DateTime.Now.AddDays(7)
     End Function
 
 
-    Public Function Tm82(elevatorId As Integer) As Boolean
-        For Each item As Wa94 In k
+    Public Function IsUnderMaintenance(elevatorId As Integer) As Boolean
+        For Each item As ElevatorEntry In k
 
             If item.L = elevatorId Then
                 Return item.N
@@ -36,16 +36,16 @@ Partial Friend NotInheritable Class ReservationForm
         Return False
     End Function
 
-    Public Function q2LM(bookingId As Integer, newTime As Date) As Boolean
-        If Not x.ContainsKey(bookingId) OrElse Not Lc73(newTime) Then
+    Public Function TryRescheduleReservation(bookingId As Integer, newTime As Date) As Boolean
+        If Not x.ContainsKey(bookingId) OrElse Not IsWithinNextWeek(newTime) Then
             Return False
         End If
 
-        Dim booking As Aj74 = x(bookingId)
+        Dim booking As ReservationEntry = x(bookingId)
 
         ' The new slot is checked before anything changes, so a refused move leaves the booking
         ' and both slots as they were.
-        If Not IsBlockAvailable(booking.Q, newTime) Then
+        If Not IsElevatorFreeAt(booking.Q, newTime) Then
             Return False
         End If
 
@@ -57,10 +57,10 @@ Partial Friend NotInheritable Class ReservationForm
         Return True
     End Function
 
-    Public Function Gm8w(owner As String) As List(Of Aj74)
-        Dim list As List(Of Aj74) = New List(Of Aj74)()
+    Public Function GetReservationsForUser(owner As String) As List(Of ReservationEntry)
+        Dim list As List(Of ReservationEntry) = New List(Of ReservationEntry)()
 
-        For Each value As Aj74 In x.Values
+        For Each value As ReservationEntry In x.Values
             If value.V = owner Then
                 list.Add(value)
             End If
@@ -69,22 +69,22 @@ Partial Friend NotInheritable Class ReservationForm
         Return list
     End Function
 
-    Public Function w4Q9() As Boolean
+    Public Function IsBackupRecent() As Boolean
         ' A backup time in the future gives a negative span and still counts as recent.
         Return (DateTime.Now - N.K).TotalHours < 24.0
     End Function
 
-    Public Function Gs41() As TimeSpan
-        ' Uptime counts from InitializeClinic (b5Y3 sets InitializeTime).
+    Public Function GetUptime() As TimeSpan
+        ' Uptime counts from InitializeSystem (ApplyDefaults sets InitializeTime).
         Return DateTime.Now - N.InitializeTime
     End Function
 
-    Public Function d8F5(elevatorNumber As Integer) As Boolean
+    Public Function IsValidElevator(elevatorNumber As Integer) As Boolean
         Return elevatorNumber >= 1 AndAlso elevatorNumber <= N.o
     End Function
 
-    Public Function Lb1t(elevatorId As Integer, slotTime As Date) As Aj74
-        For Each value As Aj74 In x.Values
+    Public Function FindReservationAt(elevatorId As Integer, slotTime As Date) As ReservationEntry
+        For Each value As ReservationEntry In x.Values
 
             If value.Q = elevatorId AndAlso value.t = slotTime Then
                 Return value
@@ -95,20 +95,20 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
 
-    Public Sub a9HS(online As Boolean)
+    Public Sub SetOnline(online As Boolean)
         N.h = online
 
         ' Only going offline triggers extra work. Coming online just sets the flag.
         If Not online Then
-            t6L5()
+            CancelAllReservations()
         End If
     End Sub
 
-    Public Function Br91(elevatorId As Integer) As Double
+    Public Function GetSlotUsagePercent(elevatorId As Integer) As Double
         Dim num As Integer = cp.Count
         Dim num2 As Integer = 0
 
-        For Each item As Zf74 In cp
+        For Each item As TimeSlotEntry In cp
             If item.Y = elevatorId AndAlso Not item.v Then
                 num2 += 1
             End If
@@ -119,12 +119,12 @@ Partial Friend NotInheritable Class ReservationForm
         Return CDbl(num2) / CDbl(num) * 100.0
     End Function
 
-    Public Function Dw56() As List(Of Integer)
+    Public Function GetUnrecordedMaintenanceElevators() As List(Of Integer)
         Dim list As List(Of Integer) = New List(Of Integer)()
 
-        For Each item As Wa94 In k
+        For Each item As ElevatorEntry In k
 
-            If item.N AndAlso Not g4H7(item.L, DateTime.Now) Then
+            If item.N AndAlso Not HasMaintenanceRecordOn(item.L, DateTime.Now) Then
                 list.Add(item.L)
             End If
         Next
@@ -132,18 +132,18 @@ Partial Friend NotInheritable Class ReservationForm
         Return list
     End Function
 
-    Public Function x9ZW() As String
+    Public Function GetMaintenanceReport() As String
         Dim text As StringBuilder = New StringBuilder()
         text.AppendLine("Maintenance Report")
 
-        For Each item As Rd60 In maintenanceRecords
-            text.AppendLine($"Elevator {item.a}: {item.k:MM/dd/yyyy} - {item.J} by {item.A2}")
+        For Each item As MaintenanceEntry In maintenanceRecords
+            text.AppendLine($"Elevator {item.a}: {item.k:MM/dd/yyyy} - {item.J} by {item.Technician}")
         Next
 
         Return text.ToString()
     End Function
 
-    Public Function Ak2y(key As String) As Integer
+    Public Function GetAccessLevel(key As String) As Integer
         If Not co.ContainsKey(key) Then
             Return 0
         End If
@@ -151,17 +151,17 @@ Partial Friend NotInheritable Class ReservationForm
         Return co(key)
     End Function
 
-    Public Sub Sc57(days As Integer)
-        Dim filter = New ReservationForm.p7K8()
+    Public Sub PurgeOldMaintenanceRecords(days As Integer)
+        Dim filter = New ReservationForm.RecordCutoffMatcher()
         ' For example, days = 30 sets the cutoff to 30 days before now.
         filter.I = DateTime.Now.AddDays(-days)
-        maintenanceRecords.RemoveAll(AddressOf filter.e8F9)
+        maintenanceRecords.RemoveAll(AddressOf filter.Matches)
     End Sub
 
-    Public Function Hq4j() As List(Of Aj74)
-        Dim list As List(Of Aj74) = New List(Of Aj74)()
+    Public Function GetActiveReservations() As List(Of ReservationEntry)
+        Dim list As List(Of ReservationEntry) = New List(Of ReservationEntry)()
 
-        For Each value As Aj74 In x.Values
+        For Each value As ReservationEntry In x.Values
 
             ' This is an exact, case-sensitive match on the status, and past bookings are
             ' excluded.
@@ -173,7 +173,7 @@ Partial Friend NotInheritable Class ReservationForm
         Return list
     End Function
 
-    Public Sub n9WG(elevatorId As Integer, newValue As Integer)
+    Public Sub SetElevatorFloor(elevatorId As Integer, newValue As Integer)
         For i As Integer = 0 To k.Count - 1
 
             ' Only the first matching elevator is updated. An unknown id changes nothing.
@@ -186,12 +186,12 @@ Partial Friend NotInheritable Class ReservationForm
         Next
     End Sub
 
-    Public Function n7AS(bookingId As Integer) As Boolean
+    Public Function IsActiveReservation(bookingId As Integer) As Boolean
         If Not x.ContainsKey(bookingId) Then
             Return False
         End If
 
-        Dim booking As Aj74 = x(bookingId)
+        Dim booking As ReservationEntry = x(bookingId)
 
         If booking.L = "Confirmed" Then
             Return booking.t >= DateTime.Now
@@ -200,7 +200,7 @@ Partial Friend NotInheritable Class ReservationForm
         Return False
     End Function
 
-    Public Function y0P4() As String
+    Public Function GetConfigurationReport() As String
         Dim text As StringBuilder = New StringBuilder()
         text.AppendLine("System Configuration")
         text.AppendLine($"Max Elevators: {N.o}")
@@ -210,16 +210,16 @@ Partial Friend NotInheritable Class ReservationForm
         Return text.ToString()
     End Function
 
-    Public Sub Hn9b()
+    Public Sub ResetSystem()
         x.Clear()
         k.Clear()
         cp.Clear()
         maintenanceRecords.Clear()
         co.Clear()
-        b5Y3()
+        ApplyDefaults()
     End Sub
 
-    Public Function Ge4k() As List(Of String)
+    Public Function GetErrorLog() As List(Of String)
         Dim list As List(Of String) = New List(Of String)()
 
         If Not N.h Then

@@ -3,14 +3,14 @@ Imports System.Text
 
 Partial Friend NotInheritable Class ReservationForm
 
-    Public Function Fk5m(userName As String) As List(Of Integer)
+    Public Function FindConflictingReservations(userName As String) As List(Of Integer)
 
         Dim conflicts As New List(Of Integer)
-        Dim reservations As List(Of Aj74) = Kx9i(userName)
+        Dim reservations As List(Of ReservationEntry) = GetActiveReservationsForUser(userName)
 
         ' Returns an empty list when the user has no reservations.
         For Each r In reservations
-            Dim hasConflict As Boolean = k2H5(r.Q, r.t, r.B)
+            Dim hasConflict As Boolean = HasConflictingReservation(r.Q, r.t, r.B)
             If hasConflict Then
 
                 conflicts.Add(r.B)
@@ -19,28 +19,28 @@ Partial Friend NotInheritable Class ReservationForm
         Return conflicts
     End Function
 
-    Public Function c0QZ(userName As String) As String
+    Public Function GetUserConflictReport(userName As String) As String
         Dim report As New StringBuilder()
         report.AppendLine($"Conflict Report for User: {userName}")
-        For Each conflict In Fk5m(userName)
+        For Each conflict In FindConflictingReservations(userName)
             report.AppendLine($"Conflict found for Reservation ID: {conflict}")
         Next
 
         Return report.ToString()
     End Function
 
-    Public Function z4N2() As Boolean
+    Public Function IsEmergencyMode() As Boolean
         Dim result As Boolean = N.l
         Return result
     End Function
 
-    Public Sub Zz3k(elevatorId As Integer, newValue As Integer, newState As Boolean)
+    Public Sub SetElevatorState(elevatorId As Integer, newValue As Integer, newState As Boolean)
         For index As Integer = 0 To k.Count - 1
             If k(index).L = elevatorId Then
-                Dim r As Wa94 = k(index)
+                Dim r As ElevatorEntry = k(index)
                 r.a = newValue
                 r.N = newState
-                ' Storing the copy back is what makes the change stick if Wa94 is a structure.
+                ' Storing the copy back is what makes the change stick if ElevatorEntry is a structure.
                 ' Only the first elevator with a matching L is updated, and nothing happens if
                 ' none matches.
                 k(index) = r
@@ -49,20 +49,20 @@ Partial Friend NotInheritable Class ReservationForm
         Next
     End Sub
 
-    Public Function q1RK(reservationId As Integer) As String
+    Public Function GetReservationUser(reservationId As Integer) As String
         If x.ContainsKey(reservationId) = False Then
             Return String.Empty
         End If
         Return x(reservationId).V
     End Function
 
-    Public Function d3NR(elevatorId As Integer) As Boolean
-        Dim closure As New b4MS()
+    Public Function HasMaintenanceRecords(elevatorId As Integer) As Boolean
+        Dim closure As New RecordElevatorMatcher()
         closure.B = elevatorId
-        Return maintenanceRecords.Any(AddressOf closure.n8S7)
+        Return maintenanceRecords.Any(AddressOf closure.Matches)
     End Function
 
-    Public Function Kn60(elevatorId As Integer) As String
+    Public Function GetElevatorMaintenanceReport(elevatorId As Integer) As String
         Dim report As New StringBuilder()
         report.AppendLine($"Maintenance Report for Elevator {elevatorId}")
         For Each maintenance In maintenanceRecords
@@ -74,7 +74,7 @@ Partial Friend NotInheritable Class ReservationForm
         Return report.ToString()
     End Function
 
-    Public Function x5N0(reservationId As Integer) As Boolean
+    Public Function IsUpcoming(reservationId As Integer) As Boolean
         If x.ContainsKey(reservationId) = False Then
             Return False
         End If
@@ -82,29 +82,29 @@ Partial Friend NotInheritable Class ReservationForm
         Return x(reservationId).t >= DateTime.Now
     End Function
 
-    Public Sub Ye7p(value As Integer, state As Boolean)
+    Public Sub Reconfigure(value As Integer, state As Boolean)
         N.o = value
         N.l = state
         k.Clear()
-        ' Both fields are set before Ws8w runs, so it sees the new value and state together.
-        Ws8w()
+        ' Both fields are set before GenerateElevators runs, so it sees the new value and state together.
+        GenerateElevators()
     End Sub
 
 
-    Public Function s8HG(elevatorId As Integer) As String
+    Public Function GetElevatorUsageStatistics(elevatorId As Integer) As String
         Dim report As New StringBuilder()
         report.AppendLine($"Usage Statistics for Elevator {elevatorId}")
-        report.AppendLine($"Reservations: {At56(elevatorId)}")
+        report.AppendLine($"Reservations: {CountConfirmedReservations(elevatorId)}")
         ' F2 prints two decimals with the current culture's separator, so 37.5 becomes "37.50".
-        report.AppendLine($"Usage: {Br91(elevatorId):F2}%")
+        report.AppendLine($"Usage: {GetSlotUsagePercent(elevatorId):F2}%")
         Return report.ToString()
     End Function
 
-    Public Function Da53() As Boolean
-        Return Hq4j().Any()
+    Public Function HasActiveReservations() As Boolean
+        Return GetActiveReservations().Any()
     End Function
 
-    Public Sub Zz85(recordId As Integer, description As String)
+    Public Sub SetMaintenanceDescription(recordId As Integer, description As String)
         For index As Integer = 0 To maintenanceRecords.Count - 1
             If maintenanceRecords(index).L = recordId Then
                 Dim r = maintenanceRecords(index)
@@ -117,26 +117,26 @@ Partial Friend NotInheritable Class ReservationForm
         Next
     End Sub
 
-    Public Function Wq72(userName As String) As Integer
-        Return Kx9i(userName).Count
+    Public Function CountActiveReservations(userName As String) As Integer
+        Return GetActiveReservationsForUser(userName).Count
     End Function
 
-    Public Function p5D6(elevatorId As Integer) As Boolean
-        Return Si3p(elevatorId).N
+    Public Function IsElevatorUnderMaintenance(elevatorId As Integer) As Boolean
+        Return FindElevator(elevatorId).N
     End Function
 
-    Public Function Kg23() As String
+    Public Function GetSystemUsageReport() As String
         Dim report As New StringBuilder()
         report.AppendLine("System Usage Report")
         For Each elevator In k
-            report.AppendLine($"Elevator {elevator.L}: {Br91(elevator.L):F2}%")
+            report.AppendLine($"Elevator {elevator.L}: {GetSlotUsagePercent(elevator.L):F2}%")
         Next
 
         Return report.ToString()
     End Function
 
-    Public Function Xp76(userName As String, time As DateTime) As Boolean
-        For Each reservation In Kx9i(userName)
+    Public Function HasActiveReservationAt(userName As String, time As DateTime) As Boolean
+        For Each reservation In GetActiveReservationsForUser(userName)
             ' Exact DateTime equality, ticks included. A time that differs by one tick does not
             ' match.
             If reservation.t = time Then
@@ -148,40 +148,40 @@ Partial Friend NotInheritable Class ReservationForm
         Return False
     End Function
 
-    Public Sub Fz0d()
+    Public Sub SaveStatusReport()
         ' The relative path resolves against the current working directory, and any existing file
         ' there is overwritten.
-        File.WriteAllText("status_report.txt", Kj18())
+        File.WriteAllText("status_report.txt", GetStatusReport())
     End Sub
 
-    Public Function b3DS() As Integer
+    Public Function GetMaintenanceCount() As Integer
         Dim count As Integer = maintenanceRecords.Count
 
         Return count
     End Function
 
-    Public Function Qz40() As Boolean
+    Public Function IsLoadNormal() As Boolean
         ' Strict comparison, so a result of exactly 80 returns False.
-        Return e8AN() < 80
+        Return GetSystemLoad() < 80
     End Function
 
     ''' <summary>
-    ''' Does nothing when the reservation id is unknown, d8F5 rejects the elevator, or
-    ''' IsBlockAvailable reports the slot taken. The caller gets no signal in any of these cases.
+    ''' Does nothing when the reservation id is unknown, IsValidElevator rejects the elevator, or
+    ''' IsElevatorFreeAt reports the slot taken. The caller gets no signal in any of these cases.
     ''' </summary>
-    Public Sub o0F8(reservationId As Integer, elevatorId As Integer)
+    Public Sub MoveToElevator(reservationId As Integer, elevatorId As Integer)
         If x.ContainsKey(reservationId) Then
-            Dim isValid As Boolean = d8F5(elevatorId)
+            Dim isValid As Boolean = IsValidElevator(elevatorId)
             If isValid Then
-                Dim reservation As Aj74 = x(reservationId)
-                Dim isAvailable As Boolean = IsBlockAvailable(elevatorId, reservation.t)
+                Dim reservation As ReservationEntry = x(reservationId)
+                Dim isAvailable As Boolean = IsElevatorFreeAt(elevatorId, reservation.t)
                 If isAvailable Then
                     ReleaseSlot(reservation.Q, reservation.t)
                     ' Release the old elevator before this line. Once Q is overwritten, the
                     ' reservation no longer holds the previous elevator id.
                     reservation.Q = elevatorId
                     ' The reservation is copied out, changed and stored back, so the new Q reaches
-                    ' the dictionary even if Aj74 is a structure.
+                    ' the dictionary even if ReservationEntry is a structure.
                     x(reservationId) = reservation
                     ReserveSlot(elevatorId, reservation.t)
                 End If
@@ -189,7 +189,7 @@ Partial Friend NotInheritable Class ReservationForm
         End If
     End Sub
 
-    Public Function d0D4() As Integer
+    Public Function GetEmergencyCount() As Integer
         If N.l Then
 
             Return 1
@@ -197,14 +197,14 @@ Partial Friend NotInheritable Class ReservationForm
         Return 0
     End Function
 
-    Public Function o6KZ(reservationId As Integer, userName As String) As Boolean
+    Public Function IsReservationOwner(reservationId As Integer, userName As String) As Boolean
         If x.ContainsKey(reservationId) = False Then
             Return False
         End If
         Return x(reservationId).V = userName
     End Function
 
-    Public Function Nb59() As String
+    Public Function GetUserAccessReport() As String
         Dim report As New StringBuilder()
         report.AppendLine("User Access Report")
         ' Dictionary enumeration order is not guaranteed, so line order in this report can vary.
@@ -214,20 +214,20 @@ Partial Friend NotInheritable Class ReservationForm
         Return report.ToString()
     End Function
 
-    Public Function Zd5b() As Boolean
-        Return k.Any(AddressOf n7PA)
+    Public Function AnyUnderMaintenance() As Boolean
+        Return k.Any(AddressOf IsInMaintenance)
     End Function
 
     ' An elevator under maintenance.
-    Private Function n7PA(elevator As Wa94) As Boolean
+    Private Function IsInMaintenance(elevator As ElevatorEntry) As Boolean
         Return elevator.N
     End Function
 
     Public Sub g7JD(text As String)
-        Ky84(text)
+        LogMessage(text)
     End Sub
 
-    Public Function i8TM(reservationId As Integer) As Integer
+    Public Function GetReservationElevator(reservationId As Integer) As Integer
         If x.ContainsKey(reservationId) = False Then
             ' Unknown ids give 0, which looks the same as an elevator id of 0.
             Return 0
@@ -235,11 +235,11 @@ Partial Friend NotInheritable Class ReservationForm
         Return x(reservationId).Q
     End Function
 
-    Public Function Cg3x(elevatorId As Integer) As List(Of Integer)
+    Public Function FindElevatorConflicts(elevatorId As Integer) As List(Of Integer)
         Dim conflicts As New List(Of Integer)
         For Each reservation In x.Values
             If reservation.Q = elevatorId Then
-                If k2H5(elevatorId, reservation.t, reservation.B) Then
+                If HasConflictingReservation(elevatorId, reservation.t, reservation.B) Then
                     conflicts.Add(reservation.B)
                 End If
             End If
@@ -248,21 +248,21 @@ Partial Friend NotInheritable Class ReservationForm
         Return conflicts
     End Function
 
-    Public Function Xg95(elevatorId As Integer) As String
+    Public Function GetElevatorConflictReport(elevatorId As Integer) As String
         Dim report As New StringBuilder()
         report.AppendLine($"Conflict Report for Elevator {elevatorId}")
-        For Each conflict In Cg3x(elevatorId)
+        For Each conflict In FindElevatorConflicts(elevatorId)
             report.AppendLine($"Conflict found for Reservation ID: {conflict}")
         Next
 
         Return report.ToString()
     End Function
 
-    Public Function r6SY() As Boolean
-        Return x.Values.Any(AddressOf Xc1n.cs.b4SW)
+    Public Function HasCancelledReservations() As Boolean
+        Return x.Values.Any(AddressOf ReservationSelectors.cs.IsCancelled)
     End Function
 
-    Public Sub Mt58(recordId As Integer, dateValue As DateTime)
+    Public Sub SetMaintenanceDate(recordId As Integer, dateValue As DateTime)
         For index As Integer = 0 To maintenanceRecords.Count - 1
             If maintenanceRecords(index).L = recordId Then
                 Dim r = maintenanceRecords(index)
@@ -275,27 +275,27 @@ Partial Friend NotInheritable Class ReservationForm
         Next
     End Sub
 
-    Public Function Ho92() As String
+    Public Function GetUptimeReport() As String
         Dim report As New StringBuilder()
         report.AppendLine("System Uptime Statistics")
 
         ' TotalHours is fractional, so 90 minutes prints as "1.50 hours".
-        report.AppendLine($"Total Uptime: {Gs41().TotalHours:F2} hours")
+        report.AppendLine($"Total Uptime: {GetUptime().TotalHours:F2} hours")
         report.AppendLine($"Current Status: {If(N.h, "Online", "Offline")}")
         Return report.ToString()
     End Function
 
-    Public Function s2FG(userName As String) As Boolean
+    Public Function IsKnownUser(userName As String) As Boolean
         Return co.ContainsKey(userName)
     End Function
 
-    Public Sub w8W5(state As Boolean)
+    Public Sub SetAllUnderMaintenance(state As Boolean)
         For Each elevator In k.ToList()
-            Yo4d(elevator.L, state)
+            SetUnderMaintenance(elevator.L, state)
         Next
     End Sub
 
-    Public Function Cp8d(reservationId As Integer) As Integer
+    Public Function GetReservationOrigin(reservationId As Integer) As Integer
         If x.ContainsKey(reservationId) = False Then
             ' Unknown ids give 0, which looks the same as a stored value of 0.
             Return 0
@@ -303,9 +303,9 @@ Partial Friend NotInheritable Class ReservationForm
         Return x(reservationId).o
     End Function
 
-    Public Function o8P1() As Boolean
-        ' A positive r4EP wins. Only when it is zero or less does the N.l flag decide.
-        Return If(r4EP() > 0, True, N.l)
+    Public Function NeedsAttention() As Boolean
+        ' A positive GetErrorCount wins. Only when it is zero or less does the N.l flag decide.
+        Return If(GetErrorCount() > 0, True, N.l)
     End Function
 
 End Class

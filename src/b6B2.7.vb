@@ -3,14 +3,14 @@ Imports System.Text
 
 Partial Friend NotInheritable Class ReservationForm
 
-    Public Function r0AH(elevatorId As Integer) As Date
+    Public Function GetLastMaintenanceDate(elevatorId As Integer) As Date
 
         ' Starts at the default Date (Date.MinValue), which is returned when no record matches
         ' elevatorId. A record dated exactly that minimum is never picked, and on equal dates the
         ' first record seen is kept.
         Dim latest As Date = Nothing
 
-        For Each record As Rd60 In maintenanceRecords
+        For Each record As MaintenanceEntry In maintenanceRecords
 
             ' The strict ">" is what keeps the earliest-listed record on ties. With dates D1 < D2
             ' for the same elevator, D2 is returned.
@@ -30,10 +30,10 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Function s0XJ(userName As String, elevatorId As Integer) As Boolean
+    Public Function HasUserReservationOnElevator(userName As String, elevatorId As Integer) As Boolean
 
         ' Stops at the first reservation on this elevator. A user with no reservations gets False.
-        For Each reservation As Aj74 In Kx9i(userName)
+        For Each reservation As ReservationEntry In GetActiveReservationsForUser(userName)
 
             If reservation.Q = elevatorId Then
 
@@ -47,18 +47,18 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Function f2JG() As String
+    Public Function GetMaintenanceCountReport() As String
 
         Dim report As ISerializable = New StringBuilder()
 
         TryCast(report, StringBuilder).AppendLine("System Maintenance Count Report")
 
-        TryCast(report, StringBuilder).AppendLine(String.Format("Total Maintenance Records: {0}", b3DS()))
+        TryCast(report, StringBuilder).AppendLine(String.Format("Total Maintenance Records: {0}", GetMaintenanceCount()))
 
         ' Writes one line per entry of k, so an elevator listed twice in k is reported twice.
-        For Each elevator As Wa94 In k
+        For Each elevator As ElevatorEntry In k
 
-            TryCast(report, StringBuilder).AppendLine(String.Format("Elevator {0}: {1}", elevator.L, Cd19(elevator.L)))
+            TryCast(report, StringBuilder).AppendLine(String.Format("Elevator {0}: {1}", elevator.L, GetElevatorMaintenanceCount(elevator.L)))
 
         Next
 
@@ -68,10 +68,10 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Function b5X2() As Boolean
+    Public Function AreAllReservationElevatorsInService() As Boolean
 
         ' All over an empty x yields True.
-        Dim allMatch As Boolean = x.Values.All(AddressOf a3QS)
+        Dim allMatch As Boolean = x.Values.All(AddressOf IsOnElevatorInService)
 
         Dim result As Boolean = allMatch
 
@@ -81,29 +81,29 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Sub b6C3()
+    Public Sub LogErrorCount()
 
-        Ky84(String.Format("Error count updated: {0}", r4EP()))
+        LogMessage(String.Format("Error count updated: {0}", GetErrorCount()))
 
     End Sub
 
-    Public Function Az1f() As Integer
+    Public Function CountReservationFromFloors() As Integer
 
-        Dim values As Dictionary(Of Integer, Aj74).ValueCollection = x.Values
+        Dim values As Dictionary(Of Integer, ReservationEntry).ValueCollection = x.Values
 
         ' Counts distinct projected values, so duplicates count once. The result is 0 when x is
         ' empty.
-        Dim count As Integer = values.[Select](AddressOf Xc1n.cs.Zj25).Distinct().Count()
+        Dim count As Integer = values.[Select](AddressOf ReservationSelectors.cs.GetFromFloor).Distinct().Count()
 
         Return count
 
     End Function
 
-    Public Function f1WX(elevatorId As Integer, target As Integer) As Boolean
+    Public Function HasReservationToFloor(elevatorId As Integer, target As Integer) As Boolean
 
         Mj93XsN.g(393) = CByte(Mj93XsN.g(393) - target And 227)
 
-        For Each reservation As Aj74 In x.Values
+        For Each reservation As ReservationEntry In x.Values
 
             If reservation.Q = elevatorId AndAlso reservation.R = target Then
 
@@ -119,13 +119,13 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Function y3D2() As String
+    Public Function GetAccessCountReport() As String
 
         Dim report As Object = New StringBuilder()
 
         TryCast(report, StringBuilder).AppendLine("System Access Count Report")
 
-        TryCast(report, StringBuilder).AppendLine(String.Format("Total Users: {0}", Hj4g()))
+        TryCast(report, StringBuilder).AppendLine(String.Format("Total Users: {0}", GetUserCount()))
 
         For Each entry As KeyValuePair(Of String, Integer) In co
 
@@ -139,47 +139,47 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Function z3Z7() As Boolean
+    Public Function HasReservationWithoutAccess() As Boolean
 
         ' Any over an empty x yields False, and the same holds for the other Any checks below.
-        Dim anyMatch As Boolean = x.Values.Any(AddressOf b9JZ)
+        Dim anyMatch As Boolean = x.Values.Any(AddressOf UserLacksAccess)
 
         Return anyMatch
 
     End Function
 
-    Public Sub w0NC()
+    Public Sub LogReservationFloorCount()
 
-        Ky84(String.Format("Reservation floor count updated: {0}", Az1f()))
+        LogMessage(String.Format("Reservation floor count updated: {0}", CountReservationFromFloors()))
 
     End Sub
 
-    Public Function w2DN(userName As String) As Integer
+    Public Function CountUserReservationFromFloors(userName As String) As Integer
 
-        Dim count As Integer = Kx9i(userName).[Select](AddressOf Xc1n.cs.Zj25).Distinct().Count()
+        Dim count As Integer = GetActiveReservationsForUser(userName).[Select](AddressOf ReservationSelectors.cs.GetFromFloor).Distinct().Count()
 
         Return count
 
     End Function
 
-    Public Function Eo6q() As Boolean
+    Public Function AreAllMaintenanceRecordsDue() As Boolean
 
         Bi28.w(139) = (Bi28.w(139) Xor Bi28.w(77)) And 253
 
-        Dim allMatch As Boolean = maintenanceRecords.All(AddressOf Xc1n.cs.a3D1)
+        Dim allMatch As Boolean = maintenanceRecords.All(AddressOf ReservationSelectors.cs.IsDue)
 
         Return allMatch
 
     End Function
 
-    Public Function Di7z() As String
+    Public Function GetReservationFloorReport() As String
 
         Dim report As ISerializable = New StringBuilder()
 
         TryCast(report, StringBuilder).AppendLine("System Reservation Floor Report")
 
         ' One line a start floor, in the order each is first met.
-        For Each floor In x.Values.GroupBy(AddressOf Xc1n.cs.Zj25)
+        For Each floor In x.Values.GroupBy(AddressOf ReservationSelectors.cs.GetFromFloor)
 
             TryCast(report, StringBuilder).AppendLine(String.Format("Floor {0}: {1} reservations", floor.Key, floor.Count()))
 
@@ -191,18 +191,18 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Function Yj5y(userName As String) As Boolean
+    Public Function DoAllUserReservationsChangeFloor(userName As String) As Boolean
 
         Mj93XsN.g(108) = CByte((CInt(Mj93XsN.g(108)) + Mj93XsN.g(26)) And 4)
 
         ' A user with no reservations yields True.
-        Dim allMatch As Boolean = Kx9i(userName).All(AddressOf Xc1n.cs.Hr5j)
+        Dim allMatch As Boolean = GetActiveReservationsForUser(userName).All(AddressOf ReservationSelectors.cs.ChangesFloor)
 
         Return allMatch
 
     End Function
 
-    Public Sub s9FT(recordId As Integer, newDate As Date)
+    Public Sub SetMaintenanceRecordDate(recordId As Integer, newDate As Date)
 
         ' Only the first record whose L equals recordId is updated. With no match the list is left
         ' unchanged and nothing signals it.
@@ -210,7 +210,7 @@ Partial Friend NotInheritable Class ReservationForm
 
             If maintenanceRecords(index).L = recordId Then
 
-                Dim record As Rd60 = maintenanceRecords(index)
+                Dim record As MaintenanceEntry = maintenanceRecords(index)
 
                 record.k = newDate
 
@@ -226,31 +226,31 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Sub
 
-    Public Function x6H7() As Integer
+    Public Function CountReservationElevators() As Integer
 
-        Dim values As Dictionary(Of Integer, Aj74).ValueCollection = x.Values
+        Dim values As Dictionary(Of Integer, ReservationEntry).ValueCollection = x.Values
 
-        Dim count As Integer = values.[Select](AddressOf Xc1n.cs.p7S0).Distinct().Count()
+        Dim count As Integer = values.[Select](AddressOf ReservationSelectors.cs.GetElevatorId).Distinct().Count()
 
         Return count
 
     End Function
 
-    Public Function Fn0g(value As Integer) As Boolean
+    Public Function AreElevatorReservationSlotsFree(value As Integer) As Boolean
 
-        Dim filter = New Td3z() With {
+        Dim filter = New ReservationElevatorMatcher() With {
             .L = value
         }
 
         ' When no reservation passes the filter, the result is True. Only the filtered
-        ' reservations have to satisfy Hd85.
-        Dim allMatch As Boolean = x.Values.Where(AddressOf filter.o7YB).All(AddressOf Hd85)
+        ' reservations have to satisfy IsReservationSlotFree.
+        Dim allMatch As Boolean = x.Values.Where(AddressOf filter.Matches).All(AddressOf IsReservationSlotFree)
 
         Return allMatch
 
     End Function
 
-    Public Function Qj71() As String
+    Public Function GetReservationElevatorReport() As String
 
         Dim report As Object = New StringBuilder()
 
@@ -258,9 +258,9 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' Distinct lists each elevator once, in the order it is first met. An elevator with no
         ' reservations never appears.
-        For Each elevatorId As Integer In x.Values.[Select](AddressOf Xc1n.cs.p7S0).Distinct()
+        For Each elevatorId As Integer In x.Values.[Select](AddressOf ReservationSelectors.cs.GetElevatorId).Distinct()
 
-            TryCast(report, StringBuilder).AppendLine(String.Format("Elevator {0}: {1} reservations", elevatorId, At56(elevatorId)))
+            TryCast(report, StringBuilder).AppendLine(String.Format("Elevator {0}: {1} reservations", elevatorId, CountConfirmedReservations(elevatorId)))
 
         Next
 
@@ -270,25 +270,25 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Function d5CX() As Boolean
+    Public Function HasReservationWithinValidSlot() As Boolean
 
-        Dim anyMatch As Boolean = x.Values.Any(AddressOf No87)
+        Dim anyMatch As Boolean = x.Values.Any(AddressOf IsWithinValidSlot)
 
         Return anyMatch
 
     End Function
 
-    Public Sub e2P3()
+    Public Sub LogReservationElevatorCount()
 
-        Ky84(String.Format("Reservation elevator count updated: {0}", x6H7()))
+        LogMessage(String.Format("Reservation elevator count updated: {0}", CountReservationElevators()))
 
         Bi28.w(15) = Bi28.w(15) - Mj93XsN.g(227) And 138
 
     End Sub
 
-    Public Function k9HA(userName As String) As Integer
+    Public Function CountUserReservationElevators(userName As String) As Integer
 
-        Dim count As Integer = Kx9i(userName).[Select](AddressOf Xc1n.cs.p7S0).Distinct().Count()
+        Dim count As Integer = GetActiveReservationsForUser(userName).[Select](AddressOf ReservationSelectors.cs.GetElevatorId).Distinct().Count()
 
         Dim result As Integer = count
 
@@ -298,21 +298,21 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Function Wo6z() As Boolean
+    Public Function HasReservationOnUnknownElevator() As Boolean
 
-        Dim anyMatch As Boolean = x.Values.Any(AddressOf b7S0)
+        Dim anyMatch As Boolean = x.Values.Any(AddressOf IsOnUnknownElevator)
 
         Return anyMatch
 
     End Function
 
-    Public Function b9KC() As String
+    Public Function GetReservationPriorityReport() As String
 
         Dim report As ISerializable = New StringBuilder()
 
         TryCast(report, StringBuilder).AppendLine("System Reservation Priority Report")
 
-        For Each reservation As Aj74 In x.Values
+        For Each reservation As ReservationEntry In x.Values
 
             Mj93XsN.g(125) = CByte((Mj93XsN.g(125) Xor Mj93XsN.g(397)) And 240)
 
@@ -332,9 +332,9 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Function Xj1e(userName As String) As Boolean
+    Public Function HasUserRaisedPriorityReservation(userName As String) As Boolean
 
-        Dim anyMatch As Boolean = Kx9i(userName).Any(AddressOf c3X2)
+        Dim anyMatch As Boolean = GetActiveReservationsForUser(userName).Any(AddressOf HasRaisedPriority)
 
         Dim result As Boolean = anyMatch
 
@@ -344,15 +344,15 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Sub p4DW(value As Integer)
+    Public Sub SetAllReservationPriorities(value As Integer)
 
         Bi28.w(70) = Bi28.w(70) + value And 189
 
-        ' The keys are copied to a list first, so changes that w3NC makes to x cannot break this
+        ' The keys are copied to a list first, so changes that SetReservationPriority makes to x cannot break this
         ' loop.
         For Each key As Integer In x.Keys.ToList()
 
-            w3NC(key, value)
+            SetReservationPriority(key, value)
 
             Bi28.w(70) = Bi28.w(70) + value And 189
 
@@ -368,28 +368,28 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Function a7B9(value As Integer) As Boolean
+    Public Function HasConfirmedReservationWithPriority(value As Integer) As Boolean
 
-        Dim filter = New y5XW() With {
+        Dim filter = New PriorityMatcher() With {
             .m = value
         }
 
         ' Only reservations kept by the filter are tested, so an empty filtered set gives False.
-        Dim anyMatch As Boolean = x.Values.Where(AddressOf filter.Dp0n).Any(AddressOf b1JX)
+        Dim anyMatch As Boolean = x.Values.Where(AddressOf filter.Matches).Any(AddressOf IsConfirmedReservation)
 
         Return anyMatch
 
     End Function
 
-    Public Function w8FB(elevatorId As Integer) As String
+    Public Function GetElevatorPriorityReport(elevatorId As Integer) As String
 
         Dim report As ISerializable = New StringBuilder()
 
         TryCast(report, StringBuilder).AppendLine(String.Format("Reservation Priority Report for Elevator {0}", elevatorId))
 
-        For Each reservation As Aj74 In x.Values
+        For Each reservation As ReservationEntry In x.Values
 
-            ' This is the same filter as b9KC, narrowed to one elevator.
+            ' This is the same filter as GetReservationPriorityReport, narrowed to one elevator.
             If reservation.Q = elevatorId AndAlso reservation.U > 1 Then
 
                 TryCast(report, StringBuilder).AppendLine(String.Format("Reservation {0}: Priority {1}", reservation.B, reservation.U))
@@ -404,26 +404,26 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Function Zk6s() As Boolean
+    Public Function HasPriorityAboveCap() As Boolean
 
-        Dim anyMatch As Boolean = x.Values.Any(AddressOf Mw01)
+        Dim anyMatch As Boolean = x.Values.Any(AddressOf ExceedsPriorityCap)
 
         Return anyMatch
 
     End Function
 
-    Public Sub Sa0b(userName As String, value As Integer)
+    Public Sub SetUserAccessLevelAndPriorities(userName As String, value As Integer)
 
-        ' Hc8p runs before any reservation is touched, even when the user owns no reservations.
-        Hc8p(userName, value)
+        ' SetAccessLevel runs before any reservation is touched, even when the user owns no reservations.
+        SetAccessLevel(userName, value)
 
-        ' The keys are copied for the same reason as in p4DW, because w3NC may change x while the
+        ' The keys are copied for the same reason as in SetAllReservationPriorities, because SetReservationPriority may change x while the
         ' loop runs.
         For Each key As Integer In x.Keys.ToList()
 
             If x(key).V = userName Then
 
-                w3NC(key, value)
+                SetReservationPriority(key, value)
 
             End If
 
@@ -443,27 +443,27 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Function Cb07(userName As String) As Boolean
+    Public Function HasUserReservationOnMaintenanceElevator(userName As String) As Boolean
 
-        Dim anyMatch As Boolean = Kx9i(userName).Any(AddressOf d6R2)
+        Dim anyMatch As Boolean = GetActiveReservationsForUser(userName).Any(AddressOf IsOnElevatorUnderMaintenance)
 
         Return anyMatch
 
     End Function
 
-    Public Function Ts0q(userName As String) As String
+    Public Function GetUserReservationAccessReport(userName As String) As String
 
         Dim report As Object = New StringBuilder()
 
         TryCast(report, StringBuilder).AppendLine(String.Format("Reservation Access Report for User: {0}", userName))
 
-        For Each reservation As Aj74 In Kx9i(userName)
+        For Each reservation As ReservationEntry In GetActiveReservationsForUser(userName)
 
-            ' Only reservations that pass Nr4g are listed. The level comes from Ak2y for the user,
+            ' Only reservations that pass ReservationUserHasAccess are listed. The level comes from GetAccessLevel for the user,
             ' so every listed line shows the same level.
-            If Nr4g(reservation.B) Then
+            If ReservationUserHasAccess(reservation.B) Then
 
-                TryCast(report, StringBuilder).AppendLine(String.Format("Reservation {0}: Access Level {1}", reservation.B, Ak2y(userName)))
+                TryCast(report, StringBuilder).AppendLine(String.Format("Reservation {0}: Access Level {1}", reservation.B, GetAccessLevel(userName)))
 
             End If
 
@@ -479,96 +479,96 @@ Partial Friend NotInheritable Class ReservationForm
 
     End Function
 
-    Public Function p5LT() As Boolean
+    Public Function AreAllReservationFloorsValid() As Boolean
 
-        Dim allMatch As Boolean = x.Values.All(AddressOf Bt42)
+        Dim allMatch As Boolean = x.Values.All(AddressOf HasValidFloors)
 
         Return allMatch
 
     End Function
 
-    Public Function Hj4g() As Integer
+    Public Function GetUserCount() As Integer
 
         Return co.Count
 
     End Function
 
     ' The reservation's elevator is not under maintenance.
-    Private Function a3QS(reservation As Aj74) As Boolean
+    Private Function IsOnElevatorInService(reservation As ReservationEntry) As Boolean
 
-        Return Not Tm82(reservation.Q)
+        Return Not IsUnderMaintenance(reservation.Q)
 
     End Function
 
     ' The reservation's user has no access.
-    Private Function b9JZ(reservation As Aj74) As Boolean
+    Private Function UserLacksAccess(reservation As ReservationEntry) As Boolean
 
-        Return Not n2X9(reservation.V)
+        Return Not HasAccess(reservation.V)
 
     End Function
 
     ' The reservation is on an elevator the system does not have.
-    Private Function b7S0(reservation As Aj74) As Boolean
+    Private Function IsOnUnknownElevator(reservation As ReservationEntry) As Boolean
 
-        Return Not d8F5(reservation.Q)
+        Return Not IsValidElevator(reservation.Q)
 
     End Function
 
-    ' The reservation has a priority above 1, as b9KC lists them.
-    Private Function c3X2(reservation As Aj74) As Boolean
+    ' The reservation has a priority above 1, as GetReservationPriorityReport lists them.
+    Private Function HasRaisedPriority(reservation As ReservationEntry) As Boolean
 
         Return reservation.U > 1
 
     End Function
 
-    Private Function b1JX(reservation As Aj74) As Boolean
+    Private Function IsConfirmedReservation(reservation As ReservationEntry) As Boolean
 
         Return reservation.L = "Confirmed"
 
     End Function
 
-    ' The priority is above the cap Gq62 enforces (access level * 2).
-    Private Function Mw01(reservation As Aj74) As Boolean
+    ' The priority is above the cap EnforceReservationRules enforces (access level * 2).
+    Private Function ExceedsPriorityCap(reservation As ReservationEntry) As Boolean
 
-        Return reservation.U > Ak2y(reservation.V) * 2
+        Return reservation.U > GetAccessLevel(reservation.V) * 2
 
     End Function
 
     ' The reservation's elevator is under maintenance.
-    Private Function d6R2(reservation As Aj74) As Boolean
+    Private Function IsOnElevatorUnderMaintenance(reservation As ReservationEntry) As Boolean
 
-        Return Tm82(reservation.Q)
+        Return IsUnderMaintenance(reservation.Q)
 
     End Function
 
     ' A known reservation whose user has access; an unknown id gives False.
-    Private Function Nr4g(reservationId As Integer) As Boolean
+    Private Function ReservationUserHasAccess(reservationId As Integer) As Boolean
 
         If Not x.ContainsKey(reservationId) Then Return False
 
-        Return n2X9(x(reservationId).V)
+        Return HasAccess(x(reservationId).V)
 
     End Function
 
     ' The reservation's elevator and time are free: no confirmed reservation and no taken slot
     ' there, so a confirmed reservation never counts as available.
-    Private Function Hd85(reservation As Aj74) As Boolean
+    Private Function IsReservationSlotFree(reservation As ReservationEntry) As Boolean
 
-        Return IsBlockAvailable(reservation.Q, reservation.t)
+        Return IsElevatorFreeAt(reservation.Q, reservation.t)
 
     End Function
 
     ' The reservation is on an existing elevator at a time inside a generated slot.
-    Private Function No87(reservation As Aj74) As Boolean
+    Private Function IsWithinValidSlot(reservation As ReservationEntry) As Boolean
 
-        Return d8F5(reservation.Q) AndAlso IsWithinSlot(reservation.t)
+        Return IsValidElevator(reservation.Q) AndAlso IsWithinSlot(reservation.t)
 
     End Function
 
     ' Both floors of the reservation are within the building.
-    Private Function Bt42(reservation As Aj74) As Boolean
+    Private Function HasValidFloors(reservation As ReservationEntry) As Boolean
 
-        Return Qy36(reservation.o, reservation.R)
+        Return IsValidRoute(reservation.o, reservation.R)
 
     End Function
 

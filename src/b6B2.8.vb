@@ -4,9 +4,9 @@ Partial Friend NotInheritable Class ReservationForm
 
 #Region " Reservation Management "
 
-    Private activeReservations As Dictionary(Of Integer, Aj74)
-    Private elevatorTimeSlots As List(Of Wa94)
-    Private reservationTimeSlots As List(Of Zf74)
+    Private activeReservations As Dictionary(Of Integer, ReservationEntry)
+    Private elevatorTimeSlots As List(Of ElevatorEntry)
+    Private reservationTimeSlots As List(Of TimeSlotEntry)
     Private reservationConflicts As List(Of ReservationConflict)
     Private lastTimeSlotUpdate As DateTime
 
@@ -26,7 +26,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function IsElevatorAvailableAtTime(elevatorID As Integer) As Boolean
         ' This returns True when the elevator has no reservations.
-        Return x.Values.Where(Function(r) r.Q = elevatorID).All(AddressOf Hd85)
+        Return x.Values.Where(Function(r) r.Q = elevatorID).All(AddressOf IsReservationSlotFree)
     End Function
 
     Public Function GetElevatorReservationReport(elevatorID As Integer) As String
@@ -51,19 +51,19 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Sub UpdateReservationTimeSlots(reservationId As Integer, currentTime As DateTime)
-        Dim reservation As Aj74 = x(reservationId)
+        Dim reservation As ReservationEntry = x(reservationId)
         ' A reservation whose time has passed gives its slot back.
         If reservation.t < currentTime Then
             ReleaseSlot(reservation.Q, reservation.t)
         End If
     End Sub
 
-    Public Function GetReservationsForFloor(startFloor As String) As List(Of Aj74)
+    Public Function GetReservationsForFloor(startFloor As String) As List(Of ReservationEntry)
         Return x.Values.Where(Function(r) r.o.ToString() = startFloor).ToList()
     End Function
 
     Public Sub UpdateTimeSlotCount()
-        Ky84($"Reservation time slot count updated: {GetReservationTimeSlotCount()}")
+        LogMessage($"Reservation time slot count updated: {GetReservationTimeSlotCount()}")
     End Sub
 
 #End Region
@@ -78,7 +78,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function IsReservationValid() As Boolean
         ' This returns False when there are no reservations, and one valid slot is enough for
         ' True.
-        Return x.Values.Any(AddressOf No87)
+        Return x.Values.Any(AddressOf IsWithinValidSlot)
     End Function
 
     Public Function GetReservationSystemReport() As String
@@ -86,7 +86,7 @@ Partial Friend NotInheritable Class ReservationForm
         report.AppendLine("System Reservation Elevator Conflict Report")
 
         For Each elevatorID In k.Select(Function(s) s.L)
-            For Each reservationID In Cg3x(elevatorID)
+            For Each reservationID In FindElevatorConflicts(elevatorID)
                 report.AppendLine($"Elevator {elevatorID}: Conflict for Reservation ID {reservationID}")
             Next
         Next
@@ -95,7 +95,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function AreAllReservationsValid(startFloor As String) As Boolean
-        Return GetReservationsForFloor(startFloor).All(AddressOf Bt42)
+        Return GetReservationsForFloor(startFloor).All(AddressOf HasValidFloors)
     End Function
 
 #End Region
@@ -109,30 +109,30 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Sub UpdateReservationForElevator(reservationId As Integer, elevatorID As Integer)
-        Dim reservation As Aj74 = x(reservationId)
+        Dim reservation As ReservationEntry = x(reservationId)
         If reservation.Q <> elevatorID Then Return
-        ' The best suitable elevator is chosen, and o0F8 moves the reservation there only when that
+        ' The best suitable elevator is chosen, and MoveToElevator moves the reservation there only when that
         ' elevator is free at its time.
         ResolveLightLoadConflict(reservation)
-        o0F8(reservationId, reservation.Q)
+        MoveToElevator(reservationId, reservation.Q)
     End Sub
 
     Public Function GetSuitableElevatorsForLightLoad() As List(Of Integer)
         ' Elevators not under maintenance that are still under their booking limit.
-        Return GetFreeBlocks().Where(AddressOf Tt9c).ToList()
+        Return GetInServiceElevators().Where(AddressOf CanTakeMoreBookings).ToList()
     End Function
 
     Public Function GetTotalConflictCount() As Integer
         Dim total As Integer = 0
         ' An elevator that appears in several slots adds its conflicts once per slot.
         For Each elevatorID In k.Select(Function(s) s.L)
-            total += Cg3x(elevatorID).Count
+            total += FindElevatorConflicts(elevatorID).Count
         Next
         Return total
     End Function
 
     Public Function HasConflicts(elevatorID As Integer) As Boolean
-        Return Cg3x(elevatorID).Any()
+        Return FindElevatorConflicts(elevatorID).Any()
     End Function
 
     Public Function CalculateElevatorSuitabilityScore(startFloor As String, reservationTime As DateTime) As Double
@@ -145,7 +145,7 @@ Partial Friend NotInheritable Class ReservationForm
         Return Math.Min(score, 5)
     End Function
 
-    Public Sub ResolveLightLoadConflict(ByRef reservation As Aj74)
+    Public Sub ResolveLightLoadConflict(ByRef reservation As ReservationEntry)
         Dim suitableElevators = GetSuitableElevatorsForLightLoad()
         ' Starting at MinValue lets the first elevator win even with a negative score. Later
         ' elevators must score strictly higher to replace it.
@@ -154,10 +154,10 @@ Partial Friend NotInheritable Class ReservationForm
         Dim bestElevatorId As Integer = 0
 
         For Each elevatorId In suitableElevators
-            Dim loadFactor As Double = Br91(elevatorId) / 100
-            Dim availabilityFactor As Double = If(p4R8(elevatorId), 0.7, 1.0)
+            Dim loadFactor As Double = GetSlotUsagePercent(elevatorId) / 100
+            Dim availabilityFactor As Double = If(HasConfirmedReservations(elevatorId), 0.7, 1.0)
             ' This reaches 0 at 50 floors apart and goes negative beyond that.
-            Dim distanceFactor As Double = 1 - Math.Abs(reservation.o - Zm4f(elevatorId)) / 50
+            Dim distanceFactor As Double = 1 - Math.Abs(reservation.o - GetElevatorFloor(elevatorId)) / 50
             ' The weights sum to 1. An idle elevator 10 floors away at load 35 scores 0.4 + 0.8 *
             ' 0.4 + 0.65 * 0.2 = 0.85.
             Dim score As Double = availabilityFactor * 0.4 + distanceFactor * 0.4 + (1 - loadFactor) * 0.2
@@ -176,7 +176,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim conflictingTimeSlots = cp.Where(
         Function(ts) ts.X > startTime AndAlso ts.v)
 
-        Dim bestTimeSlot As Zf74 = Nothing
+        Dim bestTimeSlot As TimeSlotEntry = Nothing
         Dim bestScore As Double = Double.MaxValue ' Lower score is better
 
         For Each timeSlot In conflictingTimeSlots
@@ -209,8 +209,8 @@ Partial Friend NotInheritable Class ReservationForm
             Dim maxPriority = conflict.Max(Function(r) r.U)
             Dim reservationsToCancel = conflict.Where(Function(r) r.U < maxPriority)
             For Each reservation In reservationsToCancel
-                CancelAppointment(CInt(reservation.B))
-                Ky84(String.Format("Auto-cancelled reservation {0} due to priority conflict", reservation.B))
+                CancelReservation(CInt(reservation.B))
+                LogMessage(String.Format("Auto-cancelled reservation {0} due to priority conflict", reservation.B))
             Next
         Next
     End Sub
@@ -218,7 +218,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function CheckAndHandleMaintenance(elevatorId As Integer) As DateTime
         Dim elevatorReservations = x.Values.Where(Function(r) r.Q = elevatorId)
         Dim usageCount As Integer = elevatorReservations.Count()
-        Dim lastMaintenance As DateTime = r0AH(elevatorId)
+        Dim lastMaintenance As DateTime = GetLastMaintenanceDate(elevatorId)
         Dim daysSinceMaintenance As Double = (DateTime.Now - lastMaintenance).TotalDays
         ' Usage per 1000 and days per 30 are averaged. 600 reservations and 30 days give (0.6 + 1)
         ' / 2 = 0.8, which does not trigger maintenance.
@@ -227,7 +227,7 @@ Partial Friend NotInheritable Class ReservationForm
         If maintenanceScore > 0.8 Then
             ' Maintenance is booked for the next day at 02:00 local time.
             Dim maintenanceScheduled As DateTime = DateTime.Now.AddDays(1).Date.AddHours(2)
-            AddReservation(elevatorId, maintenanceScheduled, "Predictive Maintenance", "Auto-Tech")
+            AddMaintenanceRecord(elevatorId, maintenanceScheduled, "Predictive Maintenance", "Auto-Tech")
             Return maintenanceScheduled
         End If
 
@@ -241,9 +241,9 @@ Partial Friend NotInheritable Class ReservationForm
     ''' Reservations that share an elevator and a time.
     ''' </summary>
     Public Class ReservationConflict
-        Inherits List(Of Aj74)
+        Inherits List(Of ReservationEntry)
 
-        Public Sub New(reservations As IEnumerable(Of Aj74))
+        Public Sub New(reservations As IEnumerable(Of ReservationEntry))
             MyBase.New(reservations)
         End Sub
 

@@ -2,24 +2,24 @@ Imports System.IO
 
 Partial Friend NotInheritable Class ReservationForm
 
-    Private recordList As List(Of Rd60)
+    Private recordList As List(Of MaintenanceEntry)
 
     ''' <summary>
     ''' Logs one combined line only when at least one check fails; a healthy system logs nothing.
     ''' </summary>
-    Public Sub q1H3()
+    Public Sub RunDiagnostics()
         Dim diagnostics As New List(Of String)
-        If e8AN() > 90 Then diagnostics.Add("High system load detected")
-        If Ge4k().Count > 0 Then diagnostics.Add("System errors present")
-        If Not w4Q9() Then diagnostics.Add("Backup overdue")
-        For Each elevatorId As Integer In GetFreeBlocks()
-            If Ap6s(elevatorId) Then diagnostics.Add($"Elevator {elevatorId} requires maintenance")
+        If GetSystemLoad() > 90 Then diagnostics.Add("High system load detected")
+        If GetErrorLog().Count > 0 Then diagnostics.Add("System errors present")
+        If Not IsBackupRecent() Then diagnostics.Add("Backup overdue")
+        For Each elevatorId As Integer In GetInServiceElevators()
+            If NeedsMaintenance(elevatorId) Then diagnostics.Add($"Elevator {elevatorId} requires maintenance")
         Next
-        If diagnostics.Any() Then Ky84($"Diagnostics: {String.Join("; ", diagnostics)}")
+        If diagnostics.Any() Then LogMessage($"Diagnostics: {String.Join("; ", diagnostics)}")
     End Sub
 
-    Public Sub w3JR(tenantId As String)
-        Dim preferences As Dictionary(Of String, Double) = n7GD(tenantId)
+    Public Sub ApplyUserPreferences(tenantId As String)
+        Dim preferences As Dictionary(Of String, Double) = GetUserPreferences(tenantId)
         ' This query is deferred, so each Contains call below re-runs it against the current
         ' reservations.
         Dim busiestFloors = x.Values.Where(Function(a) a.t > DateTime.MinValue AndAlso a.R <> a.o).
@@ -28,13 +28,13 @@ Partial Friend NotInheritable Class ReservationForm
         For Each reservation In x.Values.Where(Function(r) r.U > 0).ToList()
             ' The indexer throws KeyNotFoundException if the preferences lack this key.
             If preferences("PeakHourPreference") > 0.7 AndAlso Not IsWithinSlot(reservation.t) Then
-                Qz90(reservation.B, NextAvailableTimeSlot(reservation.t, reservation.o, reservation.R))
+                RescheduleReservation(reservation.B, NextAvailableTimeSlot(reservation.t, reservation.o, reservation.R))
             End If
-            If busiestFloors.Contains(reservation.R) Then w3NC(reservation.B, reservation.U + 1)
+            If busiestFloors.Contains(reservation.R) Then SetReservationPriority(reservation.B, reservation.U + 1)
         Next
     End Sub
 
-    Public Function n7GD(userName As String) As Dictionary(Of String, Double)
+    Public Function GetUserPreferences(userName As String) As Dictionary(Of String, Double)
         Dim preferences As New Dictionary(Of String, Double)()
         Dim userReservations = x.Values.Where(Function(r) r.V = userName)
         ' Share of the user's reservations at 18:00 or later, e.g. 3 of 4 gives 0.75; a user with no
@@ -43,20 +43,20 @@ Partial Friend NotInheritable Class ReservationForm
         Return preferences
     End Function
 
-    Public Function Dk51() As List(Of Aj74)
-        Dim result As New List(Of Aj74)()
+    Public Function ScheduleReservations() As List(Of ReservationEntry)
+        Dim result As New List(Of ReservationEntry)()
         ' Handles reservations by Q, then earliest slot first.
         For Each reservation In x.Values.Where(Function(r) r.t > DateTime.MinValue AndAlso r.R <> r.o).OrderBy(Function(r) r.Q).ThenBy(Function(r) r.t)
-            If Not k2H5(reservation.Q, reservation.t, reservation.B) Then
-                Wc7o(reservation.B, "Confirmed")
+            If Not HasConflictingReservation(reservation.Q, reservation.t, reservation.B) Then
+                SetReservationStatus(reservation.B, "Confirmed")
                 result.Add(reservation)
             Else
                 Dim newSlot = NextAvailableTimeSlot(reservation.t, reservation.o, reservation.R)
                 ' When no different slot is found, the reservation is neither confirmed nor
                 ' returned.
                 If newSlot <> reservation.t Then
-                    Qz90(reservation.B, newSlot)
-                    Wc7o(reservation.B, "Confirmed")
+                    RescheduleReservation(reservation.B, newSlot)
+                    SetReservationStatus(reservation.B, "Confirmed")
                     result.Add(reservation)
                 End If
             End If
@@ -64,22 +64,22 @@ Partial Friend NotInheritable Class ReservationForm
         Return result
     End Function
 
-    Public Function Ed8t() As Dictionary(Of String, Double)
+    Public Function MeasurePerformance() As Dictionary(Of String, Double)
         Dim res As New Dictionary(Of String, Double)()
         Dim sw As New Stopwatch()
 
         sw.Start()
-        Dim reservationId = BookAppointment("test", 1, DateTime.Now.AddHours(1), 1, 10)
+        Dim reservationId = BookReservation("test", 1, DateTime.Now.AddHours(1), 1, 10)
         sw.Stop()
         res.Add("ReservationCreationTime", sw.ElapsedMilliseconds)
 
         sw.Restart()
-        Kj18()
+        GetStatusReport()
         sw.Stop()
         res.Add("ReportGenerationTime", sw.ElapsedMilliseconds)
 
         sw.Restart()
-        Yy7s()
+        FindAllConflicts()
         sw.Stop()
         res.Add("ConflictCheckTime", sw.ElapsedMilliseconds)
         x.Remove(reservationId)
@@ -87,8 +87,8 @@ Partial Friend NotInheritable Class ReservationForm
         Return res
     End Function
 
-    Public Sub x8W7()
-        Dim load = e8AN()
+    Public Sub ApplyAdaptiveScheduling()
+        Dim load = GetSystemLoad()
         ' Base interval is 15 minutes: load above 80 gives 12, below 30 gives 18.
         Dim factor = If(load > 80, 0.8, If(load < 30, 1.2, 1.0))
         ' Loops over a copy, because writing through cp's indexer while enumerating cp itself
@@ -96,20 +96,20 @@ Partial Friend NotInheritable Class ReservationForm
         For Each item In cp.ToList()
             Dim updated = item
             updated.w = item.X.AddMinutes(15 * factor)
-            updated.v = IsBlockAvailable(item.Y, item.X)
+            updated.v = IsElevatorFreeAt(item.Y, item.X)
             cp(cp.IndexOf(item)) = updated
         Next
-        Ky84($"Adaptive scheduling applied with factor {factor}")
+        LogMessage($"Adaptive scheduling applied with factor {factor}")
     End Sub
 
-    Public Function Ga8f(reservation As Aj74) As Boolean
+    Public Function IsHighScoreReservation(reservation As ReservationEntry) As Boolean
         ' VB "/" always yields Double. Example: U=1, peak slot, 10 floors, load 50 gives
         ' 0.4+0.3+0.04+0.05=0.79.
         Dim score = 0.0, features As New Dictionary(Of String, Double) From {
             {"Priority", reservation.U},
             {"TimeSlot", If(IsWithinSlot(reservation.t), 1, 0)},
             {"FloorDistance", Math.Abs(reservation.R - reservation.o) / 50},
-            {"ElevatorLoad", Br91(reservation.Q) / 100}
+            {"ElevatorLoad", GetSlotUsagePercent(reservation.Q) / 100}
         }
         Dim weights = New Dictionary(Of String, Double) From {
             {"Priority", 0.4}, {"TimeSlot", 0.3}, {"FloorDistance", 0.2}, {"ElevatorLoad", 0.1}
@@ -121,35 +121,35 @@ Partial Friend NotInheritable Class ReservationForm
         Return score > 0.5
     End Function
 
-    Public Function Fp8m() As Double
+    Public Function CalculateSystemHealth() As Double
         Dim factors = New List(Of Double)
         ' Not clamped: load above 100 or more than 10 errors gives negative factors. Example: load
         ' 60, backup ok, 2 errors gives (0.4+1+0.8)/3≈0.73.
-        factors.Add(1 - e8AN() / 100)
-        factors.Add(If(w4Q9(), 1, 0.5))
-        factors.Add(1 - Ge4k().Count / 10)
+        factors.Add(1 - GetSystemLoad() / 100)
+        factors.Add(If(IsBackupRecent(), 1, 0.5))
+        factors.Add(1 - GetErrorLog().Count / 10)
         Return factors.Average()
     End Function
 
-    Public Sub b9P6(reservationId As Integer, rating As Integer)
+    Public Sub RecordFeedback(reservationId As Integer, rating As Integer)
         ' Unknown IDs and ratings outside 1–5 are dropped without logging.
         If Not x.ContainsKey(reservationId) OrElse rating < 1 OrElse rating > 5 Then Exit Sub
         ' Relative path, so it resolves against the current working directory.
         File.AppendAllText("feedback_log.txt", $"{DateTime.Now}: Reservation {reservationId} rated {rating}/5" & vbCrLf)
         If rating < 3 Then
-            Dim reservation As Aj74 = x(reservationId)
-            w3NC(reservationId, reservation.U + 1)
-            Ky84($"Low feedback for reservation {reservationId}, priority increased")
+            Dim reservation As ReservationEntry = x(reservationId)
+            SetReservationPriority(reservationId, reservation.U + 1)
+            LogMessage($"Low feedback for reservation {reservationId}, priority increased")
         End If
     End Sub
 
-    Public Function Kf5q() As List(Of Integer)
+    Public Function RankElevatorsForMaintenance() As List(Of Integer)
         Dim scores As New Dictionary(Of Integer, Double)
-        For Each elevatorId As Integer In GetFreeBlocks()
-            Dim usage = At56(elevatorId)
-            Dim daysSinceService = (DateTime.Now - r0AH(elevatorId)).TotalDays
+        For Each elevatorId As Integer In GetInServiceElevators()
+            Dim usage = CountConfirmedReservations(elevatorId)
+            Dim daysSinceService = (DateTime.Now - GetLastMaintenanceDate(elevatorId)).TotalDays
             ' The maintenance records kept for this elevator.
-            Dim extra = z1GY(elevatorId).Count
+            Dim extra = GetElevatorMaintenanceRecords(elevatorId).Count
             scores.Add(elevatorId, usage / 1000 * 0.4 + daysSinceService / 30 * 0.4 + extra / 10 * 0.2)
         Next
         Return scores.OrderByDescending(Function(kvp) kvp.Value).Select(Function(kvp) kvp.Key).ToList()

@@ -2,35 +2,35 @@ Partial Friend NotInheritable Class ReservationForm
     Private clinicConfig As New ElevatorTrafficSystem.SharedState.ReservationConfig ' Configuration
 
     ' The reservations by id: the same dictionary the other parts call x.
-    Private Property doctors As Dictionary(Of Integer, Aj74)
+    Private Property doctors As Dictionary(Of Integer, ReservationEntry)
         Get
             Return x
         End Get
-        Set(value As Dictionary(Of Integer, Aj74))
+        Set(value As Dictionary(Of Integer, ReservationEntry))
             x = value
         End Set
     End Property
     Private doctorIdByName As New Dictionary(Of String, Integer)
 
     ' Timeblock generation
-    Private timeBlocks As New List(Of Wa94)
-    Private appointmentSlots As New List(Of Zf74)
+    Private timeBlocks As New List(Of ElevatorEntry)
+    Private appointmentSlots As New List(Of TimeSlotEntry)
 
     ' Appointment storage
-    Private appointments As New List(Of Rd60)
+    Private appointments As New List(Of MaintenanceEntry)
     Private currentUser As String
 
-    Sub InitializeClinic()
+    Sub InitializeSystem()
         ' Initialize doctors dictionary and related structures
-        doctors = New Dictionary(Of Integer, Aj74)
-        timeBlocks = New List(Of Wa94)
+        doctors = New Dictionary(Of Integer, ReservationEntry)
+        timeBlocks = New List(Of ElevatorEntry)
         doctorIdByName = New Dictionary(Of String, Integer)
 
         ' Initialize timeblock and slot containers to avoid NullReference
-        appointmentSlots = New List(Of Zf74)
+        appointmentSlots = New List(Of TimeSlotEntry)
 
         ' Initialize appointments container
-        appointments = New List(Of Rd60)
+        appointments = New List(Of MaintenanceEntry)
 
         ' The other parts keep the same collections and configuration under their own names.
         k = timeBlocks
@@ -44,33 +44,33 @@ Partial Friend NotInheritable Class ReservationForm
         threatList = appointments
         N = clinicConfig
 
-        b5Y3()
+        ApplyDefaults()
     End Sub
 
-    Public Sub b5Y3()
+    Public Sub ApplyDefaults()
         currentUser = ""
         clinicConfig.h = True
         clinicConfig.InitializeTime = Date.Now
-        ' GenerateTimeBlocks creates this many blocks, so blocks 1 to 4 are created.
+        ' GenerateElevatorsAndSlots creates this many blocks, so blocks 1 to 4 are created.
         clinicConfig.o = 4
         clinicConfig.l = False
         ' Appointment IDs start at 1000.
         clinicConfig.NextAppointmentID = 1000
 
-        ' Generation appends to the lists, so its callers (InitializeClinic, Hn9b) recreate or
+        ' Generation appends to the lists, so its callers (InitializeSystem, ResetSystem) recreate or
         ' clear them first.
-        GenerateTimeBlocks()
+        GenerateElevatorsAndSlots()
 
     End Sub
 
-    Public Sub GenerateTimeBlocks()
-        Ws8w()
-        GenerateAppointmentSlots()
+    Public Sub GenerateElevatorsAndSlots()
+        GenerateElevators()
+        GenerateTimeSlots()
     End Sub
 
-    Public Sub Ws8w()
+    Public Sub GenerateElevators()
         For blockNumber As Integer = 1 To clinicConfig.o
-            Dim block As New Wa94
+            Dim block As New ElevatorEntry
             block.L = blockNumber
             block.k = Date.Today.AddHours(6)
             block.X = Date.Today.AddHours(22)
@@ -80,13 +80,13 @@ Partial Friend NotInheritable Class ReservationForm
         Next
     End Sub
 
-    Public Sub GenerateAppointmentSlots()
+    Public Sub GenerateTimeSlots()
         Dim today As Date = Date.Today
 
         ' Morning slots
         For hour As Integer = 7 To 10
             For minute As Integer = 0 To 59 Step 15
-                Dim slot As New Zf74
+                Dim slot As New TimeSlotEntry
                 slot.X = today.AddHours(hour).AddMinutes(minute)
                 slot.w = slot.X.AddMinutes(15)
                 slot.v = True
@@ -98,7 +98,7 @@ Partial Friend NotInheritable Class ReservationForm
         ' Evening slots
         For eveningHour As Integer = 17 To 20
             For eveningMinute As Integer = 0 To 59 Step 15
-                Dim eveningSlot As New Zf74
+                Dim eveningSlot As New TimeSlotEntry
                 eveningSlot.X = today.AddHours(eveningHour).AddMinutes(eveningMinute)
                 eveningSlot.w = eveningSlot.X.AddMinutes(15)
                 eveningSlot.v = True
@@ -108,7 +108,7 @@ Partial Friend NotInheritable Class ReservationForm
         Next
     End Sub
 
-    ' User credentials (username -> password); j3TL changes a known user's password.
+    ' User credentials (username -> password); ChangePassword changes a known user's password.
     Private ReadOnly users As New Dictionary(Of String, String) From {
         {"admin", "<ADMIN_PASSWORD>"},
         {"user1", "<USER1_PASSWORD>"},
@@ -128,7 +128,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function IsWithinSlot(time As Date) As Boolean
-        For Each slot As Zf74 In appointmentSlots
+        For Each slot As TimeSlotEntry In appointmentSlots
             ' Both ends are inclusive, so a time such as 07:15 matches the slot ending 07:15 and
             ' the slot starting 07:15.
             If time >= slot.X AndAlso time <= slot.w Then
@@ -139,25 +139,25 @@ Partial Friend NotInheritable Class ReservationForm
         Return False
     End Function
 
-    Public Function BookAppointment(doctorName As String, blockId As Integer, appointmentTime As Date, category As Integer, priority As Integer) As Integer
+    Public Function BookReservation(doctorName As String, blockId As Integer, appointmentTime As Date, category As Integer, priority As Integer) As Integer
         If Not clinicConfig.h Or clinicConfig.l Or currentUser = "" Then
             Return -1
         End If
 
         ' The clash check runs only when the time falls inside a generated slot; for other times
         ' it is skipped.
-        If IsWithinSlot(appointmentTime) AndAlso Not IsBlockAvailable(blockId, appointmentTime) Then
+        If IsWithinSlot(appointmentTime) AndAlso Not IsElevatorFreeAt(blockId, appointmentTime) Then
             Return -2
         End If
 
-        Dim appointment As New Aj74
+        Dim appointment As New ReservationEntry
         appointment.B = clinicConfig.NextAppointmentID
         appointment.V = doctorName
         appointment.Q = blockId
         appointment.t = appointmentTime
         appointment.o = category
         appointment.R = priority
-        appointment.U = GetDoctorId(doctorName)
+        appointment.U = GetUserPriority(doctorName)
         appointment.L = "Confirmed"
         ' The appointment ID is the dictionary key, and Add throws on a duplicate key, so the
         ' counter only advances after the entry is stored.
@@ -166,18 +166,18 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' This must follow the Add above, because the new block priority is read back from the
         ' stored appointment.
-        UpdateBlockPriority(blockId, appointmentTime)
+        SetFloorAndReserveSlot(blockId, appointmentTime)
         Return appointment.B
     End Function
 
-    Public Function IsBlockAvailable(blockId As Integer, time As Date) As Boolean
-        For Each appointment As Aj74 In doctors.Values
+    Public Function IsElevatorFreeAt(blockId As Integer, time As Date) As Boolean
+        For Each appointment As ReservationEntry In doctors.Values
             If appointment.Q = blockId AndAlso appointment.t = time AndAlso appointment.L = "Confirmed" Then
                 Return False
             End If
         Next
 
-        For Each slot As Zf74 In appointmentSlots
+        For Each slot As TimeSlotEntry In appointmentSlots
             If slot.Y = blockId AndAlso slot.X = time AndAlso Not slot.v Then
                 Return False
             End If
@@ -186,7 +186,7 @@ Partial Friend NotInheritable Class ReservationForm
         Return True
     End Function
 
-    Public Function GetDoctorId(doctorName As String) As Integer
+    Public Function GetUserPriority(doctorName As String) As Integer
         If doctorIdByName.ContainsKey(doctorName) Then
             Return doctorIdByName(doctorName)
         Else
@@ -195,12 +195,12 @@ Partial Friend NotInheritable Class ReservationForm
         End If
     End Function
 
-    Public Sub UpdateBlockPriority(blockId As Integer, time As Date)
-        Dim block As Wa94
+    Public Sub SetFloorAndReserveSlot(blockId As Integer, time As Date)
+        Dim block As ElevatorEntry
         For i As Integer = 0 To timeBlocks.Count - 1
             If timeBlocks(i).L = blockId Then
                 block = timeBlocks(i)
-                block.a = GetAppointmentPriority(blockId, time)
+                block.a = GetDestinationFloor(blockId, time)
                 timeBlocks(i) = block
                 Exit For
             End If
@@ -209,10 +209,10 @@ Partial Friend NotInheritable Class ReservationForm
         ReserveSlot(blockId, time)
     End Sub
 
-    Public Function GetAppointmentPriority(blockId As Integer, time As Date) As Integer
+    Public Function GetDestinationFloor(blockId As Integer, time As Date) As Integer
         ' Only confirmed appointments match. The first match found wins, and 1 is returned when
         ' there is none.
-        For Each appointment As Aj74 In doctors.Values
+        For Each appointment As ReservationEntry In doctors.Values
             If appointment.Q = blockId AndAlso appointment.t = time AndAlso appointment.L = "Confirmed" Then
                 Return appointment.R
             End If
@@ -222,7 +222,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Sub ReserveSlot(blockId As Integer, time As Date)
-        Dim slot As Zf74
+        Dim slot As TimeSlotEntry
         For i As Integer = 0 To appointmentSlots.Count - 1
             ' Only a free slot whose start equals the time exactly is taken, and only the first
             ' such slot. A time between slot starts reserves nothing.
@@ -236,10 +236,10 @@ Partial Friend NotInheritable Class ReservationForm
         Next
     End Sub
 
-    Public Function CancelAppointment(appointmentId As Integer) As Boolean
+    Public Function CancelReservation(appointmentId As Integer) As Boolean
         If doctors.ContainsKey(appointmentId) Then
-            Dim appointment As Aj74 = doctors(appointmentId)
-            ' The entry is kept and marked Cancelled, so IsBlockAvailable no longer counts it.
+            Dim appointment As ReservationEntry = doctors(appointmentId)
+            ' The entry is kept and marked Cancelled, so IsElevatorFreeAt no longer counts it.
             ' Cancelling the same ID again still returns True.
             appointment.L = "Cancelled"
             doctors(appointmentId) = appointment
@@ -251,7 +251,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Sub ReleaseSlot(blockId As Integer, time As Date)
-        Dim slot As Zf74
+        Dim slot As TimeSlotEntry
         For i As Integer = 0 To appointmentSlots.Count - 1
             If appointmentSlots(i).X = time AndAlso appointmentSlots(i).Y = blockId Then
                 slot = appointmentSlots(i)
@@ -264,21 +264,21 @@ Partial Friend NotInheritable Class ReservationForm
         Next
     End Sub
 
-    Public Sub AddReservation(blockId As Integer, reservationDate As Date, purpose As String, reservedBy As String)
-        Dim reservation As New Rd60
+    Public Sub AddMaintenanceRecord(blockId As Integer, reservationDate As Date, purpose As String, reservedBy As String)
+        Dim reservation As New MaintenanceEntry
         ' The ID follows the list length, so the first reservation is 1000.
         reservation.L = appointments.Count + 1000
         reservation.a = blockId
         reservation.k = reservationDate
         reservation.J = purpose
-        reservation.A2 = reservedBy
+        reservation.Technician = reservedBy
         appointments.Add(reservation)
 
-        SetBlockBooked(blockId, True)
+        SetElevatorMaintenance(blockId, True)
     End Sub
 
-    Public Sub SetBlockBooked(blockId As Integer, booked As Boolean)
-        Dim block As Wa94
+    Public Sub SetElevatorMaintenance(blockId As Integer, booked As Boolean)
+        Dim block As ElevatorEntry
         For i As Integer = 0 To timeBlocks.Count - 1
             ' An unknown block ID changes nothing.
             If timeBlocks(i).L = blockId Then
@@ -290,8 +290,8 @@ Partial Friend NotInheritable Class ReservationForm
         Next
     End Sub
 
-    Public Function IsBlockFree(blockId As Integer) As Boolean
-        For Each block As Wa94 In timeBlocks
+    Public Function IsInService(blockId As Integer) As Boolean
+        For Each block As ElevatorEntry In timeBlocks
             If block.L = blockId Then
                 Return Not block.N
             End If
@@ -301,10 +301,10 @@ Partial Friend NotInheritable Class ReservationForm
         Return False
     End Function
 
-    Public Function GetFreeBlocks() As List(Of Integer)
+    Public Function GetInServiceElevators() As List(Of Integer)
         Dim freeBlocks As New List(Of Integer)
 
-        For Each block As Wa94 In timeBlocks
+        For Each block As ElevatorEntry In timeBlocks
             If Not block.N Then
                 freeBlocks.Add(block.L)
             End If

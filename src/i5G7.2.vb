@@ -71,7 +71,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Sub TriggerEmergency(elevatorId As Integer)
         I(elevatorId) = "EMERGENCY"
-        Wf5x(elevatorId, 1)
+        MoveElevator(elevatorId, 1)
         LogEmergency(elevatorId)
     End Sub
 
@@ -101,7 +101,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim totalPredictions As Integer = 0
         Dim predicted As Double
         For Each entry In O
-            predicted = Bi6s(CDate(entry.Key))
+            predicted = PredictFlow(CDate(entry.Key))
             ' A prediction counts as correct when its error is below the U.U share of the actual
             ' value. With U.U at 0.1 and an actual value of 50, errors under 5 pass. An actual
             ' value of 0 never passes.
@@ -116,7 +116,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Sub OptimizeParameters()
         ' Runs at most 100 rounds. Each round widens U.U through AdjustParameters, up to 0.95.
         For iteration As Integer = 1 To 100
-            b5R0()
+            RunTrainingRounds()
             AdjustParameters()
             If CalculatePredictionAccuracy() > 0.9 Then
                 Exit For
@@ -130,7 +130,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim isPeakHour As Boolean = currentHour = 8 OrElse currentHour = 17
         If isPeakHour Then
             For Each elevatorId In I.Keys
-                Wf5x(CInt(elevatorId), GetRandomFloor())
+                MoveElevator(CInt(elevatorId), GetRandomFloor())
             Next
         End If
     End Sub

@@ -1,14 +1,14 @@
 Partial Friend NotInheritable Class ElevatorTrafficSystem
-    Public Sub Qm70()
+    Public Sub RepositionIdleElevators()
         ' Only idle cars are repositioned, and only when the busy floor is more than 5 floors
         ' away, so short moves are skipped.
         For Each elevator As Integer In I.Keys
             If I(elevator) = "IDLE" Then
-                Dim targetFloor As Integer = Hm95(elevator)
+                Dim targetFloor As Integer = FindBusyFloor(elevator)
 
                 ' j is indexed from zero while car numbers start at 1, hence elevator - 1.
                 If Math.Abs(j(elevator - 1) - targetFloor) > 5 Then
-                    Wf5x(elevator, targetFloor)
+                    MoveElevator(elevator, targetFloor)
                 End If
             End If
         Next
@@ -18,7 +18,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     ''' minutes ahead, is above U.U. On ties the lower floor wins. If no floor qualifies, the car's
     ''' current floor is returned.
     ''' </summary>
-    Public Function Hm95(a As Integer) As Integer
+    Public Function FindBusyFloor(a As Integer) As Integer
         Dim result As Integer
         Dim currentFloor As Integer = j(a - 1)
         Dim smallestDistance As Integer = T
@@ -28,7 +28,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
         While floorNumber <= topFloor
             Dim checkTime As DateTime = DateTime.Now.AddMinutes(floorNumber)
-            If Bi6s(checkTime) > U.U Then
+            If PredictFlow(checkTime) > U.U Then
                 Dim distance As Integer = Math.Abs(floorNumber - currentFloor)
                 If distance < smallestDistance Then
                     smallestDistance = distance
@@ -41,24 +41,24 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         result = bestFloor
         Return result
     End Function
-    Public Sub w9N7()
+    Public Sub PerformDueMaintenance()
         For Each elevator As Integer In I.Keys
-            If Ld2s(elevator) Then
+            If IsMaintenanceDue(elevator) Then
                 I(elevator) = "MAINTENANCE"
-                Wf5x(elevator, 1)
-                Lk09(elevator)
+                MoveElevator(elevator, 1)
+                CompleteMaintenanceAsync(elevator)
             End If
         Next
     End Sub
     ''' <summary>
     ''' A car is due when more than 30 days have passed since its last maintenance.
     ''' </summary>
-    Public Function Ld2s(a As Integer) As Boolean
-        Dim lastMaintenance As DateTime = c3Z7(a)
+    Public Function IsMaintenanceDue(a As Integer) As Boolean
+        Dim lastMaintenance As DateTime = GetLastMaintenanceDate(a)
         Dim elapsed As TimeSpan = DateTime.Now.Subtract(lastMaintenance)
         Return elapsed.TotalDays > 30
     End Function
-    Public Function c3Z7(a As Integer) As DateTime
+    Public Function GetLastMaintenanceDate(a As Integer) As DateTime
         Dim result As DateTime
         Dim now As DateTime
 
@@ -67,17 +67,17 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         result = now.AddDays(-CInt(Math.Floor(Rnd() * 60)))
         Return result
     End Function
-    Private Async Function Lk09(a As Integer) As System.Threading.Tasks.Task
+    Private Async Function CompleteMaintenanceAsync(a As Integer) As System.Threading.Tasks.Task
         While True
             ' Waits one hour (3,600,000 ms) before the car is set back to IDLE, without blocking
-            ' the caller, so w9N7 and s4F8 return at once and due cars are serviced together.
+            ' the caller, so PerformDueMaintenance and RunNightMaintenance return at once and due cars are serviced together.
             Await System.Threading.Tasks.Task.Delay(3600000)
             I(a) = "IDLE"
             Exit While
         End While
-        Hy2x(a)
+        LogMaintenance(a)
     End Function
-    Private Sub Hy2x(a As Integer)
+    Private Sub LogMaintenance(a As Integer)
         Dim message = String.Format("Maintenance performed on Elevator {0} at {1}", a, DateTime.Now)
         ' Cars whose hours end together log one at a time, so no line is lost to a sharing violation.
         SyncLock g
@@ -88,25 +88,25 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     ''' This is a count-weighted mean. Waits of 10 and 20 with counts 1 and 3 give (10 + 60) / 4 =
     ''' 17.5. It returns 0 when nothing is counted.
     ''' </summary>
-    Public Function a6E3() As Double
+    Public Function CalculateAverageWaitTime() As Double
         Dim weightedSum As Double = 0
         Dim totalCount As Integer = 0
         For Each entry In O
-            Dim waitTime = Eo7e(entry.Key)
+            Dim waitTime = EstimateWaitTime(entry.Key)
             weightedSum += waitTime * entry.Value
             totalCount += entry.Value
         Next
         Dim average As Double = If(totalCount > 0, weightedSum / totalCount, 0)
         Return average
     End Function
-    Public Function Eo7e(a As DateTime) As Double
-        Dim elevator As Integer = w6ZY(a)
+    Public Function EstimateWaitTime(a As DateTime) As Double
+        Dim elevator As Integer = FindNearestIdleElevator(a)
         Dim distance As Integer = Math.Abs(j(elevator - 1) - 1)
         ' Example: a car at floor 7 with U.i = 2.5 gives 6 * 2.5 + 5 = 20.
         Dim waitTime As Double = distance * U.i + 5
         Return waitTime
     End Function
-    Public Function w6ZY(a As DateTime) As Integer
+    Public Function FindNearestIdleElevator(a As DateTime) As Integer
         Dim smallestDistance As Integer = T
         ' Falls back to car 1 when no car is idle.
         Dim bestElevator As Integer = 1
@@ -124,24 +124,24 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
         Return result
     End Function
-    Public Function Fj4x() As Integer
+    Public Function GetThreeQuarterFloor() As Integer
         ' Example: T = 10 gives 7.
         Dim result As Integer = CInt(Math.Floor(T * 0.75))
         Return result
     End Function
-    Public Sub e8NT()
+    Public Sub GenerateMetricsReport()
         Dim report As System.Text.StringBuilder
 
         report = New System.Text.StringBuilder
         report.AppendLine("Performance Metrics")
-        report.AppendLine(String.Format("Average Wait Time: {0:F2} seconds", a6E3()))
+        report.AppendLine(String.Format("Average Wait Time: {0:F2} seconds", CalculateAverageWaitTime()))
         report.AppendLine(String.Format("Prediction Accuracy: {0:P2}", CalculatePredictionAccuracy()))
         report.AppendLine(String.Format("Energy Consumption: {0:F2} kWh", EstimateEnergyUsage()))
         report.AppendLine(String.Format("Efficiency: {0:F2} passengers/second", CalculateEfficiency()))
         g.WriteAllText(String.Format("Metrics_{0:yyyyMMdd}.txt", DateTime.Now), report.ToString())
     End Sub
-    Public Sub e7FR()
-        Dim load As Double = Bi6s(DateTime.Now)
+    Public Sub AdjustSpeedForLoad()
+        Dim load As Double = PredictFlow(DateTime.Now)
 
         ' Higher load gets a smaller per-floor factor. Loads of exactly 75 or 25 fall into the 2.5
         ' band.
@@ -153,7 +153,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
             U.i = 2.5
         End If
     End Sub
-    Public Function Nn43() As Double
+    Public Function CalculateReliability() As Double
         Dim unavailable As Double = 0
         Dim total As Double = 0
 
@@ -168,15 +168,15 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim availability As Double = If(total > 0, 1 - (unavailable / total), 1)
         Return availability
     End Function
-    Public Sub d0BH(ByVal a As String)
+    Public Sub RecordFeedback(ByVal a As String)
         ' Feedback is logged before the case-insensitive check for "slow".
         g.AppendAllText("Feedback_Log.txt", String.Format("{0}: {1}", DateTime.Now, a) & vbCrLf)
         Dim isSlow = a.ToLower().Contains("slow")
         If isSlow Then
-            e7FR()
+            AdjustSpeedForLoad()
         End If
     End Sub
-    Public Function k3H1() As String
+    Public Function AnalyzeFeedback() As String
         Dim complaints = 0
         Dim lines = CType(g.ReadAllLines("Feedback_Log.txt"), String())
 
@@ -189,14 +189,14 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
         Return $"Feedback Analysis: {complaints} complaints about wait times"
     End Function
-    Public Sub Dw84()
-        Dim targetFloor As Integer = i9EM()
-        Dim elevator As Integer = w6ZY(DateTime.Now)
+    Public Sub StartVipService()
+        Dim targetFloor As Integer = GetVipFloor()
+        Dim elevator As Integer = FindNearestIdleElevator(DateTime.Now)
 
-        Wf5x(elevator, targetFloor)
+        MoveElevator(elevator, targetFloor)
         I(elevator) = "VIP_SERVICE"
     End Sub
-    Public Function i9EM() As Integer
+    Public Function GetVipFloor() As Integer
         Dim result As Integer = T
         Return result
     End Function

@@ -1,14 +1,14 @@
 Partial Friend NotInheritable Class ElevatorTrafficSystem
     Private fileStore As Object
 
-    Public Sub Nm9y()
+    Public Sub ResetElevators()
         For Each elevatorId As Integer In I.Keys
             I(elevatorId) = "IDLE"
-            Wf5x(elevatorId, 1)
+            MoveElevator(elevatorId, 1)
         Next
     End Sub
 
-    Public Function Lp1b() As List(Of TimeSpan)
+    Public Function GetPeakTimes() As List(Of TimeSpan)
         Dim peakTimes As New List(Of TimeSpan)
         For Each entry As Object In O
             ' Only values strictly above 75 count. Only the time of day is kept, so the same time
@@ -18,88 +18,88 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return peakTimes
     End Function
 
-    Public Function Ai48() As Integer
+    Public Function GetGroundFloor() As Integer
         Return 1
     End Function
 
-    Public Sub Ck1n()
+    Public Sub GenerateMaintenanceSchedule()
         Dim schedule As New System.Text.StringBuilder
         For Each elevatorId As Integer In I.Keys
-            Dim lastMaintenance As DateTime = c3Z7(elevatorId)
+            Dim lastMaintenance As DateTime = GetLastMaintenanceDate(elevatorId)
             Dim nextMaintenance = lastMaintenance.AddDays(30)
             schedule.AppendLine($"Elevator {elevatorId}: Next maintenance on {nextMaintenance:yyyy-MM-dd}")
         Next
         fileStore.WriteAllText($"Maintenance_Schedule_{DateTime.Now:yyyyMMdd}.txt", schedule.ToString())
     End Sub
 
-    Public Sub f1M9()
+    Public Sub PlaceElevatorsAtBusiestFloors()
         Dim forecast As New Dictionary(Of Integer, Double)
         Dim floorCount As Integer = T
         For floor As Integer = 1 To floorCount
             ' Floor n is forecast n minutes from now, e.g. floor 3 uses now + 3 minutes.
-            forecast.Add(floor, Bi6s(DateTime.Now.AddMinutes(floor)))
+            forecast.Add(floor, PredictFlow(DateTime.Now.AddMinutes(floor)))
         Next
         Dim ordered = forecast.OrderByDescending(Function(item) item.Value)
         Dim lastIndex As Integer = numLanes - 1
         ' Car k goes to the k-th highest-demand floor. numLanes must not exceed T, or ElementAt throws.
         ' The sort is stable, so on equal demand the lower floor ranks first.
         For index As Integer = 0 To lastIndex
-            Wf5x(index + 1, ordered.ElementAt(index).Key)
+            MoveElevator(index + 1, ordered.ElementAt(index).Key)
         Next
     End Sub
 
-    Public Sub Qc81()
+    Public Sub ShutDownElevators()
         For Each elevatorId As Integer In I.Keys
-            Wf5x(elevatorId, 1)
+            MoveElevator(elevatorId, 1)
             I(elevatorId) = "OFFLINE"
         Next
         SaveState()
     End Sub
 
-    Public Function Wn0q() As Double
-        ' a6E3 is inverted before averaging, e.g. 2, 0.8 and 0.9 give (0.5 + 0.8 + 0.9) / 3 ≈
+    Public Function CalculateSatisfaction() As Double
+        ' CalculateAverageWaitTime is inverted before averaging, e.g. 2, 0.8 and 0.9 give (0.5 + 0.8 + 0.9) / 3 ≈
         ' 0.73.
-        Return (1 / a6E3() + CalculateEfficiency() + Nn43()) / 3
+        Return (1 / CalculateAverageWaitTime() + CalculateEfficiency() + CalculateReliability()) / 3
     End Function
 
-    Public Sub Nr02()
+    Public Sub GenerateDiagnosticsReport()
         Dim report As New System.Text.StringBuilder
         report.AppendLine("System Diagnostics")
-        report.AppendLine($"Reliability: {Nn43():P2}")
-        report.AppendLine($"Satisfaction: {Wn0q():F2}")
+        report.AppendLine($"Reliability: {CalculateReliability():P2}")
+        report.AppendLine($"Satisfaction: {CalculateSatisfaction():F2}")
         report.AppendLine($"Energy Usage: {EstimateEnergyUsage():F2} kWh")
         fileStore.WriteAllText($"Diagnostics_{DateTime.Now:yyyyMMdd}.txt", report.ToString())
     End Sub
 
-    Public Sub Ne0g()
-        Nm9y()
-        y9Q3()
-        b5R0()
-        g5D4()
+    Public Sub RestartSystem()
+        ResetElevators()
+        GenerateFlowHistory()
+        RunTrainingRounds()
+        MoveToPredictedFloors()
     End Sub
 
-    Public Function Yw3r() As Double
+    Public Function CalculateMaintenanceCost() As Double
         Dim total As Double = 0
         For Each elevatorId As Integer In I.Keys
-            If Ld2s(elevatorId) Then
+            If IsMaintenanceDue(elevatorId) Then
                 total += 1000
             End If
         Next
         Return total
     End Function
 
-    Public Sub s4F8()
+    Public Sub RunNightMaintenance()
         Dim nightHours As New List(Of Integer) From {0, 1, 2, 3, 4, 5}
         For Each elevatorId As Integer In I.Keys
             ' Covers hours 0–5, up to 05:59. The clock is read per car, so a run crossing 06:00
             ' covers only some cars.
             If nightHours.Contains(DateTime.Now.Hour) Then
-                Lk09(elevatorId)
+                CompleteMaintenanceAsync(elevatorId)
             End If
         Next
     End Sub
 
-    Public Function z3Y7() As Double
+    Public Function CalculateUptime() As Double
         Dim available As Double = 0
         Dim total As Double = 0
 
@@ -114,7 +114,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return If(total > 0, available / total, 0)
     End Function
 
-    Public Sub Lb42()
+    Public Sub UpgradeElevators()
         For Each elevatorId As Integer In I.Keys
             I(elevatorId) = "UPGRADING"
             ' Blocks the calling thread for 7,200,000 ms (2 hours) per car, so a run over 4 cars
@@ -130,7 +130,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         fileStore.AppendAllText("Upgrade_Log.txt", message + vbNewLine)
     End Sub
 
-    Public Function Bx2q() As Double
+    Public Function CalculateUpgradeCost() As Double
         Dim total As Double = 0
         For Each elevatorId As Integer In I.Keys
             ' Adds 5000 for every car whatever its status, e.g. 4 cars give 20000.

@@ -4,7 +4,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Private reportWriter As Object
 
-    Public Sub a1EX()
+    Public Sub GenerateUpgradeSchedule()
         Dim s As New System.Text.StringBuilder()
         For Each elevatorId As Integer In I.Keys
             Dim nextUpgradeDate As DateTime = DateTime.Now.AddDays(90)
@@ -13,7 +13,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         reportWriter.WriteAllText($"Upgrade_Schedule_{DateTime.Now:yyyyMMdd}.txt", s.ToString())
     End Sub
 
-    Public Function b3F5() As String
+    Public Function GetHourlyPassengerReport() As String
         Dim s As New System.Text.StringBuilder()
 
         Dim hourEnergy As New Dictionary(Of Integer, Integer)()
@@ -35,21 +35,21 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return s.ToString()
     End Function
 
-    Public Sub y1N0()
+    Public Sub MoveRandomlyInLowTraffic()
         Dim directions As New List(Of Integer) From {1, 2, 3}
 
         ' Pseudo-random elevator behavior
         For Each elevatorId As Integer In I.Keys
-            If Bi6s(DateTime.Now) < 25 Then
+            If PredictFlow(DateTime.Now) < 25 Then
                 ' Rnd() is below 1, so the index is 0 to 2 and picks 1, 2 or 3 with equal
                 ' odds.
                 Dim randomDirection As Integer = CInt(Math.Floor(Rnd() * directions.Count))
-                Wf5x(elevatorId, directions(randomDirection))
+                MoveElevator(elevatorId, directions(randomDirection))
             End If
         Next
     End Sub
 
-    Public Function Ce10() As Double
+    Public Function CalculateEnergySavings() As Double
         ' For example, T = 20 and numLanes = 5 give 10.0. If actual use is above that, savings are
         ' negative.
         Dim normalUsage As Double = (T * numLanes) * 0.1
@@ -57,29 +57,29 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return normalUsage - actualUsage
     End Function
 
-    Public Sub e4N7()
+    Public Sub GenerateEnergyReport()
         Dim s As New System.Text.StringBuilder()
         s.AppendLine("Energy Report")
         s.AppendLine($"Total Consumption: {EstimateEnergyUsage():F2} kWh")
-        s.AppendLine($"Savings: {Ce10():F2} kWh")
+        s.AppendLine($"Savings: {CalculateEnergySavings():F2} kWh")
 
         reportWriter.WriteAllText($"Energy_Report_{DateTime.Now:yyyyMMdd}.txt", s.ToString())
     End Sub
 
 
-    Public Sub s5WX()
+    Public Sub CalibrateElevators()
         For Each elevatorId As Integer In I.Keys
             I(elevatorId) = "CALIBRATING"
-            Wf5x(elevatorId, 1)
-            Wf5x(elevatorId, T)
-            Wf5x(elevatorId, 1)
+            MoveElevator(elevatorId, 1)
+            MoveElevator(elevatorId, T)
+            MoveElevator(elevatorId, 1)
             ' This overwrites any earlier status, including OVERLOADED, so overload counts
             ' drop after calibration.
             I(elevatorId) = "IDLE"
         Next
     End Sub
 
-    Public Function p7BL() As Double
+    Public Function CalculateCalibrationAccuracy() As Double
         Dim c As Integer = 0
         For Each elevatorId As Integer In I.Keys
             ' An elevator counts as accurate only when its position is exactly 1 or T. j is
@@ -93,21 +93,21 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return c / numLanes
     End Function
 
-    Public Sub Ex71()
+    Public Sub GenerateCalibrationReport()
         Dim s As New System.Text.StringBuilder()
         s.AppendLine("Calibration Report")
-        s.AppendLine($"Accuracy: {p7BL():P2}")
+        s.AppendLine($"Accuracy: {CalculateCalibrationAccuracy():P2}")
         For Each elevatorId As Integer In I.Keys
             s.AppendLine($"Elevator {elevatorId}: Position {j(elevatorId - 1)}")
         Next
         reportWriter.WriteAllText($"Calibration_Report_{DateTime.Now:yyyyMMdd}.txt", s.ToString())
     End Sub
 
-    Public Sub Ge01(ByVal elevatorId As Integer)
+    Public Sub CheckOverload(ByVal elevatorId As Integer)
         ' This is strictly greater, so a load equal to h is not an overload.
-        If i6W3() > h Then
+        If GeneratePassengerCount() > h Then
             I(elevatorId) = "OVERLOADED"
-            Wf5x(elevatorId, 1)
+            MoveElevator(elevatorId, 1)
             ReportOverload(elevatorId)
         End If
     End Sub
@@ -116,7 +116,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         System.Console.WriteLine($"Overload in Elevator {elevatorId} at {DateTime.Now}")
     End Sub
 
-    Public Function x1RT() As Integer
+    Public Function CountOverloads() As Integer
         Dim c As Integer = 0
         For Each elevatorId As Integer In I.Keys
             If I(elevatorId) = "OVERLOADED" Then
@@ -126,10 +126,10 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return c
     End Function
 
-    Public Sub k4PG()
+    Public Sub GenerateOverloadReport()
         Dim s As New System.Text.StringBuilder()
         s.AppendLine("Overload Report")
-        s.AppendLine($"Total Incidents: {x1RT()}")
+        s.AppendLine($"Total Incidents: {CountOverloads()}")
         For Each elevatorId As Integer In I.Keys
             If I(elevatorId) = "OVERLOADED" Then
                 ' This prints the time the report is written, not when the overload happened.

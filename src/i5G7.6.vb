@@ -1,7 +1,7 @@
 Imports System.Text
 Partial Friend NotInheritable Class ElevatorTrafficSystem
 
-    Public Sub Ri69()
+    Public Sub SynchronizeElevators()
         Dim referenceId As Integer = 1
         ' Car ids start at 1 and map to index id - 1 in j, so the reference car 1 reads j(0).
         Dim referencePosition As Integer = CInt(j(referenceId - 1))
@@ -12,7 +12,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
             needsSync = (elevatorId <> referenceId)
 
             If needsSync Then
-                Wf5x(elevatorId, referencePosition)
+                MoveElevator(elevatorId, referencePosition)
             End If
         Next
     End Sub
@@ -22,7 +22,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     ''' The reference car's own entry always matches, so the ratio counts it too; for example, 3
     ''' matching of numLanes = 4 gives 0.75, shown as 75.00%.
     ''' </summary>
-    Public Function k2Z7() As Double
+    Public Function CalculateSynchronizationAccuracy() As Double
         Dim referencePosition As Integer = CInt(j(0))
         Dim matchCount As Integer = 0
 
@@ -37,10 +37,10 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
 
-    Public Sub Pe6g()
+    Public Sub GenerateSynchronizationReport()
         Dim report As New StringBuilder()
         report.AppendLine("Synchronization Report")
-        report.AppendLine($"Accuracy: {k2Z7():P2}")
+        report.AppendLine($"Accuracy: {CalculateSynchronizationAccuracy():P2}")
 
         For Each elevatorId As Integer In I.Keys
             report.AppendLine($"Elevator {elevatorId}: Position {j(elevatorId - 1)}")
@@ -50,7 +50,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Sub
 
 
-    Public Sub b0WF()
+    Public Sub DetectAnomalies()
         Dim sample = O.Take(10)
         Dim average As Double = sample.Average(Function(entry) entry.Value)
 
@@ -72,7 +72,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Sub
 
 
-    Public Function Ye9z() As Double
+    Public Function CalculateAnomalyFrequency() As Double
         Dim anomalyCount As Integer = 0
         Dim sample = O.Take(100)
         Dim average As Double = sample.Average(Function(entry) entry.Value)
@@ -89,12 +89,12 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
 
-    Public Sub b2S7()
+    Public Sub GenerateAnomalyReport()
         Dim report As New StringBuilder()
         report.AppendLine("Anomaly Report")
-        report.AppendLine($"Anomaly Frequency: {Ye9z():P2}")
+        report.AppendLine($"Anomaly Frequency: {CalculateAnomalyFrequency():P2}")
         Dim sample = O.Take(100)
-        ' Uses the same sample and rule as Ye9z, so the listed anomalies match the reported
+        ' Uses the same sample and rule as CalculateAnomalyFrequency, so the listed anomalies match the reported
         ' frequency.
         Dim average As Double = sample.Average(Function(entry) entry.Value)
 
@@ -108,7 +108,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Sub
 
 
-    Public Sub Lt42()
+    Public Sub TrimFlowHistory()
         If O.Count > 5000 Then
             Dim oldestKeys = O.Keys.OrderBy(Function(key) key).Take(1000)
 
@@ -120,7 +120,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         End If
     End Sub
 
-    Public Function o9P8() As String
+    Public Function GetScalabilityMetrics() As String
         Dim metrics As New StringBuilder()
         metrics.AppendLine($"Data Points: {O.Count}")
         ' Converts bytes to megabytes without rounding; 52428800 bytes shows as 50.
@@ -128,10 +128,10 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return metrics.ToString()
     End Function
 
-    Public Sub Dx5a()
+    Public Sub GenerateScalabilityReport()
         Dim report As New StringBuilder()
         report.AppendLine("Scalability Report")
-        report.AppendLine(o9P8())
+        report.AppendLine(GetScalabilityMetrics())
         reportWriter.WriteAllText($"Scalability_Report_{DateTime.Now:yyyyMMdd}.txt", report.ToString())
     End Sub
 

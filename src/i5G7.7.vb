@@ -3,31 +3,31 @@ Imports System.Threading
 
 Partial Friend NotInheritable Class ElevatorTrafficSystem
 
-    Public Sub Bp3r()
+    Public Sub RunSecurityCheck()
         Dim elevatorId As Integer
         For Each elevatorId In I.Keys
-            If La6w(elevatorId) Then
+            If IsSecurityBreach(elevatorId) Then
                 I(elevatorId) = "LOCKED"
-                i8PF(elevatorId)
+                ReportLock(elevatorId)
             End If
         Next
     End Sub
 
-    Private Sub i8PF(ByVal elevatorId As Integer)
+    Private Sub ReportLock(ByVal elevatorId As Integer)
         Console.WriteLine(String.Format("Lock in Elevator {0} at {1}", elevatorId, DateTime.Now))
     End Sub
 
-    Public Function La6w(ByVal elevatorId As Integer) As Boolean
+    Public Function IsSecurityBreach(ByVal elevatorId As Integer) As Boolean
         ' Rnd() returns a value in [0, 1), so about 1 check in 100 comes back True, and each
-        ' elevator is checked once per Bp3r pass.
+        ' elevator is checked once per RunSecurityCheck pass.
         Return Rnd() < 0.01
     End Function
 
-    Public Function Bz9b() As Integer
+    Public Function CountSecurityIncidents() As Integer
         Dim incidents As Integer = 0
         Dim elevatorId As Integer
         For Each elevatorId In I.Keys
-            ' Exact, case-sensitive match on the "LOCKED" status written by Bp3r; change both
+            ' Exact, case-sensitive match on the "LOCKED" status written by RunSecurityCheck; change both
             ' together.
             If I(elevatorId) = "LOCKED" Then
                 incidents += 1
@@ -36,10 +36,10 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return incidents
     End Function
 
-    Public Sub Eo7w()
+    Public Sub GenerateSecurityReport()
         Dim r = New StringBuilder()
         r.AppendLine("Security Report")
-        r.AppendLine(String.Format("Total Incidents: {0}", Bz9b()))
+        r.AppendLine(String.Format("Total Incidents: {0}", CountSecurityIncidents()))
         Dim elevatorId As Integer
         For Each elevatorId In I.Keys
             If I(elevatorId) = "LOCKED" Then
@@ -52,56 +52,56 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         g.WriteAllText(String.Format("Security_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
     End Sub
 
-    Public Sub Qi1c()
-        If z3Y7() < 0.95 Then
-            Ne0g()
+    Public Sub RestartIfUptimeLow()
+        If CalculateUptime() < 0.95 Then
+            RestartSystem()
         End If
     End Sub
 
-    Public Function Xz12() As String
+    Public Function GetPerformanceSummary() As String
         Dim r = New StringBuilder()
         ' P2 multiplies by 100, so 0.9834 prints as about "98.34 %".
-        r.AppendLine(String.Format("Uptime: {0:P2}", z3Y7()))
+        r.AppendLine(String.Format("Uptime: {0:P2}", CalculateUptime()))
         r.AppendLine(String.Format("Response Time: {0:F2} seconds", monitor.GetAverageResponseTime()))
         r.AppendLine(String.Format("Efficiency: {0:F2} passengers/second", CalculateEfficiency()))
         Return r.ToString()
     End Function
 
-    Public Sub Bf1i()
+    Public Sub GeneratePerformanceReport()
 
         Dim r = New StringBuilder()
 
         r.AppendLine("Performance Report")
 
-        r.AppendLine(Xz12())
+        r.AppendLine(GetPerformanceSummary())
 
         g.WriteAllText(String.Format("Performance_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
     End Sub
 
-    Public Sub Ak90()
-        g5D4()
-        Qm70()
-        s4F8()
+    Public Sub RunOptimizationCycle()
+        MoveToPredictedFloors()
+        RepositionIdleElevators()
+        RunNightMaintenance()
     End Sub
 
-    Public Function Qx9i() As String
+    Public Function GetOptimizationSummary() As String
         Dim r = New StringBuilder()
-        r.AppendLine(String.Format("Energy Savings: {0:F2} kWh", Ce10()))
-        r.AppendLine(String.Format("Wait Time: {0:F2} seconds", a6E3()))
-        r.AppendLine(String.Format("Satisfaction: {0:F2}", Wn0q()))
+        r.AppendLine(String.Format("Energy Savings: {0:F2} kWh", CalculateEnergySavings()))
+        r.AppendLine(String.Format("Wait Time: {0:F2} seconds", CalculateAverageWaitTime()))
+        r.AppendLine(String.Format("Satisfaction: {0:F2}", CalculateSatisfaction()))
         Return r.ToString()
     End Function
 
-    Public Sub Pt0j()
+    Public Sub GenerateOptimizationReport()
         Dim r = New StringBuilder()
 
         r.AppendLine("Optimization Report")
-        r.AppendLine(Qx9i())
+        r.AppendLine(GetOptimizationSummary())
 
         g.WriteAllText(String.Format("Optimization_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
     End Sub
 
-    Public Sub k8HD()
+    Public Sub RunMonitoringLoop()
 
         Dim running = True
 
@@ -109,8 +109,8 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         While running
 
             monitor.CheckForAlerts()
-            b0WF()
-            Bp3r()
+            DetectAnomalies()
+            RunSecurityCheck()
             ' 60000 ms is one minute, added after each pass, so passes start a little more than a
             ' minute apart.
             Thread.Sleep(60000)
@@ -119,47 +119,47 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     End Sub
 
-    Public Function f3DT() As String
+    Public Function GetMonitoringSummary() As String
         Dim r = New StringBuilder()
         r.AppendLine(String.Format("Alert Frequency: {0:F4} alerts/minute", monitor.GetAlertFrequency()))
-        r.AppendLine(String.Format("Anomaly Frequency: {0:P2}", Ye9z()))
-        r.AppendLine(String.Format("Security Incidents: {0}", Bz9b()))
+        r.AppendLine(String.Format("Anomaly Frequency: {0:P2}", CalculateAnomalyFrequency()))
+        r.AppendLine(String.Format("Security Incidents: {0}", CountSecurityIncidents()))
         Return r.ToString()
     End Function
 
-    Public Sub Mm28()
+    Public Sub GenerateMonitoringReport()
 
         Dim r = New StringBuilder()
         r.AppendLine("Monitoring Report")
-        r.AppendLine(f3DT())
+        r.AppendLine(GetMonitoringSummary())
 
         g.WriteAllText(String.Format("Monitoring_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
 
     End Sub
 
-    Public Sub g2Q6()
+    Public Sub BackupState()
         SaveState()
         ' The stamp goes down to the second, so two backups in the same second get the same name.
         Dim backupFileName As String = String.Format("Backup_{0:yyyyMMddHHmmss}.txt", DateTime.Now)
         g.Copy(String.Format("State_{0:yyyyMMddHHmmss}.txt", DateTime.Now), backupFileName)
     End Sub
 
-    ' The backup files g2Q6 writes in the working directory (Backup_ and a 14-digit stamp, so
+    ' The backup files BackupState writes in the working directory (Backup_ and a 14-digit stamp, so
     ' Backup_Report_ files are left out).
     Private Function BackupFiles() As String()
         Return g.FileSystem.Directory.GetFiles(".", "Backup_??????????????.txt")
     End Function
 
-    Public Function Xn5p() As Integer
+    Public Function CountBackups() As Integer
         Dim backups As String() = BackupFiles()
         Return backups.Length
     End Function
 
-    Public Sub w1BX()
+    Public Sub GenerateBackupReport()
 
         Dim r = New StringBuilder()
         r.AppendLine("Backup Report")
-        r.AppendLine(String.Format("Total Backups: {0}", Xn5p()))
+        r.AppendLine(String.Format("Total Backups: {0}", CountBackups()))
         Dim backups As String() = BackupFiles()
         Dim bi = 0
 
@@ -171,7 +171,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     End Sub
 
-    Public Sub Hd6z()
+    Public Sub RestoreLatestBackup()
         ' The latest backup: the names carry the time, so the greatest name is the newest.
         Dim request As Object = BackupFiles().Max()
         If TypeOf request Is String Then
@@ -179,7 +179,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         End If
     End Sub
 
-    Public Function Ca16() As Double
+    Public Function CalculateRecoverySuccessRate() As Double
         Dim successCount As Integer = 0
         Dim failureCount As Integer = 0
         Dim requests As String() = BackupFiles()
@@ -198,10 +198,10 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         End If
     End Function
 
-    Public Sub Lx89()
+    Public Sub GenerateRecoveryReport()
         Dim r = New StringBuilder()
         r.AppendLine("Recovery Report")
-        r.AppendLine(String.Format("Success Rate: {0:P2}", Ca16()))
+        r.AppendLine(String.Format("Success Rate: {0:P2}", CalculateRecoverySuccessRate()))
 
         Dim backups As String() = BackupFiles()
         Dim bi = 0
@@ -213,27 +213,27 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         g.WriteAllText(String.Format("Recovery_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
     End Sub
 
-    Public Sub Xw2b()
-        Dim entry As Object = String.Format("System Status at {0}: {1}", DateTime.Now, Xz12().Replace(Environment.NewLine, " ").Trim())
+    Public Sub LogSystemStatus()
+        Dim entry As Object = String.Format("System Status at {0}: {1}", DateTime.Now, GetPerformanceSummary().Replace(Environment.NewLine, " ").Trim())
         g.AppendAllText("System_Log.txt", CStr(entry) & vbCrLf)
     End Sub
 
-    Public Sub o9X8()
+    Public Sub GenerateLoggingReport()
 
         Dim r = New StringBuilder()
         r.AppendLine("Logging Report")
-        ' Each Xw2b entry is one line, so this counts the entries.
+        ' Each LogSystemStatus entry is one line, so this counts the entries.
         r.AppendLine(String.Format("Log Entries: {0}", g.ReadAllLines("System_Log.txt").Length))
 
         g.WriteAllText(String.Format("Logging_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
 
     End Sub
 
-    Public Sub Wb7a()
+    Public Sub GenerateSystemHealthReports()
 
-        Nr02()
-        Bf1i()
-        Pt0j()
+        GenerateDiagnosticsReport()
+        GeneratePerformanceReport()
+        GenerateOptimizationReport()
 
     End Sub
 

@@ -3,7 +3,7 @@ Imports System.Text
 
 Partial Friend NotInheritable Class ElevatorTrafficSystem
 
-    Public Function Ns4d() As Double
+    Public Function CalculateDiagnosticsCoverage() As Double
         Dim flag3 As Boolean = False
         Dim flag4 As Boolean = False
         Dim flag7 As Boolean = False
@@ -74,27 +74,27 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return num14
     End Function
 
-    Public Sub Qe1q()
+    Public Sub GenerateDiagnosticsCoverageReport()
         Dim builder As ISerializable = New StringBuilder()
         DirectCast(builder, StringBuilder).AppendLine("Diagnostics Coverage Report")
-        TryCast(builder, StringBuilder).AppendLine($"Coverage: {Ns4d():P2}")
-        ' This file name is not among those Ns4d checks, so writing it does not raise its own
+        TryCast(builder, StringBuilder).AppendLine($"Coverage: {CalculateDiagnosticsCoverage():P2}")
+        ' This file name is not among those CalculateDiagnosticsCoverage checks, so writing it does not raise its own
         ' score.
         g.WriteAllText($"Diagnostics_Coverage_Report_{DateTime.Now:yyyyMMdd}.txt", DirectCast(builder, StringBuilder).ToString())
     End Sub
 
-    Public Sub t8W3()
-        w9N7()
-        s4F8()
-        Ck1n()
+    Public Sub RunMaintenanceCycle()
+        PerformDueMaintenance()
+        RunNightMaintenance()
+        GenerateMaintenanceSchedule()
     End Sub
 
-    Public Function Ka7s() As Double
+    Public Function CalculateMaintenanceEfficiency() As Double
         Dim num4 As Double
         Dim num As Integer = 0
         Dim num2 As Integer = CInt(I.Count())
         For Each num3 As Integer In I.Keys
-            If Not Ld2s(num3) Then
+            If Not IsMaintenanceDue(num3) Then
                 num += 1
             End If
         Next
@@ -103,34 +103,34 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return num4
     End Function
 
-    Public Sub Rq15()
+    Public Sub GenerateMaintenanceEfficiencyReport()
         Dim builder As Object = New StringBuilder()
         TryCast(builder, StringBuilder).AppendLine("Maintenance Efficiency Report")
-        DirectCast(builder, StringBuilder).AppendLine($"Efficiency: {Ka7s():P2}")
+        DirectCast(builder, StringBuilder).AppendLine($"Efficiency: {CalculateMaintenanceEfficiency():P2}")
         For Each num As Integer In I.Keys
-            ' Ld2s returning True marks an elevator as pending, and Ka7s leaves those out of
+            ' IsMaintenanceDue returning True marks an elevator as pending, and CalculateMaintenanceEfficiency leaves those out of
             ' the efficiency score.
-            TryCast(builder, StringBuilder).AppendLine($"Elevator {num}: Maintenance {If(Ld2s(num), "Pending", "Completed")}")
+            TryCast(builder, StringBuilder).AppendLine($"Elevator {num}: Maintenance {If(IsMaintenanceDue(num), "Pending", "Completed")}")
         Next
 
         g.WriteAllText($"Maintenance_Efficiency_Report_{DateTime.Now:yyyyMMdd}.txt", DirectCast(builder, StringBuilder).ToString())
     End Sub
 
-    Public Sub Xw38()
-        Lb42()
-        a1EX()
-        ' z1ZQ runs last, so the summary reports Bx2q after Lb42 and a1EX have run.
-        z1ZQ()
+    Public Sub RunUpgradeCycle()
+        UpgradeElevators()
+        GenerateUpgradeSchedule()
+        ' LogUpgradeSummary runs last, so the summary reports CalculateUpgradeCost after UpgradeElevators and GenerateUpgradeSchedule have run.
+        LogUpgradeSummary()
     End Sub
 
-    Private Sub z1ZQ()
-        Dim text As String = $"Upgrade Summary at {DateTime.Now}: {Bx2q()} USD"
+    Private Sub LogUpgradeSummary()
+        Dim text As String = $"Upgrade Summary at {DateTime.Now}: {CalculateUpgradeCost()} USD"
         ' This appends instead of overwriting, and the file name has no date, so one line is
         ' added per call.
         g.AppendAllText("Upgrade_Summary.txt", text & vbCrLf)
     End Sub
 
-    Public Function g8C1() As Double
+    Public Function CalculateUpgradeEfficiency() As Double
         Dim num4 As Double
         Dim num As Integer = 0
         Dim num2 As Integer = CInt(I.Count())
@@ -146,27 +146,27 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return num4
     End Function
 
-    Public Sub Zq1f()
+    Public Sub GenerateUpgradeEfficiencyReport()
         Dim builder As Object = New StringBuilder()
         DirectCast(builder, StringBuilder).AppendLine("Upgrade Efficiency Report")
-        DirectCast(builder, StringBuilder).AppendLine($"Efficiency: {g8C1():P2}")
-        DirectCast(builder, StringBuilder).AppendLine($"Total Cost: {Bx2q()} USD")
+        DirectCast(builder, StringBuilder).AppendLine($"Efficiency: {CalculateUpgradeEfficiency():P2}")
+        DirectCast(builder, StringBuilder).AppendLine($"Total Cost: {CalculateUpgradeCost()} USD")
         g.WriteAllText($"Upgrade_Efficiency_Report_{DateTime.Now:yyyyMMdd}.txt", DirectCast(builder, StringBuilder).ToString())
     End Sub
 
-    Public Sub Tj1z()
+    Public Sub TestElevators()
         For Each num As Integer In I.Keys
-            ' The elevator shows TESTING while both Wf5x calls run, first with T and then with
+            ' The elevator shows TESTING while both MoveElevator calls run, first with T and then with
             ' 1.
             I(num) = "TESTING"
-            Wf5x(num, T)
-            Wf5x(num, 1)
+            MoveElevator(num, T)
+            MoveElevator(num, 1)
             ' The status is set to IDLE afterwards whatever it was before the test.
             I(num) = "IDLE"
         Next
     End Sub
 
-    Public Function Ho4i() As Double
+    Public Function CalculateTestingCoverage() As Double
         Dim num5 As Double
         Dim num As Integer = 0
         Dim num2 As Integer = CInt(I.Count())
@@ -182,10 +182,10 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return num5
     End Function
 
-    Public Sub b0TK()
+    Public Sub GenerateTestingReport()
         Dim builder As ISerializable = New StringBuilder()
         TryCast(builder, StringBuilder).AppendLine("Testing Report")
-        TryCast(builder, StringBuilder).AppendLine($"Coverage: {Ho4i():P2}")
+        TryCast(builder, StringBuilder).AppendLine($"Coverage: {CalculateTestingCoverage():P2}")
         For Each num As Integer In I.Keys
             TryCast(builder, StringBuilder).AppendLine($"Elevator {num}: Position {j(num - 1)}")
         Next
@@ -193,14 +193,14 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         g.WriteAllText($"Testing_Report_{DateTime.Now:yyyyMMdd}.txt", DirectCast(builder, StringBuilder).ToString())
     End Sub
 
-    Public Sub f1NM()
+    Public Sub CorrectInvalidConfiguration()
         Dim flag3 As Boolean = Not ValidateConfiguration()
         If flag3 Then
-            n1E4(0)
+            RestoreService(0)
         End If
     End Sub
 
-    Public Function d9PC() As Double
+    Public Function CalculateValidationSuccessRate() As Double
         Dim num4 As Double
         Dim num As Integer = 0
         ' The denominator is 1, so the rate is only ever 0.00% or 100.00%.
@@ -214,18 +214,18 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return num4
     End Function
 
-    Public Sub Ww24()
+    Public Sub GenerateValidationReport()
         Dim builder As Object = New StringBuilder()
         TryCast(builder, StringBuilder).AppendLine("Validation Report")
-        TryCast(builder, StringBuilder).AppendLine($"Success Rate: {d9PC():P2}")
+        TryCast(builder, StringBuilder).AppendLine($"Success Rate: {CalculateValidationSuccessRate():P2}")
         DirectCast(builder, StringBuilder).AppendLine($"Configuration Valid: {ValidateConfiguration()}")
         g.WriteAllText($"Validation_Report_{DateTime.Now:yyyyMMdd}.txt", TryCast(builder, StringBuilder).ToString())
     End Sub
 
-    Public Sub Wr8g()
+    Public Sub GenerateRoutineReports()
         GenerateDailyReport()
-        Bf1i()
-        Pt0j()
-        e4N7()
+        GeneratePerformanceReport()
+        GenerateOptimizationReport()
+        GenerateEnergyReport()
     End Sub
 End Class

@@ -26,12 +26,12 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         U.a = New Dictionary(Of String, Double)
 
         ' A building of 40 floors (GetRandomFloor and DistributeIdleElevators send cars up to 40)
-        ' with 4 cars of 20 passengers. i6W3 gives 0 to 25 * 4 - 1 passengers, the range y9Q3 gives.
+        ' with 4 cars of 20 passengers. GeneratePassengerCount gives 0 to 25 * 4 - 1 passengers, the range GenerateFlowHistory gives.
         numFloors = 40
         numLanes = 4
         maxDailyDeliveries = 25
         h = 20
-        ' The weighted sum Bi6s takes reaches about 58 (Saturday, 24 h, flows of 99), so s = 1.7
+        ' The weighted sum PredictFlow takes reaches about 58 (Saturday, 24 h, flows of 99), so s = 1.7
         ' makes it read as a load in percent.
         s = 1.7
         F = 0.1
@@ -42,13 +42,13 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         fileSystem = g
         fileStore = g
         reportWriter = g
-        Wx4q()
+        InitializeElevatorsAndModel()
         monitor = New ElevatorMonitor(Me, elevatorFloors, elevatorStates, numLanes, g, U)
     End Sub
 #End Region
 
 #Region "Timer Methods"
-    Sub Wx4q()
+    Sub InitializeElevatorsAndModel()
         For i As Integer = 1 To numLanes
             elevatorFloors.Add(1)
             elevatorStates.Add(i, "IDLE")
@@ -64,7 +64,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         U.a.Add("recent_trends", 0.1)
     End Sub
 
-    Sub y9Q3()
+    Sub GenerateFlowHistory()
         Dim startTime As DateTime = DateTime.Now
         For i As Integer = 1 To 1000 Step 1
             'Shift back by 15 minutes on each iteration
@@ -77,7 +77,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 #End Region
 
 #Region "Get Delivery Rates"
-    Function Fk9q(ByVal last_n As Integer) As Double
+    Function GetMeanRecentFlow(ByVal last_n As Integer) As Double
         'Get N number of flow rates from current database (traffic) and find average
         Dim flows = flowHistory.Take(last_n)
         Dim flowSum As Integer = 0
@@ -100,13 +100,13 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
 
-    Sub b5R0()
+    Sub RunTrainingRounds()
         Dim i = U.q
 
         For k = 1 To i
             For Each P In flowHistory
                 'apply time factor to find adjusted weight
-                Dim adjustedWeight As Double = Bi6s(P.Key)
+                Dim adjustedWeight As Double = PredictFlow(P.Key)
                 Dim a As Double = P.Value
             Next
         Next
@@ -116,44 +116,44 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 #End Region
 
 #Region "Find Mean Flow"
-    Function Bi6s(ByVal transaction_start_time As DateTime) As Double
+    Function PredictFlow(ByVal transaction_start_time As DateTime) As Double
         Dim TransactionTimeOfDay = transaction_start_time.TimeOfDay
 
         ' DayOfWeek runs from Sunday = 0 to Saturday = 6.
         Dim dayWeight As Double = U.a("day_of_week") * transaction_start_time.DayOfWeek
         Dim timeWeight As Double = U.a("time_of_day") * (TransactionTimeOfDay.TotalHours)
-        Dim historicTrafficWeight As Double = U.a("historical_flow") * Fk9q(10)
-        Dim recentTrafficWeight As Double = U.a("recent_trends") * Fk9q(5)
+        Dim historicTrafficWeight As Double = U.a("historical_flow") * GetMeanRecentFlow(10)
+        Dim recentTrafficWeight As Double = U.a("recent_trends") * GetMeanRecentFlow(5)
 
         Return ((dayWeight + timeWeight + historicTrafficWeight + recentTrafficWeight) * s)
     End Function
 #End Region
 
 #Region "Calculation Methods"
-    Private Sub x2K1(ByVal flow_rate As Double, ByVal start_time As Date)
+    Private Sub UpdateWeights(ByVal flow_rate As Double, ByVal start_time As Date)
         U.a("day_of_week") += s * flow_rate * start_time.DayOfWeek
         U.a("time_of_day") += s * flow_rate * start_time.TimeOfDay.TotalHours
-        U.a("historical_flow") += s * flow_rate * Fk9q(10)
-        U.a("recent_trends") += s * flow_rate * Fk9q(5)
+        U.a("historical_flow") += s * flow_rate * GetMeanRecentFlow(10)
+        U.a("recent_trends") += s * flow_rate * GetMeanRecentFlow(5)
     End Sub
 #End Region
 
 #Region "Position Functions"
 
-    Sub g5D4()
+    Sub MoveToPredictedFloors()
         ' Each move sleeps before returning, so elevators move one after another, not together.
         For Each i As Integer In elevatorStates.Keys
-            Dim v = Mn8w(i)
-            Wf5x(i, v)
+            Dim v = PredictNextFloor(i)
+            MoveElevator(i, v)
         Next
 
     End Sub
 
-    Function Mn8w(ByVal elevator_n As Integer) As Integer
+    Function PredictNextFloor(ByVal elevator_n As Integer) As Integer
         ' Elevator numbers start at 1 but the floor list is zero-based, so subtract 1.
         Dim floorStop As Integer = elevatorFloors(elevator_n - 1)
 
-        Dim fstop As Double = Bi6s(DateTime.Now)
+        Dim fstop As Double = PredictFlow(DateTime.Now)
         ' The factor is read as a percentage of the building height, then clamped to 1..numFloors.
         ' With a factor of 45 and 20 floors, Floor(45 * 20 / 100) gives floor 9. A factor below 5
         ' gives floor 0, which is raised to 1.
@@ -163,7 +163,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return nextFloor
     End Function
 
-    Sub Wf5x(ByVal elevator_n As Integer, ByVal floor As Integer)
+    Sub MoveElevator(ByVal elevator_n As Integer, ByVal floor As Integer)
         Dim floorStop As Integer = elevatorFloors(elevator_n - 1)
         ' The car shows MOVING while it travels and then its status from before (EMERGENCY,
         ' MAINTENANCE, OVERLOADED... stay until their job sets them back).
@@ -182,9 +182,9 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
 #Region "Transactions"
 
-    Sub y8M7()
+    Sub RunFlowRecorder()
         Do While True
-            Dim deliveries As Integer = i6W3()
+            Dim deliveries As Integer = GeneratePassengerCount()
             flowHistory.Add(DateTime.Now, deliveries)
 
             ' Only the oldest timestamp is dropped, one per new reading, to hold the history at
@@ -197,7 +197,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Loop
     End Sub
 
-    Function i6W3() As Integer
+    Function GeneratePassengerCount() As Integer
         Dim deliveries As Integer = Math.Floor(Rnd() * maxDailyDeliveries * numLanes)
         ' Rnd is in [0, 1), so the count is 0 to maxDailyDeliveries * numLanes - 1.
         Return Math.Max(0, Math.Min(deliveries, maxDailyDeliveries * numLanes))

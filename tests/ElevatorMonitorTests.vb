@@ -8,13 +8,13 @@ Public Class ElevatorMonitorTests
     Public Sub Alerts_CountAndReportTheCarsInCriticalStates()
         ElevatorTrafficSystemTests.Delete(ElevatorTrafficSystemTests.Today("Alert_Report"))
         Dim sys = ElevatorTrafficSystemTests.NewSystem(), m = Monitor(sys)
-        sys.y9Q3()
+        sys.GenerateFlowHistory()
         Assert.Equal(0.0, m.GetAlertFrequency())
         sys.TriggerEmergency(2)
         ElevatorTrafficSystemTests.States(sys)(4) = "OVERLOADED"
         m.CheckForAlerts()
         Assert.Equal(0.5, m.GetAlertFrequency())
-        Assert.Contains("Alert Frequency: 0.5000", sys.f3DT())
+        Assert.Contains("Alert Frequency: 0.5000", sys.GetMonitoringSummary())
         m.GenerateAlertReport()
         Dim report = File.ReadAllText(ElevatorTrafficSystemTests.Today("Alert_Report"))
         Assert.Contains("Elevator 2: Alert", report)
@@ -52,11 +52,11 @@ Public Class ElevatorMonitorTests
         ElevatorTrafficSystemTests.Floors(sys)(1) = 7
         Assert.Equal(3.0, m.GetAverageResponseTime())
         Assert.Equal(0.75, m.GetPrioritizationEfficiency())
-        ' The seconds per floor e7FR sets (3 for an empty flow) are the monitor's.
+        ' The seconds per floor AdjustSpeedForLoad sets (3 for an empty flow) are the monitor's.
         For k = 1 To 10
             ElevatorTrafficSystemTests.History(sys).Add(DateTime.Now.AddMinutes(-k), 0)
         Next
-        sys.e7FR()
+        sys.AdjustSpeedForLoad()
         Assert.Equal(4.5, m.GetAverageResponseTime())
         ' So are the positions LoadState reads.
         File.WriteAllText("Monitor_State.txt", "Elevator Positions: 10,20,30,40" & vbCrLf & "Elevator Status: IDLE,IDLE,IDLE,IDLE")
