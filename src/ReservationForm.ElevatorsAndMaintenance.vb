@@ -223,10 +223,6 @@ Partial Friend NotInheritable Class ReservationForm
         Return elevator.N
     End Function
 
-    Public Sub g7JD(text As String)
-        LogMessage(text)
-    End Sub
-
     Public Function GetReservationElevator(reservationId As Integer) As Integer
         If x.ContainsKey(reservationId) = False Then
             ' Unknown ids give 0, which looks the same as an elevator id of 0.
