@@ -178,7 +178,6 @@ Partial Friend NotInheritable Class Dashboard
         effectHistory = New List(Of Object)
         startTime = Date.Now
         state.AnimationEnabled = True
-        state.a = 10
         ' 100 is only the initial capacity. The limit is enforced in AnimationTimer_Elapsed.
         colorHistory = New Queue(Of Color)(100)
         state.ProfilePath = "lighting_profiles.xml"
@@ -186,9 +185,7 @@ Partial Friend NotInheritable Class Dashboard
         tickCount = 0
         moodLock = New Object
         state.ActivityLog = New List(Of String)
-        state.B = 0.05
         transitionSpeed = 0.1
-        state.e = 10
         moodHistory = New Stack(Of String)
         state.EffectQueue = New Queue(Of String)
         state.SessionId = Guid.NewGuid().ToString()
@@ -196,7 +193,6 @@ Partial Friend NotInheritable Class Dashboard
         lastMoodChange = Date.Now
         moodIntensities = New Dictionary(Of String, Double)
         state.EffectDuration = 1000
-        state.t = 0.5
         state.RenderPending = False
         renderLock = New Object
         state.PaletteColors = New List(Of Color)

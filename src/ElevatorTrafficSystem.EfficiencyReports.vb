@@ -159,7 +159,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
             ' The elevator shows TESTING while both MoveElevator calls run, first with T and then with
             ' 1.
             I(num) = "TESTING"
-            MoveElevator(num, T)
+            MoveElevator(num, numFloors)
             MoveElevator(num, 1)
             ' The status is set to IDLE afterwards whatever it was before the test.
             I(num) = "IDLE"
@@ -172,7 +172,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim num2 As Integer = CInt(I.Count())
         For Each num3 As Integer In I.Keys
             ' Keys are used as 1-based elevator numbers, so j is read at key minus 1.
-            Dim flag4 As Boolean = j(num3 - 1) = 1
+            Dim flag4 As Boolean = elevatorFloors(num3 - 1) = 1
             If flag4 Then
                 num += 1
             End If
@@ -187,7 +187,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         TryCast(builder, StringBuilder).AppendLine("Testing Report")
         TryCast(builder, StringBuilder).AppendLine($"Coverage: {CalculateTestingCoverage():P2}")
         For Each num As Integer In I.Keys
-            TryCast(builder, StringBuilder).AppendLine($"Elevator {num}: Position {j(num - 1)}")
+            TryCast(builder, StringBuilder).AppendLine($"Elevator {num}: Position {elevatorFloors(num - 1)}")
         Next
 
         g.WriteAllText($"Testing_Report_{DateTime.Now:yyyyMMdd}.txt", DirectCast(builder, StringBuilder).ToString())

@@ -5,20 +5,20 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Private reportWriter As Object
 
     Public Sub GenerateUpgradeSchedule()
-        Dim s As New System.Text.StringBuilder()
+        Dim schedule As New System.Text.StringBuilder()
         For Each elevatorId As Integer In I.Keys
             Dim nextUpgradeDate As DateTime = DateTime.Now.AddDays(90)
-            s.AppendLine($"Elevator {elevatorId}: Next upgrade on {nextUpgradeDate:yyyy-MM-dd}")
+            schedule.AppendLine($"Elevator {elevatorId}: Next upgrade on {nextUpgradeDate:yyyy-MM-dd}")
         Next
-        reportWriter.WriteAllText($"Upgrade_Schedule_{DateTime.Now:yyyyMMdd}.txt", s.ToString())
+        reportWriter.WriteAllText($"Upgrade_Schedule_{DateTime.Now:yyyyMMdd}.txt", schedule.ToString())
     End Sub
 
     Public Function GetHourlyPassengerReport() As String
-        Dim s As New System.Text.StringBuilder()
+        Dim report As New System.Text.StringBuilder()
 
         Dim hourEnergy As New Dictionary(Of Integer, Integer)()
 
-        For Each item In O
+        For Each item In flowHistory
             ' Readings from different days fall into the same hour. The report lists hours in
             ' the order they first appear, not sorted.
             Dim hour As Integer = item.Key.Hour
@@ -30,9 +30,9 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Next
 
         For Each kvp In hourEnergy
-            s.AppendLine($"Hour {kvp.Key}: {kvp.Value} passengers")
+            report.AppendLine($"Hour {kvp.Key}: {kvp.Value} passengers")
         Next
-        Return s.ToString()
+        Return report.ToString()
     End Function
 
     Public Sub MoveRandomlyInLowTraffic()
@@ -52,18 +52,18 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Function CalculateEnergySavings() As Double
         ' For example, T = 20 and numLanes = 5 give 10.0. If actual use is above that, savings are
         ' negative.
-        Dim normalUsage As Double = (T * numLanes) * 0.1
+        Dim normalUsage As Double = (numFloors * numLanes) * 0.1
         Dim actualUsage As Double = EstimateEnergyUsage()
         Return normalUsage - actualUsage
     End Function
 
     Public Sub GenerateEnergyReport()
-        Dim s As New System.Text.StringBuilder()
-        s.AppendLine("Energy Report")
-        s.AppendLine($"Total Consumption: {EstimateEnergyUsage():F2} kWh")
-        s.AppendLine($"Savings: {CalculateEnergySavings():F2} kWh")
+        Dim report As New System.Text.StringBuilder()
+        report.AppendLine("Energy Report")
+        report.AppendLine($"Total Consumption: {EstimateEnergyUsage():F2} kWh")
+        report.AppendLine($"Savings: {CalculateEnergySavings():F2} kWh")
 
-        reportWriter.WriteAllText($"Energy_Report_{DateTime.Now:yyyyMMdd}.txt", s.ToString())
+        reportWriter.WriteAllText($"Energy_Report_{DateTime.Now:yyyyMMdd}.txt", report.ToString())
     End Sub
 
 
@@ -71,7 +71,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         For Each elevatorId As Integer In I.Keys
             I(elevatorId) = "CALIBRATING"
             MoveElevator(elevatorId, 1)
-            MoveElevator(elevatorId, T)
+            MoveElevator(elevatorId, numFloors)
             MoveElevator(elevatorId, 1)
             ' This overwrites any earlier status, including OVERLOADED, so overload counts
             ' drop after calibration.
@@ -84,7 +84,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         For Each elevatorId As Integer In I.Keys
             ' An elevator counts as accurate only when its position is exactly 1 or T. j is
             ' indexed from zero, so elevator ids are taken to start at 1.
-            If j(elevatorId - 1) = 1 OrElse j(elevatorId - 1) = T Then
+            If elevatorFloors(elevatorId - 1) = 1 OrElse elevatorFloors(elevatorId - 1) = numFloors Then
                 c += 1
             End If
         Next
@@ -94,18 +94,18 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
     Public Sub GenerateCalibrationReport()
-        Dim s As New System.Text.StringBuilder()
-        s.AppendLine("Calibration Report")
-        s.AppendLine($"Accuracy: {CalculateCalibrationAccuracy():P2}")
+        Dim report As New System.Text.StringBuilder()
+        report.AppendLine("Calibration Report")
+        report.AppendLine($"Accuracy: {CalculateCalibrationAccuracy():P2}")
         For Each elevatorId As Integer In I.Keys
-            s.AppendLine($"Elevator {elevatorId}: Position {j(elevatorId - 1)}")
+            report.AppendLine($"Elevator {elevatorId}: Position {elevatorFloors(elevatorId - 1)}")
         Next
-        reportWriter.WriteAllText($"Calibration_Report_{DateTime.Now:yyyyMMdd}.txt", s.ToString())
+        reportWriter.WriteAllText($"Calibration_Report_{DateTime.Now:yyyyMMdd}.txt", report.ToString())
     End Sub
 
     Public Sub CheckOverload(ByVal elevatorId As Integer)
-        ' This is strictly greater, so a load equal to h is not an overload.
-        If GeneratePassengerCount() > h Then
+        ' This is strictly greater, so a load equal to elevatorCapacity is not an overload.
+        If GeneratePassengerCount() > elevatorCapacity Then
             I(elevatorId) = "OVERLOADED"
             MoveElevator(elevatorId, 1)
             ReportOverload(elevatorId)
@@ -127,16 +127,16 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
     Public Sub GenerateOverloadReport()
-        Dim s As New System.Text.StringBuilder()
-        s.AppendLine("Overload Report")
-        s.AppendLine($"Total Incidents: {CountOverloads()}")
+        Dim report As New System.Text.StringBuilder()
+        report.AppendLine("Overload Report")
+        report.AppendLine($"Total Incidents: {CountOverloads()}")
         For Each elevatorId As Integer In I.Keys
             If I(elevatorId) = "OVERLOADED" Then
                 ' This prints the time the report is written, not when the overload happened.
-                s.AppendLine($"Elevator {elevatorId}: Overloaded at {DateTime.Now}")
+                report.AppendLine($"Elevator {elevatorId}: Overloaded at {DateTime.Now}")
             End If
         Next
-        reportWriter.WriteAllText($"Overload_Report_{DateTime.Now:yyyyMMdd}.txt", s.ToString())
+        reportWriter.WriteAllText($"Overload_Report_{DateTime.Now:yyyyMMdd}.txt", report.ToString())
     End Sub
 
 End Class

@@ -74,12 +74,12 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Function CalculateForecastAccuracy() As Double
         Dim correct As Integer = 0
         Dim total As Integer = 0
-        For Each reading In O
+        For Each reading In flowHistory
             Dim prevTime = PredictFlow(reading.Key.AddHours(-1))
             ' Each reading is checked against the forecast for one hour before its own time. A hit
-            ' needs the gap to be strictly under U.U times the reading, so a reading of zero or
+            ' needs the gap to be strictly under modelParameters.PredictionTolerance times the reading, so a reading of zero or
             ' less never counts as correct.
-            If Math.Abs(prevTime - reading.Value) < U.U * reading.Value Then correct += 1
+            If Math.Abs(prevTime - reading.Value) < modelParameters.PredictionTolerance * reading.Value Then correct += 1
             total += 1
         Next
         ' With no readings the accuracy is 0, not a division by zero.
@@ -185,12 +185,12 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     ''' <summary>
     ''' The correction CorrectInvalidConfiguration and CorrectIfUnhealthy run: the seconds per floor are set again from the load (AdjustSpeedForLoad),
-    ''' which leaves U.i positive, and every car is put back into service at floor a, raised to 1
+    ''' which leaves SecondsPerFloor positive, and every car is put back into service at floor a, raised to 1
     ''' as PredictNextFloor raises floor 0 and kept within T, so the callers' 0 sends them to floor 1.
     ''' </summary>
-    Private Sub RestoreService(ByVal a As Integer)
+    Private Sub RestoreService(ByVal targetFloor As Integer)
         AdjustSpeedForLoad()
-        Dim floor As Integer = Math.Max(1, Math.Min(T, a))
+        Dim floor As Integer = Math.Max(1, Math.Min(numFloors, targetFloor))
         For Each elevatorId As Integer In I.Keys
             I(elevatorId) = "IDLE"
             MoveElevator(elevatorId, floor)

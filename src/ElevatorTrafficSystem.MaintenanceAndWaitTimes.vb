@@ -7,7 +7,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
                 Dim targetFloor As Integer = FindBusyFloor(elevator)
 
                 ' j is indexed from zero while car numbers start at 1, hence elevator - 1.
-                If Math.Abs(j(elevator - 1) - targetFloor) > 5 Then
+                If Math.Abs(elevatorFloors(elevator - 1) - targetFloor) > 5 Then
                     MoveElevator(elevator, targetFloor)
                 End If
             End If
@@ -15,20 +15,20 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Sub
     ''' <summary>
     ''' Scans floors 1 to T and picks the floor closest to the car whose load, read that many
-    ''' minutes ahead, is above U.U. On ties the lower floor wins. If no floor qualifies, the car's
+    ''' minutes ahead, is above the prediction tolerance. On ties the lower floor wins. If no floor qualifies, the car's
     ''' current floor is returned.
     ''' </summary>
-    Public Function FindBusyFloor(a As Integer) As Integer
+    Public Function FindBusyFloor(elevatorId As Integer) As Integer
         Dim result As Integer
-        Dim currentFloor As Integer = j(a - 1)
-        Dim smallestDistance As Integer = T
+        Dim currentFloor As Integer = elevatorFloors(elevatorId - 1)
+        Dim smallestDistance As Integer = numFloors
         Dim bestFloor As Integer = currentFloor
-        Dim topFloor As Integer = T
+        Dim topFloor As Integer = numFloors
         Dim floorNumber As Integer = 1
 
         While floorNumber <= topFloor
             Dim checkTime As DateTime = DateTime.Now.AddMinutes(floorNumber)
-            If PredictFlow(checkTime) > U.U Then
+            If PredictFlow(checkTime) > modelParameters.PredictionTolerance Then
                 Dim distance As Integer = Math.Abs(floorNumber - currentFloor)
                 If distance < smallestDistance Then
                     smallestDistance = distance
@@ -53,33 +53,33 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     ''' <summary>
     ''' A car is due when more than 30 days have passed since its last maintenance.
     ''' </summary>
-    Public Function IsMaintenanceDue(a As Integer) As Boolean
-        Dim lastMaintenance As DateTime = GetLastMaintenanceDate(a)
+    Public Function IsMaintenanceDue(elevatorId As Integer) As Boolean
+        Dim lastMaintenance As DateTime = GetLastMaintenanceDate(elevatorId)
         Dim elapsed As TimeSpan = DateTime.Now.Subtract(lastMaintenance)
         Return elapsed.TotalDays > 30
     End Function
-    Public Function GetLastMaintenanceDate(a As Integer) As DateTime
+    Public Function GetLastMaintenanceDate(elevatorId As Integer) As DateTime
         Dim result As DateTime
         Dim now As DateTime
 
         now = DateTime.Now
-        ' Gives a random date 0 to 59 days back, so a car is reported as due in 29 of 60 cases.
+        ' Gives elevatorId random date 0 to 59 days back, so elevatorId car is reported as due in 29 of 60 cases.
         result = now.AddDays(-CInt(Math.Floor(Rnd() * 60)))
         Return result
     End Function
-    Private Async Function CompleteMaintenanceAsync(a As Integer) As System.Threading.Tasks.Task
+    Private Async Function CompleteMaintenanceAsync(elevatorId As Integer) As System.Threading.Tasks.Task
         While True
             ' Waits one hour (3,600,000 ms) before the car is set back to IDLE, without blocking
             ' the caller, so PerformDueMaintenance and RunNightMaintenance return at once and due cars are serviced together.
             Await System.Threading.Tasks.Task.Delay(3600000)
-            I(a) = "IDLE"
+            I(elevatorId) = "IDLE"
             Exit While
         End While
-        LogMaintenance(a)
+        LogMaintenance(elevatorId)
     End Function
-    Private Sub LogMaintenance(a As Integer)
-        Dim message = String.Format("Maintenance performed on Elevator {0} at {1}", a, DateTime.Now)
-        ' Cars whose hours end together log one at a time, so no line is lost to a sharing violation.
+    Private Sub LogMaintenance(elevatorId As Integer)
+        Dim message = String.Format("Maintenance performed on Elevator {0} at {1}", elevatorId, DateTime.Now)
+        ' Cars whose hours end together log one at elevatorId time, so no line is lost to elevatorId sharing violation.
         SyncLock g
             g.AppendAllText("Maintenance_Log.txt", message & vbCrLf)
         End SyncLock
@@ -91,7 +91,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Function CalculateAverageWaitTime() As Double
         Dim weightedSum As Double = 0
         Dim totalCount As Integer = 0
-        For Each entry In O
+        For Each entry In flowHistory
             Dim waitTime = EstimateWaitTime(entry.Key)
             weightedSum += waitTime * entry.Value
             totalCount += entry.Value
@@ -99,21 +99,21 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim average As Double = If(totalCount > 0, weightedSum / totalCount, 0)
         Return average
     End Function
-    Public Function EstimateWaitTime(a As DateTime) As Double
-        Dim elevator As Integer = FindNearestIdleElevator(a)
-        Dim distance As Integer = Math.Abs(j(elevator - 1) - 1)
-        ' Example: a car at floor 7 with U.i = 2.5 gives 6 * 2.5 + 5 = 20.
-        Dim waitTime As Double = distance * U.i + 5
+    Public Function EstimateWaitTime(requestTime As DateTime) As Double
+        Dim elevator As Integer = FindNearestIdleElevator(requestTime)
+        Dim distance As Integer = Math.Abs(elevatorFloors(elevator - 1) - 1)
+        ' Example: requestTime car at floor 7 with SecondsPerFloor = 2.5 gives 6 * 2.5 + 5 = 20.
+        Dim waitTime As Double = distance * modelParameters.SecondsPerFloor + 5
         Return waitTime
     End Function
-    Public Function FindNearestIdleElevator(a As DateTime) As Integer
-        Dim smallestDistance As Integer = T
+    Public Function FindNearestIdleElevator(requestTime As DateTime) As Integer
+        Dim smallestDistance As Integer = numFloors
         ' Falls back to car 1 when no car is idle.
         Dim bestElevator As Integer = 1
 
         For Each elevator As Integer In I.Keys
             If I(elevator) = "IDLE" Then
-                Dim distance As Integer = Math.Abs(j(elevator - 1) - 1)
+                Dim distance As Integer = Math.Abs(elevatorFloors(elevator - 1) - 1)
                 If distance < smallestDistance Then
                     smallestDistance = distance
                     bestElevator = elevator
@@ -126,7 +126,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
     Public Function GetThreeQuarterFloor() As Integer
         ' Example: T = 10 gives 7.
-        Dim result As Integer = CInt(Math.Floor(T * 0.75))
+        Dim result As Integer = CInt(Math.Floor(numFloors * 0.75))
         Return result
     End Function
     Public Sub GenerateMetricsReport()
@@ -146,11 +146,11 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         ' Higher load gets a smaller per-floor factor. Loads of exactly 75 or 25 fall into the 2.5
         ' band.
         If load > 75.0 Then
-            U.i = 2.0
+            modelParameters.SecondsPerFloor = 2.0
         ElseIf load < 25.0 Then
-            U.i = 3.0
+            modelParameters.SecondsPerFloor = 3.0
         Else
-            U.i = 2.5
+            modelParameters.SecondsPerFloor = 2.5
         End If
     End Sub
     Public Function CalculateReliability() As Double
@@ -168,10 +168,10 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim availability As Double = If(total > 0, 1 - (unavailable / total), 1)
         Return availability
     End Function
-    Public Sub RecordFeedback(ByVal a As String)
+    Public Sub RecordFeedback(ByVal feedback As String)
         ' Feedback is logged before the case-insensitive check for "slow".
-        g.AppendAllText("Feedback_Log.txt", String.Format("{0}: {1}", DateTime.Now, a) & vbCrLf)
-        Dim isSlow = a.ToLower().Contains("slow")
+        g.AppendAllText("Feedback_Log.txt", String.Format("{0}: {1}", DateTime.Now, feedback) & vbCrLf)
+        Dim isSlow = feedback.ToLower().Contains("slow")
         If isSlow Then
             AdjustSpeedForLoad()
         End If
@@ -197,7 +197,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         I(elevator) = "VIP_SERVICE"
     End Sub
     Public Function GetVipFloor() As Integer
-        Dim result As Integer = T
+        Dim result As Integer = numFloors
         Return result
     End Function
 

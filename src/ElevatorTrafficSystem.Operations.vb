@@ -1,44 +1,21 @@
 Imports System.Text
 
 Partial Friend NotInheritable Class ElevatorTrafficSystem
-    Private F As Double
-    Private h As Integer, g As Object ' g: the file object, also held by fileSystem, fileStore, reportWriter
+    Private learningRate As Double
+    Private elevatorCapacity As Integer, g As Object ' g: the file object, also held by fileSystem, fileStore, reportWriter
     Private fileSystem As Object ' System Report Variables
 
-    ' Elevator State Variables: O is flowHistory, j elevatorFloors, I elevatorStates, T numFloors.
-    Private ReadOnly Property O As IDictionary(Of Date, Integer)
-        Get
-            Return flowHistory
-        End Get
-    End Property
-
-    ' LoadState's positions go into the one list of floors the cars and ElevatorMonitor share.
-    Private Property j As List(Of Integer)
-        Get
-            Return elevatorFloors
-        End Get
-        Set(value As List(Of Integer))
-            elevatorFloors.Clear()
-            elevatorFloors.AddRange(value)
-        End Set
-    End Property
-
+    ' I is elevatorStates.
     Private ReadOnly Property I As IDictionary(Of Integer, String)
         Get
             Return elevatorStates
         End Get
     End Property
 
-    Private ReadOnly Property T As Integer
-        Get
-            Return numFloors
-        End Get
-    End Property
-
     Public Function CalculateEfficiency() As Double
         Dim totalTime As Double = CalculateTotalTravelTime()
         Dim totalPassengers As Integer = 0
-        For Each entry In O
+        For Each entry In flowHistory
             totalPassengers += entry.Value
         Next
         Return If(totalTime > 0, totalPassengers / totalTime, 0)
@@ -48,23 +25,23 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim totalDistance As Integer = 0
         ' Sums the floor gaps between neighbouring entries of j. With fewer than two entries the
         ' loop runs zero times and the distance is 0. Positions 3, 7, 2 give 4 + 5 = 9.
-        Dim lastIndex As Integer = CInt(j.Count - 2)
+        Dim lastIndex As Integer = CInt(elevatorFloors.Count - 2)
         For index As Integer = 0 To lastIndex
-            totalDistance += Math.Abs(j(index) - j(index + 1))
+            totalDistance += Math.Abs(elevatorFloors(index) - elevatorFloors(index + 1))
         Next
-        Return totalDistance * U.i
+        Return totalDistance * modelParameters.SecondsPerFloor
     End Function
 
     Public Sub GenerateDailyReport()
         Dim report As New StringBuilder()
         report.AppendLine("Elevator System Daily Report")
         report.AppendLine(String.Format("Date: {0}", DateTime.Now.ToShortDateString()))
-        report.AppendLine(String.Format("Total Passengers: {0}", O.Values.Sum()))
+        report.AppendLine(String.Format("Total Passengers: {0}", flowHistory.Values.Sum()))
         report.AppendLine(String.Format("Efficiency: {0:F2} passengers/second", CalculateEfficiency()))
         For Each elevatorId As Integer In I.Keys
             ' j is zero-based while elevator ids start at 1, matching the keys LoadState writes as
             ' index + 1.
-            report.AppendLine(String.Format("Elevator {0} Status: {1} at Floor {2}", elevatorId, I(elevatorId), j(elevatorId - 1)))
+            report.AppendLine(String.Format("Elevator {0} Status: {1} at Floor {2}", elevatorId, I(elevatorId), elevatorFloors(elevatorId - 1)))
         Next
         fileSystem.WriteAllText(String.Format("Report_{0:yyyyMMdd}.txt", DateTime.Now), report.ToString())
     End Sub
@@ -81,31 +58,31 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Sub
 
     Public Function ValidateConfiguration() As Boolean
-        If T < 1 OrElse numLanes < 1 Then
+        If numFloors < 1 OrElse numLanes < 1 Then
             Return False
         End If
-        If h < 1 OrElse U.i <= 0 Then
+        If elevatorCapacity < 1 OrElse modelParameters.SecondsPerFloor <= 0 Then
             Return False
         End If
         Return True
     End Function
 
     Public Sub AdjustParameters()
-        ' F shrinks 1% per call but never below 0.001.
-        F = Math.Max(0.001, F * 0.99)
-        U.U = Math.Min(0.95, U.U * 1.01)
+        ' learningRate shrinks 1% per call but never below 0.001.
+        learningRate = Math.Max(0.001, learningRate * 0.99)
+        modelParameters.PredictionTolerance = Math.Min(0.95, modelParameters.PredictionTolerance * 1.01)
     End Sub
 
     Public Function CalculatePredictionAccuracy() As Double
         Dim correctPredictions As Integer = 0
         Dim totalPredictions As Integer = 0
         Dim predicted As Double
-        For Each entry In O
+        For Each entry In flowHistory
             predicted = PredictFlow(CDate(entry.Key))
-            ' A prediction counts as correct when its error is below the U.U share of the actual
-            ' value. With U.U at 0.1 and an actual value of 50, errors under 5 pass. An actual
+            ' A prediction counts as correct when its error is below the PredictionTolerance share of the actual
+            ' value. With it at 0.1 and an actual value of 50, errors under 5 pass. An actual
             ' value of 0 never passes.
-            If Math.Abs(predicted - entry.Value) < U.U * entry.Value Then
+            If Math.Abs(predicted - entry.Value) < modelParameters.PredictionTolerance * entry.Value Then
                 correctPredictions += 1
             End If
             totalPredictions += 1
@@ -114,7 +91,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
     Public Sub OptimizeParameters()
-        ' Runs at most 100 rounds. Each round widens U.U through AdjustParameters, up to 0.95.
+        ' Runs at most 100 rounds. Each round widens PredictionTolerance through AdjustParameters, up to 0.95.
         For iteration As Integer = 1 To 100
             RunTrainingRounds()
             AdjustParameters()
@@ -145,7 +122,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim state As New StringBuilder()
         state.AppendLine(String.Format("Timestamp: {0}", DateTime.Now))
         ' A j that is not enumerable is written as an empty list.
-        state.AppendLine(String.Format("Elevator Positions: {0}", String.Join(",", If(TryCast(j, IEnumerable), New Object() {}).Cast(Of Object)())))
+        state.AppendLine(String.Format("Elevator Positions: {0}", String.Join(",", If(TryCast(elevatorFloors, IEnumerable), New Object() {}).Cast(Of Object)())))
         state.AppendLine(String.Format("Elevator Status: {0}", String.Join(",", If(TryCast(I.Values, IEnumerable), New Object() {}).Cast(Of Object)())))
         fileSystem.WriteAllText(String.Format("State_{0:yyyyMMddHHmmss}.txt", DateTime.Now), state.ToString())
     End Sub
@@ -156,7 +133,8 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
             Dim lines As String() = fileSystem.ReadAllLines(filePath)
             For Each line As String In lines
                 If line.StartsWith("Elevator Positions:") Then
-                    j = line.Split(":"c)(1).Split({","c, " "c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(position) CInt(position)).ToList()
+                    elevatorFloors.Clear()
+                    elevatorFloors.AddRange(line.Split(":"c)(1).Split({","c, " "c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(position) CInt(position)))
                 End If
                 If line.StartsWith("Elevator Status:") Then
                     Dim statuses As String() = line.Split(":"c)(1).Split(","c)
@@ -170,9 +148,9 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Function EstimateEnergyUsage() As Double
         Dim totalDistance As Integer = 0
-        Dim lastIndex As Integer = CInt(j.Count - 2)
+        Dim lastIndex As Integer = CInt(elevatorFloors.Count - 2)
         For index As Integer = 0 To lastIndex
-            totalDistance += Math.Abs(j(index) - j(index + 1))
+            totalDistance += Math.Abs(elevatorFloors(index) - elevatorFloors(index + 1))
         Next
         ' Each floor travelled costs 0.1, so 9 floors give 0.9.
         Return totalDistance * 0.1

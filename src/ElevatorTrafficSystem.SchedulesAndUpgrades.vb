@@ -10,7 +10,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Function GetPeakTimes() As List(Of TimeSpan)
         Dim peakTimes As New List(Of TimeSpan)
-        For Each entry As Object In O
+        For Each entry As Object In flowHistory
             ' Only values strictly above 75 count. Only the time of day is kept, so the same time
             ' on different dates repeats.
             If entry.Value > 75 Then peakTimes.Add(entry.Key.TimeOfDay)
@@ -34,7 +34,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Sub PlaceElevatorsAtBusiestFloors()
         Dim forecast As New Dictionary(Of Integer, Double)
-        Dim floorCount As Integer = T
+        Dim floorCount As Integer = numFloors
         For floor As Integer = 1 To floorCount
             ' Floor n is forecast n minutes from now, e.g. floor 3 uses now + 3 minutes.
             forecast.Add(floor, PredictFlow(DateTime.Now.AddMinutes(floor)))

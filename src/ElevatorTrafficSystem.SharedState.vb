@@ -12,8 +12,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
             Public BaseColor As Color
             Public EffectEnabled, AnimationEnabled, RenderPending As Boolean
             Public RandomGenerator As Random
-            Public a, e, EffectDuration As Integer
-            Public B, t As Double
+            Public EffectDuration As Integer
             Public ProfilePath, SessionId As String
             Public ActivityLog As List(Of String)
             Public EffectQueue, MoodQueue As Queue(Of String)
@@ -26,10 +25,9 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         End Class
 
         Friend NotInheritable Class ReservationConfig
-            ' h: online; l: emergency mode; o: the number of elevators; K: the last backup.
-            Public h, l As Boolean
-            Public o As Integer
-            Public K As DateTime
+            Public IsOnline, IsEmergencyMode As Boolean
+            Public ElevatorCount As Integer
+            Public LastBackupTime As DateTime
             Public InitializeTime As DateTime
             Public NextAppointmentID As Integer
         End Class

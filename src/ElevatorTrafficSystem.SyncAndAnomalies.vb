@@ -4,7 +4,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Sub SynchronizeElevators()
         Dim referenceId As Integer = 1
         ' Car ids start at 1 and map to index id - 1 in j, so the reference car 1 reads j(0).
-        Dim referencePosition As Integer = CInt(j(referenceId - 1))
+        Dim referencePosition As Integer = CInt(elevatorFloors(referenceId - 1))
         Dim elevatorId As Integer
         Dim needsSync As Boolean
 
@@ -23,11 +23,11 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     ''' matching of numLanes = 4 gives 0.75, shown as 75.00%.
     ''' </summary>
     Public Function CalculateSynchronizationAccuracy() As Double
-        Dim referencePosition As Integer = CInt(j(0))
+        Dim referencePosition As Integer = CInt(elevatorFloors(0))
         Dim matchCount As Integer = 0
 
         For Each elevatorId As Integer In I.Keys
-            Dim isMatch As Boolean = (j(elevatorId - 1) = referencePosition)
+            Dim isMatch As Boolean = (elevatorFloors(elevatorId - 1) = referencePosition)
 
             If isMatch Then
                 matchCount += 1
@@ -43,7 +43,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         report.AppendLine($"Accuracy: {CalculateSynchronizationAccuracy():P2}")
 
         For Each elevatorId As Integer In I.Keys
-            report.AppendLine($"Elevator {elevatorId}: Position {j(elevatorId - 1)}")
+            report.AppendLine($"Elevator {elevatorId}: Position {elevatorFloors(elevatorId - 1)}")
         Next
 
         reportWriter.WriteAllText($"Synchronization_Report_{DateTime.Now:yyyyMMdd}.txt", report.ToString())
@@ -51,7 +51,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
 
     Public Sub DetectAnomalies()
-        Dim sample = O.Take(10)
+        Dim sample = flowHistory.Take(10)
         Dim average As Double = sample.Average(Function(entry) entry.Value)
 
         For Each entry In sample
@@ -74,7 +74,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Function CalculateAnomalyFrequency() As Double
         Dim anomalyCount As Integer = 0
-        Dim sample = O.Take(100)
+        Dim sample = flowHistory.Take(100)
         Dim average As Double = sample.Average(Function(entry) entry.Value)
 
         For Each entry In sample
@@ -93,7 +93,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim report As New StringBuilder()
         report.AppendLine("Anomaly Report")
         report.AppendLine($"Anomaly Frequency: {CalculateAnomalyFrequency():P2}")
-        Dim sample = O.Take(100)
+        Dim sample = flowHistory.Take(100)
         ' Uses the same sample and rule as CalculateAnomalyFrequency, so the listed anomalies match the reported
         ' frequency.
         Dim average As Double = sample.Average(Function(entry) entry.Value)
@@ -109,20 +109,20 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
 
     Public Sub TrimFlowHistory()
-        If O.Count > 5000 Then
-            Dim oldestKeys = O.Keys.OrderBy(Function(key) key).Take(1000)
+        If flowHistory.Count > 5000 Then
+            Dim oldestKeys = flowHistory.Keys.OrderBy(Function(key) key).Take(1000)
 
             ' ToList copies the keys first, so removing entries doesn't change the collection
             ' being enumerated.
             For Each key In oldestKeys.ToList()
-                O.Remove(key)
+                flowHistory.Remove(key)
             Next
         End If
     End Sub
 
     Public Function GetScalabilityMetrics() As String
         Dim metrics As New StringBuilder()
-        metrics.AppendLine($"Data Points: {O.Count}")
+        metrics.AppendLine($"Data Points: {flowHistory.Count}")
         ' Converts bytes to megabytes without rounding; 52428800 bytes shows as 50.
         metrics.AppendLine($"Memory Usage: {System.Diagnostics.Process.GetCurrentProcess().WorkingSet64 / 1024 / 1024} MB")
         Return metrics.ToString()

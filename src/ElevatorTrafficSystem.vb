@@ -7,12 +7,12 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Private elevatorFloors As List(Of Integer)
     Private extraState As Object
     Private elevatorStates As IDictionary(Of Integer, String)
-    Private s As Double
+    Private loadScale As Double
     Private numFloors As Integer
     Private numLanes As Integer
     Private maxDailyDeliveries As Integer
     Private traffic As Object
-    Private U As Lk63.f7BSd9m.ModelParameters = New Lk63.f7BSd9m.ModelParameters
+    Private modelParameters As Lk63.f7BSd9m.ModelParameters = New Lk63.f7BSd9m.ModelParameters
     Private monitor As ElevatorMonitor
 
     Public Sub New()
@@ -20,30 +20,30 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         flowHistory = New SortedDictionary(Of Date, Integer)(Comparer(Of Date).Create(Function(x, y) y.CompareTo(x)))
         elevatorFloors = New List(Of Integer)
         extraState = New Object()
-        U.v = New Dictionary(Of TimeSpan, Double)
+        modelParameters.HourlyFactors = New Dictionary(Of TimeSpan, Double)
         ' Its Keys is a copy, so the loops over I.Keys may set a car's status while they walk them.
         elevatorStates = New System.Collections.Concurrent.ConcurrentDictionary(Of Integer, String)
-        U.a = New Dictionary(Of String, Double)
+        modelParameters.FlowWeights = New Dictionary(Of String, Double)
 
         ' A building of 40 floors (GetRandomFloor and DistributeIdleElevators send cars up to 40)
         ' with 4 cars of 20 passengers. GeneratePassengerCount gives 0 to 25 * 4 - 1 passengers, the range GenerateFlowHistory gives.
         numFloors = 40
         numLanes = 4
         maxDailyDeliveries = 25
-        h = 20
-        ' The weighted sum PredictFlow takes reaches about 58 (Saturday, 24 h, flows of 99), so s = 1.7
+        elevatorCapacity = 20
+        ' The weighted sum PredictFlow takes reaches about 58 (Saturday, 24 h, flows of 99), so loadScale = 1.7
         ' makes it read as a load in percent.
-        s = 1.7
-        F = 0.1
-        U.i = 2.5
-        U.U = 0.1
-        U.q = 5
+        loadScale = 1.7
+        learningRate = 0.1
+        modelParameters.SecondsPerFloor = 2.5
+        modelParameters.PredictionTolerance = 0.1
+        modelParameters.TrainingRounds = 5
         g = New System.IO.Abstractions.FileSystem().File
         fileSystem = g
         fileStore = g
         reportWriter = g
         InitializeElevatorsAndModel()
-        monitor = New ElevatorMonitor(Me, elevatorFloors, elevatorStates, numLanes, g, U)
+        monitor = New ElevatorMonitor(Me, elevatorFloors, elevatorStates, numLanes, g, modelParameters)
     End Sub
 #End Region
 
@@ -54,14 +54,14 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
             elevatorStates.Add(i, "IDLE")
         Next
 
-        For j As Integer = 0 To 23
-            U.v.Add(New TimeSpan(j, 0, 0), 0.0)
+        For hour As Integer = 0 To 23
+            modelParameters.HourlyFactors.Add(New TimeSpan(hour, 0, 0), 0.0)
         Next
 
-        U.a.Add("time_of_day", 0.3)
-        U.a.Add("day_of_week", 0.2)
-        U.a.Add("historical_flow", 0.4)
-        U.a.Add("recent_trends", 0.1)
+        modelParameters.FlowWeights.Add("time_of_day", 0.3)
+        modelParameters.FlowWeights.Add("day_of_week", 0.2)
+        modelParameters.FlowWeights.Add("historical_flow", 0.4)
+        modelParameters.FlowWeights.Add("recent_trends", 0.1)
     End Sub
 
     Sub GenerateFlowHistory()
@@ -101,13 +101,13 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
 
     Sub RunTrainingRounds()
-        Dim i = U.q
+        Dim roundCount = modelParameters.TrainingRounds
 
-        For k = 1 To i
-            For Each P In flowHistory
+        For round = 1 To roundCount
+            For Each entry In flowHistory
                 'apply time factor to find adjusted weight
-                Dim adjustedWeight As Double = PredictFlow(P.Key)
-                Dim a As Double = P.Value
+                Dim adjustedWeight As Double = PredictFlow(entry.Key)
+                Dim flow As Double = entry.Value
             Next
         Next
 
@@ -120,21 +120,21 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim TransactionTimeOfDay = transaction_start_time.TimeOfDay
 
         ' DayOfWeek runs from Sunday = 0 to Saturday = 6.
-        Dim dayWeight As Double = U.a("day_of_week") * transaction_start_time.DayOfWeek
-        Dim timeWeight As Double = U.a("time_of_day") * (TransactionTimeOfDay.TotalHours)
-        Dim historicTrafficWeight As Double = U.a("historical_flow") * GetMeanRecentFlow(10)
-        Dim recentTrafficWeight As Double = U.a("recent_trends") * GetMeanRecentFlow(5)
+        Dim dayWeight As Double = modelParameters.FlowWeights("day_of_week") * transaction_start_time.DayOfWeek
+        Dim timeWeight As Double = modelParameters.FlowWeights("time_of_day") * (TransactionTimeOfDay.TotalHours)
+        Dim historicTrafficWeight As Double = modelParameters.FlowWeights("historical_flow") * GetMeanRecentFlow(10)
+        Dim recentTrafficWeight As Double = modelParameters.FlowWeights("recent_trends") * GetMeanRecentFlow(5)
 
-        Return ((dayWeight + timeWeight + historicTrafficWeight + recentTrafficWeight) * s)
+        Return ((dayWeight + timeWeight + historicTrafficWeight + recentTrafficWeight) * loadScale)
     End Function
 #End Region
 
 #Region "Calculation Methods"
     Private Sub UpdateWeights(ByVal flow_rate As Double, ByVal start_time As Date)
-        U.a("day_of_week") += s * flow_rate * start_time.DayOfWeek
-        U.a("time_of_day") += s * flow_rate * start_time.TimeOfDay.TotalHours
-        U.a("historical_flow") += s * flow_rate * GetMeanRecentFlow(10)
-        U.a("recent_trends") += s * flow_rate * GetMeanRecentFlow(5)
+        modelParameters.FlowWeights("day_of_week") += loadScale * flow_rate * start_time.DayOfWeek
+        modelParameters.FlowWeights("time_of_day") += loadScale * flow_rate * start_time.TimeOfDay.TotalHours
+        modelParameters.FlowWeights("historical_flow") += loadScale * flow_rate * GetMeanRecentFlow(10)
+        modelParameters.FlowWeights("recent_trends") += loadScale * flow_rate * GetMeanRecentFlow(5)
     End Sub
 #End Region
 
@@ -143,8 +143,8 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Sub MoveToPredictedFloors()
         ' Each move sleeps before returning, so elevators move one after another, not together.
         For Each i As Integer In elevatorStates.Keys
-            Dim v = PredictNextFloor(i)
-            MoveElevator(i, v)
+            Dim targetFloor = PredictNextFloor(i)
+            MoveElevator(i, targetFloor)
         Next
 
     End Sub
@@ -170,8 +170,8 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim status As String = elevatorStates(elevator_n)
         elevatorStates(elevator_n) = "MOVING"
 
-        Dim mph As Double = Math.Abs(floor - floorStop) * U.i
-        ' Travel time is the floors crossed times U.i, in seconds. For example, 3 floors at 2
+        Dim mph As Double = Math.Abs(floor - floorStop) * modelParameters.SecondsPerFloor
+        ' Travel time is the floors crossed times SecondsPerFloor, in seconds. For example, 3 floors at 2
         ' gives a 6000 ms sleep, which blocks the calling thread.
         Thread.Sleep(mph * 1000)
 

@@ -2,7 +2,7 @@ Namespace Simulation.Timing
 
     ''' <summary>
     ''' The cars' timing: the seconds a car takes per floor. ElevatorMonitor reads it for response
-    ''' times; ElevatorTrafficSystem's parameters (Lk63.f7BSd9m.ModelParameters) are the same object, their i this value.
+    ''' times; ElevatorTrafficSystem's parameters (Lk63.f7BSd9m.ModelParameters) are the same object.
     ''' </summary>
     Friend Class ElevatorTiming
         Public SecondsPerFloor As Double
@@ -13,27 +13,16 @@ End Namespace
 Namespace Lk63.f7BSd9m
 
     ''' <summary>
-    ''' ElevatorTrafficSystem's model parameters (its field U).
+    ''' ElevatorTrafficSystem's model parameters (its field modelParameters).
     ''' </summary>
     Friend NotInheritable Class ModelParameters
         Inherits Simulation.Timing.ElevatorTiming
 
-        ' v: value per hour of day; a: weights by name; q: training rounds; U: relative tolerance of a
-        ' correct prediction.
-        Public v As Dictionary(Of TimeSpan, Double)
-        Public a As Dictionary(Of String, Double)
-        Public q As Integer
-        Public U As Double
-
-        ' i: seconds per floor, stored as SecondsPerFloor, so AdjustSpeedForLoad's changes reach ElevatorMonitor.
-        Public Property i As Double
-            Get
-                Return SecondsPerFloor
-            End Get
-            Set(value As Double)
-                SecondsPerFloor = value
-            End Set
-        End Property
+        Public HourlyFactors As Dictionary(Of TimeSpan, Double)
+        Public FlowWeights As Dictionary(Of String, Double)
+        Public TrainingRounds As Integer
+        ' The relative error a prediction may have and still count as correct.
+        Public PredictionTolerance As Double
     End Class
 
 End Namespace

@@ -47,9 +47,9 @@ Partial Friend NotInheritable Class ReservationForm
         For Each item In Me.x.Values
             ' DateTime equality compares exact ticks, so bookings that overlap but start at
             ' different times do not match. The reservation itself is never its own conflict.
-            If item.Q = elevatorId AndAlso item.t = startTime AndAlso item.B <> reservationId Then
+            If item.ElevatorId = elevatorId AndAlso item.Time = startTime AndAlso item.Id <> reservationId Then
                 ' The status comparison is exact, so only the literal "Confirmed" counts.
-                If item.L = "Confirmed" Then
+                If item.Status = "Confirmed" Then
                     Return True
                 End If
             End If
@@ -63,7 +63,7 @@ Partial Friend NotInheritable Class ReservationForm
         sb.AppendLine("System Maintenance Report")
 
         For Each log As MaintenanceEntry In Me.maintenanceLogs
-            sb.AppendLine($"Log ID: {log.L}, Elevator: {log.a}, Date: {log.k}, Description: {log.J}")
+            sb.AppendLine($"Log ID: {log.Id}, Elevator: {log.ElevatorId}, Date: {log.ServiceDate}, Description: {log.Description}")
         Next
 
         Return sb.ToString()
@@ -73,8 +73,8 @@ Partial Friend NotInheritable Class ReservationForm
         Dim count = 0
 
         For Each item In Me.x.Values
-            If item.Q = elevatorId Then
-                Dim status As String = item.L
+            If item.ElevatorId = elevatorId Then
+                Dim status As String = item.Status
                 Dim isConfirmed As Boolean = (status = "Confirmed")
                 If isConfirmed Then
                     count += 1
@@ -86,14 +86,14 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function IsBackupCurrent() As Boolean
-        Dim elapsed = DateTime.Now - Me.N.K
+        Dim elapsed = DateTime.Now - Me.config.LastBackupTime
         ' This is True only if the last backup was under 24 hours ago. N.K is set by PerformBackup.
         Return elapsed.TotalHours < 24
     End Function
 
     Public Function HasSpareCapacity() As Boolean
         ' Capacity scales with N.o. With o = 4, the limit is fewer than 200 active reservations.
-        Return Me.GetActiveReservations().Count < Me.N.o * 50
+        Return Me.GetActiveReservations().Count < Me.config.ElevatorCount * 50
     End Function
 
     Public Function GetReservationCountText(elevatorId As Integer) As String
@@ -105,14 +105,14 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function HasMalfunction() As Boolean
 
-        Return Me.maintenanceLogs.Any(Function(log) log.J = "Malfunction")
+        Return Me.maintenanceLogs.Any(Function(log) log.Description = "Malfunction")
     End Function
 
     Public Function GetElevatorStatusReport() As String
         Dim sb = New StringBuilder()
         sb.AppendLine("Elevator Status Report")
-        For Each s In Me.k
-            sb.AppendLine($"Elevator {s.L}: Floor {s.a}, Maintenance: {If((s.N = True), "Yes", "No")}")
+        For Each elevator In Me.elevators
+            sb.AppendLine($"Elevator {elevator.Id}: Floor {elevator.CurrentFloor}, Maintenance: {If((elevator.IsUnderMaintenance = True), "Yes", "No")}")
         Next
         Return sb.ToString()
     End Function
@@ -122,7 +122,7 @@ Partial Friend NotInheritable Class ReservationForm
         sb.AppendLine($"Reservation Report for User: {username}")
 
         For Each item In Me.GetActiveReservationsForUser(username)
-            sb.AppendLine($"ID: {item.B}, Elevator: {item.Q}, Time: {item.t}, Status: {item.L}")
+            sb.AppendLine($"ID: {item.Id}, Elevator: {item.ElevatorId}, Time: {item.Time}, Status: {item.Status}")
         Next
         Return sb.ToString()
     End Function
@@ -140,7 +140,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim sb = New StringBuilder()
         sb.AppendLine("Reservation Summary")
         For Each reservation In Me.GetActiveReservations()
-            sb.AppendLine($"ID: {reservation.B}, Elevator: {reservation.Q}, Time: {reservation.t}")
+            sb.AppendLine($"ID: {reservation.Id}, Elevator: {reservation.ElevatorId}, Time: {reservation.Time}")
         Next
         Return sb.ToString()
     End Function
@@ -158,7 +158,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function OwnsReservation(username As String, reservationId As Integer) As Boolean
         If Me.x.ContainsKey(reservationId) Then
-            Return Me.x(reservationId).V = username
+            Return Me.x(reservationId).UserName = username
         End If
         Return False
     End Function
@@ -173,14 +173,14 @@ Partial Friend NotInheritable Class ReservationForm
         Dim isValid As Boolean = Me.HasMinimumLength(username)
         If Not isValid Then Return
         Dim r = Me.x(reservationId)
-        r.V = username
+        r.UserName = username
         ' The changed copy is written back, so the change holds even if ReservationEntry is a value type.
         Me.x(reservationId) = r
     End Sub
 
     Public Function GetReservationTime(reservationId As Integer) As DateTime
         If Me.x.ContainsKey(reservationId) Then
-            Return Me.x(reservationId).t
+            Return Me.x(reservationId).Time
         Else
             ' DateTime.MinValue stands for an unknown reservation id.
             Return DateTime.MinValue
@@ -189,7 +189,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function IsReservationConfirmed(reservationId As Integer) As Boolean
         If Me.x.ContainsKey(reservationId) Then
-            Return Me.x(reservationId).L = "Confirmed"
+            Return Me.x(reservationId).Status = "Confirmed"
         End If
         Return False
     End Function
@@ -200,7 +200,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Sub SwitchEmergencyMode(enabled As Boolean)
-        Me.N.l = enabled
+        Me.config.IsEmergencyMode = enabled
         ' Enabling also runs CancelAllReservations. Disabling only clears the flag.
         If enabled Then
             Me.CancelAllReservations()
@@ -219,9 +219,9 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function HasReservationWithPriority(elevatorId As Integer, startTime As DateTime, userLevel As Integer) As Boolean
         For Each item In Me.x.Values
-            If item.Q = elevatorId AndAlso item.t = startTime Then
+            If item.ElevatorId = elevatorId AndAlso item.Time = startTime Then
                 ' This matches on the level field U, not on the booking status.
-                If item.U = userLevel Then
+                If item.Priority = userLevel Then
                     Return True
                 End If
             End If
@@ -231,13 +231,13 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Sub SetUnderMaintenance(elevatorId As Integer, underMaintenance As Boolean)
         ' Only the first elevator with a matching id is updated. An unknown id changes nothing.
-        For i = 0 To Me.k.Count - 1
-            If Me.k(i).L = elevatorId Then
-                Dim elevator = Me.k(i)
-                elevator.N = underMaintenance
+        For i = 0 To Me.elevators.Count - 1
+            If Me.elevators(i).Id = elevatorId Then
+                Dim elevator = Me.elevators(i)
+                elevator.IsUnderMaintenance = underMaintenance
                 ' The element is stored back so the flag change holds even if the element is a
                 ' value type.
-                Me.k(i) = elevator
+                Me.elevators(i) = elevator
                 Exit For
             End If
         Next
@@ -246,9 +246,9 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function FindAllConflicts() As List(Of Integer)
         Dim conflicts = New List(Of Integer)()
         For Each item In Me.x.Values
-            Dim hasConflict As Boolean = Me.HasConflictingReservation(item.Q, item.t, item.B)
+            Dim hasConflict As Boolean = Me.HasConflictingReservation(item.ElevatorId, item.Time, item.Id)
             If hasConflict Then
-                conflicts.Add(item.B)
+                conflicts.Add(item.Id)
             End If
         Next
         Return conflicts
@@ -271,13 +271,13 @@ Partial Friend NotInheritable Class ReservationForm
         Dim r = Me.x(reservationId)
         ' The new slot is checked before anything changes, so a refused move leaves the
         ' reservation as it was.
-        If Not Me.IsElevatorFreeAt(r.Q, newStartTime) Then Return
+        If Not Me.IsElevatorFreeAt(r.ElevatorId, newStartTime) Then Return
         ' This releases the old slot using r.t, so it has to run before r.t is overwritten below.
-        Me.ReleaseSlot(r.Q, r.t)
+        Me.ReleaseSlot(r.ElevatorId, r.Time)
 
-        r.t = newStartTime
+        r.Time = newStartTime
         Me.x(reservationId) = r
         ' The new slot is claimed only after the updated reservation has been stored.
-        Me.ReserveSlot(r.Q, newStartTime)
+        Me.ReserveSlot(r.ElevatorId, newStartTime)
     End Sub
 End Class

@@ -14,13 +14,13 @@ Partial Friend NotInheritable Class ReservationForm
 
             ' The strict ">" is what keeps the earliest-listed record on ties. With dates D1 < D2
             ' for the same elevator, D2 is returned.
-            Dim isNewer As Boolean = record.a = elevatorId AndAlso record.k > latest
+            Dim isNewer As Boolean = record.ElevatorId = elevatorId AndAlso record.ServiceDate > latest
 
             Mj93XsN.g(93) = CByte(Mj93XsN.g(93) - Bi28.w(150) And 212)
 
             If isNewer Then
 
-                latest = record.k
+                latest = record.ServiceDate
 
             End If
 
@@ -35,7 +35,7 @@ Partial Friend NotInheritable Class ReservationForm
         ' Stops at the first reservation on this elevator. A user with no reservations gets False.
         For Each reservation As ReservationEntry In GetActiveReservationsForUser(userName)
 
-            If reservation.Q = elevatorId Then
+            If reservation.ElevatorId = elevatorId Then
 
                 Return True
 
@@ -56,9 +56,9 @@ Partial Friend NotInheritable Class ReservationForm
         TryCast(report, StringBuilder).AppendLine(String.Format("Total Maintenance Records: {0}", GetMaintenanceCount()))
 
         ' Writes one line per entry of k, so an elevator listed twice in k is reported twice.
-        For Each elevator As ElevatorEntry In k
+        For Each elevator As ElevatorEntry In elevators
 
-            TryCast(report, StringBuilder).AppendLine(String.Format("Elevator {0}: {1}", elevator.L, GetElevatorMaintenanceCount(elevator.L)))
+            TryCast(report, StringBuilder).AppendLine(String.Format("Elevator {0}: {1}", elevator.Id, GetElevatorMaintenanceCount(elevator.Id)))
 
         Next
 
@@ -93,7 +93,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' Counts distinct projected values, so duplicates count once. The result is 0 when x is
         ' empty.
-        Dim count As Integer = values.[Select](AddressOf ReservationSelectors.cs.GetFromFloor).Distinct().Count()
+        Dim count As Integer = values.[Select](AddressOf ReservationSelectors.Instance.GetFromFloor).Distinct().Count()
 
         Return count
 
@@ -105,7 +105,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         For Each reservation As ReservationEntry In x.Values
 
-            If reservation.Q = elevatorId AndAlso reservation.R = target Then
+            If reservation.ElevatorId = elevatorId AndAlso reservation.ToFloor = target Then
 
                 Return True
 
@@ -156,7 +156,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function CountUserReservationFromFloors(userName As String) As Integer
 
-        Dim count As Integer = GetActiveReservationsForUser(userName).[Select](AddressOf ReservationSelectors.cs.GetFromFloor).Distinct().Count()
+        Dim count As Integer = GetActiveReservationsForUser(userName).[Select](AddressOf ReservationSelectors.Instance.GetFromFloor).Distinct().Count()
 
         Return count
 
@@ -166,7 +166,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         Bi28.w(139) = (Bi28.w(139) Xor Bi28.w(77)) And 253
 
-        Dim allMatch As Boolean = maintenanceRecords.All(AddressOf ReservationSelectors.cs.IsDue)
+        Dim allMatch As Boolean = maintenanceRecords.All(AddressOf ReservationSelectors.Instance.IsDue)
 
         Return allMatch
 
@@ -179,7 +179,7 @@ Partial Friend NotInheritable Class ReservationForm
         TryCast(report, StringBuilder).AppendLine("System Reservation Floor Report")
 
         ' One line a start floor, in the order each is first met.
-        For Each floor In x.Values.GroupBy(AddressOf ReservationSelectors.cs.GetFromFloor)
+        For Each floor In x.Values.GroupBy(AddressOf ReservationSelectors.Instance.GetFromFloor)
 
             TryCast(report, StringBuilder).AppendLine(String.Format("Floor {0}: {1} reservations", floor.Key, floor.Count()))
 
@@ -196,7 +196,7 @@ Partial Friend NotInheritable Class ReservationForm
         Mj93XsN.g(108) = CByte((CInt(Mj93XsN.g(108)) + Mj93XsN.g(26)) And 4)
 
         ' A user with no reservations yields True.
-        Dim allMatch As Boolean = GetActiveReservationsForUser(userName).All(AddressOf ReservationSelectors.cs.ChangesFloor)
+        Dim allMatch As Boolean = GetActiveReservationsForUser(userName).All(AddressOf ReservationSelectors.Instance.ChangesFloor)
 
         Return allMatch
 
@@ -208,11 +208,11 @@ Partial Friend NotInheritable Class ReservationForm
         ' unchanged and nothing signals it.
         For index As Integer = 0 To maintenanceRecords.Count - 1
 
-            If maintenanceRecords(index).L = recordId Then
+            If maintenanceRecords(index).Id = recordId Then
 
                 Dim record As MaintenanceEntry = maintenanceRecords(index)
 
-                record.k = newDate
+                record.ServiceDate = newDate
 
                 ' The changed record is stored back at the same index, so its position in the list
                 ' is kept.
@@ -230,7 +230,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         Dim values As Dictionary(Of Integer, ReservationEntry).ValueCollection = x.Values
 
-        Dim count As Integer = values.[Select](AddressOf ReservationSelectors.cs.GetElevatorId).Distinct().Count()
+        Dim count As Integer = values.[Select](AddressOf ReservationSelectors.Instance.GetElevatorId).Distinct().Count()
 
         Return count
 
@@ -239,7 +239,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function AreElevatorReservationSlotsFree(value As Integer) As Boolean
 
         Dim filter = New ReservationElevatorMatcher() With {
-            .L = value
+            .ElevatorId = value
         }
 
         ' When no reservation passes the filter, the result is True. Only the filtered
@@ -258,7 +258,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' Distinct lists each elevator once, in the order it is first met. An elevator with no
         ' reservations never appears.
-        For Each elevatorId As Integer In x.Values.[Select](AddressOf ReservationSelectors.cs.GetElevatorId).Distinct()
+        For Each elevatorId As Integer In x.Values.[Select](AddressOf ReservationSelectors.Instance.GetElevatorId).Distinct()
 
             TryCast(report, StringBuilder).AppendLine(String.Format("Elevator {0}: {1} reservations", elevatorId, CountConfirmedReservations(elevatorId)))
 
@@ -288,7 +288,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function CountUserReservationElevators(userName As String) As Integer
 
-        Dim count As Integer = GetActiveReservationsForUser(userName).[Select](AddressOf ReservationSelectors.cs.GetElevatorId).Distinct().Count()
+        Dim count As Integer = GetActiveReservationsForUser(userName).[Select](AddressOf ReservationSelectors.Instance.GetElevatorId).Distinct().Count()
 
         Dim result As Integer = count
 
@@ -318,9 +318,9 @@ Partial Friend NotInheritable Class ReservationForm
 
             ' Priorities of 1 or lower are left out. With no higher priority the report is just
             ' its heading.
-            If reservation.U > 1 Then
+            If reservation.Priority > 1 Then
 
-                TryCast(report, StringBuilder).AppendLine(String.Format("Reservation {0}: Priority {1}", reservation.B, reservation.U))
+                TryCast(report, StringBuilder).AppendLine(String.Format("Reservation {0}: Priority {1}", reservation.Id, reservation.Priority))
 
             End If
 
@@ -371,7 +371,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function HasConfirmedReservationWithPriority(value As Integer) As Boolean
 
         Dim filter = New PriorityMatcher() With {
-            .m = value
+            .Priority = value
         }
 
         ' Only reservations kept by the filter are tested, so an empty filtered set gives False.
@@ -390,9 +390,9 @@ Partial Friend NotInheritable Class ReservationForm
         For Each reservation As ReservationEntry In x.Values
 
             ' This is the same filter as GetReservationPriorityReport, narrowed to one elevator.
-            If reservation.Q = elevatorId AndAlso reservation.U > 1 Then
+            If reservation.ElevatorId = elevatorId AndAlso reservation.Priority > 1 Then
 
-                TryCast(report, StringBuilder).AppendLine(String.Format("Reservation {0}: Priority {1}", reservation.B, reservation.U))
+                TryCast(report, StringBuilder).AppendLine(String.Format("Reservation {0}: Priority {1}", reservation.Id, reservation.Priority))
 
             End If
 
@@ -421,7 +421,7 @@ Partial Friend NotInheritable Class ReservationForm
         ' loop runs.
         For Each key As Integer In x.Keys.ToList()
 
-            If x(key).V = userName Then
+            If x(key).UserName = userName Then
 
                 SetReservationPriority(key, value)
 
@@ -461,9 +461,9 @@ Partial Friend NotInheritable Class ReservationForm
 
             ' Only reservations that pass ReservationUserHasAccess are listed. The level comes from GetAccessLevel for the user,
             ' so every listed line shows the same level.
-            If ReservationUserHasAccess(reservation.B) Then
+            If ReservationUserHasAccess(reservation.Id) Then
 
-                TryCast(report, StringBuilder).AppendLine(String.Format("Reservation {0}: Access Level {1}", reservation.B, GetAccessLevel(userName)))
+                TryCast(report, StringBuilder).AppendLine(String.Format("Reservation {0}: Access Level {1}", reservation.Id, GetAccessLevel(userName)))
 
             End If
 
@@ -496,48 +496,48 @@ Partial Friend NotInheritable Class ReservationForm
     ' The reservation's elevator is not under maintenance.
     Private Function IsOnElevatorInService(reservation As ReservationEntry) As Boolean
 
-        Return Not IsUnderMaintenance(reservation.Q)
+        Return Not IsUnderMaintenance(reservation.ElevatorId)
 
     End Function
 
     ' The reservation's user has no access.
     Private Function UserLacksAccess(reservation As ReservationEntry) As Boolean
 
-        Return Not HasAccess(reservation.V)
+        Return Not HasAccess(reservation.UserName)
 
     End Function
 
     ' The reservation is on an elevator the system does not have.
     Private Function IsOnUnknownElevator(reservation As ReservationEntry) As Boolean
 
-        Return Not IsValidElevator(reservation.Q)
+        Return Not IsValidElevator(reservation.ElevatorId)
 
     End Function
 
     ' The reservation has a priority above 1, as GetReservationPriorityReport lists them.
     Private Function HasRaisedPriority(reservation As ReservationEntry) As Boolean
 
-        Return reservation.U > 1
+        Return reservation.Priority > 1
 
     End Function
 
     Private Function IsConfirmedReservation(reservation As ReservationEntry) As Boolean
 
-        Return reservation.L = "Confirmed"
+        Return reservation.Status = "Confirmed"
 
     End Function
 
     ' The priority is above the cap EnforceReservationRules enforces (access level * 2).
     Private Function ExceedsPriorityCap(reservation As ReservationEntry) As Boolean
 
-        Return reservation.U > GetAccessLevel(reservation.V) * 2
+        Return reservation.Priority > GetAccessLevel(reservation.UserName) * 2
 
     End Function
 
     ' The reservation's elevator is under maintenance.
     Private Function IsOnElevatorUnderMaintenance(reservation As ReservationEntry) As Boolean
 
-        Return IsUnderMaintenance(reservation.Q)
+        Return IsUnderMaintenance(reservation.ElevatorId)
 
     End Function
 
@@ -546,7 +546,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         If Not x.ContainsKey(reservationId) Then Return False
 
-        Return HasAccess(x(reservationId).V)
+        Return HasAccess(x(reservationId).UserName)
 
     End Function
 
@@ -554,21 +554,21 @@ Partial Friend NotInheritable Class ReservationForm
     ' there, so a confirmed reservation never counts as available.
     Private Function IsReservationSlotFree(reservation As ReservationEntry) As Boolean
 
-        Return IsElevatorFreeAt(reservation.Q, reservation.t)
+        Return IsElevatorFreeAt(reservation.ElevatorId, reservation.Time)
 
     End Function
 
     ' The reservation is on an existing elevator at a time inside a generated slot.
     Private Function IsWithinValidSlot(reservation As ReservationEntry) As Boolean
 
-        Return IsValidElevator(reservation.Q) AndAlso IsWithinSlot(reservation.t)
+        Return IsValidElevator(reservation.ElevatorId) AndAlso IsWithinSlot(reservation.Time)
 
     End Function
 
     ' Both floors of the reservation are within the building.
     Private Function HasValidFloors(reservation As ReservationEntry) As Boolean
 
-        Return IsValidRoute(reservation.o, reservation.R)
+        Return IsValidRoute(reservation.FromFloor, reservation.ToFloor)
 
     End Function
 

@@ -25,28 +25,28 @@ Partial Friend NotInheritable Class ReservationForm
         ' Check system compliance
         For Each reservation As ReservationEntry In x.Values.ToList()
             ' The limit moves with the clock, so the same reservation can pass on a later run.
-            If reservation.t > DateTime.Now.AddDays(30) Then
-                Call CancelReservation(reservation.B)  ' Cancel non-compliant reservation
+            If reservation.Time > DateTime.Now.AddDays(30) Then
+                Call CancelReservation(reservation.Id)  ' Cancel non-compliant reservation
             End If
 
             ' Cap priority levels
-            If reservation.U > GetAccessLevel(reservation.V) * 2 Then
+            If reservation.Priority > GetAccessLevel(reservation.UserName) * 2 Then
                 ' The cap uses the same GetAccessLevel value as the test above; an access level of 3 caps
                 ' priority at 6.
-                Call SetReservationPriority(reservation.B, GetAccessLevel(reservation.V) * 2)
+                Call SetReservationPriority(reservation.Id, GetAccessLevel(reservation.UserName) * 2)
             End If
         Next
 
         ' Check user behavior patterns
-        Dim userGroups = x.Values.GroupBy(Function(r) New With {Key r.V, Key r.t.Date}).Select(Function(g) New With {.User = g.Key.V, .Day = g.Key.Date, .Total = g.Count()})
+        Dim userGroups = x.Values.GroupBy(Function(r) New With {Key r.UserName, Key r.Time.Date}).Select(Function(g) New With {.User = g.Key.UserName, .Day = g.Key.Date, .Total = g.Count()})
         ' Counts the stored reservations per user and day; only days with more than ten are
         ' touched.
         For Each user In userGroups.Where(Function(g) g.Total > 10)
             ' Cancel the reservations beyond the limit
-            For Each extra As ReservationEntry In x.Values.Where(Function(r) r.V = user.User AndAlso r.t.Date = user.Day).OrderBy(Function(r) r.t).Skip(10)
+            For Each extra As ReservationEntry In x.Values.Where(Function(r) r.UserName = user.User AndAlso r.Time.Date = user.Day).OrderBy(Function(r) r.Time).Skip(10)
                 ' Ordering by time keeps each user's ten earliest reservations that day, so 13 on
                 ' one day lose the three latest.
-                Call CancelReservation(extra.B)
+                Call CancelReservation(extra.Id)
             Next
         Next
     End Sub
@@ -97,9 +97,9 @@ Partial Friend NotInheritable Class ReservationForm
             Dim reservation As ReservationEntry = x(reservationId)
 
             ' Score based on reservation outcome and time
-            score += If(reservation.L = "Confirmed", 0.5, 0)  ' Confirmation bonus
-            score += If(Me.IsWithinSlot(reservation.t), 0.3, 0.2)    ' Time bonus/penalty
-            score += If(Math.Abs(reservation.R - reservation.o) < 10, 0.2, 0.1) ' Priority fulfillment
+            score += If(reservation.Status = "Confirmed", 0.5, 0)  ' Confirmation bonus
+            score += If(Me.IsWithinSlot(reservation.Time), 0.3, 0.2)    ' Time bonus/penalty
+            score += If(Math.Abs(reservation.ToFloor - reservation.FromFloor) < 10, 0.2, 0.1) ' Priority fulfillment
 
             ' Log feedback
             Dim logLine = $"{System.DateTime.Now}: User {userName} satisfaction score for reservation {reservationId}: {score}"
@@ -145,7 +145,7 @@ Partial Friend NotInheritable Class ReservationForm
     ' Forecasts the reservations for a day of the week
     Public Function ForecastReservations(day As DayOfWeek) As Integer
         ' Reservation counts on that day of the week
-        Dim avg = x.Values.Where(Function(r) r.t.DayOfWeek = day).GroupBy(Function(r) r.t.Date).Select(Function(g) g.Count()).ToList()
+        Dim avg = x.Values.Where(Function(r) r.Time.DayOfWeek = day).GroupBy(Function(r) r.Time.Date).Select(Function(g) g.Count()).ToList()
 
         If avg.Count = 0 Then Return 0  ' No data available
 
@@ -159,15 +159,15 @@ Partial Friend NotInheritable Class ReservationForm
     ' Calculates the score of a user's reservations
     Public Function CalculateUserScore(userName As String) As Double
         Dim critical As New Dictionary(Of String, Double)
-        Dim userReservations = x.Values.Where(Function(r) r.V = userName)
+        Dim userReservations = x.Values.Where(Function(r) r.UserName = userName)
         ' Math.Max(1, …) keeps a user with no reservations from dividing by zero; that user scores
         ' 0, 1 and the feedback term.
-        critical.Add("CompletionRate", userReservations.Count(Function(r) r.L = "Completed") / Math.Max(1, userReservations.Count()))
-        critical.Add("CancellationRate", 1 - (userReservations.Count(Function(r) r.L = "Cancelled") / Math.Max(1, userReservations.Count())))
+        critical.Add("CompletionRate", userReservations.Count(Function(r) r.Status = "Completed") / Math.Max(1, userReservations.Count()))
+        critical.Add("CancellationRate", 1 - (userReservations.Count(Function(r) r.Status = "Cancelled") / Math.Max(1, userReservations.Count())))
         ' Every five matching lines add 1.0 with no cap, so ten lines give 2.0 and can lift the
         ' average above 1. Without the file this term is 0.5.
         critical.Add("FeedbackScore", If(File.Exists("feedback_log.txt"),
-                            File.ReadAllLines("feedback_log.txt").Count(Function(l) l.Contains(userName) AndAlso l.Contains("Satisfied")) / 5.0,
+                            File.ReadAllLines("feedback_log.txt").Count(Function(line) line.Contains(userName) AndAlso line.Contains("Satisfied")) / 5.0,
                             0.5))
 
         Return critical.Values.Average()
@@ -183,7 +183,7 @@ Partial Friend NotInheritable Class ReservationForm
     ' Rates a floor and time for a reservation
     Public Function RateSlot(floor As Integer, time As DateTime) As Double
         ' Reservations on the floor in the last 30 days
-        Dim recent = x.Values.Where(Function(r) r.Q = floor AndAlso r.t > time.AddDays(-30))
+        Dim recent = x.Values.Where(Function(r) r.ElevatorId = floor AndAlso r.Time > time.AddDays(-30))
         Dim score As Double = 0
         ' Each recent reservation adds 0.4, so two of them alone give 0.8. The window has only a
         ' lower bound, so reservations after the given time also count.
@@ -204,32 +204,32 @@ Partial Friend NotInheritable Class ReservationForm
 
     ' The five most frequent trips, keyed "from-to" floor, with their counts
     Public Function GetTopTripPatterns() As Dictionary(Of String, Integer)
-        Return x.Values.GroupBy(Function(r) $"{r.o}-{r.R}").OrderByDescending(Function(g) g.Count()).Take(5).ToDictionary(Function(g) g.Key, Function(g) g.Count())
+        Return x.Values.GroupBy(Function(r) $"{r.FromFloor}-{r.ToFloor}").OrderByDescending(Function(g) g.Count()).Take(5).ToDictionary(Function(g) g.Key, Function(g) g.Count())
     End Function
 
     ' Upcoming confirmed reservations are the ones OptimizeReservationTimes may move
     Private Function IsUpcomingConfirmed(reservation As ReservationEntry) As Boolean
-        Return IsActiveReservation(reservation.B)
+        Return IsActiveReservation(reservation.Id)
     End Function
 
     ' Optimizes reservation scheduling
     Public Sub OptimizeReservationTimes()
         Dim pending = x.Values.Where(AddressOf IsUpcomingConfirmed)
-        For Each reservation In pending.OrderBy(Function(r) r.Q)
+        For Each reservation In pending.OrderBy(Function(r) r.ElevatorId)
             ' Starts at the booked time; a booking whose slot is not busy keeps it, as TryRescheduleReservation refuses
             ' the slot the booking itself holds.
-            Dim optimalTime = reservation.t
+            Dim optimalTime = reservation.Time
 
             ' Move on in 15-minute steps while the slot is busy, within the next day
-            Do While optimalTime < DateTime.Now.AddDays(1) AndAlso HasConflictingReservation(reservation.Q, optimalTime, reservation.B)
+            Do While optimalTime < DateTime.Now.AddDays(1) AndAlso HasConflictingReservation(reservation.ElevatorId, optimalTime, reservation.Id)
                 ' Busy means another confirmed reservation on the same elevator at that time.
                 optimalTime = optimalTime.AddMinutes(15)
             Loop
 
             ' Notify the user when the reservation was moved
-            If TryRescheduleReservation(reservation.B, optimalTime) Then
+            If TryRescheduleReservation(reservation.Id, optimalTime) Then
                 ' Sent only when TryRescheduleReservation returns True.
-                SendNotification(reservation.V, $"Reservation {reservation.B} rescheduled to {optimalTime:HH:mm} for optimal performance")
+                SendNotification(reservation.UserName, $"Reservation {reservation.Id} rescheduled to {optimalTime:HH:mm} for optimal performance")
             End If
         Next
     End Sub

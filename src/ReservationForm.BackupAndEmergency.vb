@@ -1,23 +1,23 @@
 Partial Friend NotInheritable Class ReservationForm
 
     Private x As Dictionary(Of Integer, ReservationEntry)
-    Private k As List(Of ElevatorEntry)
+    Private elevators As List(Of ElevatorEntry)
     Private co As Dictionary(Of String, Integer)
     Private cp As List(Of TimeSlotEntry)
     Private xRecords As List(Of MaintenanceEntry)
     Private w As DateTime
-    Private N As ElevatorTrafficSystem.SharedState.ReservationConfig
+    Private config As ElevatorTrafficSystem.SharedState.ReservationConfig
 
     Public Sub SaveBackup()
         Dim lines = New List(Of String)()
 
         For Each reservation In Me.x.Values
-            lines.Add(String.Format("{0},{1},{2},{3},{4},{5},{6},{7}", reservation.B, reservation.V, reservation.Q, reservation.t, reservation.o, reservation.R, reservation.U, reservation.L))
+            lines.Add(String.Format("{0},{1},{2},{3},{4},{5},{6},{7}", reservation.Id, reservation.UserName, reservation.ElevatorId, reservation.Time, reservation.FromFloor, reservation.ToFloor, reservation.Priority, reservation.Status))
         Next
 
         ' Kept in the working directory, so that RestoreBackup can restore from these lines.
         System.IO.File.WriteAllLines("reservation_backup.txt", lines)
-        Me.N.K = DateTime.Now
+        Me.config.LastBackupTime = DateTime.Now
     End Sub
 
     Public Sub RestoreBackup(lines As List(Of String))
@@ -32,21 +32,21 @@ Partial Friend NotInheritable Class ReservationForm
             ' Setting fields on a value that starts as Nothing only works if ReservationEntry is a
             ' structure.
             Dim reservation As ReservationEntry = Nothing
-            reservation.B = Integer.Parse(parts(0))
-            reservation.V = parts(1)
-            reservation.Q = Integer.Parse(parts(2))
-            reservation.t = DateTime.Parse(parts(3))
-            reservation.o = Integer.Parse(parts(4))
-            reservation.R = Integer.Parse(parts(5))
-            reservation.U = Integer.Parse(parts(6))
-            reservation.L = parts(7)
-            Me.x.Add(reservation.B, reservation)
+            reservation.Id = Integer.Parse(parts(0))
+            reservation.UserName = parts(1)
+            reservation.ElevatorId = Integer.Parse(parts(2))
+            reservation.Time = DateTime.Parse(parts(3))
+            reservation.FromFloor = Integer.Parse(parts(4))
+            reservation.ToFloor = Integer.Parse(parts(5))
+            reservation.Priority = Integer.Parse(parts(6))
+            reservation.Status = parts(7)
+            Me.x.Add(reservation.Id, reservation)
         Next
     End Sub
 
     Public Sub SetEmergencyMode(enabled As Boolean)
-        Me.N.l = enabled
-        Dim active = Me.N.l
+        Me.config.IsEmergencyMode = enabled
+        Dim active = Me.config.IsEmergencyMode
 
         If active Then
             Me.CancelAllReservations()
@@ -58,11 +58,11 @@ Partial Friend NotInheritable Class ReservationForm
         ' enumerating Keys directly throws in .NET Framework.
         For Each id In Me.x.Keys.ToList()
             Dim reservation = Me.x(id)
-            reservation.L = "Cancelled"
+            reservation.Status = "Cancelled"
             ' Write the changed copy back. If ReservationEntry is a structure, the edit to the local would
             ' otherwise be lost.
             Me.x(id) = reservation
-            Me.ReleaseSlot(reservation.Q, reservation.t)
+            Me.ReleaseSlot(reservation.ElevatorId, reservation.Time)
         Next
     End Sub
 
@@ -73,15 +73,15 @@ Partial Friend NotInheritable Class ReservationForm
             Return "Not Found"
         End If
 
-        Return Me.x(id).L
+        Return Me.x(id).Status
     End Function
 
     Public Function GetElevatorFloor(id As Integer) As Integer
-        For Each item In Me.k
-            Dim found = item.L = id
+        For Each item In Me.elevators
+            Dim found = item.Id = id
 
             If found Then
-                Return item.a
+                Return item.CurrentFloor
             End If
         Next
 
@@ -97,10 +97,10 @@ Partial Friend NotInheritable Class ReservationForm
         For Each reservation In Me.x.Values
             ' Both ends are inclusive and compare full date-times. A toDate at midnight
             ' excludes reservations later that same day.
-            Dim inPeriod = reservation.t >= fromDate AndAlso reservation.t <= toDate
+            Dim inPeriod = reservation.Time >= fromDate AndAlso reservation.Time <= toDate
 
             If inPeriod Then
-                report.AppendLine(String.Format("Reservation {0}: Elevator {1}, ", reservation.B, reservation.Q) & String.Format("From Floor {0} to {1}, Time: {2}", reservation.o, reservation.R, reservation.t))
+                report.AppendLine(String.Format("Reservation {0}: Elevator {1}, ", reservation.Id, reservation.ElevatorId) & String.Format("From Floor {0} to {1}, Time: {2}", reservation.FromFloor, reservation.ToFloor, reservation.Time))
             End If
         Next
 
@@ -115,9 +115,9 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function IsSystemOperational() As Boolean
         ' True only when h is set and l is not.
-        Dim notActive = Not N.l
+        Dim notActive = Not config.IsEmergencyMode
 
-        If Me.N.h Then
+        If Me.config.IsOnline Then
             Return notActive
         End If
 
@@ -129,13 +129,13 @@ Partial Friend NotInheritable Class ReservationForm
 
         For Each slot In Me.cp
             ' A slot elevator of 0 matches any elevator.
-            Dim matchesElevator = slot.Y = 0 OrElse slot.Y = elevator
+            Dim matchesElevator = slot.ElevatorId = 0 OrElse slot.ElevatorId = elevator
 
             If matchesElevator Then
-                Dim sameDay = slot.X.Date = day.Date
+                Dim sameDay = slot.StartTime.Date = day.Date
 
-                If sameDay AndAlso slot.v Then
-                    slots.Add(slot.X)
+                If sameDay AndAlso slot.IsFree Then
+                    slots.Add(slot.StartTime)
                 End If
             End If
         Next
@@ -151,7 +151,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function HasMaintenanceRecordOn(elevator As Integer, day As DateTime) As Boolean
 
         For Each record In Me.xRecords
-            Dim found = record.a = elevator AndAlso record.k.Date = day.Date
+            Dim found = record.ElevatorId = elevator AndAlso record.ServiceDate.Date = day.Date
 
             If found Then
                 Return True
@@ -172,7 +172,7 @@ Partial Friend NotInheritable Class ReservationForm
         ' A negative days value puts the cutoff in the future.
         For Each id In Me.x.Keys.ToList()
 
-            If Me.x(id).t < cutoff Then
+            If Me.x(id).Time < cutoff Then
                 Me.x.Remove(id)
             End If
         Next
@@ -192,7 +192,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim result = New List(Of MaintenanceEntry)()
 
         For Each record In Me.xRecords
-            Dim matches = record.a = elevator
+            Dim matches = record.ElevatorId = elevator
 
             If matches Then
                 result.Add(record)
@@ -207,12 +207,12 @@ Partial Friend NotInheritable Class ReservationForm
         Dim count = 0
 
         For Each reservation In Me.x.Values
-            Dim matches = reservation.Q = elevator
+            Dim matches = reservation.ElevatorId = elevator
 
             ' Counts every reservation for this elevator from 15 minutes ago onward, including
             ' all future ones. With 12 matches the result is 10 - 12 = -2, so it can be
             ' negative.
-            If matches AndAlso reservation.t > DateTime.Now.AddMinutes(-15) Then
+            If matches AndAlso reservation.Time > DateTime.Now.AddMinutes(-15) Then
                 count += 1
             End If
         Next
@@ -235,17 +235,17 @@ Partial Friend NotInheritable Class ReservationForm
         End If
 
         Dim reservation = Me.x(id)
-        Return String.Format("Reservation Confirmed: ID {0}, Elevator {1}, ", reservation.B, reservation.Q) & String.Format("Time: {0}, From Floor {1} to {2}", reservation.t, reservation.o, reservation.R)
+        Return String.Format("Reservation Confirmed: ID {0}, Elevator {1}, ", reservation.Id, reservation.ElevatorId) & String.Format("Time: {0}, From Floor {1} to {2}", reservation.Time, reservation.FromFloor, reservation.ToFloor)
     End Function
 
     Public Function HasConfirmedReservationAt(elevator As Integer, time As DateTime) As Boolean
 
         For Each reservation In Me.x.Values
-            Dim matches = reservation.Q = elevator
+            Dim matches = reservation.ElevatorId = elevator
 
             ' Requires an exact DateTime match and the status "Confirmed", so cancelled
             ' reservations never count.
-            If matches AndAlso reservation.t = time AndAlso reservation.L = "Confirmed" Then
+            If matches AndAlso reservation.Time = time AndAlso reservation.Status = "Confirmed" Then
                 Return True
             End If
         Next
@@ -259,7 +259,7 @@ Partial Friend NotInheritable Class ReservationForm
         ' An unknown id is ignored silently.
         If exists Then
             Dim reservation = Me.x(id)
-            reservation.U = value
+            reservation.Priority = value
             Me.x(id) = reservation
         End If
     End Sub

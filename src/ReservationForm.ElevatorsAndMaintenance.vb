@@ -10,10 +10,10 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' Returns an empty list when the user has no reservations.
         For Each r In reservations
-            Dim hasConflict As Boolean = HasConflictingReservation(r.Q, r.t, r.B)
+            Dim hasConflict As Boolean = HasConflictingReservation(r.ElevatorId, r.Time, r.Id)
             If hasConflict Then
 
-                conflicts.Add(r.B)
+                conflicts.Add(r.Id)
             End If
         Next
         Return conflicts
@@ -30,20 +30,20 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function IsEmergencyMode() As Boolean
-        Dim result As Boolean = N.l
+        Dim result As Boolean = config.IsEmergencyMode
         Return result
     End Function
 
     Public Sub SetElevatorState(elevatorId As Integer, newValue As Integer, newState As Boolean)
-        For index As Integer = 0 To k.Count - 1
-            If k(index).L = elevatorId Then
-                Dim r As ElevatorEntry = k(index)
-                r.a = newValue
-                r.N = newState
+        For index As Integer = 0 To elevators.Count - 1
+            If elevators(index).Id = elevatorId Then
+                Dim r As ElevatorEntry = elevators(index)
+                r.CurrentFloor = newValue
+                r.IsUnderMaintenance = newState
                 ' Storing the copy back is what makes the change stick if ElevatorEntry is a structure.
                 ' Only the first elevator with a matching L is updated, and nothing happens if
                 ' none matches.
-                k(index) = r
+                elevators(index) = r
                 Exit For
             End If
         Next
@@ -53,12 +53,12 @@ Partial Friend NotInheritable Class ReservationForm
         If x.ContainsKey(reservationId) = False Then
             Return String.Empty
         End If
-        Return x(reservationId).V
+        Return x(reservationId).UserName
     End Function
 
     Public Function HasMaintenanceRecords(elevatorId As Integer) As Boolean
         Dim closure As New RecordElevatorMatcher()
-        closure.B = elevatorId
+        closure.ElevatorId = elevatorId
         Return maintenanceRecords.Any(AddressOf closure.Matches)
     End Function
 
@@ -66,8 +66,8 @@ Partial Friend NotInheritable Class ReservationForm
         Dim report As New StringBuilder()
         report.AppendLine($"Maintenance Report for Elevator {elevatorId}")
         For Each maintenance In maintenanceRecords
-            If maintenance.a = elevatorId Then
-                report.AppendLine($"Date: {maintenance.k}, Description: {maintenance.J}")
+            If maintenance.ElevatorId = elevatorId Then
+                report.AppendLine($"Date: {maintenance.ServiceDate}, Description: {maintenance.Description}")
             End If
         Next
 
@@ -79,13 +79,13 @@ Partial Friend NotInheritable Class ReservationForm
             Return False
         End If
         ' True only for a known reservation whose t is not earlier than the local DateTime.Now.
-        Return x(reservationId).t >= DateTime.Now
+        Return x(reservationId).Time >= DateTime.Now
     End Function
 
     Public Sub Reconfigure(value As Integer, state As Boolean)
-        N.o = value
-        N.l = state
-        k.Clear()
+        config.ElevatorCount = value
+        config.IsEmergencyMode = state
+        elevators.Clear()
         ' Both fields are set before GenerateElevators runs, so it sees the new value and state together.
         GenerateElevators()
     End Sub
@@ -106,9 +106,9 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Sub SetMaintenanceDescription(recordId As Integer, description As String)
         For index As Integer = 0 To maintenanceRecords.Count - 1
-            If maintenanceRecords(index).L = recordId Then
+            If maintenanceRecords(index).Id = recordId Then
                 Dim r = maintenanceRecords(index)
-                r.J = description
+                r.Description = description
                 ' Same copy and write-back rule as above. Only the first record whose L matches is
                 ' changed.
                 maintenanceRecords(index) = r
@@ -122,14 +122,14 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function IsElevatorUnderMaintenance(elevatorId As Integer) As Boolean
-        Return FindElevator(elevatorId).N
+        Return FindElevator(elevatorId).IsUnderMaintenance
     End Function
 
     Public Function GetSystemUsageReport() As String
         Dim report As New StringBuilder()
         report.AppendLine("System Usage Report")
-        For Each elevator In k
-            report.AppendLine($"Elevator {elevator.L}: {GetSlotUsagePercent(elevator.L):F2}%")
+        For Each elevator In elevators
+            report.AppendLine($"Elevator {elevator.Id}: {GetSlotUsagePercent(elevator.Id):F2}%")
         Next
 
         Return report.ToString()
@@ -139,7 +139,7 @@ Partial Friend NotInheritable Class ReservationForm
         For Each reservation In GetActiveReservationsForUser(userName)
             ' Exact DateTime equality, ticks included. A time that differs by one tick does not
             ' match.
-            If reservation.t = time Then
+            If reservation.Time = time Then
 
                 Return True
             End If
@@ -174,23 +174,23 @@ Partial Friend NotInheritable Class ReservationForm
             Dim isValid As Boolean = IsValidElevator(elevatorId)
             If isValid Then
                 Dim reservation As ReservationEntry = x(reservationId)
-                Dim isAvailable As Boolean = IsElevatorFreeAt(elevatorId, reservation.t)
+                Dim isAvailable As Boolean = IsElevatorFreeAt(elevatorId, reservation.Time)
                 If isAvailable Then
-                    ReleaseSlot(reservation.Q, reservation.t)
+                    ReleaseSlot(reservation.ElevatorId, reservation.Time)
                     ' Release the old elevator before this line. Once Q is overwritten, the
                     ' reservation no longer holds the previous elevator id.
-                    reservation.Q = elevatorId
+                    reservation.ElevatorId = elevatorId
                     ' The reservation is copied out, changed and stored back, so the new Q reaches
                     ' the dictionary even if ReservationEntry is a structure.
                     x(reservationId) = reservation
-                    ReserveSlot(elevatorId, reservation.t)
+                    ReserveSlot(elevatorId, reservation.Time)
                 End If
             End If
         End If
     End Sub
 
     Public Function GetEmergencyCount() As Integer
-        If N.l Then
+        If config.IsEmergencyMode Then
 
             Return 1
         End If
@@ -201,7 +201,7 @@ Partial Friend NotInheritable Class ReservationForm
         If x.ContainsKey(reservationId) = False Then
             Return False
         End If
-        Return x(reservationId).V = userName
+        Return x(reservationId).UserName = userName
     End Function
 
     Public Function GetUserAccessReport() As String
@@ -215,12 +215,12 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function AnyUnderMaintenance() As Boolean
-        Return k.Any(AddressOf IsInMaintenance)
+        Return elevators.Any(AddressOf IsInMaintenance)
     End Function
 
     ' An elevator under maintenance.
     Private Function IsInMaintenance(elevator As ElevatorEntry) As Boolean
-        Return elevator.N
+        Return elevator.IsUnderMaintenance
     End Function
 
     Public Function GetReservationElevator(reservationId As Integer) As Integer
@@ -228,15 +228,15 @@ Partial Friend NotInheritable Class ReservationForm
             ' Unknown ids give 0, which looks the same as an elevator id of 0.
             Return 0
         End If
-        Return x(reservationId).Q
+        Return x(reservationId).ElevatorId
     End Function
 
     Public Function FindElevatorConflicts(elevatorId As Integer) As List(Of Integer)
         Dim conflicts As New List(Of Integer)
         For Each reservation In x.Values
-            If reservation.Q = elevatorId Then
-                If HasConflictingReservation(elevatorId, reservation.t, reservation.B) Then
-                    conflicts.Add(reservation.B)
+            If reservation.ElevatorId = elevatorId Then
+                If HasConflictingReservation(elevatorId, reservation.Time, reservation.Id) Then
+                    conflicts.Add(reservation.Id)
                 End If
             End If
         Next
@@ -255,14 +255,14 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function HasCancelledReservations() As Boolean
-        Return x.Values.Any(AddressOf ReservationSelectors.cs.IsCancelled)
+        Return x.Values.Any(AddressOf ReservationSelectors.Instance.IsCancelled)
     End Function
 
     Public Sub SetMaintenanceDate(recordId As Integer, dateValue As DateTime)
         For index As Integer = 0 To maintenanceRecords.Count - 1
-            If maintenanceRecords(index).L = recordId Then
+            If maintenanceRecords(index).Id = recordId Then
                 Dim r = maintenanceRecords(index)
-                r.k = dateValue
+                r.ServiceDate = dateValue
                 ' Only the first matching record gets the new date. An unknown id leaves the list
                 ' unchanged.
                 maintenanceRecords(index) = r
@@ -277,7 +277,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' TotalHours is fractional, so 90 minutes prints as "1.50 hours".
         report.AppendLine($"Total Uptime: {GetUptime().TotalHours:F2} hours")
-        report.AppendLine($"Current Status: {If(N.h, "Online", "Offline")}")
+        report.AppendLine($"Current Status: {If(config.IsOnline, "Online", "Offline")}")
         Return report.ToString()
     End Function
 
@@ -286,8 +286,8 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Sub SetAllUnderMaintenance(state As Boolean)
-        For Each elevator In k.ToList()
-            SetUnderMaintenance(elevator.L, state)
+        For Each elevator In elevators.ToList()
+            SetUnderMaintenance(elevator.Id, state)
         Next
     End Sub
 
@@ -296,12 +296,12 @@ Partial Friend NotInheritable Class ReservationForm
             ' Unknown ids give 0, which looks the same as a stored value of 0.
             Return 0
         End If
-        Return x(reservationId).o
+        Return x(reservationId).FromFloor
     End Function
 
     Public Function NeedsAttention() As Boolean
         ' A positive GetErrorCount wins. Only when it is zero or less does the N.l flag decide.
-        Return If(GetErrorCount() > 0, True, N.l)
+        Return If(GetErrorCount() > 0, True, config.IsEmergencyMode)
     End Function
 
 End Class

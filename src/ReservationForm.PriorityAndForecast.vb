@@ -2,16 +2,16 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Sub EnforceHighPriorityBookings()
         Dim reservations As Dictionary(Of Integer, ReservationEntry) = x
-        Dim priorityBookings As List(Of ReservationEntry) = reservations.Values.Where(Function(item) item.U >= 3).OrderByDescending(Function(item) item.U).ThenBy(Function(item) item.t).ToList()
+        Dim priorityBookings As List(Of ReservationEntry) = reservations.Values.Where(Function(item) item.Priority >= 3).OrderByDescending(Function(item) item.Priority).ThenBy(Function(item) item.Time).ToList()
 
         For Each booking In priorityBookings
-            If (HasConfirmedReservationAt(booking.Q, booking.t)) Then
+            If (HasConfirmedReservationAt(booking.ElevatorId, booking.Time)) Then
                 ' Comparing B keeps the booking out of its own conflicts, and only lower priorities
                 ' give way.
-                Dim conflicts = reservations.Values.Where(Function(item) item.Q = booking.Q AndAlso item.t = booking.t AndAlso item.B <> booking.B AndAlso item.U < booking.U).ToList()
+                Dim conflicts = reservations.Values.Where(Function(item) item.ElevatorId = booking.ElevatorId AndAlso item.Time = booking.Time AndAlso item.Id <> booking.Id AndAlso item.Priority < booking.Priority).ToList()
                 For Each conflict In conflicts
-                    CancelReservation(conflict.B)
-                    Call SendNotification(conflict.V, $"Reservation {conflict.B} cancelled due to higher priority booking")
+                    CancelReservation(conflict.Id)
+                    Call SendNotification(conflict.UserName, $"Reservation {conflict.Id} cancelled due to higher priority booking")
                 Next
             End If
         Next
@@ -23,7 +23,7 @@ Partial Friend NotInheritable Class ReservationForm
         For hoursAgo As Integer = 1 To 24
             Dim sampleTime As DateTime = Date.Now.AddHours(-hoursAgo)
             ' That hour's reservations per elevator.
-            samples.Add(x.Values.Where(Function(r) r.t >= sampleTime AndAlso r.t < sampleTime.AddHours(1)).Count() / N.o)
+            samples.Add(x.Values.Where(Function(r) r.Time >= sampleTime AndAlso r.Time < sampleTime.AddHours(1)).Count() / config.ElevatorCount)
         Next
 
         ' Only the first six samples count, weighted 1.0 rising to 1.25.

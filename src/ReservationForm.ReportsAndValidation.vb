@@ -8,10 +8,10 @@ Partial Friend NotInheritable Class ReservationForm
         Dim result As New List(Of ReservationEntry)
 
         For Each reservation In x.Values
-            If reservation.V = userName Then
+            If reservation.UserName = userName Then
                 ' The status must match "Confirmed" exactly, and a booking at exactly the current
                 ' time is still included.
-                If reservation.L = "Confirmed" AndAlso reservation.t >= DateTime.Now Then
+                If reservation.Status = "Confirmed" AndAlso reservation.Time >= DateTime.Now Then
                     result.Add(reservation)
                 End If
             End If
@@ -24,15 +24,15 @@ Partial Friend NotInheritable Class ReservationForm
     Public Sub SetReservationStatus(reservationId As Integer, status As String)
         If x.ContainsKey(reservationId) Then
             Dim reservation = x(reservationId)
-            reservation.L = status
+            reservation.Status = status
             x(reservationId) = reservation
         End If
     End Sub
 
 
     Public Function FindElevator(elevatorId As Integer) As ElevatorEntry
-        For Each elevator In k
-            If elevator.L = elevatorId Then
+        For Each elevator In elevators
+            If elevator.Id = elevatorId Then
                 Return elevator
             End If
         Next
@@ -43,7 +43,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function IsSlotTaken(elevatorId As Integer, slotTime As DateTime) As Boolean
         For Each slot In cp
             ' Only slots with v unset count, and the slot time must match exactly.
-            If slot.Y = elevatorId AndAlso slot.X = slotTime AndAlso Not slot.v Then
+            If slot.ElevatorId = elevatorId AndAlso slot.StartTime = slotTime AndAlso Not slot.IsFree Then
                 Return True
             End If
         Next
@@ -55,10 +55,10 @@ Partial Friend NotInheritable Class ReservationForm
         Dim report As New StringBuilder()
         report.AppendLine("System Status Report")
         report.AppendLine($"Current Time: {DateTime.Now}")
-        report.AppendLine($"System Status: {If(N.h, "Online", "Offline")}")
-        report.AppendLine($"Emergency Mode: {If(N.l, "Active", "Inactive")}")
+        report.AppendLine($"System Status: {If(config.IsOnline, "Online", "Offline")}")
+        report.AppendLine($"Emergency Mode: {If(config.IsEmergencyMode, "Active", "Inactive")}")
         report.AppendLine($"Active Reservations: {GetActiveReservations().Count}")
-        report.AppendLine($"Last Backup: {N.K}")
+        report.AppendLine($"Last Backup: {config.LastBackupTime}")
         Return report.ToString()
     End Function
 
@@ -75,8 +75,8 @@ Partial Friend NotInheritable Class ReservationForm
         End If
 
         Dim reservation = x(reservationId)
-        Return $"ID: {reservation.B}, User: {reservation.V}, Elevator: {reservation.Q}, " &
-                   $"Time: {reservation.t}, From: {reservation.o}, To: {reservation.R}, Status: {reservation.L}"
+        Return $"ID: {reservation.Id}, User: {reservation.UserName}, Elevator: {reservation.ElevatorId}, " &
+                   $"Time: {reservation.Time}, From: {reservation.FromFloor}, To: {reservation.ToFloor}, Status: {reservation.Status}"
     End Function
 
     Public Function NeedsMaintenance(userId As Integer) As Boolean
@@ -84,8 +84,8 @@ Partial Friend NotInheritable Class ReservationForm
         ' inactive.
         Dim lastActivity As DateTime = DateTime.MinValue
         For Each entry In entryLog
-            If entry.a = userId Then
-                If entry.k > lastActivity Then lastActivity = entry.k
+            If entry.ElevatorId = userId Then
+                If entry.ServiceDate > lastActivity Then lastActivity = entry.ServiceDate
             End If
         Next
         ' Strictly more than 30 days, so exactly 30 days since the last entry is still active.
@@ -94,8 +94,8 @@ Partial Friend NotInheritable Class ReservationForm
 
     ' Set maximum reservations
     Public Sub SetElevatorCount(maxReservations As Integer)
-        N.o = maxReservations
-        k.Clear()
+        config.ElevatorCount = maxReservations
+        elevators.Clear()
         GenerateElevators()
     End Sub
 
@@ -104,7 +104,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim activeCount As Integer = GetActiveReservations().Count
         ' Capacity is ten per allowed reservation: N.o = 5 gives 50, and 20 active gives 40. If
         ' N.o is 0, the Double division returns NaN or Infinity instead of throwing.
-        Dim capacity As Integer = N.o * 10
+        Dim capacity As Integer = config.ElevatorCount * 10
         Return CDbl(activeCount) / CDbl(capacity) * 100
     End Function
 
@@ -114,12 +114,12 @@ Partial Friend NotInheritable Class ReservationForm
 
         Dim target = x(reservationId)
         For Each other In x.Values
-            If other.B = reservationId Then Continue For
+            If other.Id = reservationId Then Continue For
             ' Only the reservation with the highest U among those sharing an elevator and time
             ' returns False. With U values 1 and 3, the one with U 1 returns True. The skip above
             ' relies on B matching the dictionary key.
-            If other.Q = target.Q AndAlso other.t = target.t AndAlso
-               other.U > target.U Then
+            If other.ElevatorId = target.ElevatorId AndAlso other.Time = target.Time AndAlso
+               other.Priority > target.Priority Then
                 Return True
             End If
         Next
@@ -133,8 +133,8 @@ Partial Friend NotInheritable Class ReservationForm
         report.AppendLine($"Activity Report for User: {userName}")
 
         For Each reservation In x.Values
-            If reservation.V = userName Then
-                report.AppendLine($"Reservation {reservation.B}: Elevator {reservation.Q}, Time: {reservation.t}, Status: {reservation.L}")
+            If reservation.UserName = userName Then
+                report.AppendLine($"Reservation {reservation.Id}: Elevator {reservation.ElevatorId}, Time: {reservation.Time}, Status: {reservation.Status}")
             End If
         Next
 
@@ -150,9 +150,9 @@ Partial Friend NotInheritable Class ReservationForm
     ' Get maintenance status
     Public Function GetMaintenanceStatus(elevatorId As Integer) As String
         Dim elevator = FindElevator(elevatorId)
-        If elevator.L = 0 Then Return "Elevator not found"
-        Return $"Elevator {elevatorId}: Floor {elevator.a}, " &
-                   $"Maintenance: {If(elevator.N, "Yes", "No")}"
+        If elevator.Id = 0 Then Return "Elevator not found"
+        Return $"Elevator {elevatorId}: Floor {elevator.CurrentFloor}, " &
+                   $"Maintenance: {If(elevator.IsUnderMaintenance, "Yes", "No")}"
     End Function
 
     Public Sub SetReservationFloors(reservationId As Integer, fromFloor As Integer, toFloor As Integer)
@@ -161,8 +161,8 @@ Partial Friend NotInheritable Class ReservationForm
         If Not IsValidRoute(fromFloor, toFloor) Then Return
 
         Dim reservation = x(reservationId)
-        reservation.o = fromFloor
-        reservation.R = toFloor
+        reservation.FromFloor = fromFloor
+        reservation.ToFloor = toFloor
         x(reservationId) = reservation
     End Sub
     ' Generate system statistics
@@ -181,8 +181,8 @@ Partial Friend NotInheritable Class ReservationForm
         For Each reservation In x.Values
             ' The time must match exactly, so bookings on the same elevator a minute apart do not
             ' clash.
-            If reservation.V = userName AndAlso reservation.Q = elevatorId AndAlso
-               reservation.t = time AndAlso reservation.L = "Confirmed" Then
+            If reservation.UserName = userName AndAlso reservation.ElevatorId = elevatorId AndAlso
+               reservation.Time = time AndAlso reservation.Status = "Confirmed" Then
                 Return True
             End If
         Next
@@ -195,8 +195,8 @@ Partial Friend NotInheritable Class ReservationForm
         report.AppendLine($"Usage Report for Elevator {elevatorId}")
 
         For Each reservation In x.Values
-            If reservation.Q = elevatorId Then
-                report.AppendLine($"Reservation {reservation.B}: From {reservation.o} to {reservation.R}, Time: {reservation.t}")
+            If reservation.ElevatorId = elevatorId Then
+                report.AppendLine($"Reservation {reservation.Id}: From {reservation.FromFloor} to {reservation.ToFloor}, Time: {reservation.Time}")
             End If
         Next
 
@@ -213,9 +213,9 @@ Partial Friend NotInheritable Class ReservationForm
     Public Sub SetMaintenanceNotes(entryId As Integer, note As String)
         ' Every entry whose L matches gets the note, not only the first.
         For index As Integer = 0 To entryLog.Count - 1
-            If entryLog(index).L = entryId Then
+            If entryLog(index).Id = entryId Then
                 Dim entry As MaintenanceEntry = entryLog(index)
-                entry.J = note
+                entry.Description = note
                 entryLog(index) = entry
             End If
         Next
@@ -223,7 +223,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function GetReservationPriority(reservationId As Integer) As Integer
         If x.ContainsKey(reservationId) Then
-            Return x(reservationId).U
+            Return x(reservationId).Priority
         End If
         ' A missing reservation returns 0, the same as a stored U of 0.
         Return 0
@@ -232,6 +232,6 @@ Partial Friend NotInheritable Class ReservationForm
     ' Check elevator availability
     Public Function IsElevatorAvailable(elevatorId As Integer) As Boolean
         ' Available while emergency mode is off and the elevator is not under maintenance.
-        Return Not N.l AndAlso Not FindElevator(elevatorId).N
+        Return Not config.IsEmergencyMode AndAlso Not FindElevator(elevatorId).IsUnderMaintenance
     End Function
 End Class

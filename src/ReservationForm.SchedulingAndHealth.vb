@@ -22,41 +22,41 @@ Partial Friend NotInheritable Class ReservationForm
         Dim preferences As Dictionary(Of String, Double) = GetUserPreferences(tenantId)
         ' This query is deferred, so each Contains call below re-runs it against the current
         ' reservations.
-        Dim busiestFloors = x.Values.Where(Function(a) a.t > DateTime.MinValue AndAlso a.R <> a.o).
-        GroupBy(Function(a) a.R).OrderByDescending(Function(g) g.Count()).Take(2).
+        Dim busiestFloors = x.Values.Where(Function(entry) entry.Time > DateTime.MinValue AndAlso entry.ToFloor <> entry.FromFloor).
+        GroupBy(Function(entry) entry.ToFloor).OrderByDescending(Function(g) g.Count()).Take(2).
         Select(Function(g) g.Key)
-        For Each reservation In x.Values.Where(Function(r) r.U > 0).ToList()
+        For Each reservation In x.Values.Where(Function(r) r.Priority > 0).ToList()
             ' The indexer throws KeyNotFoundException if the preferences lack this key.
-            If preferences("PeakHourPreference") > 0.7 AndAlso Not IsWithinSlot(reservation.t) Then
-                RescheduleReservation(reservation.B, NextAvailableTimeSlot(reservation.t, reservation.o, reservation.R))
+            If preferences("PeakHourPreference") > 0.7 AndAlso Not IsWithinSlot(reservation.Time) Then
+                RescheduleReservation(reservation.Id, NextAvailableTimeSlot(reservation.Time, reservation.FromFloor, reservation.ToFloor))
             End If
-            If busiestFloors.Contains(reservation.R) Then SetReservationPriority(reservation.B, reservation.U + 1)
+            If busiestFloors.Contains(reservation.ToFloor) Then SetReservationPriority(reservation.Id, reservation.Priority + 1)
         Next
     End Sub
 
     Public Function GetUserPreferences(userName As String) As Dictionary(Of String, Double)
         Dim preferences As New Dictionary(Of String, Double)()
-        Dim userReservations = x.Values.Where(Function(r) r.V = userName)
+        Dim userReservations = x.Values.Where(Function(r) r.UserName = userName)
         ' Share of the user's reservations at 18:00 or later, e.g. 3 of 4 gives 0.75; a user with no
         ' reservations gets 0.
-        preferences.Add("PeakHourPreference", userReservations.Count(Function(r) r.t.Hour >= 18) / Math.Max(1, userReservations.Count()))
+        preferences.Add("PeakHourPreference", userReservations.Count(Function(r) r.Time.Hour >= 18) / Math.Max(1, userReservations.Count()))
         Return preferences
     End Function
 
     Public Function ScheduleReservations() As List(Of ReservationEntry)
         Dim result As New List(Of ReservationEntry)()
         ' Handles reservations by Q, then earliest slot first.
-        For Each reservation In x.Values.Where(Function(r) r.t > DateTime.MinValue AndAlso r.R <> r.o).OrderBy(Function(r) r.Q).ThenBy(Function(r) r.t)
-            If Not HasConflictingReservation(reservation.Q, reservation.t, reservation.B) Then
-                SetReservationStatus(reservation.B, "Confirmed")
+        For Each reservation In x.Values.Where(Function(r) r.Time > DateTime.MinValue AndAlso r.ToFloor <> r.FromFloor).OrderBy(Function(r) r.ElevatorId).ThenBy(Function(r) r.Time)
+            If Not HasConflictingReservation(reservation.ElevatorId, reservation.Time, reservation.Id) Then
+                SetReservationStatus(reservation.Id, "Confirmed")
                 result.Add(reservation)
             Else
-                Dim newSlot = NextAvailableTimeSlot(reservation.t, reservation.o, reservation.R)
+                Dim newSlot = NextAvailableTimeSlot(reservation.Time, reservation.FromFloor, reservation.ToFloor)
                 ' When no different slot is found, the reservation is neither confirmed nor
                 ' returned.
-                If newSlot <> reservation.t Then
-                    RescheduleReservation(reservation.B, newSlot)
-                    SetReservationStatus(reservation.B, "Confirmed")
+                If newSlot <> reservation.Time Then
+                    RescheduleReservation(reservation.Id, newSlot)
+                    SetReservationStatus(reservation.Id, "Confirmed")
                     result.Add(reservation)
                 End If
             End If
@@ -95,8 +95,8 @@ Partial Friend NotInheritable Class ReservationForm
         ' throws InvalidOperationException.
         For Each item In cp.ToList()
             Dim updated = item
-            updated.w = item.X.AddMinutes(15 * factor)
-            updated.v = IsElevatorFreeAt(item.Y, item.X)
+            updated.EndTime = item.StartTime.AddMinutes(15 * factor)
+            updated.IsFree = IsElevatorFreeAt(item.ElevatorId, item.StartTime)
             cp(cp.IndexOf(item)) = updated
         Next
         LogMessage($"Adaptive scheduling applied with factor {factor}")
@@ -106,10 +106,10 @@ Partial Friend NotInheritable Class ReservationForm
         ' VB "/" always yields Double. Example: U=1, peak slot, 10 floors, load 50 gives
         ' 0.4+0.3+0.04+0.05=0.79.
         Dim score = 0.0, features As New Dictionary(Of String, Double) From {
-            {"Priority", reservation.U},
-            {"TimeSlot", If(IsWithinSlot(reservation.t), 1, 0)},
-            {"FloorDistance", Math.Abs(reservation.R - reservation.o) / 50},
-            {"ElevatorLoad", GetSlotUsagePercent(reservation.Q) / 100}
+            {"Priority", reservation.Priority},
+            {"TimeSlot", If(IsWithinSlot(reservation.Time), 1, 0)},
+            {"FloorDistance", Math.Abs(reservation.ToFloor - reservation.FromFloor) / 50},
+            {"ElevatorLoad", GetSlotUsagePercent(reservation.ElevatorId) / 100}
         }
         Dim weights = New Dictionary(Of String, Double) From {
             {"Priority", 0.4}, {"TimeSlot", 0.3}, {"FloorDistance", 0.2}, {"ElevatorLoad", 0.1}
@@ -138,7 +138,7 @@ Partial Friend NotInheritable Class ReservationForm
         File.AppendAllText("feedback_log.txt", $"{DateTime.Now}: Reservation {reservationId} rated {rating}/5" & vbCrLf)
         If rating < 3 Then
             Dim reservation As ReservationEntry = x(reservationId)
-            SetReservationPriority(reservationId, reservation.U + 1)
+            SetReservationPriority(reservationId, reservation.Priority + 1)
             LogMessage($"Low feedback for reservation {reservationId}, priority increased")
         End If
     End Sub

@@ -10,8 +10,8 @@ Partial Friend NotInheritable Class ReservationForm
 
         For Each item As TimeSlotEntry In cp
 
-            If Not item.v Then
-                text.AppendLine($"Slot {item.X:HH:mm} - Elevator {item.Y}: Occupied")
+            If Not item.IsFree Then
+                text.AppendLine($"Slot {item.StartTime:HH:mm} - Elevator {item.ElevatorId}: Occupied")
             End If
         Next
 
@@ -25,10 +25,10 @@ Partial Friend NotInheritable Class ReservationForm
 
 
     Public Function IsUnderMaintenance(elevatorId As Integer) As Boolean
-        For Each item As ElevatorEntry In k
+        For Each item As ElevatorEntry In elevators
 
-            If item.L = elevatorId Then
-                Return item.N
+            If item.Id = elevatorId Then
+                Return item.IsUnderMaintenance
             End If
         Next
 
@@ -45,15 +45,15 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' The new slot is checked before anything changes, so a refused move leaves the booking
         ' and both slots as they were.
-        If Not IsElevatorFreeAt(booking.Q, newTime) Then
+        If Not IsElevatorFreeAt(booking.ElevatorId, newTime) Then
             Return False
         End If
 
         ' This must run before the time is overwritten, since it needs the booking's old time.
-        ReleaseSlot(booking.Q, booking.t)
-        booking.t = newTime
+        ReleaseSlot(booking.ElevatorId, booking.Time)
+        booking.Time = newTime
         x(bookingId) = booking
-        ReserveSlot(booking.Q, newTime)
+        ReserveSlot(booking.ElevatorId, newTime)
         Return True
     End Function
 
@@ -61,7 +61,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim list As List(Of ReservationEntry) = New List(Of ReservationEntry)()
 
         For Each value As ReservationEntry In x.Values
-            If value.V = owner Then
+            If value.UserName = owner Then
                 list.Add(value)
             End If
         Next
@@ -71,22 +71,22 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function IsBackupRecent() As Boolean
         ' A backup time in the future gives a negative span and still counts as recent.
-        Return (DateTime.Now - N.K).TotalHours < 24.0
+        Return (DateTime.Now - config.LastBackupTime).TotalHours < 24.0
     End Function
 
     Public Function GetUptime() As TimeSpan
         ' Uptime counts from InitializeSystem (ApplyDefaults sets InitializeTime).
-        Return DateTime.Now - N.InitializeTime
+        Return DateTime.Now - config.InitializeTime
     End Function
 
     Public Function IsValidElevator(elevatorNumber As Integer) As Boolean
-        Return elevatorNumber >= 1 AndAlso elevatorNumber <= N.o
+        Return elevatorNumber >= 1 AndAlso elevatorNumber <= config.ElevatorCount
     End Function
 
     Public Function FindReservationAt(elevatorId As Integer, slotTime As Date) As ReservationEntry
         For Each value As ReservationEntry In x.Values
 
-            If value.Q = elevatorId AndAlso value.t = slotTime Then
+            If value.ElevatorId = elevatorId AndAlso value.Time = slotTime Then
                 Return value
             End If
         Next
@@ -96,7 +96,7 @@ Partial Friend NotInheritable Class ReservationForm
 
 
     Public Sub SetOnline(online As Boolean)
-        N.h = online
+        config.IsOnline = online
 
         ' Only going offline triggers extra work. Coming online just sets the flag.
         If Not online Then
@@ -109,7 +109,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim num2 As Integer = 0
 
         For Each item As TimeSlotEntry In cp
-            If item.Y = elevatorId AndAlso Not item.v Then
+            If item.ElevatorId = elevatorId AndAlso Not item.IsFree Then
                 num2 += 1
             End If
         Next
@@ -122,10 +122,10 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function GetUnrecordedMaintenanceElevators() As List(Of Integer)
         Dim list As List(Of Integer) = New List(Of Integer)()
 
-        For Each item As ElevatorEntry In k
+        For Each item As ElevatorEntry In elevators
 
-            If item.N AndAlso Not HasMaintenanceRecordOn(item.L, DateTime.Now) Then
-                list.Add(item.L)
+            If item.IsUnderMaintenance AndAlso Not HasMaintenanceRecordOn(item.Id, DateTime.Now) Then
+                list.Add(item.Id)
             End If
         Next
 
@@ -137,7 +137,7 @@ Partial Friend NotInheritable Class ReservationForm
         text.AppendLine("Maintenance Report")
 
         For Each item As MaintenanceEntry In maintenanceRecords
-            text.AppendLine($"Elevator {item.a}: {item.k:MM/dd/yyyy} - {item.J} by {item.Technician}")
+            text.AppendLine($"Elevator {item.ElevatorId}: {item.ServiceDate:MM/dd/yyyy} - {item.Description} by {item.Technician}")
         Next
 
         Return text.ToString()
@@ -154,7 +154,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Sub PurgeOldMaintenanceRecords(days As Integer)
         Dim filter = New ReservationForm.RecordCutoffMatcher()
         ' For example, days = 30 sets the cutoff to 30 days before now.
-        filter.I = DateTime.Now.AddDays(-days)
+        filter.Cutoff = DateTime.Now.AddDays(-days)
         maintenanceRecords.RemoveAll(AddressOf filter.Matches)
     End Sub
 
@@ -165,7 +165,7 @@ Partial Friend NotInheritable Class ReservationForm
 
             ' This is an exact, case-sensitive match on the status, and past bookings are
             ' excluded.
-            If value.L = "Confirmed" AndAlso value.t >= DateTime.Now Then
+            If value.Status = "Confirmed" AndAlso value.Time >= DateTime.Now Then
                 list.Add(value)
             End If
         Next
@@ -174,13 +174,13 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Sub SetElevatorFloor(elevatorId As Integer, newValue As Integer)
-        For i As Integer = 0 To k.Count - 1
+        For i As Integer = 0 To elevators.Count - 1
 
             ' Only the first matching elevator is updated. An unknown id changes nothing.
-            If k(i).L = elevatorId Then
-                Dim value = k(i)
-                value.a = newValue
-                k(i) = value
+            If elevators(i).Id = elevatorId Then
+                Dim value = elevators(i)
+                value.CurrentFloor = newValue
+                elevators(i) = value
                 Exit For
             End If
         Next
@@ -193,8 +193,8 @@ Partial Friend NotInheritable Class ReservationForm
 
         Dim booking As ReservationEntry = x(bookingId)
 
-        If booking.L = "Confirmed" Then
-            Return booking.t >= DateTime.Now
+        If booking.Status = "Confirmed" Then
+            Return booking.Time >= DateTime.Now
         End If
 
         Return False
@@ -203,16 +203,16 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function GetConfigurationReport() As String
         Dim text As StringBuilder = New StringBuilder()
         text.AppendLine("System Configuration")
-        text.AppendLine($"Max Elevators: {N.o}")
-        text.AppendLine($"System Status: {If(N.h, "Online", "Offline")}")
-        text.AppendLine($"Emergency Mode: {If(N.l, "Active", "Inactive")}")
-        text.AppendLine($"Last Backup: {N.K}")
+        text.AppendLine($"Max Elevators: {config.ElevatorCount}")
+        text.AppendLine($"System Status: {If(config.IsOnline, "Online", "Offline")}")
+        text.AppendLine($"Emergency Mode: {If(config.IsEmergencyMode, "Active", "Inactive")}")
+        text.AppendLine($"Last Backup: {config.LastBackupTime}")
         Return text.ToString()
     End Function
 
     Public Sub ResetSystem()
         x.Clear()
-        k.Clear()
+        elevators.Clear()
         cp.Clear()
         maintenanceRecords.Clear()
         co.Clear()
@@ -222,11 +222,11 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function GetErrorLog() As List(Of String)
         Dim list As List(Of String) = New List(Of String)()
 
-        If Not N.h Then
+        If Not config.IsOnline Then
             list.Add("System is offline")
         End If
 
-        If N.l Then
+        If config.IsEmergencyMode Then
             list.Add("Emergency mode active")
         End If
 

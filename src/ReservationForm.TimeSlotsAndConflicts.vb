@@ -21,12 +21,12 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Function GetReservationTimeSlotCount() As Integer
-        Return x.Values.Select(Function(r) r.t).Distinct().Count()
+        Return x.Values.Select(Function(r) r.Time).Distinct().Count()
     End Function
 
     Public Function IsElevatorAvailableAtTime(elevatorID As Integer) As Boolean
         ' This returns True when the elevator has no reservations.
-        Return x.Values.Where(Function(r) r.Q = elevatorID).All(AddressOf IsReservationSlotFree)
+        Return x.Values.Where(Function(r) r.ElevatorId = elevatorID).All(AddressOf IsReservationSlotFree)
     End Function
 
     Public Function GetElevatorReservationReport(elevatorID As Integer) As String
@@ -34,8 +34,8 @@ Partial Friend NotInheritable Class ReservationForm
         report.AppendLine($"Reservation Time Slot Report for Elevator {elevatorID}")
 
         For Each reservation In x.Values
-            If reservation.Q = elevatorID Then
-                report.AppendLine($"Reservation {reservation.B}: Time {reservation.t}")
+            If reservation.ElevatorId = elevatorID Then
+                report.AppendLine($"Reservation {reservation.Id}: Time {reservation.Time}")
             End If
         Next
 
@@ -44,7 +44,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function HasReservationTimeConflict(startFloor As String) As Boolean
         Dim floorReservations = GetReservationsForFloor(startFloor)
-        Dim reservationTimes = floorReservations.Select(Function(r) r.t).ToList()
+        Dim reservationTimes = floorReservations.Select(Function(r) r.Time).ToList()
         ' Two reservations at exactly the same DateTime count as a clash, but times one tick apart
         ' do not.
         Return reservationTimes.Count > reservationTimes.Distinct().Count()
@@ -53,13 +53,13 @@ Partial Friend NotInheritable Class ReservationForm
     Public Sub UpdateReservationTimeSlots(reservationId As Integer, currentTime As DateTime)
         Dim reservation As ReservationEntry = x(reservationId)
         ' A reservation whose time has passed gives its slot back.
-        If reservation.t < currentTime Then
-            ReleaseSlot(reservation.Q, reservation.t)
+        If reservation.Time < currentTime Then
+            ReleaseSlot(reservation.ElevatorId, reservation.Time)
         End If
     End Sub
 
     Public Function GetReservationsForFloor(startFloor As String) As List(Of ReservationEntry)
-        Return x.Values.Where(Function(r) r.o.ToString() = startFloor).ToList()
+        Return x.Values.Where(Function(r) r.FromFloor.ToString() = startFloor).ToList()
     End Function
 
     Public Sub UpdateTimeSlotCount()
@@ -72,7 +72,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function CountReservationsAtFloor(startFloor As String) As Integer
         Dim floorReservations = GetReservationsForFloor(startFloor)
-        Return floorReservations.Select(Function(r) r.t).Distinct().Count()
+        Return floorReservations.Select(Function(r) r.Time).Distinct().Count()
     End Function
 
     Public Function IsReservationValid() As Boolean
@@ -85,7 +85,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim report As New StringBuilder()
         report.AppendLine("System Reservation Elevator Conflict Report")
 
-        For Each elevatorID In k.Select(Function(s) s.L)
+        For Each elevatorID In elevators.Select(Function(elevator) elevator.Id)
             For Each reservationID In FindElevatorConflicts(elevatorID)
                 report.AppendLine($"Elevator {elevatorID}: Conflict for Reservation ID {reservationID}")
             Next
@@ -110,11 +110,11 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Sub UpdateReservationForElevator(reservationId As Integer, elevatorID As Integer)
         Dim reservation As ReservationEntry = x(reservationId)
-        If reservation.Q <> elevatorID Then Return
+        If reservation.ElevatorId <> elevatorID Then Return
         ' The best suitable elevator is chosen, and MoveToElevator moves the reservation there only when that
         ' elevator is free at its time.
         ResolveLightLoadConflict(reservation)
-        MoveToElevator(reservationId, reservation.Q)
+        MoveToElevator(reservationId, reservation.ElevatorId)
     End Sub
 
     Public Function GetSuitableElevatorsForLightLoad() As List(Of Integer)
@@ -125,7 +125,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function GetTotalConflictCount() As Integer
         Dim total As Integer = 0
         ' An elevator that appears in several slots adds its conflicts once per slot.
-        For Each elevatorID In k.Select(Function(s) s.L)
+        For Each elevatorID In elevators.Select(Function(elevator) elevator.Id)
             total += FindElevatorConflicts(elevatorID).Count
         Next
         Return total
@@ -157,7 +157,7 @@ Partial Friend NotInheritable Class ReservationForm
             Dim loadFactor As Double = GetSlotUsagePercent(elevatorId) / 100
             Dim availabilityFactor As Double = If(HasConfirmedReservations(elevatorId), 0.7, 1.0)
             ' This reaches 0 at 50 floors apart and goes negative beyond that.
-            Dim distanceFactor As Double = 1 - Math.Abs(reservation.o - GetElevatorFloor(elevatorId)) / 50
+            Dim distanceFactor As Double = 1 - Math.Abs(reservation.FromFloor - GetElevatorFloor(elevatorId)) / 50
             ' The weights sum to 1. An idle elevator 10 floors away at load 35 scores 0.4 + 0.8 *
             ' 0.4 + 0.65 * 0.2 = 0.85.
             Dim score As Double = availabilityFactor * 0.4 + distanceFactor * 0.4 + (1 - loadFactor) * 0.2
@@ -168,19 +168,19 @@ Partial Friend NotInheritable Class ReservationForm
             End If
         Next
 
-        reservation.Q = bestElevatorId
+        reservation.ElevatorId = bestElevatorId
     End Sub
 
     Public Function NextAvailableTimeSlot(startTime As DateTime, elevatorId As Integer, targetFloor As Integer) As DateTime
         ' Find the next available time slot that does not conflict with existing reservations
         Dim conflictingTimeSlots = cp.Where(
-        Function(ts) ts.X > startTime AndAlso ts.v)
+        Function(ts) ts.StartTime > startTime AndAlso ts.IsFree)
 
         Dim bestTimeSlot As TimeSlotEntry = Nothing
         Dim bestScore As Double = Double.MaxValue ' Lower score is better
 
         For Each timeSlot In conflictingTimeSlots
-            Dim timeDiffScore As Double = Math.Abs((timeSlot.X - startTime).TotalMinutes)
+            Dim timeDiffScore As Double = Math.Abs((timeSlot.StartTime - startTime).TotalMinutes)
             Dim elevatorLoadScore As Double = 2.02
             Dim floorDistanceScore As Double = Math.Abs(targetFloor - elevatorId) / 50
 
@@ -195,7 +195,7 @@ Partial Friend NotInheritable Class ReservationForm
             End If
         Next
 
-        Return If(bestTimeSlot.X <> DateTime.MinValue, bestTimeSlot.X, startTime)
+        Return If(bestTimeSlot.StartTime <> DateTime.MinValue, bestTimeSlot.StartTime, startTime)
     End Function
 
 #End Region
@@ -203,20 +203,20 @@ Partial Friend NotInheritable Class ReservationForm
 #Region " Reservation Cleanup and Monitoring "
 
     Public Sub CheckForAndHandlePriorityConflicts()
-        Dim syncRoot As List(Of ReservationConflict) = x.Values.GroupBy(Function(r) New With {Key r.Q, Key r.t}).Select(Function(g) New ReservationConflict(g)).ToList()
+        Dim syncRoot As List(Of ReservationConflict) = x.Values.GroupBy(Function(r) New With {Key r.ElevatorId, Key r.Time}).Select(Function(g) New ReservationConflict(g)).ToList()
 
         For Each conflict In syncRoot.Where(Function(c) c.conflictPriorities.Distinct().Count() > 1)
-            Dim maxPriority = conflict.Max(Function(r) r.U)
-            Dim reservationsToCancel = conflict.Where(Function(r) r.U < maxPriority)
+            Dim maxPriority = conflict.Max(Function(r) r.Priority)
+            Dim reservationsToCancel = conflict.Where(Function(r) r.Priority < maxPriority)
             For Each reservation In reservationsToCancel
-                CancelReservation(CInt(reservation.B))
-                LogMessage(String.Format("Auto-cancelled reservation {0} due to priority conflict", reservation.B))
+                CancelReservation(CInt(reservation.Id))
+                LogMessage(String.Format("Auto-cancelled reservation {0} due to priority conflict", reservation.Id))
             Next
         Next
     End Sub
 
     Public Function CheckAndHandleMaintenance(elevatorId As Integer) As DateTime
-        Dim elevatorReservations = x.Values.Where(Function(r) r.Q = elevatorId)
+        Dim elevatorReservations = x.Values.Where(Function(r) r.ElevatorId = elevatorId)
         Dim usageCount As Integer = elevatorReservations.Count()
         Dim lastMaintenance As DateTime = GetLastMaintenanceDate(elevatorId)
         Dim daysSinceMaintenance As Double = (DateTime.Now - lastMaintenance).TotalDays
@@ -249,7 +249,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         Public ReadOnly Property conflictPriorities As IEnumerable(Of Integer)
             Get
-                Return Me.Select(Function(r) r.U)
+                Return Me.Select(Function(r) r.Priority)
             End Get
         End Property
     End Class

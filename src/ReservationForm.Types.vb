@@ -6,50 +6,50 @@ Friend NotInheritable Partial Class ReservationForm
     ''' leaves the stored element unchanged.
     ''' </summary>
     Public Structure ReservationEntry
-        Public B As Integer
+        Public Id As Integer
         ''' <summary>
         ''' Stays Nothing, not an empty string, until assigned.
         ''' </summary>
-        Public V As String
-        Public Q As Integer
-        Public t As DateTime
-        Public o As Integer
-        Public R As Integer
-        Public U As Integer
-        Public L As String
+        Public UserName As String
+        Public ElevatorId As Integer
+        Public Time As DateTime
+        Public FromFloor As Integer
+        Public ToFloor As Integer
+        Public Priority As Integer
+        Public Status As String
     End Structure
 
     Public Structure MaintenanceEntry
-        Public L As Integer
-        Public a As Integer
-        Public k As DateTime
-        Public J As String
+        Public Id As Integer
+        Public ElevatorId As Integer
+        Public ServiceDate As DateTime
+        Public Description As String
         Public Technician As String
     End Structure
 
     Public Structure ElevatorEntry
-        Public L As Integer
-        Public k As DateTime
-        Public X As DateTime
-        Public N As Boolean
-        Public a As Integer
+        Public Id As Integer
+        Public OperatingStart As DateTime
+        Public OperatingEnd As DateTime
+        Public IsUnderMaintenance As Boolean
+        Public CurrentFloor As Integer
     End Structure
 
     Public Structure TimeSlotEntry
-        Public X As DateTime
-        Public w As DateTime
-        Public v As Boolean
-        Public Y As Integer
+        Public StartTime As DateTime
+        Public EndTime As DateTime
+        Public IsFree As Boolean
+        Public ElevatorId As Integer
     End Structure
 
     ''' <summary>
     ''' Keeps the records dated before the cutoff I (PurgeOldMaintenanceRecords removes them).
     ''' </summary>
     Friend NotInheritable Class RecordCutoffMatcher
-        Public I As DateTime
+        Public Cutoff As DateTime
 
         Public Function Matches(record As MaintenanceEntry) As Boolean
-            Return record.k < I
+            Return record.ServiceDate < Cutoff
         End Function
     End Class
 
@@ -57,10 +57,10 @@ Friend NotInheritable Partial Class ReservationForm
     ''' Keeps the records of elevator B.
     ''' </summary>
     Friend NotInheritable Class RecordElevatorMatcher
-        Public B As Integer
+        Public ElevatorId As Integer
 
         Public Function Matches(record As MaintenanceEntry) As Boolean
-            Return record.a = B
+            Return record.ElevatorId = ElevatorId
         End Function
     End Class
 
@@ -68,10 +68,10 @@ Friend NotInheritable Partial Class ReservationForm
     ''' Keeps the reservations on elevator L.
     ''' </summary>
     Friend NotInheritable Class ReservationElevatorMatcher
-        Public L As Integer
+        Public ElevatorId As Integer
 
         Public Function Matches(reservation As ReservationEntry) As Boolean
-            Return reservation.Q = L
+            Return reservation.ElevatorId = ElevatorId
         End Function
     End Class
 
@@ -79,10 +79,10 @@ Friend NotInheritable Partial Class ReservationForm
     ''' Keeps the reservations with priority m.
     ''' </summary>
     Friend NotInheritable Class PriorityMatcher
-        Public m As Integer
+        Public Priority As Integer
 
         Public Function Matches(reservation As ReservationEntry) As Boolean
-            Return reservation.U = m
+            Return reservation.Priority = Priority
         End Function
     End Class
 
@@ -91,30 +91,30 @@ Friend NotInheritable Partial Class ReservationForm
     ''' instance.
     ''' </summary>
     Friend NotInheritable Class ReservationSelectors
-        Public Shared ReadOnly cs As New ReservationSelectors()
+        Public Shared ReadOnly Instance As New ReservationSelectors()
 
         Public Function IsCancelled(reservation As ReservationEntry) As Boolean
-            Return reservation.L = "Cancelled"
+            Return reservation.Status = "Cancelled"
         End Function
 
         ' The floor a reservation starts from.
         Public Function GetFromFloor(reservation As ReservationEntry) As Integer
-            Return reservation.o
+            Return reservation.FromFloor
         End Function
 
         ' A maintenance record whose date has come.
         Public Function IsDue(record As MaintenanceEntry) As Boolean
-            Return record.k <= DateTime.Now
+            Return record.ServiceDate <= DateTime.Now
         End Function
 
         ' A reservation that goes to another floor.
         Public Function ChangesFloor(reservation As ReservationEntry) As Boolean
-            Return reservation.o <> reservation.R
+            Return reservation.FromFloor <> reservation.ToFloor
         End Function
 
         ' The elevator of a reservation.
         Public Function GetElevatorId(reservation As ReservationEntry) As Integer
-            Return reservation.Q
+            Return reservation.ElevatorId
         End Function
     End Class
 

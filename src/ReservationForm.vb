@@ -33,7 +33,7 @@ Partial Friend NotInheritable Class ReservationForm
         appointments = New List(Of MaintenanceEntry)
 
         ' The other parts keep the same collections and configuration under their own names.
-        k = timeBlocks
+        elevators = timeBlocks
         co = doctorIdByName
         cp = appointmentSlots
         xRecords = appointments
@@ -42,18 +42,18 @@ Partial Friend NotInheritable Class ReservationForm
         maintenanceLogs = appointments
         recordList = appointments
         threatList = appointments
-        N = clinicConfig
+        config = clinicConfig
 
         ApplyDefaults()
     End Sub
 
     Public Sub ApplyDefaults()
         currentUser = ""
-        clinicConfig.h = True
+        clinicConfig.IsOnline = True
         clinicConfig.InitializeTime = Date.Now
         ' GenerateElevatorsAndSlots creates this many blocks, so blocks 1 to 4 are created.
-        clinicConfig.o = 4
-        clinicConfig.l = False
+        clinicConfig.ElevatorCount = 4
+        clinicConfig.IsEmergencyMode = False
         ' Appointment IDs start at 1000.
         clinicConfig.NextAppointmentID = 1000
 
@@ -69,13 +69,13 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Sub GenerateElevators()
-        For blockNumber As Integer = 1 To clinicConfig.o
+        For blockNumber As Integer = 1 To clinicConfig.ElevatorCount
             Dim block As New ElevatorEntry
-            block.L = blockNumber
-            block.k = Date.Today.AddHours(6)
-            block.X = Date.Today.AddHours(22)
-            block.N = False
-            block.a = 1
+            block.Id = blockNumber
+            block.OperatingStart = Date.Today.AddHours(6)
+            block.OperatingEnd = Date.Today.AddHours(22)
+            block.IsUnderMaintenance = False
+            block.CurrentFloor = 1
             timeBlocks.Add(block)
         Next
     End Sub
@@ -87,10 +87,10 @@ Partial Friend NotInheritable Class ReservationForm
         For hour As Integer = 7 To 10
             For minute As Integer = 0 To 59 Step 15
                 Dim slot As New TimeSlotEntry
-                slot.X = today.AddHours(hour).AddMinutes(minute)
-                slot.w = slot.X.AddMinutes(15)
-                slot.v = True
-                slot.Y = 0
+                slot.StartTime = today.AddHours(hour).AddMinutes(minute)
+                slot.EndTime = slot.StartTime.AddMinutes(15)
+                slot.IsFree = True
+                slot.ElevatorId = 0
                 appointmentSlots.Add(slot)
             Next
         Next
@@ -99,10 +99,10 @@ Partial Friend NotInheritable Class ReservationForm
         For eveningHour As Integer = 17 To 20
             For eveningMinute As Integer = 0 To 59 Step 15
                 Dim eveningSlot As New TimeSlotEntry
-                eveningSlot.X = today.AddHours(eveningHour).AddMinutes(eveningMinute)
-                eveningSlot.w = eveningSlot.X.AddMinutes(15)
-                eveningSlot.v = True
-                eveningSlot.Y = 0
+                eveningSlot.StartTime = today.AddHours(eveningHour).AddMinutes(eveningMinute)
+                eveningSlot.EndTime = eveningSlot.StartTime.AddMinutes(15)
+                eveningSlot.IsFree = True
+                eveningSlot.ElevatorId = 0
                 appointmentSlots.Add(eveningSlot)
             Next
         Next
@@ -131,7 +131,7 @@ Partial Friend NotInheritable Class ReservationForm
         For Each slot As TimeSlotEntry In appointmentSlots
             ' Both ends are inclusive, so a time such as 07:15 matches the slot ending 07:15 and
             ' the slot starting 07:15.
-            If time >= slot.X AndAlso time <= slot.w Then
+            If time >= slot.StartTime AndAlso time <= slot.EndTime Then
                 Return True
             End If
         Next
@@ -140,7 +140,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function BookReservation(doctorName As String, blockId As Integer, appointmentTime As Date, category As Integer, priority As Integer) As Integer
-        If Not clinicConfig.h Or clinicConfig.l Or currentUser = "" Then
+        If Not clinicConfig.IsOnline Or clinicConfig.IsEmergencyMode Or currentUser = "" Then
             Return -1
         End If
 
@@ -151,14 +151,14 @@ Partial Friend NotInheritable Class ReservationForm
         End If
 
         Dim appointment As New ReservationEntry
-        appointment.B = clinicConfig.NextAppointmentID
-        appointment.V = doctorName
-        appointment.Q = blockId
-        appointment.t = appointmentTime
-        appointment.o = category
-        appointment.R = priority
-        appointment.U = GetUserPriority(doctorName)
-        appointment.L = "Confirmed"
+        appointment.Id = clinicConfig.NextAppointmentID
+        appointment.UserName = doctorName
+        appointment.ElevatorId = blockId
+        appointment.Time = appointmentTime
+        appointment.FromFloor = category
+        appointment.ToFloor = priority
+        appointment.Priority = GetUserPriority(doctorName)
+        appointment.Status = "Confirmed"
         ' The appointment ID is the dictionary key, and Add throws on a duplicate key, so the
         ' counter only advances after the entry is stored.
         doctors.Add(clinicConfig.NextAppointmentID, appointment)
@@ -167,18 +167,18 @@ Partial Friend NotInheritable Class ReservationForm
         ' This must follow the Add above, because the new block priority is read back from the
         ' stored appointment.
         SetFloorAndReserveSlot(blockId, appointmentTime)
-        Return appointment.B
+        Return appointment.Id
     End Function
 
     Public Function IsElevatorFreeAt(blockId As Integer, time As Date) As Boolean
         For Each appointment As ReservationEntry In doctors.Values
-            If appointment.Q = blockId AndAlso appointment.t = time AndAlso appointment.L = "Confirmed" Then
+            If appointment.ElevatorId = blockId AndAlso appointment.Time = time AndAlso appointment.Status = "Confirmed" Then
                 Return False
             End If
         Next
 
         For Each slot As TimeSlotEntry In appointmentSlots
-            If slot.Y = blockId AndAlso slot.X = time AndAlso Not slot.v Then
+            If slot.ElevatorId = blockId AndAlso slot.StartTime = time AndAlso Not slot.IsFree Then
                 Return False
             End If
         Next
@@ -198,9 +198,9 @@ Partial Friend NotInheritable Class ReservationForm
     Public Sub SetFloorAndReserveSlot(blockId As Integer, time As Date)
         Dim block As ElevatorEntry
         For i As Integer = 0 To timeBlocks.Count - 1
-            If timeBlocks(i).L = blockId Then
+            If timeBlocks(i).Id = blockId Then
                 block = timeBlocks(i)
-                block.a = GetDestinationFloor(blockId, time)
+                block.CurrentFloor = GetDestinationFloor(blockId, time)
                 timeBlocks(i) = block
                 Exit For
             End If
@@ -213,8 +213,8 @@ Partial Friend NotInheritable Class ReservationForm
         ' Only confirmed appointments match. The first match found wins, and 1 is returned when
         ' there is none.
         For Each appointment As ReservationEntry In doctors.Values
-            If appointment.Q = blockId AndAlso appointment.t = time AndAlso appointment.L = "Confirmed" Then
-                Return appointment.R
+            If appointment.ElevatorId = blockId AndAlso appointment.Time = time AndAlso appointment.Status = "Confirmed" Then
+                Return appointment.ToFloor
             End If
         Next
 
@@ -226,10 +226,10 @@ Partial Friend NotInheritable Class ReservationForm
         For i As Integer = 0 To appointmentSlots.Count - 1
             ' Only a free slot whose start equals the time exactly is taken, and only the first
             ' such slot. A time between slot starts reserves nothing.
-            If appointmentSlots(i).X = time AndAlso appointmentSlots(i).Y = 0 Then
+            If appointmentSlots(i).StartTime = time AndAlso appointmentSlots(i).ElevatorId = 0 Then
                 slot = appointmentSlots(i)
-                slot.v = False
-                slot.Y = blockId
+                slot.IsFree = False
+                slot.ElevatorId = blockId
                 appointmentSlots(i) = slot
                 Exit For
             End If
@@ -241,9 +241,9 @@ Partial Friend NotInheritable Class ReservationForm
             Dim appointment As ReservationEntry = doctors(appointmentId)
             ' The entry is kept and marked Cancelled, so IsElevatorFreeAt no longer counts it.
             ' Cancelling the same ID again still returns True.
-            appointment.L = "Cancelled"
+            appointment.Status = "Cancelled"
             doctors(appointmentId) = appointment
-            ReleaseSlot(appointment.Q, appointment.t)
+            ReleaseSlot(appointment.ElevatorId, appointment.Time)
             Return True
         Else
             Return False
@@ -253,11 +253,11 @@ Partial Friend NotInheritable Class ReservationForm
     Public Sub ReleaseSlot(blockId As Integer, time As Date)
         Dim slot As TimeSlotEntry
         For i As Integer = 0 To appointmentSlots.Count - 1
-            If appointmentSlots(i).X = time AndAlso appointmentSlots(i).Y = blockId Then
+            If appointmentSlots(i).StartTime = time AndAlso appointmentSlots(i).ElevatorId = blockId Then
                 slot = appointmentSlots(i)
-                slot.v = True
+                slot.IsFree = True
                 ' Resetting Y to 0 lets ReserveSlot take this slot again.
-                slot.Y = 0
+                slot.ElevatorId = 0
                 appointmentSlots(i) = slot
                 Exit For
             End If
@@ -267,10 +267,10 @@ Partial Friend NotInheritable Class ReservationForm
     Public Sub AddMaintenanceRecord(blockId As Integer, reservationDate As Date, purpose As String, reservedBy As String)
         Dim reservation As New MaintenanceEntry
         ' The ID follows the list length, so the first reservation is 1000.
-        reservation.L = appointments.Count + 1000
-        reservation.a = blockId
-        reservation.k = reservationDate
-        reservation.J = purpose
+        reservation.Id = appointments.Count + 1000
+        reservation.ElevatorId = blockId
+        reservation.ServiceDate = reservationDate
+        reservation.Description = purpose
         reservation.Technician = reservedBy
         appointments.Add(reservation)
 
@@ -281,9 +281,9 @@ Partial Friend NotInheritable Class ReservationForm
         Dim block As ElevatorEntry
         For i As Integer = 0 To timeBlocks.Count - 1
             ' An unknown block ID changes nothing.
-            If timeBlocks(i).L = blockId Then
+            If timeBlocks(i).Id = blockId Then
                 block = timeBlocks(i)
-                block.N = booked
+                block.IsUnderMaintenance = booked
                 timeBlocks(i) = block
                 Exit For
             End If
@@ -292,8 +292,8 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function IsInService(blockId As Integer) As Boolean
         For Each block As ElevatorEntry In timeBlocks
-            If block.L = blockId Then
-                Return Not block.N
+            If block.Id = blockId Then
+                Return Not block.IsUnderMaintenance
             End If
         Next
 
@@ -305,8 +305,8 @@ Partial Friend NotInheritable Class ReservationForm
         Dim freeBlocks As New List(Of Integer)
 
         For Each block As ElevatorEntry In timeBlocks
-            If Not block.N Then
-                freeBlocks.Add(block.L)
+            If Not block.IsUnderMaintenance Then
+                freeBlocks.Add(block.Id)
             End If
         Next
 

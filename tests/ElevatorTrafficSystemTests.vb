@@ -1,9 +1,9 @@
 Public Class ElevatorTrafficSystemTests
 
-    ' A new system whose cars cross 10,000 floors a second (U.i is the seconds per floor).
+    ' A new system whose cars cross 10,000 carFloors a second (SecondsPerFloor is the seconds per floor).
     Friend Shared Function NewSystem() As ElevatorTrafficSystem
         Dim sys As New ElevatorTrafficSystem()
-        Par(sys).i = 0.0001
+        Par(sys).SecondsPerFloor = 0.0001
         Return sys
     End Function
 
@@ -24,7 +24,7 @@ Public Class ElevatorTrafficSystemTests
     End Sub
 
     Friend Shared Function Par(sys As ElevatorTrafficSystem) As Lk63.f7BSd9m.ModelParameters
-        Return Field(sys, "U")
+        Return Field(sys, "modelParameters")
     End Function
 
     Friend Shared Function Floors(sys As ElevatorTrafficSystem) As List(Of Integer)
@@ -72,10 +72,10 @@ Public Class ElevatorTrafficSystemTests
         Assert.Equal(1000, flows.Count)
         Assert.Equal(flows.Values.Take(10).Average(), sys.GetMeanRecentFlow(10), 6)
         Assert.InRange(sys.PredictFlow(DateTime.Now), 0.0, 100.0)
-        Assert.Equal(flows.Values.Where(Function(v) v > 75).Count(), sys.GetPeakTimes().Count)
-        Dim tolerance = Par(sys).U
+        Assert.Equal(flows.Values.Where(Function(flow) flow > 75).Count(), sys.GetPeakTimes().Count)
+        Dim tolerance = Par(sys).PredictionTolerance
         sys.OptimizeParameters()
-        Assert.True(Par(sys).U > tolerance)
+        Assert.True(Par(sys).PredictionTolerance > tolerance)
         Assert.InRange(sys.CalculatePredictionAccuracy(), 0.0, 1.0)
         sys.GenerateFlowForecast()
         sys.GenerateForecastAccuracyReport()
@@ -83,8 +83,8 @@ Public Class ElevatorTrafficSystemTests
         Assert.Contains($"Accuracy: {sys.CalculateForecastAccuracy():P2}", File.ReadAllText(Today("Forecast_Accuracy_Report")))
         ' Readings appended in time order: the recent trend is the mean of the latest five.
         Dim trend = NewSystem()
-        For k = 1 To 10
-            History(trend).Add(DateTime.Now.AddMinutes(k), k)
+        For index = 1 To 10
+            History(trend).Add(DateTime.Now.AddMinutes(index), index)
         Next
         Assert.Equal(8.0, trend.GetMeanRecentFlow(5))
     End Sub
@@ -106,32 +106,32 @@ Public Class ElevatorTrafficSystemTests
     <InlineData(99, 2.0)>
     Public Sub LoadBands_SetTheSecondsPerFloor(flow As Integer, seconds As Double)
         Dim sys = NewSystem()
-        For k = 1 To 10
-            History(sys).Add(DateTime.Now.AddMinutes(-k), flow)
+        For index = 1 To 10
+            History(sys).Add(DateTime.Now.AddMinutes(-index), flow)
         Next
         sys.AdjustSpeedForLoad()
-        Assert.Equal(seconds, Par(sys).i)
+        Assert.Equal(seconds, Par(sys).SecondsPerFloor)
     End Sub
 
     <Fact>
     Public Sub Dispatch_MovesTheCarsAndKeepsTheirStatuses()
         Dim sys = NewSystem()
         sys.GenerateFlowHistory()
-        Dim f = Floors(sys), st = States(sys)
+        Dim carFloors = Floors(sys), st = States(sys)
         sys.MoveElevator(2, 7)
-        Assert.Equal(7, f(1))
+        Assert.Equal(7, carFloors(1))
         Assert.Equal("IDLE", st(2))
         sys.MoveToPredictedFloors()
-        Assert.Single(f.Distinct())
-        Assert.Equal(Math.Max(1, CInt(Math.Floor(sys.PredictFlow(DateTime.Now) * 40 / 100))), f(0))
+        Assert.Single(carFloors.Distinct())
+        Assert.Equal(Math.Max(1, CInt(Math.Floor(sys.PredictFlow(DateTime.Now) * 40 / 100))), carFloors(0))
         sys.PlaceElevatorsAtBusiestFloors()
-        Assert.Equal(4, f.Distinct().Count())
+        Assert.Equal(4, carFloors.Distinct().Count())
         sys.SynchronizeElevators()
-        Assert.Single(f.Distinct())
+        Assert.Single(carFloors.Distinct())
         sys.ResetElevators()
-        Assert.All(f, Sub(x) Assert.Equal(1, x))
+        Assert.All(carFloors, Sub(x) Assert.Equal(1, x))
         sys.StartVipService()
-        Assert.Equal(40, f(0))
+        Assert.Equal(40, carFloors(0))
         Assert.Equal("VIP_SERVICE", st(1))
         Assert.InRange(sys.FindBusyFloor(1), 1, 40)
         ' Car 1 in VIP service leaves 3 of 4 cars available, so RestartIfUptimeLow resets the cars and the model.
@@ -144,10 +144,10 @@ Public Class ElevatorTrafficSystemTests
     Public Sub Incidents_AreKeptCountedAndReported()
         Delete(Today("Overload_Report"), Today("Security_Report"))
         Dim sys = NewSystem()
-        Dim f = Floors(sys), st = States(sys)
+        Dim carFloors = Floors(sys), st = States(sys)
         sys.MoveElevator(3, 9)
         sys.TriggerEmergency(3)
-        Assert.Equal(1, f(2))
+        Assert.Equal(1, carFloors(2))
         Assert.Equal("EMERGENCY", st(3))
         Assert.Equal(0.75, sys.CalculateReliability())
         ' A load of 0 to 99 passengers: 20, the capacity, is no overload; above it is one.
@@ -204,14 +204,14 @@ Public Class ElevatorTrafficSystemTests
         Assert.Equal(6, File.ReadAllLines(Today("Maintenance_Efficiency_Report")).Length)
         ' PerformDueMaintenance returns while a due car's hour of maintenance runs; RunUpgradeCycle (two hours a car) on a
         ' background thread: the states they set first. Car 1 is made due by seeding Rnd.
-        Dim st = States(sys), f = Floors(sys)
+        Dim st = States(sys), carFloors = Floors(sys)
         sys.MoveElevator(1, 5)
         Dim check = Start(Sub()
                               SeedRnd(Function(r) Math.Floor(r * 60) > 30)
                               sys.PerformDueMaintenance()
                           End Sub)
         Assert.True(Until(Function() Not check.IsAlive))
-        Assert.True(st(1) = "MAINTENANCE" AndAlso f(0) = 1)
+        Assert.True(st(1) = "MAINTENANCE" AndAlso carFloors(0) = 1)
         Dim other = NewSystem()
         Start(AddressOf other.RunUpgradeCycle)
         Assert.True(Until(Function() States(other)(1) = "UPGRADING"))
@@ -249,15 +249,15 @@ Public Class ElevatorTrafficSystemTests
     <Fact>
     Public Sub Metrics_FollowTheCarsAndTheReportsCoverEachOther()
         Delete({"Report", "Performance_Report", "Optimization_Report", "Energy_Report", "Scalability_Report", "Metrics", "Diagnostics", "Analytics",
-                "Reporting_Coverage_Report", "Analytics_Coverage_Report"}.Select(Function(n) Today(n)).ToArray())
+                "Reporting_Coverage_Report", "Analytics_Coverage_Report"}.Select(Function(name) Today(name)).ToArray())
         Dim sys = NewSystem()
         sys.GenerateFlowHistory()
-        Par(sys).i = 2
-        Dim f = Floors(sys)
-        f(0) = 3
-        f(1) = 7
-        f(2) = 2
-        f(3) = 2
+        Par(sys).SecondsPerFloor = 2
+        Dim carFloors = Floors(sys)
+        carFloors(0) = 3
+        carFloors(1) = 7
+        carFloors(2) = 2
+        carFloors(3) = 2
         Assert.Equal(18.0, sys.CalculateTotalTravelTime())
         Assert.Equal(0.9, sys.EstimateEnergyUsage(), 6)
         Assert.Equal(16.0 - 0.9, sys.CalculateEnergySavings(), 6)
@@ -289,7 +289,7 @@ Public Class ElevatorTrafficSystemTests
     Public Sub Correction_RestoresTheTimingAndTheService()
         Delete(Today("Validation_Report"))
         Dim sys = NewSystem()
-        Par(sys).i = 0
+        Par(sys).SecondsPerFloor = 0
         Assert.False(sys.ValidateConfiguration())
         Assert.Equal(0.0, sys.CalculateValidationSuccessRate())
         sys.GenerateValidationReport()
@@ -308,11 +308,11 @@ Public Class ElevatorTrafficSystemTests
             File.Delete(old)
         Next
         Dim sys = NewSystem()
-        Dim f = Floors(sys), st = States(sys)
+        Dim carFloors = Floors(sys), st = States(sys)
         sys.MoveElevator(2, 6)
         st(3) = "OFFLINE"
         sys.LoadState("State_missing.txt")
-        Assert.Equal(6, f(1))
+        Assert.Equal(6, carFloors(1))
         Assert.Equal(0, sys.CountBackups())
         sys.BackupState()
         sys.GenerateBackupReport()
@@ -321,7 +321,7 @@ Public Class ElevatorTrafficSystemTests
         sys.MoveElevator(2, 1)
         st(3) = "IDLE"
         sys.RestoreLatestBackup()
-        Assert.Equal(6, f(1))
+        Assert.Equal(6, carFloors(1))
         Assert.Equal("OFFLINE", st(3))
         Assert.Equal(1.0, sys.CalculateRecoverySuccessRate())
         sys.GenerateRecoveryReport()
@@ -333,9 +333,9 @@ Public Class ElevatorTrafficSystemTests
         Delete("Feedback_Log.txt", "System_Log.txt", "Integration_Sync.txt", Today("Logging_Report"), Today("Integration_Report"))
         Dim sys = NewSystem()
         sys.RecordFeedback("Lift is fine")
-        Assert.Equal(0.0001, Par(sys).i)
+        Assert.Equal(0.0001, Par(sys).SecondsPerFloor)
         sys.RecordFeedback("Lift is SLOW")
-        Assert.True(Par(sys).i >= 2)
+        Assert.True(Par(sys).SecondsPerFloor >= 2)
         sys.RecordFeedback("long wait")
         Assert.Equal("Feedback Analysis: 2 complaints about wait times", sys.AnalyzeFeedback())
         sys.LogSystemStatus()
@@ -359,8 +359,8 @@ Public Class ElevatorTrafficSystemTests
         Delete(Today("Anomaly_Report"))
         Dim sys = NewSystem()
         Dim flows = History(sys), now = DateTime.Now
-        For k = 1 To 99
-            flows.Add(now.AddMinutes(-k), 10)
+        For index = 1 To 99
+            flows.Add(now.AddMinutes(-index), 10)
         Next
         flows.Add(now.AddMinutes(-100), 100)
         Assert.Equal(0.01, sys.CalculateAnomalyFrequency())
@@ -371,8 +371,8 @@ Public Class ElevatorTrafficSystemTests
         Assert.True(Until(Function() flows.Count = 101))
         Dim monitoring = Start(AddressOf sys.RunMonitoringLoop)
         Assert.True(Until(Function() (monitoring.ThreadState And Threading.ThreadState.WaitSleepJoin) <> 0))
-        For k = 1 To 5000
-            flows.Add(now.AddDays(-k), 1)
+        For index = 1 To 5000
+            flows.Add(now.AddDays(-index), 1)
         Next
         sys.TrimFlowHistory()
         Assert.Equal(4101, flows.Count)

@@ -6,7 +6,7 @@ Public Class ReservationSystemTests
 
     Private Shared Function Make(rooms As Integer, floors As Integer(), ParamArray list As newtry.Reservation()) As newtry.ReservationSystem
         Return New newtry.ReservationSystem(list.ToDictionary(Function(x) x.ReservationID),
-            floors.Select(Function(f) New newtry.FloorSchedule With {.FloorNumber = f, .OpenTime = TimeSpan.FromHours(8), .CloseTime = TimeSpan.FromHours(20)}).ToList(),
+            floors.Select(Function(floor) New newtry.FloorSchedule With {.FloorNumber = floor, .OpenTime = TimeSpan.FromHours(8), .CloseTime = TimeSpan.FromHours(20)}).ToList(),
             New Facility.Settings.HotelSettings With {.TotalRooms = rooms})
     End Function
 
@@ -14,10 +14,10 @@ Public Class ReservationSystemTests
     Public Sub AnalyzeGuestBehaviorMeasuresTheGuestsStaysAndGivesZerosForAGuestWithNone()
         Dim d = DateTime.Today.AddDays(-10)
         Dim rs = Make(10, {1}, R(1, "Ann", 2, d.AddHours(19)), R(2, "Ann", 4, d.AddHours(20)), R(3, "Ann", 4, d.AddHours(18)), R(4, "Ann", 6, d.AddHours(9)), R(5, "Bob", 9, d))
-        Dim m = rs.AnalyzeGuestBehavior("Ann")
-        Assert.Equal(4.0, m("AverageFloorDistance"))
-        Assert.Equal(0.75, m("PeakHourPreference"))
-        Assert.Equal(4 / (DateTime.Now - d.AddHours(9)).TotalDays, m("ReservationFrequency"), 4)
+        Dim metrics = rs.AnalyzeGuestBehavior("Ann")
+        Assert.Equal(4.0, metrics("AverageFloorDistance"))
+        Assert.Equal(0.75, metrics("PeakHourPreference"))
+        Assert.Equal(4 / (DateTime.Now - d.AddHours(9)).TotalDays, metrics("ReservationFrequency"), 4)
         Assert.Equal({0.0, 0.0, 0.0}, rs.AnalyzeGuestBehavior("Cy").Values.ToArray())
     End Sub
 
@@ -60,9 +60,9 @@ Public Class ReservationSystemTests
     <Fact>
     Public Sub BuildReservationSummariesNamesGuestFloorAndSeason()
         Dim list = New List(Of newtry.Reservation) From {R(1, "Ann", 3, #7/1/2030#), R(2, "Bob", 1, #1/1/2030#)}
-        Dim s = Make(10, {1}).BuildReservationSummaries(list)
-        Assert.Equal("Ann | Floor 3 | High season", s(1))
-        Assert.Equal("Bob | Floor 1 | Regular season", s(2))
+        Dim system = Make(10, {1}).BuildReservationSummaries(list)
+        Assert.Equal("Ann | Floor 3 | High season", system(1))
+        Assert.Equal("Bob | Floor 1 | Regular season", system(2))
     End Sub
 
     <Fact>
@@ -75,9 +75,9 @@ Public Class ReservationSystemTests
     <Fact>
     Public Sub GetVisitorStatisticsCountsEachGuestsReservationsUnderTheFirstFloor()
         Dim d = DateTime.Today
-        Dim s = Make(10, {1}, R(1, "Bob", 4, d), R(2, "Ann", 3, d), R(3, "Ann", 5, d), R(4, "Bob", 6, d), R(5, "Ann", 7, d)).GetVisitorStatistics()
-        Assert.Equal({"Ann_3", "Bob_4"}, s.Keys.ToArray())
-        Assert.Equal({3, 2}, s.Values.ToArray())
+        Dim system = Make(10, {1}, R(1, "Bob", 4, d), R(2, "Ann", 3, d), R(3, "Ann", 5, d), R(4, "Bob", 6, d), R(5, "Ann", 7, d)).GetVisitorStatistics()
+        Assert.Equal({"Ann_3", "Bob_4"}, system.Keys.ToArray())
+        Assert.Equal({3, 2}, system.Values.ToArray())
     End Sub
 
 End Class

@@ -68,7 +68,7 @@ Partial Friend NotInheritable Class ReservationSystem
     End Sub
     Public Sub ManageFloorCapacity()
         ' Sophisticated floor capacity management
-        Dim floorLoads = floorSchedules.ToDictionary(Function(f) f.FloorNumber, Function(f) Reservations.Values.Where(Function(r) r.Floor = f.FloorNumber).Count())
+        Dim floorLoads = floorSchedules.ToDictionary(Function(schedule) schedule.FloorNumber, Function(schedule) Reservations.Values.Where(Function(r) r.Floor = schedule.FloorNumber).Count())
         Dim averageLoad = floorLoads.Values.Average()
         For Each res In Reservations.Values.Where(Function(r) r.Floor > 0)
             If floorLoads(res.Floor) > averageLoad * 1.2 Then
@@ -146,7 +146,7 @@ Partial Friend NotInheritable Class ReservationSystem
     End Function
     ' Each schedule of a floor is a way out of it; a floor with no schedule has none.
     Public Function GetFloorScheduleCount(floor As Integer) As Integer
-        Return floorSchedules.Where(Function(f) f.FloorNumber = floor).Count()
+        Return floorSchedules.Where(Function(schedule) schedule.FloorNumber = floor).Count()
     End Function
     Public Sub UpdateEvacuationPriority(reservationId As Integer, priority As Integer)
         Reservations(reservationId).Priority = priority
