@@ -29,7 +29,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
             Public ElevatorCount As Integer
             Public LastBackupTime As DateTime
             Public InitializeTime As DateTime
-            Public NextAppointmentID As Integer
+            Public NextReservationId As Integer
         End Class
 
         Friend NotInheritable Class EmergencyState

@@ -17,7 +17,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Sub New()
         ' Kept newest first, whatever order the readings come in, so Take gives the latest.
-        flowHistory = New SortedDictionary(Of Date, Integer)(Comparer(Of Date).Create(Function(x, y) y.CompareTo(x)))
+        flowHistory = New SortedDictionary(Of Date, Integer)(Comparer(Of Date).Create(Function(first, second) second.CompareTo(first)))
         elevatorFloors = New List(Of Integer)
         extraState = New Object()
         modelParameters.HourlyFactors = New Dictionary(Of TimeSpan, Double)
@@ -68,10 +68,10 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim startTime As DateTime = DateTime.Now
         For i As Integer = 1 To 1000 Step 1
             'Shift back by 15 minutes on each iteration
-            Dim X As DateTime = startTime.AddMinutes(-i * 15)
+            Dim readingTime As DateTime = startTime.AddMinutes(-i * 15)
             Dim value As Integer = Math.Floor(Rnd() * 100)
 
-            flowHistory.Add(X, value)
+            flowHistory.Add(readingTime, value)
         Next
     End Sub
 #End Region

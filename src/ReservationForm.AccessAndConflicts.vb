@@ -44,7 +44,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function HasConflictingReservation(elevatorId As Integer, startTime As DateTime, reservationId As Integer) As Boolean
-        For Each item In Me.x.Values
+        For Each item In Me.reservationsById.Values
             ' DateTime equality compares exact ticks, so bookings that overlap but start at
             ' different times do not match. The reservation itself is never its own conflict.
             If item.ElevatorId = elevatorId AndAlso item.Time = startTime AndAlso item.Id <> reservationId Then
@@ -72,7 +72,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function CountConfirmedReservations(elevatorId As Integer) As Integer
         Dim count = 0
 
-        For Each item In Me.x.Values
+        For Each item In Me.reservationsById.Values
             If item.ElevatorId = elevatorId Then
                 Dim status As String = item.Status
                 Dim isConfirmed As Boolean = (status = "Confirmed")
@@ -130,7 +130,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function GetReservationStatistics() As String
         Dim sb = New StringBuilder()
         sb.AppendLine("Reservation Statistics")
-        sb.AppendLine($"Total: {Me.x.Count}")
+        sb.AppendLine($"Total: {Me.reservationsById.Count}")
         sb.AppendLine($"Active: {Me.GetActiveReservations().Count}")
 
         Return sb.ToString()
@@ -157,8 +157,8 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function OwnsReservation(username As String, reservationId As Integer) As Boolean
-        If Me.x.ContainsKey(reservationId) Then
-            Return Me.x(reservationId).UserName = username
+        If Me.reservationsById.ContainsKey(reservationId) Then
+            Return Me.reservationsById(reservationId).UserName = username
         End If
         Return False
     End Function
@@ -168,19 +168,19 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Sub SetReservationUser(reservationId As Integer, username As String)
-        If Not Me.x.ContainsKey(reservationId) Then Return
+        If Not Me.reservationsById.ContainsKey(reservationId) Then Return
 
         Dim isValid As Boolean = Me.HasMinimumLength(username)
         If Not isValid Then Return
-        Dim r = Me.x(reservationId)
+        Dim r = Me.reservationsById(reservationId)
         r.UserName = username
         ' The changed copy is written back, so the change holds even if ReservationEntry is a value type.
-        Me.x(reservationId) = r
+        Me.reservationsById(reservationId) = r
     End Sub
 
     Public Function GetReservationTime(reservationId As Integer) As DateTime
-        If Me.x.ContainsKey(reservationId) Then
-            Return Me.x(reservationId).Time
+        If Me.reservationsById.ContainsKey(reservationId) Then
+            Return Me.reservationsById(reservationId).Time
         Else
             ' DateTime.MinValue stands for an unknown reservation id.
             Return DateTime.MinValue
@@ -188,8 +188,8 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function IsReservationConfirmed(reservationId As Integer) As Boolean
-        If Me.x.ContainsKey(reservationId) Then
-            Return Me.x(reservationId).Status = "Confirmed"
+        If Me.reservationsById.ContainsKey(reservationId) Then
+            Return Me.reservationsById(reservationId).Status = "Confirmed"
         End If
         Return False
     End Function
@@ -218,7 +218,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function HasReservationWithPriority(elevatorId As Integer, startTime As DateTime, userLevel As Integer) As Boolean
-        For Each item In Me.x.Values
+        For Each item In Me.reservationsById.Values
             If item.ElevatorId = elevatorId AndAlso item.Time = startTime Then
                 ' This matches on the level field U, not on the booking status.
                 If item.Priority = userLevel Then
@@ -245,7 +245,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function FindAllConflicts() As List(Of Integer)
         Dim conflicts = New List(Of Integer)()
-        For Each item In Me.x.Values
+        For Each item In Me.reservationsById.Values
             Dim hasConflict As Boolean = Me.HasConflictingReservation(item.ElevatorId, item.Time, item.Id)
             If hasConflict Then
                 conflicts.Add(item.Id)
@@ -264,11 +264,11 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Sub RescheduleReservation(reservationId As Integer, newStartTime As DateTime)
-        If Not Me.x.ContainsKey(reservationId) Then Return
+        If Not Me.reservationsById.ContainsKey(reservationId) Then Return
         Dim isFutureTime As Boolean = Me.IsWithinNextWeek(newStartTime)
         If Not isFutureTime Then Return
 
-        Dim r = Me.x(reservationId)
+        Dim r = Me.reservationsById(reservationId)
         ' The new slot is checked before anything changes, so a refused move leaves the
         ' reservation as it was.
         If Not Me.IsElevatorFreeAt(r.ElevatorId, newStartTime) Then Return
@@ -276,7 +276,7 @@ Partial Friend NotInheritable Class ReservationForm
         Me.ReleaseSlot(r.ElevatorId, r.Time)
 
         r.Time = newStartTime
-        Me.x(reservationId) = r
+        Me.reservationsById(reservationId) = r
         ' The new slot is claimed only after the updated reservation has been stored.
         Me.ReserveSlot(r.ElevatorId, newStartTime)
     End Sub

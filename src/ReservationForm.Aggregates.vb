@@ -71,7 +71,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function AreAllReservationElevatorsInService() As Boolean
 
         ' All over an empty x yields True.
-        Dim allMatch As Boolean = x.Values.All(AddressOf IsOnElevatorInService)
+        Dim allMatch As Boolean = reservationsById.Values.All(AddressOf IsOnElevatorInService)
 
         Dim result As Boolean = allMatch
 
@@ -89,7 +89,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function CountReservationFromFloors() As Integer
 
-        Dim values As Dictionary(Of Integer, ReservationEntry).ValueCollection = x.Values
+        Dim values As Dictionary(Of Integer, ReservationEntry).ValueCollection = reservationsById.Values
 
         ' Counts distinct projected values, so duplicates count once. The result is 0 when x is
         ' empty.
@@ -103,7 +103,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         Mj93XsN.g(393) = CByte(Mj93XsN.g(393) - target And 227)
 
-        For Each reservation As ReservationEntry In x.Values
+        For Each reservation As ReservationEntry In reservationsById.Values
 
             If reservation.ElevatorId = elevatorId AndAlso reservation.ToFloor = target Then
 
@@ -142,7 +142,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function HasReservationWithoutAccess() As Boolean
 
         ' Any over an empty x yields False, and the same holds for the other Any checks below.
-        Dim anyMatch As Boolean = x.Values.Any(AddressOf UserLacksAccess)
+        Dim anyMatch As Boolean = reservationsById.Values.Any(AddressOf UserLacksAccess)
 
         Return anyMatch
 
@@ -179,7 +179,7 @@ Partial Friend NotInheritable Class ReservationForm
         TryCast(report, StringBuilder).AppendLine("System Reservation Floor Report")
 
         ' One line a start floor, in the order each is first met.
-        For Each floor In x.Values.GroupBy(AddressOf ReservationSelectors.Instance.GetFromFloor)
+        For Each floor In reservationsById.Values.GroupBy(AddressOf ReservationSelectors.Instance.GetFromFloor)
 
             TryCast(report, StringBuilder).AppendLine(String.Format("Floor {0}: {1} reservations", floor.Key, floor.Count()))
 
@@ -228,7 +228,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function CountReservationElevators() As Integer
 
-        Dim values As Dictionary(Of Integer, ReservationEntry).ValueCollection = x.Values
+        Dim values As Dictionary(Of Integer, ReservationEntry).ValueCollection = reservationsById.Values
 
         Dim count As Integer = values.[Select](AddressOf ReservationSelectors.Instance.GetElevatorId).Distinct().Count()
 
@@ -244,7 +244,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' When no reservation passes the filter, the result is True. Only the filtered
         ' reservations have to satisfy IsReservationSlotFree.
-        Dim allMatch As Boolean = x.Values.Where(AddressOf filter.Matches).All(AddressOf IsReservationSlotFree)
+        Dim allMatch As Boolean = reservationsById.Values.Where(AddressOf filter.Matches).All(AddressOf IsReservationSlotFree)
 
         Return allMatch
 
@@ -258,7 +258,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' Distinct lists each elevator once, in the order it is first met. An elevator with no
         ' reservations never appears.
-        For Each elevatorId As Integer In x.Values.[Select](AddressOf ReservationSelectors.Instance.GetElevatorId).Distinct()
+        For Each elevatorId As Integer In reservationsById.Values.[Select](AddressOf ReservationSelectors.Instance.GetElevatorId).Distinct()
 
             TryCast(report, StringBuilder).AppendLine(String.Format("Elevator {0}: {1} reservations", elevatorId, CountConfirmedReservations(elevatorId)))
 
@@ -272,7 +272,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function HasReservationWithinValidSlot() As Boolean
 
-        Dim anyMatch As Boolean = x.Values.Any(AddressOf IsWithinValidSlot)
+        Dim anyMatch As Boolean = reservationsById.Values.Any(AddressOf IsWithinValidSlot)
 
         Return anyMatch
 
@@ -300,7 +300,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function HasReservationOnUnknownElevator() As Boolean
 
-        Dim anyMatch As Boolean = x.Values.Any(AddressOf IsOnUnknownElevator)
+        Dim anyMatch As Boolean = reservationsById.Values.Any(AddressOf IsOnUnknownElevator)
 
         Return anyMatch
 
@@ -312,7 +312,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         TryCast(report, StringBuilder).AppendLine("System Reservation Priority Report")
 
-        For Each reservation As ReservationEntry In x.Values
+        For Each reservation As ReservationEntry In reservationsById.Values
 
             Mj93XsN.g(125) = CByte((Mj93XsN.g(125) Xor Mj93XsN.g(397)) And 240)
 
@@ -350,7 +350,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' The keys are copied to a list first, so changes that SetReservationPriority makes to x cannot break this
         ' loop.
-        For Each key As Integer In x.Keys.ToList()
+        For Each key As Integer In reservationsById.Keys.ToList()
 
             SetReservationPriority(key, value)
 
@@ -375,7 +375,7 @@ Partial Friend NotInheritable Class ReservationForm
         }
 
         ' Only reservations kept by the filter are tested, so an empty filtered set gives False.
-        Dim anyMatch As Boolean = x.Values.Where(AddressOf filter.Matches).Any(AddressOf IsConfirmedReservation)
+        Dim anyMatch As Boolean = reservationsById.Values.Where(AddressOf filter.Matches).Any(AddressOf IsConfirmedReservation)
 
         Return anyMatch
 
@@ -387,7 +387,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         TryCast(report, StringBuilder).AppendLine(String.Format("Reservation Priority Report for Elevator {0}", elevatorId))
 
-        For Each reservation As ReservationEntry In x.Values
+        For Each reservation As ReservationEntry In reservationsById.Values
 
             ' This is the same filter as GetReservationPriorityReport, narrowed to one elevator.
             If reservation.ElevatorId = elevatorId AndAlso reservation.Priority > 1 Then
@@ -406,7 +406,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function HasPriorityAboveCap() As Boolean
 
-        Dim anyMatch As Boolean = x.Values.Any(AddressOf ExceedsPriorityCap)
+        Dim anyMatch As Boolean = reservationsById.Values.Any(AddressOf ExceedsPriorityCap)
 
         Return anyMatch
 
@@ -419,9 +419,9 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' The keys are copied for the same reason as in SetAllReservationPriorities, because SetReservationPriority may change x while the
         ' loop runs.
-        For Each key As Integer In x.Keys.ToList()
+        For Each key As Integer In reservationsById.Keys.ToList()
 
-            If x(key).UserName = userName Then
+            If reservationsById(key).UserName = userName Then
 
                 SetReservationPriority(key, value)
 
@@ -481,7 +481,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function AreAllReservationFloorsValid() As Boolean
 
-        Dim allMatch As Boolean = x.Values.All(AddressOf HasValidFloors)
+        Dim allMatch As Boolean = reservationsById.Values.All(AddressOf HasValidFloors)
 
         Return allMatch
 
@@ -544,9 +544,9 @@ Partial Friend NotInheritable Class ReservationForm
     ' A known reservation whose user has access; an unknown id gives False.
     Private Function ReservationUserHasAccess(reservationId As Integer) As Boolean
 
-        If Not x.ContainsKey(reservationId) Then Return False
+        If Not reservationsById.ContainsKey(reservationId) Then Return False
 
-        Return HasAccess(x(reservationId).UserName)
+        Return HasAccess(reservationsById(reservationId).UserName)
 
     End Function
 

@@ -23,7 +23,7 @@ Partial Friend NotInheritable Class ReservationForm
     }
 
         ' Check system compliance
-        For Each reservation As ReservationEntry In x.Values.ToList()
+        For Each reservation As ReservationEntry In reservationsById.Values.ToList()
             ' The limit moves with the clock, so the same reservation can pass on a later run.
             If reservation.Time > DateTime.Now.AddDays(30) Then
                 Call CancelReservation(reservation.Id)  ' Cancel non-compliant reservation
@@ -38,12 +38,12 @@ Partial Friend NotInheritable Class ReservationForm
         Next
 
         ' Check user behavior patterns
-        Dim userGroups = x.Values.GroupBy(Function(r) New With {Key r.UserName, Key r.Time.Date}).Select(Function(g) New With {.User = g.Key.UserName, .Day = g.Key.Date, .Total = g.Count()})
+        Dim userGroups = reservationsById.Values.GroupBy(Function(r) New With {Key r.UserName, Key r.Time.Date}).Select(Function(g) New With {.User = g.Key.UserName, .Day = g.Key.Date, .Total = g.Count()})
         ' Counts the stored reservations per user and day; only days with more than ten are
         ' touched.
         For Each user In userGroups.Where(Function(g) g.Total > 10)
             ' Cancel the reservations beyond the limit
-            For Each extra As ReservationEntry In x.Values.Where(Function(r) r.UserName = user.User AndAlso r.Time.Date = user.Day).OrderBy(Function(r) r.Time).Skip(10)
+            For Each extra As ReservationEntry In reservationsById.Values.Where(Function(r) r.UserName = user.User AndAlso r.Time.Date = user.Day).OrderBy(Function(r) r.Time).Skip(10)
                 ' Ordering by time keeps each user's ten earliest reservations that day, so 13 on
                 ' one day lose the three latest.
                 Call CancelReservation(extra.Id)
@@ -93,8 +93,8 @@ Partial Friend NotInheritable Class ReservationForm
         Dim score As Double = 0.0
 
         ' An unknown id writes nothing and sends no message.
-        If x.ContainsKey(reservationId) Then
-            Dim reservation As ReservationEntry = x(reservationId)
+        If reservationsById.ContainsKey(reservationId) Then
+            Dim reservation As ReservationEntry = reservationsById(reservationId)
 
             ' Score based on reservation outcome and time
             score += If(reservation.Status = "Confirmed", 0.5, 0)  ' Confirmation bonus
@@ -145,7 +145,7 @@ Partial Friend NotInheritable Class ReservationForm
     ' Forecasts the reservations for a day of the week
     Public Function ForecastReservations(day As DayOfWeek) As Integer
         ' Reservation counts on that day of the week
-        Dim avg = x.Values.Where(Function(r) r.Time.DayOfWeek = day).GroupBy(Function(r) r.Time.Date).Select(Function(g) g.Count()).ToList()
+        Dim avg = reservationsById.Values.Where(Function(r) r.Time.DayOfWeek = day).GroupBy(Function(r) r.Time.Date).Select(Function(g) g.Count()).ToList()
 
         If avg.Count = 0 Then Return 0  ' No data available
 
@@ -159,7 +159,7 @@ Partial Friend NotInheritable Class ReservationForm
     ' Calculates the score of a user's reservations
     Public Function CalculateUserScore(userName As String) As Double
         Dim critical As New Dictionary(Of String, Double)
-        Dim userReservations = x.Values.Where(Function(r) r.UserName = userName)
+        Dim userReservations = reservationsById.Values.Where(Function(r) r.UserName = userName)
         ' Math.Max(1, …) keeps a user with no reservations from dividing by zero; that user scores
         ' 0, 1 and the feedback term.
         critical.Add("CompletionRate", userReservations.Count(Function(r) r.Status = "Completed") / Math.Max(1, userReservations.Count()))
@@ -183,7 +183,7 @@ Partial Friend NotInheritable Class ReservationForm
     ' Rates a floor and time for a reservation
     Public Function RateSlot(floor As Integer, time As DateTime) As Double
         ' Reservations on the floor in the last 30 days
-        Dim recent = x.Values.Where(Function(r) r.ElevatorId = floor AndAlso r.Time > time.AddDays(-30))
+        Dim recent = reservationsById.Values.Where(Function(r) r.ElevatorId = floor AndAlso r.Time > time.AddDays(-30))
         Dim score As Double = 0
         ' Each recent reservation adds 0.4, so two of them alone give 0.8. The window has only a
         ' lower bound, so reservations after the given time also count.
@@ -204,7 +204,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     ' The five most frequent trips, keyed "from-to" floor, with their counts
     Public Function GetTopTripPatterns() As Dictionary(Of String, Integer)
-        Return x.Values.GroupBy(Function(r) $"{r.FromFloor}-{r.ToFloor}").OrderByDescending(Function(g) g.Count()).Take(5).ToDictionary(Function(g) g.Key, Function(g) g.Count())
+        Return reservationsById.Values.GroupBy(Function(r) $"{r.FromFloor}-{r.ToFloor}").OrderByDescending(Function(g) g.Count()).Take(5).ToDictionary(Function(g) g.Key, Function(g) g.Count())
     End Function
 
     ' Upcoming confirmed reservations are the ones OptimizeReservationTimes may move
@@ -214,7 +214,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     ' Optimizes reservation scheduling
     Public Sub OptimizeReservationTimes()
-        Dim pending = x.Values.Where(AddressOf IsUpcomingConfirmed)
+        Dim pending = reservationsById.Values.Where(AddressOf IsUpcomingConfirmed)
         For Each reservation In pending.OrderBy(Function(r) r.ElevatorId)
             ' Starts at the booked time; a booking whose slot is not busy keeps it, as TryRescheduleReservation refuses
             ' the slot the booking itself holds.

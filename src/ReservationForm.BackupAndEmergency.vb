@@ -1,6 +1,6 @@
 Partial Friend NotInheritable Class ReservationForm
 
-    Private x As Dictionary(Of Integer, ReservationEntry)
+    Private reservationsById As Dictionary(Of Integer, ReservationEntry)
     Private elevators As List(Of ElevatorEntry)
     Private co As Dictionary(Of String, Integer)
     Private cp As List(Of TimeSlotEntry)
@@ -11,7 +11,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Sub SaveBackup()
         Dim lines = New List(Of String)()
 
-        For Each reservation In Me.x.Values
+        For Each reservation In Me.reservationsById.Values
             lines.Add(String.Format("{0},{1},{2},{3},{4},{5},{6},{7}", reservation.Id, reservation.UserName, reservation.ElevatorId, reservation.Time, reservation.FromFloor, reservation.ToFloor, reservation.Priority, reservation.Status))
         Next
 
@@ -23,7 +23,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Sub RestoreBackup(lines As List(Of String))
         ' The dictionary is cleared first, so a bad number, a bad date or a duplicate id
         ' partway through leaves it only partly filled.
-        Me.x.Clear()
+        Me.reservationsById.Clear()
 
         For Each line In lines
             ' Split on every comma, so any field that contains a comma shifts all later
@@ -40,7 +40,7 @@ Partial Friend NotInheritable Class ReservationForm
             reservation.ToFloor = Integer.Parse(parts(5))
             reservation.Priority = Integer.Parse(parts(6))
             reservation.Status = parts(7)
-            Me.x.Add(reservation.Id, reservation)
+            Me.reservationsById.Add(reservation.Id, reservation)
         Next
     End Sub
 
@@ -56,24 +56,24 @@ Partial Friend NotInheritable Class ReservationForm
     Public Sub CancelAllReservations()
         ' Iterate over a copy of the keys, because assigning through the indexer while
         ' enumerating Keys directly throws in .NET Framework.
-        For Each id In Me.x.Keys.ToList()
-            Dim reservation = Me.x(id)
+        For Each id In Me.reservationsById.Keys.ToList()
+            Dim reservation = Me.reservationsById(id)
             reservation.Status = "Cancelled"
             ' Write the changed copy back. If ReservationEntry is a structure, the edit to the local would
             ' otherwise be lost.
-            Me.x(id) = reservation
+            Me.reservationsById(id) = reservation
             Me.ReleaseSlot(reservation.ElevatorId, reservation.Time)
         Next
     End Sub
 
     Public Function GetReservationStatus(id As Integer) As String
-        Dim exists = Me.x.ContainsKey(id)
+        Dim exists = Me.reservationsById.ContainsKey(id)
 
         If Not exists Then
             Return "Not Found"
         End If
 
-        Return Me.x(id).Status
+        Return Me.reservationsById(id).Status
     End Function
 
     Public Function GetElevatorFloor(id As Integer) As Integer
@@ -94,7 +94,7 @@ Partial Friend NotInheritable Class ReservationForm
         report.AppendLine("Elevator Usage Report")
         report.AppendLine(String.Format("Period: {0:MM/dd/yyyy} to {1:MM/dd/yyyy}", fromDate, toDate))
 
-        For Each reservation In Me.x.Values
+        For Each reservation In Me.reservationsById.Values
             ' Both ends are inclusive and compare full date-times. A toDate at midnight
             ' excludes reservations later that same day.
             Dim inPeriod = reservation.Time >= fromDate AndAlso reservation.Time <= toDate
@@ -162,7 +162,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function GetReservationCount() As Integer
-        Return Me.x.Count
+        Return Me.reservationsById.Count
     End Function
 
     Public Sub PurgeOldReservations(days As Integer)
@@ -170,10 +170,10 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' Take a snapshot of the keys so that removing entries does not break the enumeration.
         ' A negative days value puts the cutoff in the future.
-        For Each id In Me.x.Keys.ToList()
+        For Each id In Me.reservationsById.Keys.ToList()
 
-            If Me.x(id).Time < cutoff Then
-                Me.x.Remove(id)
+            If Me.reservationsById(id).Time < cutoff Then
+                Me.reservationsById.Remove(id)
             End If
         Next
     End Sub
@@ -206,7 +206,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim capacity = 10
         Dim count = 0
 
-        For Each reservation In Me.x.Values
+        For Each reservation In Me.reservationsById.Values
             Dim matches = reservation.ElevatorId = elevator
 
             ' Counts every reservation for this elevator from 15 minutes ago onward, including
@@ -228,19 +228,19 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Function GetConfirmationMessage(id As Integer) As String
-        Dim exists = Me.x.ContainsKey(id)
+        Dim exists = Me.reservationsById.ContainsKey(id)
 
         If Not exists Then
             Return "Reservation not found"
         End If
 
-        Dim reservation = Me.x(id)
+        Dim reservation = Me.reservationsById(id)
         Return String.Format("Reservation Confirmed: ID {0}, Elevator {1}, ", reservation.Id, reservation.ElevatorId) & String.Format("Time: {0}, From Floor {1} to {2}", reservation.Time, reservation.FromFloor, reservation.ToFloor)
     End Function
 
     Public Function HasConfirmedReservationAt(elevator As Integer, time As DateTime) As Boolean
 
-        For Each reservation In Me.x.Values
+        For Each reservation In Me.reservationsById.Values
             Dim matches = reservation.ElevatorId = elevator
 
             ' Requires an exact DateTime match and the status "Confirmed", so cancelled
@@ -254,13 +254,13 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Sub SetReservationPriority(id As Integer, value As Integer)
-        Dim exists = Me.x.ContainsKey(id)
+        Dim exists = Me.reservationsById.ContainsKey(id)
 
         ' An unknown id is ignored silently.
         If exists Then
-            Dim reservation = Me.x(id)
+            Dim reservation = Me.reservationsById(id)
             reservation.Priority = value
-            Me.x(id) = reservation
+            Me.reservationsById(id) = reservation
         End If
     End Sub
 End Class

@@ -50,10 +50,10 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Function GetReservationUser(reservationId As Integer) As String
-        If x.ContainsKey(reservationId) = False Then
+        If reservationsById.ContainsKey(reservationId) = False Then
             Return String.Empty
         End If
-        Return x(reservationId).UserName
+        Return reservationsById(reservationId).UserName
     End Function
 
     Public Function HasMaintenanceRecords(elevatorId As Integer) As Boolean
@@ -75,11 +75,11 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function IsUpcoming(reservationId As Integer) As Boolean
-        If x.ContainsKey(reservationId) = False Then
+        If reservationsById.ContainsKey(reservationId) = False Then
             Return False
         End If
         ' True only for a known reservation whose t is not earlier than the local DateTime.Now.
-        Return x(reservationId).Time >= DateTime.Now
+        Return reservationsById(reservationId).Time >= DateTime.Now
     End Function
 
     Public Sub Reconfigure(value As Integer, state As Boolean)
@@ -170,10 +170,10 @@ Partial Friend NotInheritable Class ReservationForm
     ''' IsElevatorFreeAt reports the slot taken. The caller gets no signal in any of these cases.
     ''' </summary>
     Public Sub MoveToElevator(reservationId As Integer, elevatorId As Integer)
-        If x.ContainsKey(reservationId) Then
+        If reservationsById.ContainsKey(reservationId) Then
             Dim isValid As Boolean = IsValidElevator(elevatorId)
             If isValid Then
-                Dim reservation As ReservationEntry = x(reservationId)
+                Dim reservation As ReservationEntry = reservationsById(reservationId)
                 Dim isAvailable As Boolean = IsElevatorFreeAt(elevatorId, reservation.Time)
                 If isAvailable Then
                     ReleaseSlot(reservation.ElevatorId, reservation.Time)
@@ -182,7 +182,7 @@ Partial Friend NotInheritable Class ReservationForm
                     reservation.ElevatorId = elevatorId
                     ' The reservation is copied out, changed and stored back, so the new Q reaches
                     ' the dictionary even if ReservationEntry is a structure.
-                    x(reservationId) = reservation
+                    reservationsById(reservationId) = reservation
                     ReserveSlot(elevatorId, reservation.Time)
                 End If
             End If
@@ -198,10 +198,10 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function IsReservationOwner(reservationId As Integer, userName As String) As Boolean
-        If x.ContainsKey(reservationId) = False Then
+        If reservationsById.ContainsKey(reservationId) = False Then
             Return False
         End If
-        Return x(reservationId).UserName = userName
+        Return reservationsById(reservationId).UserName = userName
     End Function
 
     Public Function GetUserAccessReport() As String
@@ -224,16 +224,16 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function GetReservationElevator(reservationId As Integer) As Integer
-        If x.ContainsKey(reservationId) = False Then
+        If reservationsById.ContainsKey(reservationId) = False Then
             ' Unknown ids give 0, which looks the same as an elevator id of 0.
             Return 0
         End If
-        Return x(reservationId).ElevatorId
+        Return reservationsById(reservationId).ElevatorId
     End Function
 
     Public Function FindElevatorConflicts(elevatorId As Integer) As List(Of Integer)
         Dim conflicts As New List(Of Integer)
-        For Each reservation In x.Values
+        For Each reservation In reservationsById.Values
             If reservation.ElevatorId = elevatorId Then
                 If HasConflictingReservation(elevatorId, reservation.Time, reservation.Id) Then
                     conflicts.Add(reservation.Id)
@@ -255,7 +255,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function HasCancelledReservations() As Boolean
-        Return x.Values.Any(AddressOf ReservationSelectors.Instance.IsCancelled)
+        Return reservationsById.Values.Any(AddressOf ReservationSelectors.Instance.IsCancelled)
     End Function
 
     Public Sub SetMaintenanceDate(recordId As Integer, dateValue As DateTime)
@@ -292,11 +292,11 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Function GetReservationOrigin(reservationId As Integer) As Integer
-        If x.ContainsKey(reservationId) = False Then
+        If reservationsById.ContainsKey(reservationId) = False Then
             ' Unknown ids give 0, which looks the same as a stored value of 0.
             Return 0
         End If
-        Return x(reservationId).FromFloor
+        Return reservationsById(reservationId).FromFloor
     End Function
 
     Public Function NeedsAttention() As Boolean

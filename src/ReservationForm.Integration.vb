@@ -5,7 +5,7 @@ Partial Friend NotInheritable Class ReservationForm
     ' 保留确认调度接口（保持与其他系统兼容）
     Public Function GetConfirmedSlots(ByVal day As DateTime) As List(Of TimeSlotEntry)
         Dim confirmed As New List(Of TimeSlotEntry)
-        Dim dayReservations = x.Values.Where(Function(r) r.Time.Date = day.Date)
+        Dim dayReservations = reservationsById.Values.Where(Function(r) r.Time.Date = day.Date)
 
         For Each item In cp.Where(Function(slot) slot.StartTime.Date = day.Date)
             Dim matching = dayReservations.Where(Function(r) r.Time = item.StartTime)
@@ -49,7 +49,7 @@ Partial Friend NotInheritable Class ReservationForm
         ' Only users that are keys of co get an entry, and a user with no bookings gets an empty
         ' list.
         For Each key In co.Keys
-            Dim reservations = x.Values.Where(Function(r) r.UserName = key)
+            Dim reservations = reservationsById.Values.Where(Function(r) r.UserName = key)
             Dim lines = New List(Of String)
             For Each reservation In reservations.OrderBy(Function(r) r.Time)
                 lines.Add($"{reservation.Time:HH:mm}_Elevator{reservation.ElevatorId}_Floor{reservation.ToFloor}")
@@ -69,10 +69,10 @@ Partial Friend NotInheritable Class ReservationForm
         If timings("ReservationCreationTime") > 100 Then
             ' 创建精简缓存
             Dim compact As New Dictionary(Of Integer, ReservationEntry)
-            For Each entry In x
+            For Each entry In reservationsById
                 compact.Add(entry.Key, entry.Value)
             Next
-            x = compact
+            reservationsById = compact
         End If
 
         ' 通知冲突缓存更新
@@ -87,10 +87,10 @@ Partial Friend NotInheritable Class ReservationForm
     ' 新增的优先级处理接口
     Public Sub EscalatePriority(ByVal reservationId As Integer, ByVal reason As String)
         ' 如果预约不存在则返回
-        If Not x.ContainsKey(reservationId) Then Return
+        If Not reservationsById.ContainsKey(reservationId) Then Return
 
         ' 提升优先级
-        Dim reservation As ReservationEntry = x(reservationId)
+        Dim reservation As ReservationEntry = reservationsById(reservationId)
         ' Priority is capped at 5, so U = 4 and U = 5 both give 5.
         Dim newPriority As Integer = Math.Min(reservation.Priority + 2, 5)
 
@@ -113,7 +113,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim history As New List(Of Double)
         For dayOffset As Integer = 1 To 7
             Dim day As DateTime = DateTime.Now.AddDays(-dayOffset)
-            Dim reservations = x.Values.Where(Function(r) r.Time.Date = day.Date)
+            Dim reservations = reservationsById.Values.Where(Function(r) r.Time.Date = day.Date)
             ' For example, 30 bookings with N.o = 6 gives 30 / 60 = 0.5.
             history.Add(reservations.Count() / (config.ElevatorCount * 10))
         Next
@@ -148,7 +148,7 @@ Partial Friend NotInheritable Class ReservationForm
             ' 距离偏好时段的分数
             Dim hourDistance = Math.Abs(slot.Hour - preferredHour)
             ' Share of the elevators already booked at this slot's time.
-            Dim factor = x.Values.Where(Function(r) r.Time = slot).Count() / Math.Max(1, config.ElevatorCount)
+            Dim factor = reservationsById.Values.Where(Function(r) r.Time = slot).Count() / Math.Max(1, config.ElevatorCount)
 
             ' 加权总分
             Dim score = requestDistance * 0.3 + hourDistance * 0.3 + factor * 0.4

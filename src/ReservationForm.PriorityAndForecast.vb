@@ -1,7 +1,7 @@
 Partial Friend NotInheritable Class ReservationForm
 
     Public Sub EnforceHighPriorityBookings()
-        Dim reservations As Dictionary(Of Integer, ReservationEntry) = x
+        Dim reservations As Dictionary(Of Integer, ReservationEntry) = reservationsById
         Dim priorityBookings As List(Of ReservationEntry) = reservations.Values.Where(Function(item) item.Priority >= 3).OrderByDescending(Function(item) item.Priority).ThenBy(Function(item) item.Time).ToList()
 
         For Each booking In priorityBookings
@@ -23,7 +23,7 @@ Partial Friend NotInheritable Class ReservationForm
         For hoursAgo As Integer = 1 To 24
             Dim sampleTime As DateTime = Date.Now.AddHours(-hoursAgo)
             ' That hour's reservations per elevator.
-            samples.Add(x.Values.Where(Function(r) r.Time >= sampleTime AndAlso r.Time < sampleTime.AddHours(1)).Count() / config.ElevatorCount)
+            samples.Add(reservationsById.Values.Where(Function(r) r.Time >= sampleTime AndAlso r.Time < sampleTime.AddHours(1)).Count() / config.ElevatorCount)
         Next
 
         ' Only the first six samples count, weighted 1.0 rising to 1.25.

@@ -7,7 +7,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function GetActiveReservationsForUser(userName As String) As List(Of ReservationEntry)
         Dim result As New List(Of ReservationEntry)
 
-        For Each reservation In x.Values
+        For Each reservation In reservationsById.Values
             If reservation.UserName = userName Then
                 ' The status must match "Confirmed" exactly, and a booking at exactly the current
                 ' time is still included.
@@ -22,10 +22,10 @@ Partial Friend NotInheritable Class ReservationForm
 
 
     Public Sub SetReservationStatus(reservationId As Integer, status As String)
-        If x.ContainsKey(reservationId) Then
-            Dim reservation = x(reservationId)
+        If reservationsById.ContainsKey(reservationId) Then
+            Dim reservation = reservationsById(reservationId)
             reservation.Status = status
-            x(reservationId) = reservation
+            reservationsById(reservationId) = reservation
         End If
     End Sub
 
@@ -70,11 +70,11 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function GetReservationDetails(reservationId As Integer) As String
-        If Not x.ContainsKey(reservationId) Then
+        If Not reservationsById.ContainsKey(reservationId) Then
             Return "Reservation not found"
         End If
 
-        Dim reservation = x(reservationId)
+        Dim reservation = reservationsById(reservationId)
         Return $"ID: {reservation.Id}, User: {reservation.UserName}, Elevator: {reservation.ElevatorId}, " &
                    $"Time: {reservation.Time}, From: {reservation.FromFloor}, To: {reservation.ToFloor}, Status: {reservation.Status}"
     End Function
@@ -110,10 +110,10 @@ Partial Friend NotInheritable Class ReservationForm
 
     ' Verify reservation
     Public Function IsOutranked(reservationId As Integer) As Boolean
-        If Not x.ContainsKey(reservationId) Then Return False
+        If Not reservationsById.ContainsKey(reservationId) Then Return False
 
-        Dim target = x(reservationId)
-        For Each other In x.Values
+        Dim target = reservationsById(reservationId)
+        For Each other In reservationsById.Values
             If other.Id = reservationId Then Continue For
             ' Only the reservation with the highest U among those sharing an elevator and time
             ' returns False. With U values 1 and 3, the one with U 1 returns True. The skip above
@@ -132,7 +132,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim report As New StringBuilder()
         report.AppendLine($"Activity Report for User: {userName}")
 
-        For Each reservation In x.Values
+        For Each reservation In reservationsById.Values
             If reservation.UserName = userName Then
                 report.AppendLine($"Reservation {reservation.Id}: Elevator {reservation.ElevatorId}, Time: {reservation.Time}, Status: {reservation.Status}")
             End If
@@ -144,7 +144,7 @@ Partial Friend NotInheritable Class ReservationForm
     ' Check system capacity
     Public Function HasStorageCapacity() As Boolean
         ' Returns False once 10000 reservations are stored.
-        Return x.Count < 10000
+        Return reservationsById.Count < 10000
     End Function
 
     ' Get maintenance status
@@ -156,20 +156,20 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Sub SetReservationFloors(reservationId As Integer, fromFloor As Integer, toFloor As Integer)
-        If Not x.ContainsKey(reservationId) Then Return
+        If Not reservationsById.ContainsKey(reservationId) Then Return
         ' Floors change only when IsValidRoute accepts both values; otherwise the call does nothing.
         If Not IsValidRoute(fromFloor, toFloor) Then Return
 
-        Dim reservation = x(reservationId)
+        Dim reservation = reservationsById(reservationId)
         reservation.FromFloor = fromFloor
         reservation.ToFloor = toFloor
-        x(reservationId) = reservation
+        reservationsById(reservationId) = reservation
     End Sub
     ' Generate system statistics
     Public Function GetSystemStatistics() As String
         Dim report As New StringBuilder()
         report.AppendLine("System Statistics")
-        report.AppendLine($"Total Reservations: {x.Count}")
+        report.AppendLine($"Total Reservations: {reservationsById.Count}")
         report.AppendLine($"Active Elevators: {GetInServiceElevators().Count}")
         report.AppendLine($"System Load: {GetSystemLoad():F2}%")
         report.AppendLine($"Uptime: {GetUptime().TotalHours:F2} hours")
@@ -178,7 +178,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     ' Check reservation conflicts
     Public Function HasReservationAt(userName As String, elevatorId As Integer, time As DateTime) As Boolean
-        For Each reservation In x.Values
+        For Each reservation In reservationsById.Values
             ' The time must match exactly, so bookings on the same elevator a minute apart do not
             ' clash.
             If reservation.UserName = userName AndAlso reservation.ElevatorId = elevatorId AndAlso
@@ -194,7 +194,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim report As New StringBuilder()
         report.AppendLine($"Usage Report for Elevator {elevatorId}")
 
-        For Each reservation In x.Values
+        For Each reservation In reservationsById.Values
             If reservation.ElevatorId = elevatorId Then
                 report.AppendLine($"Reservation {reservation.Id}: From {reservation.FromFloor} to {reservation.ToFloor}, Time: {reservation.Time}")
             End If
@@ -222,8 +222,8 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Function GetReservationPriority(reservationId As Integer) As Integer
-        If x.ContainsKey(reservationId) Then
-            Return x(reservationId).Priority
+        If reservationsById.ContainsKey(reservationId) Then
+            Return reservationsById(reservationId).Priority
         End If
         ' A missing reservation returns 0, the same as a stored U of 0.
         Return 0

@@ -22,10 +22,10 @@ Partial Friend NotInheritable Class ReservationForm
         Dim preferences As Dictionary(Of String, Double) = GetUserPreferences(tenantId)
         ' This query is deferred, so each Contains call below re-runs it against the current
         ' reservations.
-        Dim busiestFloors = x.Values.Where(Function(entry) entry.Time > DateTime.MinValue AndAlso entry.ToFloor <> entry.FromFloor).
+        Dim busiestFloors = reservationsById.Values.Where(Function(entry) entry.Time > DateTime.MinValue AndAlso entry.ToFloor <> entry.FromFloor).
         GroupBy(Function(entry) entry.ToFloor).OrderByDescending(Function(g) g.Count()).Take(2).
         Select(Function(g) g.Key)
-        For Each reservation In x.Values.Where(Function(r) r.Priority > 0).ToList()
+        For Each reservation In reservationsById.Values.Where(Function(r) r.Priority > 0).ToList()
             ' The indexer throws KeyNotFoundException if the preferences lack this key.
             If preferences("PeakHourPreference") > 0.7 AndAlso Not IsWithinSlot(reservation.Time) Then
                 RescheduleReservation(reservation.Id, NextAvailableTimeSlot(reservation.Time, reservation.FromFloor, reservation.ToFloor))
@@ -36,7 +36,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function GetUserPreferences(userName As String) As Dictionary(Of String, Double)
         Dim preferences As New Dictionary(Of String, Double)()
-        Dim userReservations = x.Values.Where(Function(r) r.UserName = userName)
+        Dim userReservations = reservationsById.Values.Where(Function(r) r.UserName = userName)
         ' Share of the user's reservations at 18:00 or later, e.g. 3 of 4 gives 0.75; a user with no
         ' reservations gets 0.
         preferences.Add("PeakHourPreference", userReservations.Count(Function(r) r.Time.Hour >= 18) / Math.Max(1, userReservations.Count()))
@@ -46,7 +46,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function ScheduleReservations() As List(Of ReservationEntry)
         Dim result As New List(Of ReservationEntry)()
         ' Handles reservations by Q, then earliest slot first.
-        For Each reservation In x.Values.Where(Function(r) r.Time > DateTime.MinValue AndAlso r.ToFloor <> r.FromFloor).OrderBy(Function(r) r.ElevatorId).ThenBy(Function(r) r.Time)
+        For Each reservation In reservationsById.Values.Where(Function(r) r.Time > DateTime.MinValue AndAlso r.ToFloor <> r.FromFloor).OrderBy(Function(r) r.ElevatorId).ThenBy(Function(r) r.Time)
             If Not HasConflictingReservation(reservation.ElevatorId, reservation.Time, reservation.Id) Then
                 SetReservationStatus(reservation.Id, "Confirmed")
                 result.Add(reservation)
@@ -82,7 +82,7 @@ Partial Friend NotInheritable Class ReservationForm
         FindAllConflicts()
         sw.Stop()
         res.Add("ConflictCheckTime", sw.ElapsedMilliseconds)
-        x.Remove(reservationId)
+        reservationsById.Remove(reservationId)
 
         Return res
     End Function
@@ -133,11 +133,11 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Sub RecordFeedback(reservationId As Integer, rating As Integer)
         ' Unknown IDs and ratings outside 1–5 are dropped without logging.
-        If Not x.ContainsKey(reservationId) OrElse rating < 1 OrElse rating > 5 Then Exit Sub
+        If Not reservationsById.ContainsKey(reservationId) OrElse rating < 1 OrElse rating > 5 Then Exit Sub
         ' Relative path, so it resolves against the current working directory.
         File.AppendAllText("feedback_log.txt", $"{DateTime.Now}: Reservation {reservationId} rated {rating}/5" & vbCrLf)
         If rating < 3 Then
-            Dim reservation As ReservationEntry = x(reservationId)
+            Dim reservation As ReservationEntry = reservationsById(reservationId)
             SetReservationPriority(reservationId, reservation.Priority + 1)
             LogMessage($"Low feedback for reservation {reservationId}, priority increased")
         End If

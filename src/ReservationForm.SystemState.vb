@@ -37,11 +37,11 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function TryRescheduleReservation(bookingId As Integer, newTime As Date) As Boolean
-        If Not x.ContainsKey(bookingId) OrElse Not IsWithinNextWeek(newTime) Then
+        If Not reservationsById.ContainsKey(bookingId) OrElse Not IsWithinNextWeek(newTime) Then
             Return False
         End If
 
-        Dim booking As ReservationEntry = x(bookingId)
+        Dim booking As ReservationEntry = reservationsById(bookingId)
 
         ' The new slot is checked before anything changes, so a refused move leaves the booking
         ' and both slots as they were.
@@ -52,7 +52,7 @@ Partial Friend NotInheritable Class ReservationForm
         ' This must run before the time is overwritten, since it needs the booking's old time.
         ReleaseSlot(booking.ElevatorId, booking.Time)
         booking.Time = newTime
-        x(bookingId) = booking
+        reservationsById(bookingId) = booking
         ReserveSlot(booking.ElevatorId, newTime)
         Return True
     End Function
@@ -60,7 +60,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function GetReservationsForUser(owner As String) As List(Of ReservationEntry)
         Dim list As List(Of ReservationEntry) = New List(Of ReservationEntry)()
 
-        For Each value As ReservationEntry In x.Values
+        For Each value As ReservationEntry In reservationsById.Values
             If value.UserName = owner Then
                 list.Add(value)
             End If
@@ -84,7 +84,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function FindReservationAt(elevatorId As Integer, slotTime As Date) As ReservationEntry
-        For Each value As ReservationEntry In x.Values
+        For Each value As ReservationEntry In reservationsById.Values
 
             If value.ElevatorId = elevatorId AndAlso value.Time = slotTime Then
                 Return value
@@ -161,7 +161,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function GetActiveReservations() As List(Of ReservationEntry)
         Dim list As List(Of ReservationEntry) = New List(Of ReservationEntry)()
 
-        For Each value As ReservationEntry In x.Values
+        For Each value As ReservationEntry In reservationsById.Values
 
             ' This is an exact, case-sensitive match on the status, and past bookings are
             ' excluded.
@@ -187,11 +187,11 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Function IsActiveReservation(bookingId As Integer) As Boolean
-        If Not x.ContainsKey(bookingId) Then
+        If Not reservationsById.ContainsKey(bookingId) Then
             Return False
         End If
 
-        Dim booking As ReservationEntry = x(bookingId)
+        Dim booking As ReservationEntry = reservationsById(bookingId)
 
         If booking.Status = "Confirmed" Then
             Return booking.Time >= DateTime.Now
@@ -211,7 +211,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Sub ResetSystem()
-        x.Clear()
+        reservationsById.Clear()
         elevators.Clear()
         cp.Clear()
         maintenanceRecords.Clear()
@@ -231,7 +231,7 @@ Partial Friend NotInheritable Class ReservationForm
         End If
 
         ' The warning starts only above 10000 bookings, not at 10000.
-        If x.Count > 10000 Then
+        If reservationsById.Count > 10000 Then
             list.Add("Database capacity warning")
         End If
 

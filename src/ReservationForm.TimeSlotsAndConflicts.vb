@@ -15,25 +15,25 @@ Partial Friend NotInheritable Class ReservationForm
     Public Sub UpdateTimeSlots(currentTime As DateTime)
         ' The loop runs over a snapshot of the keys, so the dictionary may change inside it
         ' without the enumerator throwing.
-        For Each reservation In x.Keys.ToList()
+        For Each reservation In reservationsById.Keys.ToList()
             UpdateReservationTimeSlots(reservation, currentTime)
         Next
     End Sub
 
     Public Function GetReservationTimeSlotCount() As Integer
-        Return x.Values.Select(Function(r) r.Time).Distinct().Count()
+        Return reservationsById.Values.Select(Function(r) r.Time).Distinct().Count()
     End Function
 
     Public Function IsElevatorAvailableAtTime(elevatorID As Integer) As Boolean
         ' This returns True when the elevator has no reservations.
-        Return x.Values.Where(Function(r) r.ElevatorId = elevatorID).All(AddressOf IsReservationSlotFree)
+        Return reservationsById.Values.Where(Function(r) r.ElevatorId = elevatorID).All(AddressOf IsReservationSlotFree)
     End Function
 
     Public Function GetElevatorReservationReport(elevatorID As Integer) As String
         Dim report As New StringBuilder()
         report.AppendLine($"Reservation Time Slot Report for Elevator {elevatorID}")
 
-        For Each reservation In x.Values
+        For Each reservation In reservationsById.Values
             If reservation.ElevatorId = elevatorID Then
                 report.AppendLine($"Reservation {reservation.Id}: Time {reservation.Time}")
             End If
@@ -51,7 +51,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Sub UpdateReservationTimeSlots(reservationId As Integer, currentTime As DateTime)
-        Dim reservation As ReservationEntry = x(reservationId)
+        Dim reservation As ReservationEntry = reservationsById(reservationId)
         ' A reservation whose time has passed gives its slot back.
         If reservation.Time < currentTime Then
             ReleaseSlot(reservation.ElevatorId, reservation.Time)
@@ -59,7 +59,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Function GetReservationsForFloor(startFloor As String) As List(Of ReservationEntry)
-        Return x.Values.Where(Function(r) r.FromFloor.ToString() = startFloor).ToList()
+        Return reservationsById.Values.Where(Function(r) r.FromFloor.ToString() = startFloor).ToList()
     End Function
 
     Public Sub UpdateTimeSlotCount()
@@ -78,7 +78,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function IsReservationValid() As Boolean
         ' This returns False when there are no reservations, and one valid slot is enough for
         ' True.
-        Return x.Values.Any(AddressOf IsWithinValidSlot)
+        Return reservationsById.Values.Any(AddressOf IsWithinValidSlot)
     End Function
 
     Public Function GetReservationSystemReport() As String
@@ -103,13 +103,13 @@ Partial Friend NotInheritable Class ReservationForm
 #Region " Reservation Conflict Resolution "
 
     Public Sub UpdateReservationsForElevator(elevatorID As Integer)
-        For Each reservation In x.Keys.ToList()
+        For Each reservation In reservationsById.Keys.ToList()
             UpdateReservationForElevator(reservation, elevatorID)
         Next
     End Sub
 
     Public Sub UpdateReservationForElevator(reservationId As Integer, elevatorID As Integer)
-        Dim reservation As ReservationEntry = x(reservationId)
+        Dim reservation As ReservationEntry = reservationsById(reservationId)
         If reservation.ElevatorId <> elevatorID Then Return
         ' The best suitable elevator is chosen, and MoveToElevator moves the reservation there only when that
         ' elevator is free at its time.
@@ -203,7 +203,7 @@ Partial Friend NotInheritable Class ReservationForm
 #Region " Reservation Cleanup and Monitoring "
 
     Public Sub CheckForAndHandlePriorityConflicts()
-        Dim syncRoot As List(Of ReservationConflict) = x.Values.GroupBy(Function(r) New With {Key r.ElevatorId, Key r.Time}).Select(Function(g) New ReservationConflict(g)).ToList()
+        Dim syncRoot As List(Of ReservationConflict) = reservationsById.Values.GroupBy(Function(r) New With {Key r.ElevatorId, Key r.Time}).Select(Function(g) New ReservationConflict(g)).ToList()
 
         For Each conflict In syncRoot.Where(Function(c) c.conflictPriorities.Distinct().Count() > 1)
             Dim maxPriority = conflict.Max(Function(r) r.Priority)
@@ -216,7 +216,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Function CheckAndHandleMaintenance(elevatorId As Integer) As DateTime
-        Dim elevatorReservations = x.Values.Where(Function(r) r.ElevatorId = elevatorId)
+        Dim elevatorReservations = reservationsById.Values.Where(Function(r) r.ElevatorId = elevatorId)
         Dim usageCount As Integer = elevatorReservations.Count()
         Dim lastMaintenance As DateTime = GetLastMaintenanceDate(elevatorId)
         Dim daysSinceMaintenance As Double = (DateTime.Now - lastMaintenance).TotalDays

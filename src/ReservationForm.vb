@@ -1,15 +1,6 @@
 Partial Friend NotInheritable Class ReservationForm
     Private clinicConfig As New ElevatorTrafficSystem.SharedState.ReservationConfig ' Configuration
 
-    ' The reservations by id: the same dictionary the other parts call x.
-    Private Property doctors As Dictionary(Of Integer, ReservationEntry)
-        Get
-            Return x
-        End Get
-        Set(value As Dictionary(Of Integer, ReservationEntry))
-            x = value
-        End Set
-    End Property
     Private doctorIdByName As New Dictionary(Of String, Integer)
 
     ' Timeblock generation
@@ -21,8 +12,8 @@ Partial Friend NotInheritable Class ReservationForm
     Private currentUser As String
 
     Sub InitializeSystem()
-        ' Initialize doctors dictionary and related structures
-        doctors = New Dictionary(Of Integer, ReservationEntry)
+        ' Initialize the reservations dictionary and related structures
+        reservationsById = New Dictionary(Of Integer, ReservationEntry)
         timeBlocks = New List(Of ElevatorEntry)
         doctorIdByName = New Dictionary(Of String, Integer)
 
@@ -51,11 +42,11 @@ Partial Friend NotInheritable Class ReservationForm
         currentUser = ""
         clinicConfig.IsOnline = True
         clinicConfig.InitializeTime = Date.Now
-        ' GenerateElevatorsAndSlots creates this many blocks, so blocks 1 to 4 are created.
+        ' GenerateElevatorsAndSlots creates this many elevators, so elevators 1 to 4 are created.
         clinicConfig.ElevatorCount = 4
         clinicConfig.IsEmergencyMode = False
-        ' Appointment IDs start at 1000.
-        clinicConfig.NextAppointmentID = 1000
+        ' Reservation IDs start at 1000.
+        clinicConfig.NextReservationId = 1000
 
         ' Generation appends to the lists, so its callers (InitializeSystem, ResetSystem) recreate or
         ' clear them first.
@@ -69,14 +60,14 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Sub GenerateElevators()
-        For blockNumber As Integer = 1 To clinicConfig.ElevatorCount
-            Dim block As New ElevatorEntry
-            block.Id = blockNumber
-            block.OperatingStart = Date.Today.AddHours(6)
-            block.OperatingEnd = Date.Today.AddHours(22)
-            block.IsUnderMaintenance = False
-            block.CurrentFloor = 1
-            timeBlocks.Add(block)
+        For elevatorNumber As Integer = 1 To clinicConfig.ElevatorCount
+            Dim elevator As New ElevatorEntry
+            elevator.Id = elevatorNumber
+            elevator.OperatingStart = Date.Today.AddHours(6)
+            elevator.OperatingEnd = Date.Today.AddHours(22)
+            elevator.IsUnderMaintenance = False
+            elevator.CurrentFloor = 1
+            timeBlocks.Add(elevator)
         Next
     End Sub
 
@@ -139,46 +130,46 @@ Partial Friend NotInheritable Class ReservationForm
         Return False
     End Function
 
-    Public Function BookReservation(doctorName As String, blockId As Integer, appointmentTime As Date, category As Integer, priority As Integer) As Integer
+    Public Function BookReservation(userName As String, elevatorId As Integer, reservationTime As Date, fromFloor As Integer, toFloor As Integer) As Integer
         If Not clinicConfig.IsOnline Or clinicConfig.IsEmergencyMode Or currentUser = "" Then
             Return -1
         End If
 
         ' The clash check runs only when the time falls inside a generated slot; for other times
         ' it is skipped.
-        If IsWithinSlot(appointmentTime) AndAlso Not IsElevatorFreeAt(blockId, appointmentTime) Then
+        If IsWithinSlot(reservationTime) AndAlso Not IsElevatorFreeAt(elevatorId, reservationTime) Then
             Return -2
         End If
 
-        Dim appointment As New ReservationEntry
-        appointment.Id = clinicConfig.NextAppointmentID
-        appointment.UserName = doctorName
-        appointment.ElevatorId = blockId
-        appointment.Time = appointmentTime
-        appointment.FromFloor = category
-        appointment.ToFloor = priority
-        appointment.Priority = GetUserPriority(doctorName)
-        appointment.Status = "Confirmed"
-        ' The appointment ID is the dictionary key, and Add throws on a duplicate key, so the
+        Dim reservation As New ReservationEntry
+        reservation.Id = clinicConfig.NextReservationId
+        reservation.UserName = userName
+        reservation.ElevatorId = elevatorId
+        reservation.Time = reservationTime
+        reservation.FromFloor = fromFloor
+        reservation.ToFloor = toFloor
+        reservation.Priority = GetUserPriority(userName)
+        reservation.Status = "Confirmed"
+        ' The reservation ID is the dictionary key, and Add throws on a duplicate key, so the
         ' counter only advances after the entry is stored.
-        doctors.Add(clinicConfig.NextAppointmentID, appointment)
-        clinicConfig.NextAppointmentID += 1
+        reservationsById.Add(clinicConfig.NextReservationId, reservation)
+        clinicConfig.NextReservationId += 1
 
-        ' This must follow the Add above, because the new block priority is read back from the
-        ' stored appointment.
-        SetFloorAndReserveSlot(blockId, appointmentTime)
-        Return appointment.Id
+        ' This must follow the Add above, because the elevator's new floor is read back from the
+        ' stored reservation.
+        SetFloorAndReserveSlot(elevatorId, reservationTime)
+        Return reservation.Id
     End Function
 
-    Public Function IsElevatorFreeAt(blockId As Integer, time As Date) As Boolean
-        For Each appointment As ReservationEntry In doctors.Values
-            If appointment.ElevatorId = blockId AndAlso appointment.Time = time AndAlso appointment.Status = "Confirmed" Then
+    Public Function IsElevatorFreeAt(elevatorId As Integer, time As Date) As Boolean
+        For Each reservation As ReservationEntry In reservationsById.Values
+            If reservation.ElevatorId = elevatorId AndAlso reservation.Time = time AndAlso reservation.Status = "Confirmed" Then
                 Return False
             End If
         Next
 
         For Each slot As TimeSlotEntry In appointmentSlots
-            If slot.ElevatorId = blockId AndAlso slot.StartTime = time AndAlso Not slot.IsFree Then
+            If slot.ElevatorId = elevatorId AndAlso slot.StartTime = time AndAlso Not slot.IsFree Then
                 Return False
             End If
         Next
@@ -186,42 +177,42 @@ Partial Friend NotInheritable Class ReservationForm
         Return True
     End Function
 
-    Public Function GetUserPriority(doctorName As String) As Integer
-        If doctorIdByName.ContainsKey(doctorName) Then
-            Return doctorIdByName(doctorName)
+    Public Function GetUserPriority(userName As String) As Integer
+        If doctorIdByName.ContainsKey(userName) Then
+            Return doctorIdByName(userName)
         Else
-            ' Names that are not known all map to ID 1.
+            ' Names that are not known all get priority 1.
             Return 1
         End If
     End Function
 
-    Public Sub SetFloorAndReserveSlot(blockId As Integer, time As Date)
-        Dim block As ElevatorEntry
+    Public Sub SetFloorAndReserveSlot(elevatorId As Integer, time As Date)
+        Dim elevator As ElevatorEntry
         For i As Integer = 0 To timeBlocks.Count - 1
-            If timeBlocks(i).Id = blockId Then
-                block = timeBlocks(i)
-                block.CurrentFloor = GetDestinationFloor(blockId, time)
-                timeBlocks(i) = block
+            If timeBlocks(i).Id = elevatorId Then
+                elevator = timeBlocks(i)
+                elevator.CurrentFloor = GetDestinationFloor(elevatorId, time)
+                timeBlocks(i) = elevator
                 Exit For
             End If
         Next
 
-        ReserveSlot(blockId, time)
+        ReserveSlot(elevatorId, time)
     End Sub
 
-    Public Function GetDestinationFloor(blockId As Integer, time As Date) As Integer
-        ' Only confirmed appointments match. The first match found wins, and 1 is returned when
+    Public Function GetDestinationFloor(elevatorId As Integer, time As Date) As Integer
+        ' Only confirmed reservations match. The first match found wins, and 1 is returned when
         ' there is none.
-        For Each appointment As ReservationEntry In doctors.Values
-            If appointment.ElevatorId = blockId AndAlso appointment.Time = time AndAlso appointment.Status = "Confirmed" Then
-                Return appointment.ToFloor
+        For Each reservation As ReservationEntry In reservationsById.Values
+            If reservation.ElevatorId = elevatorId AndAlso reservation.Time = time AndAlso reservation.Status = "Confirmed" Then
+                Return reservation.ToFloor
             End If
         Next
 
         Return 1
     End Function
 
-    Public Sub ReserveSlot(blockId As Integer, time As Date)
+    Public Sub ReserveSlot(elevatorId As Integer, time As Date)
         Dim slot As TimeSlotEntry
         For i As Integer = 0 To appointmentSlots.Count - 1
             ' Only a free slot whose start equals the time exactly is taken, and only the first
@@ -229,34 +220,34 @@ Partial Friend NotInheritable Class ReservationForm
             If appointmentSlots(i).StartTime = time AndAlso appointmentSlots(i).ElevatorId = 0 Then
                 slot = appointmentSlots(i)
                 slot.IsFree = False
-                slot.ElevatorId = blockId
+                slot.ElevatorId = elevatorId
                 appointmentSlots(i) = slot
                 Exit For
             End If
         Next
     End Sub
 
-    Public Function CancelReservation(appointmentId As Integer) As Boolean
-        If doctors.ContainsKey(appointmentId) Then
-            Dim appointment As ReservationEntry = doctors(appointmentId)
+    Public Function CancelReservation(reservationId As Integer) As Boolean
+        If reservationsById.ContainsKey(reservationId) Then
+            Dim reservation As ReservationEntry = reservationsById(reservationId)
             ' The entry is kept and marked Cancelled, so IsElevatorFreeAt no longer counts it.
             ' Cancelling the same ID again still returns True.
-            appointment.Status = "Cancelled"
-            doctors(appointmentId) = appointment
-            ReleaseSlot(appointment.ElevatorId, appointment.Time)
+            reservation.Status = "Cancelled"
+            reservationsById(reservationId) = reservation
+            ReleaseSlot(reservation.ElevatorId, reservation.Time)
             Return True
         Else
             Return False
         End If
     End Function
 
-    Public Sub ReleaseSlot(blockId As Integer, time As Date)
+    Public Sub ReleaseSlot(elevatorId As Integer, time As Date)
         Dim slot As TimeSlotEntry
         For i As Integer = 0 To appointmentSlots.Count - 1
-            If appointmentSlots(i).StartTime = time AndAlso appointmentSlots(i).ElevatorId = blockId Then
+            If appointmentSlots(i).StartTime = time AndAlso appointmentSlots(i).ElevatorId = elevatorId Then
                 slot = appointmentSlots(i)
                 slot.IsFree = True
-                ' Resetting Y to 0 lets ReserveSlot take this slot again.
+                ' Resetting ElevatorId to 0 lets ReserveSlot take this slot again.
                 slot.ElevatorId = 0
                 appointmentSlots(i) = slot
                 Exit For
@@ -264,53 +255,53 @@ Partial Friend NotInheritable Class ReservationForm
         Next
     End Sub
 
-    Public Sub AddMaintenanceRecord(blockId As Integer, reservationDate As Date, purpose As String, reservedBy As String)
-        Dim reservation As New MaintenanceEntry
-        ' The ID follows the list length, so the first reservation is 1000.
-        reservation.Id = appointments.Count + 1000
-        reservation.ElevatorId = blockId
-        reservation.ServiceDate = reservationDate
-        reservation.Description = purpose
-        reservation.Technician = reservedBy
-        appointments.Add(reservation)
+    Public Sub AddMaintenanceRecord(elevatorId As Integer, serviceDate As Date, description As String, technician As String)
+        Dim record As New MaintenanceEntry
+        ' The ID follows the list length, so the first record is 1000.
+        record.Id = appointments.Count + 1000
+        record.ElevatorId = elevatorId
+        record.ServiceDate = serviceDate
+        record.Description = description
+        record.Technician = technician
+        appointments.Add(record)
 
-        SetElevatorMaintenance(blockId, True)
+        SetElevatorMaintenance(elevatorId, True)
     End Sub
 
-    Public Sub SetElevatorMaintenance(blockId As Integer, booked As Boolean)
-        Dim block As ElevatorEntry
+    Public Sub SetElevatorMaintenance(elevatorId As Integer, underMaintenance As Boolean)
+        Dim elevator As ElevatorEntry
         For i As Integer = 0 To timeBlocks.Count - 1
-            ' An unknown block ID changes nothing.
-            If timeBlocks(i).Id = blockId Then
-                block = timeBlocks(i)
-                block.IsUnderMaintenance = booked
-                timeBlocks(i) = block
+            ' An unknown elevator ID changes nothing.
+            If timeBlocks(i).Id = elevatorId Then
+                elevator = timeBlocks(i)
+                elevator.IsUnderMaintenance = underMaintenance
+                timeBlocks(i) = elevator
                 Exit For
             End If
         Next
     End Sub
 
-    Public Function IsInService(blockId As Integer) As Boolean
-        For Each block As ElevatorEntry In timeBlocks
-            If block.Id = blockId Then
-                Return Not block.IsUnderMaintenance
+    Public Function IsInService(elevatorId As Integer) As Boolean
+        For Each elevator As ElevatorEntry In timeBlocks
+            If elevator.Id = elevatorId Then
+                Return Not elevator.IsUnderMaintenance
             End If
         Next
 
-        ' An unknown block ID counts as not free.
+        ' An unknown elevator ID counts as not free.
         Return False
     End Function
 
     Public Function GetInServiceElevators() As List(Of Integer)
-        Dim freeBlocks As New List(Of Integer)
+        Dim inService As New List(Of Integer)
 
-        For Each block As ElevatorEntry In timeBlocks
-            If Not block.IsUnderMaintenance Then
-                freeBlocks.Add(block.Id)
+        For Each elevator As ElevatorEntry In timeBlocks
+            If Not elevator.IsUnderMaintenance Then
+                inService.Add(elevator.Id)
             End If
         Next
 
-        Return freeBlocks
+        Return inService
     End Function
 
 End Class

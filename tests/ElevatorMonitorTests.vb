@@ -30,7 +30,7 @@ Public Class ElevatorMonitorTests
         st(1) = "EMERGENCY"
         For index = 1 To 20
             elevatorMonitor.DispatchIdleElevators()
-            Assert.All(carFloors.Skip(1), Sub(x) Assert.Contains(x, {1, 10, 20}))
+            Assert.All(carFloors.Skip(1), Sub(value) Assert.Contains(value, {1, 10, 20}))
         Next
         Dim reached As New HashSet(Of Integer)
         For index = 1 To 20
@@ -41,7 +41,7 @@ Public Class ElevatorMonitorTests
         Assert.True(reached.Max() > 20)
         Assert.Equal(5, carFloors(0))
         Assert.Equal("EMERGENCY", st(1))
-        Assert.All(st.Values.Skip(1), Sub(x) Assert.Equal("IDLE", x))
+        Assert.All(st.Values.Skip(1), Sub(value) Assert.Equal("IDLE", value))
     End Sub
 
     <Fact>

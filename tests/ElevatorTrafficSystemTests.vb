@@ -129,14 +129,14 @@ Public Class ElevatorTrafficSystemTests
         sys.SynchronizeElevators()
         Assert.Single(carFloors.Distinct())
         sys.ResetElevators()
-        Assert.All(carFloors, Sub(x) Assert.Equal(1, x))
+        Assert.All(carFloors, Sub(value) Assert.Equal(1, value))
         sys.StartVipService()
         Assert.Equal(40, carFloors(0))
         Assert.Equal("VIP_SERVICE", st(1))
         Assert.InRange(sys.FindBusyFloor(1), 1, 40)
         ' Car 1 in VIP service leaves 3 of 4 cars available, so RestartIfUptimeLow resets the cars and the model.
         sys.RestartIfUptimeLow()
-        Assert.All(st.Values, Sub(x) Assert.Equal("IDLE", x))
+        Assert.All(st.Values, Sub(value) Assert.Equal("IDLE", value))
         Assert.Equal(2000, History(sys).Count)
     End Sub
 
@@ -168,7 +168,7 @@ Public Class ElevatorTrafficSystemTests
         sys.GenerateSecurityReport()
         Assert.Contains($"Total Incidents: {sys.CountSecurityIncidents()}", File.ReadAllText(Today("Security_Report")))
         sys.ShutDownElevators()
-        Assert.All(st.Values, Sub(x) Assert.Equal("OFFLINE", x))
+        Assert.All(st.Values, Sub(value) Assert.Equal("OFFLINE", value))
         Assert.Equal(0.0, sys.CalculateUptime())
     End Sub
 
@@ -237,7 +237,7 @@ Public Class ElevatorTrafficSystemTests
         Assert.Equal(1.0, sys.CalculateCalibrationAccuracy())
         sys.TestElevators()
         Assert.Equal(1.0, sys.CalculateTestingCoverage())
-        Assert.All(st.Values, Sub(x) Assert.Equal("IDLE", x))
+        Assert.All(st.Values, Sub(value) Assert.Equal("IDLE", value))
         sys.GenerateCalibrationReport()
         Assert.Contains("Accuracy: 100.00", File.ReadAllText(Today("Calibration_Report")))
         sys.GenerateTestingReport()
@@ -299,7 +299,7 @@ Public Class ElevatorTrafficSystemTests
         sys.TriggerEmergency(2)
         Assert.False(sys.IsSystemHealthy())
         sys.CorrectIfUnhealthy()
-        Assert.All(States(sys).Values, Sub(x) Assert.Equal("IDLE", x))
+        Assert.All(States(sys).Values, Sub(value) Assert.Equal("IDLE", value))
     End Sub
 
     <Fact>

@@ -5,7 +5,7 @@ Public Class ReservationSystemTests
     End Function
 
     Private Shared Function Make(rooms As Integer, floors As Integer(), ParamArray list As newtry.Reservation()) As newtry.ReservationSystem
-        Return New newtry.ReservationSystem(list.ToDictionary(Function(x) x.ReservationID),
+        Return New newtry.ReservationSystem(list.ToDictionary(Function(reservation) reservation.ReservationID),
             floors.Select(Function(floor) New newtry.FloorSchedule With {.FloorNumber = floor, .OpenTime = TimeSpan.FromHours(8), .CloseTime = TimeSpan.FromHours(20)}).ToList(),
             New Facility.Settings.HotelSettings With {.TotalRooms = rooms})
     End Function
@@ -36,7 +36,7 @@ Public Class ReservationSystemTests
         Dim list = {R(1, "A", 1, past), R(2, "B", 2, past), R(3, "C", 3, past), R(4, "D", 1, DateTime.Now.AddDays(1))}
         Dim rs = Make(10, {1, 3}, list)
         rs.OptimizeEvacuationSchedule(2)
-        Assert.Equal({2, 0, 0, 0}, list.Select(Function(x) x.Priority).ToArray())
+        Assert.Equal({2, 0, 0, 0}, list.Select(Function(reservation) reservation.Priority).ToArray())
         Dim history = GetType(newtry.ReservationSystem).GetField("reservationHistory", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).GetValue(rs)
         Assert.Equal(1, history.Count)
     End Sub
@@ -46,7 +46,7 @@ Public Class ReservationSystemTests
         Dim d = DateTime.Today
         Dim list = Enumerable.Range(1, 5).Select(Function(i) R(i, "G", 1, d)).Concat({R(6, "H", 3, d)}).ToArray()
         Make(10, {1, 2, 3}, list).ManageFloorCapacity()
-        Assert.Equal({2, 2, 3, 1, 1, 3}, list.Select(Function(x) x.Floor).ToArray())
+        Assert.Equal({2, 2, 3, 1, 1, 3}, list.Select(Function(reservation) reservation.Floor).ToArray())
     End Sub
 
     <Fact>
@@ -54,7 +54,7 @@ Public Class ReservationSystemTests
         Dim d = DateTime.Today
         Dim list = {R(1, "G", 1, d), R(2, "G", 1, d), R(3, "G", 1, d)}
         Make(10, {0, 1}, list).ManageFloorCapacity()
-        Assert.True(list.All(Function(x) x.Floor = 1))
+        Assert.True(list.All(Function(reservation) reservation.Floor = 1))
     End Sub
 
     <Fact>

@@ -129,7 +129,7 @@ Partial Friend NotInheritable Class ReservationSystem
 
         ' OrderByDescending is stable, so tied counts keep their grouping order when the top five
         ' are taken.
-        Return statistics.OrderByDescending(Function(x) x.Value).Take(5).ToDictionary(Function(x) x.Key, Function(x) x.Value)
+        Return statistics.OrderByDescending(Function(entry) entry.Value).Take(5).ToDictionary(Function(entry) entry.Key, Function(entry) entry.Value)
 
     End Function
     ' June to August and December.
