@@ -16,20 +16,20 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Function GetHourlyPassengerReport() As String
         Dim report As New System.Text.StringBuilder()
 
-        Dim hourEnergy As New Dictionary(Of Integer, Integer)()
+        Dim hourlyPassengers As New Dictionary(Of Integer, Integer)()
 
         For Each item In flowHistory
             ' Readings from different days fall into the same hour. The report lists hours in
             ' the order they first appear, not sorted.
             Dim hour As Integer = item.Key.Hour
 
-            If Not hourEnergy.ContainsKey(hour) Then
-                hourEnergy.Add(hour, 0)
+            If Not hourlyPassengers.ContainsKey(hour) Then
+                hourlyPassengers.Add(hour, 0)
             End If
-            hourEnergy(hour) += item.Value
+            hourlyPassengers(hour) += item.Value
         Next
 
-        For Each kvp In hourEnergy
+        For Each kvp In hourlyPassengers
             report.AppendLine($"Hour {kvp.Key}: {kvp.Value} passengers")
         Next
         Return report.ToString()
@@ -80,17 +80,17 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Sub
 
     Public Function CalculateCalibrationAccuracy() As Double
-        Dim c As Integer = 0
+        Dim accurateCount As Integer = 0
         For Each elevatorId As Integer In I.Keys
             ' An elevator counts as accurate only when its position is exactly 1 or T. j is
             ' indexed from zero, so elevator ids are taken to start at 1.
             If elevatorFloors(elevatorId - 1) = 1 OrElse elevatorFloors(elevatorId - 1) = numFloors Then
-                c += 1
+                accurateCount += 1
             End If
         Next
         ' 3 of numLanes = 4 gives 0.75, shown as 75.00 %. If numLanes is 0, the result is NaN or
         ' Infinity.
-        Return c / numLanes
+        Return accurateCount / numLanes
     End Function
 
     Public Sub GenerateCalibrationReport()
@@ -117,13 +117,13 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Sub
 
     Public Function CountOverloads() As Integer
-        Dim c As Integer = 0
+        Dim overloadCount As Integer = 0
         For Each elevatorId As Integer In I.Keys
             If I(elevatorId) = "OVERLOADED" Then
-                c += 1
+                overloadCount += 1
             End If
         Next
-        Return c
+        Return overloadCount
     End Function
 
     Public Sub GenerateOverloadReport()

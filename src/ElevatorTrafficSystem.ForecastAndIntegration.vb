@@ -75,11 +75,11 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim correct As Integer = 0
         Dim total As Integer = 0
         For Each reading In flowHistory
-            Dim prevTime = PredictFlow(reading.Key.AddHours(-1))
+            Dim forecast = PredictFlow(reading.Key.AddHours(-1))
             ' Each reading is checked against the forecast for one hour before its own time. A hit
             ' needs the gap to be strictly under modelParameters.PredictionTolerance times the reading, so a reading of zero or
             ' less never counts as correct.
-            If Math.Abs(prevTime - reading.Value) < modelParameters.PredictionTolerance * reading.Value Then correct += 1
+            If Math.Abs(forecast - reading.Value) < modelParameters.PredictionTolerance * reading.Value Then correct += 1
             total += 1
         Next
         ' With no readings the accuracy is 0, not a division by zero.

@@ -161,11 +161,11 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         r.AppendLine("Backup Report")
         r.AppendLine(String.Format("Total Backups: {0}", CountBackups()))
         Dim backups As String() = BackupFiles()
-        Dim bi = 0
+        Dim backupIndex = 0
 
-        While bi < backups.Length
-            r.AppendLine(String.Format("Backup: {0}", backups(bi)))
-            bi += 1
+        While backupIndex < backups.Length
+            r.AppendLine(String.Format("Backup: {0}", backups(backupIndex)))
+            backupIndex += 1
         End While
         g.WriteAllText(String.Format("Backup_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
 
@@ -173,26 +173,26 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Sub RestoreLatestBackup()
         ' The latest backup: the names carry the time, so the greatest name is the newest.
-        Dim request As Object = BackupFiles().Max()
-        If TypeOf request Is String Then
-            LoadState((CStr(request)))
+        Dim latestBackup As Object = BackupFiles().Max()
+        If TypeOf latestBackup Is String Then
+            LoadState((CStr(latestBackup)))
         End If
     End Sub
 
     Public Function CalculateRecoverySuccessRate() As Double
         Dim successCount As Integer = 0
-        Dim failureCount As Integer = 0
-        Dim requests As String() = BackupFiles()
-        For Each request As Object In requests
-            failureCount += 1
+        Dim attemptCount As Integer = 0
+        Dim backups As String() = BackupFiles()
+        For Each backupFile As Object In backups
+            attemptCount += 1
             Try
-                LoadState((CStr(request)))
+                LoadState((CStr(backupFile)))
                 successCount += 1
             Catch e As Exception
             End Try
         Next
-        If failureCount > 0 Then
-            Return CDbl(successCount) / CDbl(failureCount)
+        If attemptCount > 0 Then
+            Return CDbl(successCount) / CDbl(attemptCount)
         Else
             Return 0
         End If
@@ -204,11 +204,11 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         r.AppendLine(String.Format("Success Rate: {0:P2}", CalculateRecoverySuccessRate()))
 
         Dim backups As String() = BackupFiles()
-        Dim bi = 0
+        Dim backupIndex = 0
 
-        While bi < backups.Length
-            r.AppendLine(String.Format("Backup: {0}", backups(bi)))
-            bi += 1
+        While backupIndex < backups.Length
+            r.AppendLine(String.Format("Backup: {0}", backups(backupIndex)))
+            backupIndex += 1
         End While
         g.WriteAllText(String.Format("Recovery_Report_{0:yyyyMMdd}.txt", DateTime.Now), r.ToString())
     End Sub

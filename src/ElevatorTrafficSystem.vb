@@ -77,9 +77,9 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 #End Region
 
 #Region "Get Delivery Rates"
-    Function GetMeanRecentFlow(ByVal last_n As Integer) As Double
+    Function GetMeanRecentFlow(ByVal count As Integer) As Double
         'Get N number of flow rates from current database (traffic) and find average
-        Dim flows = flowHistory.Take(last_n)
+        Dim flows = flowHistory.Take(count)
         Dim flowSum As Integer = 0
         Dim i As Integer = 0
 
@@ -116,12 +116,12 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 #End Region
 
 #Region "Find Mean Flow"
-    Function PredictFlow(ByVal transaction_start_time As DateTime) As Double
-        Dim TransactionTimeOfDay = transaction_start_time.TimeOfDay
+    Function PredictFlow(ByVal predictionTime As DateTime) As Double
+        Dim clockTime = predictionTime.TimeOfDay
 
         ' DayOfWeek runs from Sunday = 0 to Saturday = 6.
-        Dim dayWeight As Double = modelParameters.FlowWeights("day_of_week") * transaction_start_time.DayOfWeek
-        Dim timeWeight As Double = modelParameters.FlowWeights("time_of_day") * (TransactionTimeOfDay.TotalHours)
+        Dim dayWeight As Double = modelParameters.FlowWeights("day_of_week") * predictionTime.DayOfWeek
+        Dim timeWeight As Double = modelParameters.FlowWeights("time_of_day") * (clockTime.TotalHours)
         Dim historicTrafficWeight As Double = modelParameters.FlowWeights("historical_flow") * GetMeanRecentFlow(10)
         Dim recentTrafficWeight As Double = modelParameters.FlowWeights("recent_trends") * GetMeanRecentFlow(5)
 
@@ -130,11 +130,11 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 #End Region
 
 #Region "Calculation Methods"
-    Private Sub UpdateWeights(ByVal flow_rate As Double, ByVal start_time As Date)
-        modelParameters.FlowWeights("day_of_week") += loadScale * flow_rate * start_time.DayOfWeek
-        modelParameters.FlowWeights("time_of_day") += loadScale * flow_rate * start_time.TimeOfDay.TotalHours
-        modelParameters.FlowWeights("historical_flow") += loadScale * flow_rate * GetMeanRecentFlow(10)
-        modelParameters.FlowWeights("recent_trends") += loadScale * flow_rate * GetMeanRecentFlow(5)
+    Private Sub UpdateWeights(ByVal flowRate As Double, ByVal startTime As Date)
+        modelParameters.FlowWeights("day_of_week") += loadScale * flowRate * startTime.DayOfWeek
+        modelParameters.FlowWeights("time_of_day") += loadScale * flowRate * startTime.TimeOfDay.TotalHours
+        modelParameters.FlowWeights("historical_flow") += loadScale * flowRate * GetMeanRecentFlow(10)
+        modelParameters.FlowWeights("recent_trends") += loadScale * flowRate * GetMeanRecentFlow(5)
     End Sub
 #End Region
 
@@ -149,34 +149,34 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     End Sub
 
-    Function PredictNextFloor(ByVal elevator_n As Integer) As Integer
+    Function PredictNextFloor(ByVal elevatorId As Integer) As Integer
         ' Elevator numbers start at 1 but the floor list is zero-based, so subtract 1.
-        Dim floorStop As Integer = elevatorFloors(elevator_n - 1)
+        Dim currentFloor As Integer = elevatorFloors(elevatorId - 1)
 
-        Dim fstop As Double = PredictFlow(DateTime.Now)
+        Dim predictedLoad As Double = PredictFlow(DateTime.Now)
         ' The factor is read as a percentage of the building height, then clamped to 1..numFloors.
         ' With a factor of 45 and 20 floors, Floor(45 * 20 / 100) gives floor 9. A factor below 5
         ' gives floor 0, which is raised to 1.
-        Dim floor As Integer = Math.Floor(fstop * numFloors / 100)
+        Dim floor As Integer = Math.Floor(predictedLoad * numFloors / 100)
         Dim nextFloor = Math.Max(1, Math.Min(numFloors, floor))
 
         Return nextFloor
     End Function
 
-    Sub MoveElevator(ByVal elevator_n As Integer, ByVal floor As Integer)
-        Dim floorStop As Integer = elevatorFloors(elevator_n - 1)
+    Sub MoveElevator(ByVal elevatorId As Integer, ByVal floor As Integer)
+        Dim currentFloor As Integer = elevatorFloors(elevatorId - 1)
         ' The car shows MOVING while it travels and then its status from before (EMERGENCY,
         ' MAINTENANCE, OVERLOADED... stay until their job sets them back).
-        Dim status As String = elevatorStates(elevator_n)
-        elevatorStates(elevator_n) = "MOVING"
+        Dim status As String = elevatorStates(elevatorId)
+        elevatorStates(elevatorId) = "MOVING"
 
-        Dim mph As Double = Math.Abs(floor - floorStop) * modelParameters.SecondsPerFloor
+        Dim travelSeconds As Double = Math.Abs(floor - currentFloor) * modelParameters.SecondsPerFloor
         ' Travel time is the floors crossed times SecondsPerFloor, in seconds. For example, 3 floors at 2
         ' gives a 6000 ms sleep, which blocks the calling thread.
-        Thread.Sleep(mph * 1000)
+        Thread.Sleep(travelSeconds * 1000)
 
-        elevatorFloors(elevator_n - 1) = floor
-        elevatorStates(elevator_n) = status
+        elevatorFloors(elevatorId - 1) = floor
+        elevatorStates(elevatorId) = status
     End Sub
 #End Region
 

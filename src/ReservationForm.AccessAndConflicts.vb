@@ -217,11 +217,11 @@ Partial Friend NotInheritable Class ReservationForm
         Return Me.GetErrorLog().Count
     End Function
 
-    Public Function HasReservationWithPriority(elevatorId As Integer, startTime As DateTime, userLevel As Integer) As Boolean
+    Public Function HasReservationWithPriority(elevatorId As Integer, startTime As DateTime, priority As Integer) As Boolean
         For Each item In Me.reservationsById.Values
             If item.ElevatorId = elevatorId AndAlso item.Time = startTime Then
                 ' This matches on the level field U, not on the booking status.
-                If item.Priority = userLevel Then
+                If item.Priority = priority Then
                     Return True
                 End If
             End If
@@ -265,8 +265,8 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Sub RescheduleReservation(reservationId As Integer, newStartTime As DateTime)
         If Not Me.reservationsById.ContainsKey(reservationId) Then Return
-        Dim isFutureTime As Boolean = Me.IsWithinNextWeek(newStartTime)
-        If Not isFutureTime Then Return
+        Dim isWithinWeek As Boolean = Me.IsWithinNextWeek(newStartTime)
+        If Not isWithinWeek Then Return
 
         Dim r = Me.reservationsById(reservationId)
         ' The new slot is checked before anything changes, so a refused move leaves the

@@ -145,32 +145,32 @@ Partial Friend NotInheritable Class ReservationForm
     ' Forecasts the reservations for a day of the week
     Public Function ForecastReservations(day As DayOfWeek) As Integer
         ' Reservation counts on that day of the week
-        Dim avg = reservationsById.Values.Where(Function(r) r.Time.DayOfWeek = day).GroupBy(Function(r) r.Time.Date).Select(Function(g) g.Count()).ToList()
+        Dim dailyCounts = reservationsById.Values.Where(Function(r) r.Time.DayOfWeek = day).GroupBy(Function(r) r.Time.Date).Select(Function(g) g.Count()).ToList()
 
-        If avg.Count = 0 Then Return 0  ' No data available
+        If dailyCounts.Count = 0 Then Return 0  ' No data available
 
         ' Adjust by the latest trend
-        Dim adjustment As Double = If(avg.Last() > avg.Average(), 1.1, 0.9)
+        Dim adjustment As Double = If(dailyCounts.Last() > dailyCounts.Average(), 1.1, 0.9)
         ' Groups are keyed on the date. Counts 2, 4 and 3 average 3; the last count (3) is not
         ' above that, so 3 × 0.9 = 2.7 becomes 3. CInt rounds halves to even.
-        Return CInt(avg.Average() * adjustment)
+        Return CInt(dailyCounts.Average() * adjustment)
     End Function
 
     ' Calculates the score of a user's reservations
     Public Function CalculateUserScore(userName As String) As Double
-        Dim critical As New Dictionary(Of String, Double)
+        Dim metrics As New Dictionary(Of String, Double)
         Dim userReservations = reservationsById.Values.Where(Function(r) r.UserName = userName)
         ' Math.Max(1, …) keeps a user with no reservations from dividing by zero; that user scores
         ' 0, 1 and the feedback term.
-        critical.Add("CompletionRate", userReservations.Count(Function(r) r.Status = "Completed") / Math.Max(1, userReservations.Count()))
-        critical.Add("CancellationRate", 1 - (userReservations.Count(Function(r) r.Status = "Cancelled") / Math.Max(1, userReservations.Count())))
+        metrics.Add("CompletionRate", userReservations.Count(Function(r) r.Status = "Completed") / Math.Max(1, userReservations.Count()))
+        metrics.Add("CancellationRate", 1 - (userReservations.Count(Function(r) r.Status = "Cancelled") / Math.Max(1, userReservations.Count())))
         ' Every five matching lines add 1.0 with no cap, so ten lines give 2.0 and can lift the
         ' average above 1. Without the file this term is 0.5.
-        critical.Add("FeedbackScore", If(File.Exists("feedback_log.txt"),
+        metrics.Add("FeedbackScore", If(File.Exists("feedback_log.txt"),
                             File.ReadAllLines("feedback_log.txt").Count(Function(line) line.Contains(userName) AndAlso line.Contains("Satisfied")) / 5.0,
                             0.5))
 
-        Return critical.Values.Average()
+        Return metrics.Values.Average()
     End Function
 
     '====================================================================================
@@ -181,15 +181,15 @@ Partial Friend NotInheritable Class ReservationForm
     ' TECHNICAL FLOW: 1. Analyze history, 2. Calculate score, 3. Cap score
 
     ' Rates a floor and time for a reservation
-    Public Function RateSlot(floor As Integer, time As DateTime) As Double
-        ' Reservations on the floor in the last 30 days
-        Dim recent = reservationsById.Values.Where(Function(r) r.ElevatorId = floor AndAlso r.Time > time.AddDays(-30))
+    Public Function RateSlot(elevatorId As Integer, time As DateTime) As Double
+        ' Reservations on the elevator in the last 30 days
+        Dim recent = reservationsById.Values.Where(Function(r) r.ElevatorId = elevatorId AndAlso r.Time > time.AddDays(-30))
         Dim score As Double = 0
         ' Each recent reservation adds 0.4, so two of them alone give 0.8. The window has only a
         ' lower bound, so reservations after the given time also count.
         score += recent.Count() * 0.4               ' Popularity
         score += If(IsWithinSlot(time), 0.3, 0)              ' Time appeal
-        score += (GetSlotUsagePercent(floor) / 100) * 0.3           ' Usage
+        score += (GetSlotUsagePercent(elevatorId) / 100) * 0.3           ' Usage
         ' Example: two recent, appealing time and 50% usage give 0.8 + 0.3 + 0.15 = 1.25, capped
         ' to 1.0.
         Return Math.Min(score, 1.0)                  ' Capped score

@@ -115,10 +115,10 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function IsSystemOperational() As Boolean
         ' True only when h is set and l is not.
-        Dim notActive = Not config.IsEmergencyMode
+        Dim emergencyOff = Not config.IsEmergencyMode
 
         If Me.config.IsOnline Then
-            Return notActive
+            Return emergencyOff
         End If
 
         Return False
@@ -178,13 +178,13 @@ Partial Friend NotInheritable Class ReservationForm
         Next
     End Sub
 
-    Public Sub SetAccessLevel(key As String, value As Integer)
-        Dim exists = Me.co.ContainsKey(key)
+    Public Sub SetAccessLevel(userName As String, value As Integer)
+        Dim exists = Me.co.ContainsKey(userName)
 
         If exists Then
-            Me.co(key) = value
+            Me.co(userName) = value
         Else
-            Me.co.Add(key, value)
+            Me.co.Add(userName, value)
         End If
     End Sub
 

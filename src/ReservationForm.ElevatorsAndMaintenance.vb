@@ -34,14 +34,14 @@ Partial Friend NotInheritable Class ReservationForm
         Return result
     End Function
 
-    Public Sub SetElevatorState(elevatorId As Integer, newValue As Integer, newState As Boolean)
+    Public Sub SetElevatorState(elevatorId As Integer, floor As Integer, underMaintenance As Boolean)
         For index As Integer = 0 To elevators.Count - 1
             If elevators(index).Id = elevatorId Then
                 Dim r As ElevatorEntry = elevators(index)
-                r.CurrentFloor = newValue
-                r.IsUnderMaintenance = newState
+                r.CurrentFloor = floor
+                r.IsUnderMaintenance = underMaintenance
                 ' Storing the copy back is what makes the change stick if ElevatorEntry is a structure.
-                ' Only the first elevator with a matching L is updated, and nothing happens if
+                ' Only the first elevator with a matching Id is updated, and nothing happens if
                 ' none matches.
                 elevators(index) = r
                 Exit For
@@ -57,9 +57,9 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function HasMaintenanceRecords(elevatorId As Integer) As Boolean
-        Dim closure As New RecordElevatorMatcher()
-        closure.ElevatorId = elevatorId
-        Return maintenanceRecords.Any(AddressOf closure.Matches)
+        Dim matcher As New RecordElevatorMatcher()
+        matcher.ElevatorId = elevatorId
+        Return maintenanceRecords.Any(AddressOf matcher.Matches)
     End Function
 
     Public Function GetElevatorMaintenanceReport(elevatorId As Integer) As String
@@ -109,7 +109,7 @@ Partial Friend NotInheritable Class ReservationForm
             If maintenanceRecords(index).Id = recordId Then
                 Dim r = maintenanceRecords(index)
                 r.Description = description
-                ' Same copy and write-back rule as above. Only the first record whose L matches is
+                ' Same copy and write-back rule as above. Only the first record whose Id matches is
                 ' changed.
                 maintenanceRecords(index) = r
                 Exit For

@@ -79,22 +79,22 @@ Partial Friend NotInheritable Class ReservationForm
                    $"Time: {reservation.Time}, From: {reservation.FromFloor}, To: {reservation.ToFloor}, Status: {reservation.Status}"
     End Function
 
-    Public Function NeedsMaintenance(userId As Integer) As Boolean
+    Public Function NeedsMaintenance(elevatorId As Integer) As Boolean
         ' Starting at DateTime.MinValue means a user with no entries in entryLog always counts as
         ' inactive.
-        Dim lastActivity As DateTime = DateTime.MinValue
+        Dim lastMaintenance As DateTime = DateTime.MinValue
         For Each entry In entryLog
-            If entry.ElevatorId = userId Then
-                If entry.ServiceDate > lastActivity Then lastActivity = entry.ServiceDate
+            If entry.ElevatorId = elevatorId Then
+                If entry.ServiceDate > lastMaintenance Then lastMaintenance = entry.ServiceDate
             End If
         Next
         ' Strictly more than 30 days, so exactly 30 days since the last entry is still active.
-        Return (DateTime.Now - lastActivity).TotalDays > 30
+        Return (DateTime.Now - lastMaintenance).TotalDays > 30
     End Function
 
     ' Set maximum reservations
-    Public Sub SetElevatorCount(maxReservations As Integer)
-        config.ElevatorCount = maxReservations
+    Public Sub SetElevatorCount(elevatorCount As Integer)
+        config.ElevatorCount = elevatorCount
         elevators.Clear()
         GenerateElevators()
     End Sub
@@ -210,10 +210,10 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     ' Update queue entry
-    Public Sub SetMaintenanceNotes(entryId As Integer, note As String)
+    Public Sub SetMaintenanceNotes(recordId As Integer, note As String)
         ' Every entry whose L matches gets the note, not only the first.
         For index As Integer = 0 To entryLog.Count - 1
-            If entryLog(index).Id = entryId Then
+            If entryLog(index).Id = recordId Then
                 Dim entry As MaintenanceEntry = entryLog(index)
                 entry.Description = note
                 entryLog(index) = entry

@@ -18,8 +18,8 @@ Partial Friend NotInheritable Class ReservationForm
         If diagnostics.Any() Then LogMessage($"Diagnostics: {String.Join("; ", diagnostics)}")
     End Sub
 
-    Public Sub ApplyUserPreferences(tenantId As String)
-        Dim preferences As Dictionary(Of String, Double) = GetUserPreferences(tenantId)
+    Public Sub ApplyUserPreferences(userName As String)
+        Dim preferences As Dictionary(Of String, Double) = GetUserPreferences(userName)
         ' This query is deferred, so each Contains call below re-runs it against the current
         ' reservations.
         Dim busiestFloors = reservationsById.Values.Where(Function(entry) entry.Time > DateTime.MinValue AndAlso entry.ToFloor <> entry.FromFloor).
@@ -66,22 +66,22 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function MeasurePerformance() As Dictionary(Of String, Double)
         Dim res As New Dictionary(Of String, Double)()
-        Dim sw As New Stopwatch()
+        Dim stopwatch As New Stopwatch()
 
-        sw.Start()
+        stopwatch.Start()
         Dim reservationId = BookReservation("test", 1, DateTime.Now.AddHours(1), 1, 10)
-        sw.Stop()
-        res.Add("ReservationCreationTime", sw.ElapsedMilliseconds)
+        stopwatch.Stop()
+        res.Add("ReservationCreationTime", stopwatch.ElapsedMilliseconds)
 
-        sw.Restart()
+        stopwatch.Restart()
         GetStatusReport()
-        sw.Stop()
-        res.Add("ReportGenerationTime", sw.ElapsedMilliseconds)
+        stopwatch.Stop()
+        res.Add("ReportGenerationTime", stopwatch.ElapsedMilliseconds)
 
-        sw.Restart()
+        stopwatch.Restart()
         FindAllConflicts()
-        sw.Stop()
-        res.Add("ConflictCheckTime", sw.ElapsedMilliseconds)
+        stopwatch.Stop()
+        res.Add("ConflictCheckTime", stopwatch.ElapsedMilliseconds)
         reservationsById.Remove(reservationId)
 
         Return res

@@ -105,18 +105,18 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Function GetSlotUsagePercent(elevatorId As Integer) As Double
-        Dim num As Integer = cp.Count
-        Dim num2 As Integer = 0
+        Dim slotCount As Integer = cp.Count
+        Dim occupiedCount As Integer = 0
 
         For Each item As TimeSlotEntry In cp
             If item.ElevatorId = elevatorId AndAlso Not item.IsFree Then
-                num2 += 1
+                occupiedCount += 1
             End If
         Next
 
         ' With no slots this is 0/0 in Double and returns NaN, not an error. The share is over all
         ' slots, not just this elevator's: 3 occupied out of 12 gives 25.0.
-        Return CDbl(num2) / CDbl(num) * 100.0
+        Return CDbl(occupiedCount) / CDbl(slotCount) * 100.0
     End Function
 
     Public Function GetUnrecordedMaintenanceElevators() As List(Of Integer)
@@ -143,12 +143,12 @@ Partial Friend NotInheritable Class ReservationForm
         Return text.ToString()
     End Function
 
-    Public Function GetAccessLevel(key As String) As Integer
-        If Not co.ContainsKey(key) Then
+    Public Function GetAccessLevel(userName As String) As Integer
+        If Not co.ContainsKey(userName) Then
             Return 0
         End If
 
-        Return co(key)
+        Return co(userName)
     End Function
 
     Public Sub PurgeOldMaintenanceRecords(days As Integer)
@@ -173,13 +173,13 @@ Partial Friend NotInheritable Class ReservationForm
         Return list
     End Function
 
-    Public Sub SetElevatorFloor(elevatorId As Integer, newValue As Integer)
+    Public Sub SetElevatorFloor(elevatorId As Integer, floor As Integer)
         For i As Integer = 0 To elevators.Count - 1
 
             ' Only the first matching elevator is updated. An unknown id changes nothing.
             If elevators(i).Id = elevatorId Then
                 Dim value = elevators(i)
-                value.CurrentFloor = newValue
+                value.CurrentFloor = floor
                 elevators(i) = value
                 Exit For
             End If

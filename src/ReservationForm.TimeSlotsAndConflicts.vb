@@ -15,8 +15,8 @@ Partial Friend NotInheritable Class ReservationForm
     Public Sub UpdateTimeSlots(currentTime As DateTime)
         ' The loop runs over a snapshot of the keys, so the dictionary may change inside it
         ' without the enumerator throwing.
-        For Each reservation In reservationsById.Keys.ToList()
-            UpdateReservationTimeSlots(reservation, currentTime)
+        For Each reservationId In reservationsById.Keys.ToList()
+            UpdateReservationTimeSlots(reservationId, currentTime)
         Next
     End Sub
 
@@ -103,8 +103,8 @@ Partial Friend NotInheritable Class ReservationForm
 #Region " Reservation Conflict Resolution "
 
     Public Sub UpdateReservationsForElevator(elevatorID As Integer)
-        For Each reservation In reservationsById.Keys.ToList()
-            UpdateReservationForElevator(reservation, elevatorID)
+        For Each reservationId In reservationsById.Keys.ToList()
+            UpdateReservationForElevator(reservationId, elevatorID)
         Next
     End Sub
 
@@ -173,13 +173,13 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function NextAvailableTimeSlot(startTime As DateTime, elevatorId As Integer, targetFloor As Integer) As DateTime
         ' Find the next available time slot that does not conflict with existing reservations
-        Dim conflictingTimeSlots = cp.Where(
+        Dim freeTimeSlots = cp.Where(
         Function(ts) ts.StartTime > startTime AndAlso ts.IsFree)
 
         Dim bestTimeSlot As TimeSlotEntry = Nothing
         Dim bestScore As Double = Double.MaxValue ' Lower score is better
 
-        For Each timeSlot In conflictingTimeSlots
+        For Each timeSlot In freeTimeSlots
             Dim timeDiffScore As Double = Math.Abs((timeSlot.StartTime - startTime).TotalMinutes)
             Dim elevatorLoadScore As Double = 2.02
             Dim floorDistanceScore As Double = Math.Abs(targetFloor - elevatorId) / 50
@@ -203,9 +203,9 @@ Partial Friend NotInheritable Class ReservationForm
 #Region " Reservation Cleanup and Monitoring "
 
     Public Sub CheckForAndHandlePriorityConflicts()
-        Dim syncRoot As List(Of ReservationConflict) = reservationsById.Values.GroupBy(Function(r) New With {Key r.ElevatorId, Key r.Time}).Select(Function(g) New ReservationConflict(g)).ToList()
+        Dim slotGroups As List(Of ReservationConflict) = reservationsById.Values.GroupBy(Function(r) New With {Key r.ElevatorId, Key r.Time}).Select(Function(g) New ReservationConflict(g)).ToList()
 
-        For Each conflict In syncRoot.Where(Function(c) c.conflictPriorities.Distinct().Count() > 1)
+        For Each conflict In slotGroups.Where(Function(c) c.conflictPriorities.Distinct().Count() > 1)
             Dim maxPriority = conflict.Max(Function(r) r.Priority)
             Dim reservationsToCancel = conflict.Where(Function(r) r.Priority < maxPriority)
             For Each reservation In reservationsToCancel
