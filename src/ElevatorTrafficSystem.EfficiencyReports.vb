@@ -92,8 +92,8 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Function CalculateMaintenanceEfficiency() As Double
         Dim efficiency As Double
         Dim upToDateCount As Integer = 0
-        Dim elevatorCount As Integer = CInt(I.Count())
-        For Each elevatorId As Integer In I.Keys
+        Dim elevatorCount As Integer = CInt(elevatorStates.Count())
+        For Each elevatorId As Integer In elevatorStates.Keys
             If Not IsMaintenanceDue(elevatorId) Then
                 upToDateCount += 1
             End If
@@ -107,7 +107,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim builder As Object = New StringBuilder()
         TryCast(builder, StringBuilder).AppendLine("Maintenance Efficiency Report")
         DirectCast(builder, StringBuilder).AppendLine($"Efficiency: {CalculateMaintenanceEfficiency():P2}")
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             ' IsMaintenanceDue returning True marks an elevator as pending, and CalculateMaintenanceEfficiency leaves those out of
             ' the efficiency score.
             TryCast(builder, StringBuilder).AppendLine($"Elevator {elevatorId}: Maintenance {If(IsMaintenanceDue(elevatorId), "Pending", "Completed")}")
@@ -133,11 +133,11 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Function CalculateUpgradeEfficiency() As Double
         Dim efficiency As Double
         Dim notUpgradingCount As Integer = 0
-        Dim elevatorCount As Integer = CInt(I.Count())
-        For Each elevatorId As Integer In I.Keys
+        Dim elevatorCount As Integer = CInt(elevatorStates.Count())
+        For Each elevatorId As Integer In elevatorStates.Keys
             ' Only the exact text "UPGRADING" is left out of the count; any other status
             ' counts as done.
-            If I(elevatorId) <> "UPGRADING" Then
+            If elevatorStates(elevatorId) <> "UPGRADING" Then
                 notUpgradingCount += 1
             End If
         Next
@@ -155,22 +155,22 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Sub
 
     Public Sub TestElevators()
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             ' The elevator shows TESTING while both MoveElevator calls run, first with T and then with
             ' 1.
-            I(elevatorId) = "TESTING"
+            elevatorStates(elevatorId) = "TESTING"
             MoveElevator(elevatorId, numFloors)
             MoveElevator(elevatorId, 1)
             ' The status is set to IDLE afterwards whatever it was before the test.
-            I(elevatorId) = "IDLE"
+            elevatorStates(elevatorId) = "IDLE"
         Next
     End Sub
 
     Public Function CalculateTestingCoverage() As Double
         Dim coverage As Double
         Dim atGroundCount As Integer = 0
-        Dim elevatorCount As Integer = CInt(I.Count())
-        For Each elevatorId As Integer In I.Keys
+        Dim elevatorCount As Integer = CInt(elevatorStates.Count())
+        For Each elevatorId As Integer In elevatorStates.Keys
             ' Keys are used as 1-based elevator numbers, so j is read at key minus 1.
             Dim atGroundFloor As Boolean = elevatorFloors(elevatorId - 1) = 1
             If atGroundFloor Then
@@ -186,7 +186,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim builder As ISerializable = New StringBuilder()
         TryCast(builder, StringBuilder).AppendLine("Testing Report")
         TryCast(builder, StringBuilder).AppendLine($"Coverage: {CalculateTestingCoverage():P2}")
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             TryCast(builder, StringBuilder).AppendLine($"Elevator {elevatorId}: Position {elevatorFloors(elevatorId - 1)}")
         Next
 

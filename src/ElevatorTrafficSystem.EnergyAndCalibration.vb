@@ -6,7 +6,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Sub GenerateUpgradeSchedule()
         Dim schedule As New System.Text.StringBuilder()
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             Dim nextUpgradeDate As DateTime = DateTime.Now.AddDays(90)
             schedule.AppendLine($"Elevator {elevatorId}: Next upgrade on {nextUpgradeDate:yyyy-MM-dd}")
         Next
@@ -39,7 +39,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim directions As New List(Of Integer) From {1, 2, 3}
 
         ' Pseudo-random elevator behavior
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             If PredictFlow(DateTime.Now) < 25 Then
                 ' Rnd() is below 1, so the index is 0 to 2 and picks 1, 2 or 3 with equal
                 ' odds.
@@ -68,20 +68,20 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
 
     Public Sub CalibrateElevators()
-        For Each elevatorId As Integer In I.Keys
-            I(elevatorId) = "CALIBRATING"
+        For Each elevatorId As Integer In elevatorStates.Keys
+            elevatorStates(elevatorId) = "CALIBRATING"
             MoveElevator(elevatorId, 1)
             MoveElevator(elevatorId, numFloors)
             MoveElevator(elevatorId, 1)
             ' This overwrites any earlier status, including OVERLOADED, so overload counts
             ' drop after calibration.
-            I(elevatorId) = "IDLE"
+            elevatorStates(elevatorId) = "IDLE"
         Next
     End Sub
 
     Public Function CalculateCalibrationAccuracy() As Double
         Dim accurateCount As Integer = 0
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             ' An elevator counts as accurate only when its position is exactly 1 or T. j is
             ' indexed from zero, so elevator ids are taken to start at 1.
             If elevatorFloors(elevatorId - 1) = 1 OrElse elevatorFloors(elevatorId - 1) = numFloors Then
@@ -97,7 +97,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim report As New System.Text.StringBuilder()
         report.AppendLine("Calibration Report")
         report.AppendLine($"Accuracy: {CalculateCalibrationAccuracy():P2}")
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             report.AppendLine($"Elevator {elevatorId}: Position {elevatorFloors(elevatorId - 1)}")
         Next
         reportWriter.WriteAllText($"Calibration_Report_{DateTime.Now:yyyyMMdd}.txt", report.ToString())
@@ -106,7 +106,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Sub CheckOverload(ByVal elevatorId As Integer)
         ' This is strictly greater, so a load equal to elevatorCapacity is not an overload.
         If GeneratePassengerCount() > elevatorCapacity Then
-            I(elevatorId) = "OVERLOADED"
+            elevatorStates(elevatorId) = "OVERLOADED"
             MoveElevator(elevatorId, 1)
             ReportOverload(elevatorId)
         End If
@@ -118,8 +118,8 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Function CountOverloads() As Integer
         Dim overloadCount As Integer = 0
-        For Each elevatorId As Integer In I.Keys
-            If I(elevatorId) = "OVERLOADED" Then
+        For Each elevatorId As Integer In elevatorStates.Keys
+            If elevatorStates(elevatorId) = "OVERLOADED" Then
                 overloadCount += 1
             End If
         Next
@@ -130,8 +130,8 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim report As New System.Text.StringBuilder()
         report.AppendLine("Overload Report")
         report.AppendLine($"Total Incidents: {CountOverloads()}")
-        For Each elevatorId As Integer In I.Keys
-            If I(elevatorId) = "OVERLOADED" Then
+        For Each elevatorId As Integer In elevatorStates.Keys
+            If elevatorStates(elevatorId) = "OVERLOADED" Then
                 ' This prints the time the report is written, not when the overload happened.
                 report.AppendLine($"Elevator {elevatorId}: Overloaded at {DateTime.Now}")
             End If

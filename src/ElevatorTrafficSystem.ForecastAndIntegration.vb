@@ -103,12 +103,12 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     ' Coverage: Proportion of scheduled systems
     Public Function CalculateSchedulingEfficiency() As Double
         Dim scheduled As Integer = 0
-        Dim total As Integer = I.Count * 2
+        Dim total As Integer = elevatorStates.Count * 2
         If g.Exists($"Maintenance_Schedule_{DateTime.Now:yyyyMMdd}.txt") Then
-            scheduled += I.Count
+            scheduled += elevatorStates.Count
         End If
         If g.Exists($"Upgrade_Schedule_{DateTime.Now:yyyyMMdd}.txt") Then
-            scheduled += I.Count
+            scheduled += elevatorStates.Count
         End If
         Return CDbl(scheduled) / total
     End Function
@@ -191,8 +191,8 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Private Sub RestoreService(ByVal targetFloor As Integer)
         AdjustSpeedForLoad()
         Dim floor As Integer = Math.Max(1, Math.Min(numFloors, targetFloor))
-        For Each elevatorId As Integer In I.Keys
-            I(elevatorId) = "IDLE"
+        For Each elevatorId As Integer In elevatorStates.Keys
+            elevatorStates(elevatorId) = "IDLE"
             MoveElevator(elevatorId, floor)
         Next
     End Sub

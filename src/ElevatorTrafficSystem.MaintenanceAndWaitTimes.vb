@@ -2,8 +2,8 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Sub RepositionIdleElevators()
         ' Only idle cars are repositioned, and only when the busy floor is more than 5 floors
         ' away, so short moves are skipped.
-        For Each elevator As Integer In I.Keys
-            If I(elevator) = "IDLE" Then
+        For Each elevator As Integer In elevatorStates.Keys
+            If elevatorStates(elevator) = "IDLE" Then
                 Dim targetFloor As Integer = FindBusyFloor(elevator)
 
                 ' j is indexed from zero while car numbers start at 1, hence elevator - 1.
@@ -42,9 +42,9 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return result
     End Function
     Public Sub PerformDueMaintenance()
-        For Each elevator As Integer In I.Keys
+        For Each elevator As Integer In elevatorStates.Keys
             If IsMaintenanceDue(elevator) Then
-                I(elevator) = "MAINTENANCE"
+                elevatorStates(elevator) = "MAINTENANCE"
                 MoveElevator(elevator, 1)
                 CompleteMaintenanceAsync(elevator)
             End If
@@ -72,7 +72,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
             ' Waits one hour (3,600,000 ms) before the car is set back to IDLE, without blocking
             ' the caller, so PerformDueMaintenance and RunNightMaintenance return at once and due cars are serviced together.
             Await System.Threading.Tasks.Task.Delay(3600000)
-            I(elevatorId) = "IDLE"
+            elevatorStates(elevatorId) = "IDLE"
             Exit While
         End While
         LogMaintenance(elevatorId)
@@ -111,8 +111,8 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         ' Falls back to car 1 when no car is idle.
         Dim bestElevator As Integer = 1
 
-        For Each elevator As Integer In I.Keys
-            If I(elevator) = "IDLE" Then
+        For Each elevator As Integer In elevatorStates.Keys
+            If elevatorStates(elevator) = "IDLE" Then
                 Dim distance As Integer = Math.Abs(elevatorFloors(elevator - 1) - 1)
                 If distance < smallestDistance Then
                     smallestDistance = distance
@@ -157,10 +157,10 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim unavailable As Double = 0
         Dim total As Double = 0
 
-        For Each elevator As Integer In I.Keys
+        For Each elevator As Integer In elevatorStates.Keys
             ' VIP_SERVICE counts as available. Example: 1 car out of 4 gives 0.75, and no cars
             ' gives 1.
-            If I(elevator) = "MAINTENANCE" OrElse I(elevator) = "EMERGENCY" Then
+            If elevatorStates(elevator) = "MAINTENANCE" OrElse elevatorStates(elevator) = "EMERGENCY" Then
                 unavailable += 1
             End If
             total += 1
@@ -194,7 +194,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim elevator As Integer = FindNearestIdleElevator(DateTime.Now)
 
         MoveElevator(elevator, targetFloor)
-        I(elevator) = "VIP_SERVICE"
+        elevatorStates(elevator) = "VIP_SERVICE"
     End Sub
     Public Function GetVipFloor() As Integer
         Dim result As Integer = numFloors

@@ -5,9 +5,9 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Sub RunSecurityCheck()
         Dim elevatorId As Integer
-        For Each elevatorId In I.Keys
+        For Each elevatorId In elevatorStates.Keys
             If IsSecurityBreach(elevatorId) Then
-                I(elevatorId) = "LOCKED"
+                elevatorStates(elevatorId) = "LOCKED"
                 ReportLock(elevatorId)
             End If
         Next
@@ -26,10 +26,10 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Function CountSecurityIncidents() As Integer
         Dim incidents As Integer = 0
         Dim elevatorId As Integer
-        For Each elevatorId In I.Keys
+        For Each elevatorId In elevatorStates.Keys
             ' Exact, case-sensitive match on the "LOCKED" status written by RunSecurityCheck; change both
             ' together.
-            If I(elevatorId) = "LOCKED" Then
+            If elevatorStates(elevatorId) = "LOCKED" Then
                 incidents += 1
             End If
         Next
@@ -41,8 +41,8 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         r.AppendLine("Security Report")
         r.AppendLine(String.Format("Total Incidents: {0}", CountSecurityIncidents()))
         Dim elevatorId As Integer
-        For Each elevatorId In I.Keys
-            If I(elevatorId) = "LOCKED" Then
+        For Each elevatorId In elevatorStates.Keys
+            If elevatorStates(elevatorId) = "LOCKED" Then
                 ' DateTime.Now is read here, so the time printed is when the report is built.
                 r.AppendLine(String.Format("Elevator {0}: Locked at {1}", elevatorId, DateTime.Now))
             End If

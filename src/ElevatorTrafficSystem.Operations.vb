@@ -5,13 +5,6 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Private elevatorCapacity As Integer, g As Object ' g: the file object, also held by fileSystem, fileStore, reportWriter
     Private fileSystem As Object ' System Report Variables
 
-    ' I is elevatorStates.
-    Private ReadOnly Property I As IDictionary(Of Integer, String)
-        Get
-            Return elevatorStates
-        End Get
-    End Property
-
     Public Function CalculateEfficiency() As Double
         Dim totalTime As Double = CalculateTotalTravelTime()
         Dim totalPassengers As Integer = 0
@@ -38,16 +31,16 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         report.AppendLine(String.Format("Date: {0}", DateTime.Now.ToShortDateString()))
         report.AppendLine(String.Format("Total Passengers: {0}", flowHistory.Values.Sum()))
         report.AppendLine(String.Format("Efficiency: {0:F2} passengers/second", CalculateEfficiency()))
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             ' j is zero-based while elevator ids start at 1, matching the keys LoadState writes as
             ' index + 1.
-            report.AppendLine(String.Format("Elevator {0} Status: {1} at Floor {2}", elevatorId, I(elevatorId), elevatorFloors(elevatorId - 1)))
+            report.AppendLine(String.Format("Elevator {0} Status: {1} at Floor {2}", elevatorId, elevatorStates(elevatorId), elevatorFloors(elevatorId - 1)))
         Next
         fileSystem.WriteAllText(String.Format("Report_{0:yyyyMMdd}.txt", DateTime.Now), report.ToString())
     End Sub
 
     Public Sub TriggerEmergency(elevatorId As Integer)
-        I(elevatorId) = "EMERGENCY"
+        elevatorStates(elevatorId) = "EMERGENCY"
         MoveElevator(elevatorId, 1)
         LogEmergency(elevatorId)
     End Sub
@@ -106,7 +99,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         ' Local hours 8 and 17 count as peak, each for the whole hour.
         Dim isPeakHour As Boolean = currentHour = 8 OrElse currentHour = 17
         If isPeakHour Then
-            For Each elevatorId In I.Keys
+            For Each elevatorId In elevatorStates.Keys
                 MoveElevator(CInt(elevatorId), GetRandomFloor())
             Next
         End If
@@ -123,7 +116,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         state.AppendLine(String.Format("Timestamp: {0}", DateTime.Now))
         ' A j that is not enumerable is written as an empty list.
         state.AppendLine(String.Format("Elevator Positions: {0}", String.Join(",", If(TryCast(elevatorFloors, IEnumerable), New Object() {}).Cast(Of Object)())))
-        state.AppendLine(String.Format("Elevator Status: {0}", String.Join(",", If(TryCast(I.Values, IEnumerable), New Object() {}).Cast(Of Object)())))
+        state.AppendLine(String.Format("Elevator Status: {0}", String.Join(",", If(TryCast(elevatorStates.Values, IEnumerable), New Object() {}).Cast(Of Object)())))
         fileSystem.WriteAllText(String.Format("State_{0:yyyyMMddHHmmss}.txt", DateTime.Now), state.ToString())
     End Sub
 
@@ -139,7 +132,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
                 If line.StartsWith("Elevator Status:") Then
                     Dim statuses As String() = line.Split(":"c)(1).Split(","c)
                     For index As Integer = 0 To statuses.Length - 1
-                        I(index + 1) = statuses(index).Trim()
+                        elevatorStates(index + 1) = statuses(index).Trim()
                     Next
                 End If
             Next

@@ -2,8 +2,8 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Private fileStore As Object
 
     Public Sub ResetElevators()
-        For Each elevatorId As Integer In I.Keys
-            I(elevatorId) = "IDLE"
+        For Each elevatorId As Integer In elevatorStates.Keys
+            elevatorStates(elevatorId) = "IDLE"
             MoveElevator(elevatorId, 1)
         Next
     End Sub
@@ -24,7 +24,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Sub GenerateMaintenanceSchedule()
         Dim schedule As New System.Text.StringBuilder
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             Dim lastMaintenance As DateTime = GetLastMaintenanceDate(elevatorId)
             Dim nextMaintenance = lastMaintenance.AddDays(30)
             schedule.AppendLine($"Elevator {elevatorId}: Next maintenance on {nextMaintenance:yyyy-MM-dd}")
@@ -49,9 +49,9 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Sub
 
     Public Sub ShutDownElevators()
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             MoveElevator(elevatorId, 1)
-            I(elevatorId) = "OFFLINE"
+            elevatorStates(elevatorId) = "OFFLINE"
         Next
         SaveState()
     End Sub
@@ -80,7 +80,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Function CalculateMaintenanceCost() As Double
         Dim total As Double = 0
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             If IsMaintenanceDue(elevatorId) Then
                 total += 1000
             End If
@@ -90,7 +90,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Sub RunNightMaintenance()
         Dim nightHours As New List(Of Integer) From {0, 1, 2, 3, 4, 5}
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             ' Covers hours 0–5, up to 05:59. The clock is read per car, so a run crossing 06:00
             ' covers only some cars.
             If nightHours.Contains(DateTime.Now.Hour) Then
@@ -103,9 +103,9 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim available As Double = 0
         Dim total As Double = 0
 
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             ' Only IDLE and MOVING count as available; OFFLINE and UPGRADING do not.
-            If I(elevatorId) = "IDLE" OrElse I(elevatorId) = "MOVING" Then
+            If elevatorStates(elevatorId) = "IDLE" OrElse elevatorStates(elevatorId) = "MOVING" Then
                 available += 1
             End If
             total += 1
@@ -115,12 +115,12 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
     Public Sub UpgradeElevators()
-        For Each elevatorId As Integer In I.Keys
-            I(elevatorId) = "UPGRADING"
+        For Each elevatorId As Integer In elevatorStates.Keys
+            elevatorStates(elevatorId) = "UPGRADING"
             ' Blocks the calling thread for 7,200,000 ms (2 hours) per car, so a run over 4 cars
             ' takes 8 hours.
             Threading.Thread.Sleep(7200000)
-            I(elevatorId) = "IDLE"
+            elevatorStates(elevatorId) = "IDLE"
             LogUpgrade(elevatorId)
         Next
     End Sub
@@ -132,7 +132,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Function CalculateUpgradeCost() As Double
         Dim total As Double = 0
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             ' Adds 5000 for every car whatever its status, e.g. 4 cars give 20000.
             total += 5000
         Next

@@ -8,7 +8,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim elevatorId As Integer
         Dim needsSync As Boolean
 
-        For Each elevatorId In I.Keys
+        For Each elevatorId In elevatorStates.Keys
             needsSync = (elevatorId <> referenceId)
 
             If needsSync Then
@@ -26,7 +26,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim referencePosition As Integer = CInt(elevatorFloors(0))
         Dim matchCount As Integer = 0
 
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             Dim isMatch As Boolean = (elevatorFloors(elevatorId - 1) = referencePosition)
 
             If isMatch Then
@@ -42,7 +42,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         report.AppendLine("Synchronization Report")
         report.AppendLine($"Accuracy: {CalculateSynchronizationAccuracy():P2}")
 
-        For Each elevatorId As Integer In I.Keys
+        For Each elevatorId As Integer In elevatorStates.Keys
             report.AppendLine($"Elevator {elevatorId}: Position {elevatorFloors(elevatorId - 1)}")
         Next
 

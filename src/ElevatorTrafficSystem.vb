@@ -49,9 +49,9 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
 #Region "Timer Methods"
     Sub InitializeElevatorsAndModel()
-        For i As Integer = 1 To numLanes
+        For index As Integer = 1 To numLanes
             elevatorFloors.Add(1)
-            elevatorStates.Add(i, "IDLE")
+            elevatorStates.Add(index, "IDLE")
         Next
 
         For hour As Integer = 0 To 23
@@ -66,9 +66,9 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Sub GenerateFlowHistory()
         Dim startTime As DateTime = DateTime.Now
-        For i As Integer = 1 To 1000 Step 1
+        For index As Integer = 1 To 1000 Step 1
             'Shift back by 15 minutes on each iteration
-            Dim readingTime As DateTime = startTime.AddMinutes(-i * 15)
+            Dim readingTime As DateTime = startTime.AddMinutes(-index * 15)
             Dim value As Integer = Math.Floor(Rnd() * 100)
 
             flowHistory.Add(readingTime, value)
@@ -81,17 +81,17 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         'Get N number of flow rates from current database (traffic) and find average
         Dim flows = flowHistory.Take(count)
         Dim flowSum As Integer = 0
-        Dim i As Integer = 0
+        Dim index As Integer = 0
 
         For Each flow In flows
             flowSum += flow.Value
-            i += 1
+            index += 1
         Next
 
         Dim mean As Double
         ' An empty history gives a mean of 0, not a division by zero.
-        If i > 0 Then
-            mean = flowSum / i
+        If index > 0 Then
+            mean = flowSum / index
         Else
             mean = 0
         End If
@@ -142,9 +142,9 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Sub MoveToPredictedFloors()
         ' Each move sleeps before returning, so elevators move one after another, not together.
-        For Each i As Integer In elevatorStates.Keys
-            Dim targetFloor = PredictNextFloor(i)
-            MoveElevator(i, targetFloor)
+        For Each index As Integer In elevatorStates.Keys
+            Dim targetFloor = PredictNextFloor(index)
+            MoveElevator(index, targetFloor)
         Next
 
     End Sub

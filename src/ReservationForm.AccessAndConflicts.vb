@@ -231,13 +231,13 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Sub SetUnderMaintenance(elevatorId As Integer, underMaintenance As Boolean)
         ' Only the first elevator with a matching id is updated. An unknown id changes nothing.
-        For i = 0 To Me.elevators.Count - 1
-            If Me.elevators(i).Id = elevatorId Then
-                Dim elevator = Me.elevators(i)
+        For index = 0 To Me.elevators.Count - 1
+            If Me.elevators(index).Id = elevatorId Then
+                Dim elevator = Me.elevators(index)
                 elevator.IsUnderMaintenance = underMaintenance
                 ' The element is stored back so the flag change holds even if the element is a
                 ' value type.
-                Me.elevators(i) = elevator
+                Me.elevators(index) = elevator
                 Exit For
             End If
         Next

@@ -174,13 +174,13 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Sub SetElevatorFloor(elevatorId As Integer, floor As Integer)
-        For i As Integer = 0 To elevators.Count - 1
+        For index As Integer = 0 To elevators.Count - 1
 
             ' Only the first matching elevator is updated. An unknown id changes nothing.
-            If elevators(i).Id = elevatorId Then
-                Dim value = elevators(i)
+            If elevators(index).Id = elevatorId Then
+                Dim value = elevators(index)
                 value.CurrentFloor = floor
-                elevators(i) = value
+                elevators(index) = value
                 Exit For
             End If
         Next

@@ -188,11 +188,11 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Sub SetFloorAndReserveSlot(elevatorId As Integer, time As Date)
         Dim elevator As ElevatorEntry
-        For i As Integer = 0 To timeBlocks.Count - 1
-            If timeBlocks(i).Id = elevatorId Then
-                elevator = timeBlocks(i)
+        For index As Integer = 0 To timeBlocks.Count - 1
+            If timeBlocks(index).Id = elevatorId Then
+                elevator = timeBlocks(index)
                 elevator.CurrentFloor = GetDestinationFloor(elevatorId, time)
-                timeBlocks(i) = elevator
+                timeBlocks(index) = elevator
                 Exit For
             End If
         Next
@@ -214,14 +214,14 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Sub ReserveSlot(elevatorId As Integer, time As Date)
         Dim slot As TimeSlotEntry
-        For i As Integer = 0 To appointmentSlots.Count - 1
+        For index As Integer = 0 To appointmentSlots.Count - 1
             ' Only a free slot whose start equals the time exactly is taken, and only the first
             ' such slot. A time between slot starts reserves nothing.
-            If appointmentSlots(i).StartTime = time AndAlso appointmentSlots(i).ElevatorId = 0 Then
-                slot = appointmentSlots(i)
+            If appointmentSlots(index).StartTime = time AndAlso appointmentSlots(index).ElevatorId = 0 Then
+                slot = appointmentSlots(index)
                 slot.IsFree = False
                 slot.ElevatorId = elevatorId
-                appointmentSlots(i) = slot
+                appointmentSlots(index) = slot
                 Exit For
             End If
         Next
@@ -243,13 +243,13 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Sub ReleaseSlot(elevatorId As Integer, time As Date)
         Dim slot As TimeSlotEntry
-        For i As Integer = 0 To appointmentSlots.Count - 1
-            If appointmentSlots(i).StartTime = time AndAlso appointmentSlots(i).ElevatorId = elevatorId Then
-                slot = appointmentSlots(i)
+        For index As Integer = 0 To appointmentSlots.Count - 1
+            If appointmentSlots(index).StartTime = time AndAlso appointmentSlots(index).ElevatorId = elevatorId Then
+                slot = appointmentSlots(index)
                 slot.IsFree = True
                 ' Resetting ElevatorId to 0 lets ReserveSlot take this slot again.
                 slot.ElevatorId = 0
-                appointmentSlots(i) = slot
+                appointmentSlots(index) = slot
                 Exit For
             End If
         Next
@@ -270,12 +270,12 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Sub SetElevatorMaintenance(elevatorId As Integer, underMaintenance As Boolean)
         Dim elevator As ElevatorEntry
-        For i As Integer = 0 To timeBlocks.Count - 1
+        For index As Integer = 0 To timeBlocks.Count - 1
             ' An unknown elevator ID changes nothing.
-            If timeBlocks(i).Id = elevatorId Then
-                elevator = timeBlocks(i)
+            If timeBlocks(index).Id = elevatorId Then
+                elevator = timeBlocks(index)
                 elevator.IsUnderMaintenance = underMaintenance
-                timeBlocks(i) = elevator
+                timeBlocks(index) = elevator
                 Exit For
             End If
         Next

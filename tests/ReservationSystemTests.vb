@@ -44,7 +44,7 @@ Public Class ReservationSystemTests
     <Fact>
     Public Sub ManageFloorCapacityMovesGuestsUntilTheFloorIsBelow120PercentOfAverage()
         Dim d = DateTime.Today
-        Dim list = Enumerable.Range(1, 5).Select(Function(i) R(i, "G", 1, d)).Concat({R(6, "H", 3, d)}).ToArray()
+        Dim list = Enumerable.Range(1, 5).Select(Function(index) R(index, "G", 1, d)).Concat({R(6, "H", 3, d)}).ToArray()
         Make(10, {1, 2, 3}, list).ManageFloorCapacity()
         Assert.Equal({2, 2, 3, 1, 1, 3}, list.Select(Function(reservation) reservation.Floor).ToArray())
     End Sub
@@ -68,7 +68,7 @@ Public Class ReservationSystemTests
     <Fact>
     Public Sub CalculateUtilizationScoreWeighsRoomsAndOpenHoursPerTotalRoom()
         Dim d = DateTime.Today
-        Dim rs = Make(10, {1}, Enumerable.Range(1, 5).Select(Function(i) R(i, "G", 1, d, 2)).Concat({R(6, "H", 2, d, 7)}).ToArray())
+        Dim rs = Make(10, {1}, Enumerable.Range(1, 5).Select(Function(index) R(index, "G", 1, d, 2)).Concat({R(6, "H", 2, d, 7)}).ToArray())
         Assert.Equal(1.045, rs.CalculateUtilizationScore(), 9)
     End Sub
 
