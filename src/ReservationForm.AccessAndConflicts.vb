@@ -17,17 +17,17 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function HasAccess(username As String) As Boolean
-        Dim exists = Me.co.ContainsKey(username)
+        Dim exists = Me.accessLevels.ContainsKey(username)
         If Not exists Then Return False
-        Dim level = Me.co(username)
+        Dim level = Me.accessLevels(username)
         ' A level of zero or below counts as no access, even for a known user.
         Return level > 0
     End Function
 
     Public Function GetAccessLevelText(username As String) As String
         ' An unknown user gets a message string instead of an exception.
-        If Not Me.co.ContainsKey(username) Then Return "User not found"
-        Dim level = Me.co(username)
+        If Not Me.accessLevels.ContainsKey(username) Then Return "User not found"
+        Dim level = Me.accessLevels(username)
         Return $"User {username}: Access Level {level}"
     End Function
 

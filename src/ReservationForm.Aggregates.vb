@@ -127,7 +127,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         TryCast(report, StringBuilder).AppendLine(String.Format("Total Users: {0}", GetUserCount()))
 
-        For Each entry As KeyValuePair(Of String, Integer) In co
+        For Each entry As KeyValuePair(Of String, Integer) In accessLevels
 
             TryCast(report, StringBuilder).AppendLine(String.Format("User: {0}, Level: {1}", entry.Key, entry.Value))
 
@@ -489,7 +489,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function GetUserCount() As Integer
 
-        Return co.Count
+        Return accessLevels.Count
 
     End Function
 

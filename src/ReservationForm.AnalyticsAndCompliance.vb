@@ -5,7 +5,6 @@ Partial Friend NotInheritable Class ReservationForm
 
     ' Reservations by id
 
-    Private threatList As List(Of MaintenanceEntry)
 
     '====================================================================================
     '== SECURITY AUDIT

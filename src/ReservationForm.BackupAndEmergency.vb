@@ -2,10 +2,10 @@ Partial Friend NotInheritable Class ReservationForm
 
     Private reservationsById As Dictionary(Of Integer, ReservationEntry)
     Private elevators As List(Of ElevatorEntry)
-    Private co As Dictionary(Of String, Integer)
-    Private cp As List(Of TimeSlotEntry)
+    Private accessLevels As Dictionary(Of String, Integer)
+    Private timeSlots As List(Of TimeSlotEntry)
     Private xRecords As List(Of MaintenanceEntry)
-    Private w As DateTime
+    Private lastUpdated As DateTime
     Private config As ElevatorTrafficSystem.SharedState.ReservationConfig
 
     Public Sub SaveBackup()
@@ -127,7 +127,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function GetFreeSlotTimes(elevator As Integer, day As DateTime) As List(Of DateTime)
         Dim slots = New List(Of DateTime)()
 
-        For Each slot In Me.cp
+        For Each slot In Me.timeSlots
             ' A slot elevator of 0 matches any elevator.
             Dim matchesElevator = slot.ElevatorId = 0 OrElse slot.ElevatorId = elevator
 
@@ -179,12 +179,12 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Sub SetAccessLevel(userName As String, value As Integer)
-        Dim exists = Me.co.ContainsKey(userName)
+        Dim exists = Me.accessLevels.ContainsKey(userName)
 
         If exists Then
-            Me.co(userName) = value
+            Me.accessLevels(userName) = value
         Else
-            Me.co.Add(userName, value)
+            Me.accessLevels.Add(userName, value)
         End If
     End Sub
 

@@ -208,7 +208,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim report As New StringBuilder()
         report.AppendLine("User Access Report")
         ' Dictionary enumeration order is not guaranteed, so line order in this report can vary.
-        For Each user In co
+        For Each user In accessLevels
             report.AppendLine($"User: {user.Key}, Access Level: {user.Value}")
         Next
         Return report.ToString()
@@ -282,7 +282,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function IsKnownUser(userName As String) As Boolean
-        Return co.ContainsKey(userName)
+        Return accessLevels.ContainsKey(userName)
     End Function
 
     Public Sub SetAllUnderMaintenance(state As Boolean)

@@ -7,7 +7,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim confirmed As New List(Of TimeSlotEntry)
         Dim dayReservations = reservationsById.Values.Where(Function(r) r.Time.Date = day.Date)
 
-        For Each item In cp.Where(Function(slot) slot.StartTime.Date = day.Date)
+        For Each item In timeSlots.Where(Function(slot) slot.StartTime.Date = day.Date)
             Dim matching = dayReservations.Where(Function(r) r.Time = item.StartTime)
             ' Math.Max keeps the divisor at least 1. For example, 2 matching bookings with N.o = 8
             ' gives 1 - 0.25 = 0.75, so the event is confirmed.
@@ -46,9 +46,9 @@ Partial Friend NotInheritable Class ReservationForm
         ' 返回格式化的调度结果
         Dim result As New Dictionary(Of String, List(Of String))
 
-        ' Only users that are keys of co get an entry, and a user with no bookings gets an empty
+        ' Only users that are keys of accessLevels get an entry, and a user with no bookings gets an empty
         ' list.
-        For Each key In co.Keys
+        For Each key In accessLevels.Keys
             Dim reservations = reservationsById.Values.Where(Function(r) r.UserName = key)
             Dim lines = New List(Of String)
             For Each reservation In reservations.OrderBy(Function(r) r.Time)

@@ -2,7 +2,6 @@ Imports System.IO
 
 Partial Friend NotInheritable Class ReservationForm
 
-    Private recordList As List(Of MaintenanceEntry)
 
     ''' <summary>
     ''' Logs one combined line only when at least one check fails; a healthy system logs nothing.
@@ -91,13 +90,13 @@ Partial Friend NotInheritable Class ReservationForm
         Dim load = GetSystemLoad()
         ' Base interval is 15 minutes: load above 80 gives 12, below 30 gives 18.
         Dim factor = If(load > 80, 0.8, If(load < 30, 1.2, 1.0))
-        ' Loops over a copy, because writing through cp's indexer while enumerating cp itself
+        ' Loops over a copy, because writing through timeSlots's indexer while enumerating timeSlots itself
         ' throws InvalidOperationException.
-        For Each item In cp.ToList()
+        For Each item In timeSlots.ToList()
             Dim updated = item
             updated.EndTime = item.StartTime.AddMinutes(15 * factor)
             updated.IsFree = IsElevatorFreeAt(item.ElevatorId, item.StartTime)
-            cp(cp.IndexOf(item)) = updated
+            timeSlots(timeSlots.IndexOf(item)) = updated
         Next
         LogMessage($"Adaptive scheduling applied with factor {factor}")
     End Sub

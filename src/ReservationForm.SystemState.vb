@@ -8,7 +8,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim text As StringBuilder = New StringBuilder()
         text.AppendLine("Peak Hour Usage Statistics")
 
-        For Each item As TimeSlotEntry In cp
+        For Each item As TimeSlotEntry In timeSlots
 
             If Not item.IsFree Then
                 text.AppendLine($"Slot {item.StartTime:HH:mm} - Elevator {item.ElevatorId}: Occupied")
@@ -105,10 +105,10 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Function GetSlotUsagePercent(elevatorId As Integer) As Double
-        Dim slotCount As Integer = cp.Count
+        Dim slotCount As Integer = timeSlots.Count
         Dim occupiedCount As Integer = 0
 
-        For Each item As TimeSlotEntry In cp
+        For Each item As TimeSlotEntry In timeSlots
             If item.ElevatorId = elevatorId AndAlso Not item.IsFree Then
                 occupiedCount += 1
             End If
@@ -144,11 +144,11 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function GetAccessLevel(userName As String) As Integer
-        If Not co.ContainsKey(userName) Then
+        If Not accessLevels.ContainsKey(userName) Then
             Return 0
         End If
 
-        Return co(userName)
+        Return accessLevels(userName)
     End Function
 
     Public Sub PurgeOldMaintenanceRecords(days As Integer)
@@ -213,9 +213,9 @@ Partial Friend NotInheritable Class ReservationForm
     Public Sub ResetSystem()
         reservationsById.Clear()
         elevators.Clear()
-        cp.Clear()
+        timeSlots.Clear()
         maintenanceRecords.Clear()
-        co.Clear()
+        accessLevels.Clear()
         ApplyDefaults()
     End Sub
 

@@ -25,14 +25,12 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' The other parts keep the same collections and configuration under their own names.
         elevators = timeBlocks
-        co = doctorIdByName
-        cp = appointmentSlots
+        accessLevels = doctorIdByName
+        timeSlots = appointmentSlots
         xRecords = appointments
         maintenanceRecords = appointments
         entryLog = appointments
         maintenanceLogs = appointments
-        recordList = appointments
-        threatList = appointments
         config = clinicConfig
 
         ApplyDefaults()
