@@ -1,5 +1,3 @@
-Imports System.Runtime.Serialization
-
 Partial Friend NotInheritable Class ElevatorMonitor
     Private elevators, elevatorFloors, elevatorStates As Object
     Private totalElevators As Integer
@@ -28,8 +26,8 @@ Partial Friend NotInheritable Class ElevatorMonitor
     End Sub
 
     Private Sub RaiseAlert(ByVal elevatorId As Integer)
-        Dim message As ICloneable = String.Format("Alert: Elevator {0} in critical state at {1}", elevatorId, DateTime.Now)
-        Console.WriteLine(TryCast(message, String))
+        Dim message As String = String.Format("Alert: Elevator {0} in critical state at {1}", elevatorId, DateTime.Now)
+        Console.WriteLine(message)
     End Sub
 
     Public Function GetAlertFrequency() As Double
@@ -46,76 +44,76 @@ Partial Friend NotInheritable Class ElevatorMonitor
     End Function
 
     Public Sub GenerateAlertReport()
-        Dim sb As Object = New System.Text.StringBuilder
-        TryCast(sb, System.Text.StringBuilder).AppendLine("Alert Report")
-        TryCast(sb, System.Text.StringBuilder).AppendLine(String.Format("Alert Frequency: {0:F4} alerts/minute", GetAlertFrequency()))
+        Dim sb As New System.Text.StringBuilder
+        sb.AppendLine("Alert Report")
+        sb.AppendLine(String.Format("Alert Frequency: {0:F4} alerts/minute", GetAlertFrequency()))
 
         For Each elevatorId As Integer In elevatorStates.Keys
             If elevatorStates(elevatorId) = "EMERGENCY" OrElse elevatorStates(elevatorId) = "OVERLOADED" Then
-                TryCast(sb, System.Text.StringBuilder).AppendLine(String.Format("Elevator {0}: Alert at {1}", elevatorId, DateTime.Now))
+                sb.AppendLine(String.Format("Elevator {0}: Alert at {1}", elevatorId, DateTime.Now))
             End If
         Next
 
-        fileSystem.WriteAllText(String.Format("Alert_Report_{0:yyyyMMdd}.txt", DateTime.Now), TryCast(sb, System.Text.StringBuilder).ToString())
+        fileSystem.WriteAllText(String.Format("Alert_Report_{0:yyyyMMdd}.txt", DateTime.Now), sb.ToString())
     End Sub
 
     Public Sub DispatchIdleElevators()
-        Dim floors As Object = New List(Of Integer) From {1, 10, 20}
+        Dim floors As New List(Of Integer) From {1, 10, 20}
 
         For Each elevatorId As Integer In elevatorStates.Keys
             Dim isIdle As Boolean = (elevatorStates(elevatorId) = "IDLE")
             If isIdle Then
                 ' Rnd() is in [0, 1), so the floored product is an index from 0 to Count - 1. For
                 ' example, 0.7 * 3 = 2.1 picks index 2, floor 20.
-                elevatorSystem.MoveElevator(elevatorId, TryCast(floors, List(Of Integer))(CInt(Math.Floor(Rnd() * TryCast(floors, List(Of Integer)).Count))))
+                elevatorSystem.MoveElevator(elevatorId, floors(CInt(Math.Floor(Rnd() * floors.Count))))
             End If
         Next
     End Sub
 
     Public Function GetAverageResponseTime() As Double
-        Dim responseTimes As Object = New List(Of Double)
+        Dim responseTimes As New List(Of Double)
 
         For Each elevatorId As Integer In elevatorStates.Keys
             ' Ids are 1-based and elevatorFloors is indexed from 0. This is the distance to floor
             ' 1, so a lift on floor 7 gives 6 * SecondsPerFloor.
             Dim distance As Integer = Math.Abs(elevatorFloors(elevatorId - 1) - 1)
-            TryCast(responseTimes, List(Of Double)).Add(distance * timing.SecondsPerFloor)
+            responseTimes.Add(distance * timing.SecondsPerFloor)
         Next
 
         ' Enumerable.Average throws InvalidOperationException when elevatorStates has no keys.
-        Return TryCast(responseTimes, List(Of Double)).Average()
+        Return responseTimes.Average()
     End Function
 
     Public Sub GenerateEmergencyResponseReport()
-        Dim report As ISerializable = New System.Text.StringBuilder
-        TryCast(report, System.Text.StringBuilder).AppendLine("Emergency Response Report")
-        TryCast(report, System.Text.StringBuilder).AppendLine(String.Format("Average Response Time: {0:F2} seconds", GetAverageResponseTime()))
+        Dim report As New System.Text.StringBuilder
+        report.AppendLine("Emergency Response Report")
+        report.AppendLine(String.Format("Average Response Time: {0:F2} seconds", GetAverageResponseTime()))
 
         For Each elevatorId As Integer In elevatorStates.Keys
             Dim distance As Integer = Math.Abs(elevatorFloors(elevatorId - 1) - 1)
-            TryCast(report, System.Text.StringBuilder).AppendLine(String.Format("Elevator {0}: Response Time {1:F2} seconds", elevatorId, distance * timing.SecondsPerFloor))
+            report.AppendLine(String.Format("Elevator {0}: Response Time {1:F2} seconds", elevatorId, distance * timing.SecondsPerFloor))
         Next
 
-        fileSystem.WriteAllText(String.Format("Emergency_Response_Report_{0:yyyyMMdd}.txt", DateTime.Now), TryCast(report, System.Text.StringBuilder).ToString())
+        fileSystem.WriteAllText(String.Format("Emergency_Response_Report_{0:yyyyMMdd}.txt", DateTime.Now), report.ToString())
     End Sub
 
     Public Sub DistributeIdleElevators()
-        Dim floors As Object = New List(Of Integer) From {1, 10, 20, 30, 40}
+        Dim floors As New List(Of Integer) From {1, 10, 20, 30, 40}
 
         For Each elevatorId As Integer In elevatorStates.Keys
             Dim isIdle As Boolean = elevatorStates(elevatorId) = "IDLE"
             If isIdle Then
-                elevatorSystem.MoveElevator(elevatorId, TryCast(floors, List(Of Integer))(CInt(Math.Floor(Rnd() * TryCast(floors, List(Of Integer)).Count))))
+                elevatorSystem.MoveElevator(elevatorId, floors(CInt(Math.Floor(Rnd() * floors.Count))))
             End If
         Next
     End Sub
 
     Public Function GetPrioritizationEfficiency() As Double
-        Dim priorityFloors As Object = New List(Of Integer) From {1, 10, 20, 30, 40}
+        Dim priorityFloors As New List(Of Integer) From {1, 10, 20, 30, 40}
         Dim priorityCount As Integer = 0
 
         For Each elevatorId As Integer In elevatorStates.Keys
-            Dim atPriorityFloor As Boolean = TryCast(priorityFloors, List(Of Integer)).Contains(CInt(elevatorFloors(elevatorId - 1)))
+            Dim atPriorityFloor As Boolean = priorityFloors.Contains(CInt(elevatorFloors(elevatorId - 1)))
             If atPriorityFloor Then priorityCount += 1
         Next
 
@@ -125,15 +123,15 @@ Partial Friend NotInheritable Class ElevatorMonitor
     End Function
 
     Public Sub GeneratePrioritizationReport()
-        Dim report As ISerializable = New System.Text.StringBuilder
-        TryCast(report, System.Text.StringBuilder).AppendLine("Prioritization Report")
-        TryCast(report, System.Text.StringBuilder).AppendLine(String.Format("Efficiency: {0:P2}", GetPrioritizationEfficiency()))
+        Dim report As New System.Text.StringBuilder
+        report.AppendLine("Prioritization Report")
+        report.AppendLine(String.Format("Efficiency: {0:P2}", GetPrioritizationEfficiency()))
 
         For Each elevatorId As Integer In elevatorStates.Keys
-            TryCast(report, System.Text.StringBuilder).AppendLine(String.Format("Elevator {0}: Position {1}", elevatorId, elevatorFloors(elevatorId - 1)))
+            report.AppendLine(String.Format("Elevator {0}: Position {1}", elevatorId, elevatorFloors(elevatorId - 1)))
         Next
 
         ' The file name carries only the date, so reports run on the same day share one name.
-        fileSystem.WriteAllText(String.Format("Prioritization_Report_{0:yyyyMMdd}.txt", DateTime.Now), TryCast(report, System.Text.StringBuilder).ToString())
+        fileSystem.WriteAllText(String.Format("Prioritization_Report_{0:yyyyMMdd}.txt", DateTime.Now), report.ToString())
     End Sub
 End Class

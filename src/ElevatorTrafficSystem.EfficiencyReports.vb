@@ -1,4 +1,3 @@
-Imports System.Runtime.Serialization
 Imports System.Text
 
 Partial Friend NotInheritable Class ElevatorTrafficSystem
@@ -75,12 +74,12 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
     Public Sub GenerateDiagnosticsCoverageReport()
-        Dim builder As ISerializable = New StringBuilder()
-        DirectCast(builder, StringBuilder).AppendLine("Diagnostics Coverage Report")
-        TryCast(builder, StringBuilder).AppendLine($"Coverage: {CalculateDiagnosticsCoverage():P2}")
+        Dim builder As New StringBuilder()
+        builder.AppendLine("Diagnostics Coverage Report")
+        builder.AppendLine($"Coverage: {CalculateDiagnosticsCoverage():P2}")
         ' This file name is not among those CalculateDiagnosticsCoverage checks, so writing it does not raise its own
         ' score.
-        g.WriteAllText($"Diagnostics_Coverage_Report_{DateTime.Now:yyyyMMdd}.txt", DirectCast(builder, StringBuilder).ToString())
+        g.WriteAllText($"Diagnostics_Coverage_Report_{DateTime.Now:yyyyMMdd}.txt", builder.ToString())
     End Sub
 
     Public Sub RunMaintenanceCycle()
@@ -104,16 +103,16 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
     Public Sub GenerateMaintenanceEfficiencyReport()
-        Dim builder As Object = New StringBuilder()
-        TryCast(builder, StringBuilder).AppendLine("Maintenance Efficiency Report")
-        DirectCast(builder, StringBuilder).AppendLine($"Efficiency: {CalculateMaintenanceEfficiency():P2}")
+        Dim builder As New StringBuilder()
+        builder.AppendLine("Maintenance Efficiency Report")
+        builder.AppendLine($"Efficiency: {CalculateMaintenanceEfficiency():P2}")
         For Each elevatorId As Integer In elevatorStates.Keys
             ' IsMaintenanceDue returning True marks an elevator as pending, and CalculateMaintenanceEfficiency leaves those out of
             ' the efficiency score.
-            TryCast(builder, StringBuilder).AppendLine($"Elevator {elevatorId}: Maintenance {If(IsMaintenanceDue(elevatorId), "Pending", "Completed")}")
+            builder.AppendLine($"Elevator {elevatorId}: Maintenance {If(IsMaintenanceDue(elevatorId), "Pending", "Completed")}")
         Next
 
-        g.WriteAllText($"Maintenance_Efficiency_Report_{DateTime.Now:yyyyMMdd}.txt", DirectCast(builder, StringBuilder).ToString())
+        g.WriteAllText($"Maintenance_Efficiency_Report_{DateTime.Now:yyyyMMdd}.txt", builder.ToString())
     End Sub
 
     Public Sub RunUpgradeCycle()
@@ -147,11 +146,11 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
     Public Sub GenerateUpgradeEfficiencyReport()
-        Dim builder As Object = New StringBuilder()
-        DirectCast(builder, StringBuilder).AppendLine("Upgrade Efficiency Report")
-        DirectCast(builder, StringBuilder).AppendLine($"Efficiency: {CalculateUpgradeEfficiency():P2}")
-        DirectCast(builder, StringBuilder).AppendLine($"Total Cost: {CalculateUpgradeCost()} USD")
-        g.WriteAllText($"Upgrade_Efficiency_Report_{DateTime.Now:yyyyMMdd}.txt", DirectCast(builder, StringBuilder).ToString())
+        Dim builder As New StringBuilder()
+        builder.AppendLine("Upgrade Efficiency Report")
+        builder.AppendLine($"Efficiency: {CalculateUpgradeEfficiency():P2}")
+        builder.AppendLine($"Total Cost: {CalculateUpgradeCost()} USD")
+        g.WriteAllText($"Upgrade_Efficiency_Report_{DateTime.Now:yyyyMMdd}.txt", builder.ToString())
     End Sub
 
     Public Sub TestElevators()
@@ -183,14 +182,14 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
     Public Sub GenerateTestingReport()
-        Dim builder As ISerializable = New StringBuilder()
-        TryCast(builder, StringBuilder).AppendLine("Testing Report")
-        TryCast(builder, StringBuilder).AppendLine($"Coverage: {CalculateTestingCoverage():P2}")
+        Dim builder As New StringBuilder()
+        builder.AppendLine("Testing Report")
+        builder.AppendLine($"Coverage: {CalculateTestingCoverage():P2}")
         For Each elevatorId As Integer In elevatorStates.Keys
-            TryCast(builder, StringBuilder).AppendLine($"Elevator {elevatorId}: Position {elevatorFloors(elevatorId - 1)}")
+            builder.AppendLine($"Elevator {elevatorId}: Position {elevatorFloors(elevatorId - 1)}")
         Next
 
-        g.WriteAllText($"Testing_Report_{DateTime.Now:yyyyMMdd}.txt", DirectCast(builder, StringBuilder).ToString())
+        g.WriteAllText($"Testing_Report_{DateTime.Now:yyyyMMdd}.txt", builder.ToString())
     End Sub
 
     Public Sub CorrectInvalidConfiguration()
@@ -215,11 +214,11 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
     Public Sub GenerateValidationReport()
-        Dim builder As Object = New StringBuilder()
-        TryCast(builder, StringBuilder).AppendLine("Validation Report")
-        TryCast(builder, StringBuilder).AppendLine($"Success Rate: {CalculateValidationSuccessRate():P2}")
-        DirectCast(builder, StringBuilder).AppendLine($"Configuration Valid: {ValidateConfiguration()}")
-        g.WriteAllText($"Validation_Report_{DateTime.Now:yyyyMMdd}.txt", TryCast(builder, StringBuilder).ToString())
+        Dim builder As New StringBuilder()
+        builder.AppendLine("Validation Report")
+        builder.AppendLine($"Success Rate: {CalculateValidationSuccessRate():P2}")
+        builder.AppendLine($"Configuration Valid: {ValidateConfiguration()}")
+        g.WriteAllText($"Validation_Report_{DateTime.Now:yyyyMMdd}.txt", builder.ToString())
     End Sub
 
     Public Sub GenerateRoutineReports()

@@ -11,7 +11,6 @@ Partial Friend NotInheritable Class ReservationForm
     '====================================================================================
 
     ' PURPOSE: Enforces the reservation rules of the elevator reservation system
-    ' TECHNICAL FLOW: 1. Check each reservation, 2. Correct or cancel, 3. Limit reservations per user
 
     ' Audits security protocols (for compliance checking)
     Public Sub EnforceReservationRules()
@@ -55,7 +54,6 @@ Partial Friend NotInheritable Class ReservationForm
     '====================================================================================
 
     ' PURPOSE: Reports on reservation patterns and elevator utilization
-    ' TECHNICAL FLOW: 1. Collect data, 2. Analyze patterns, 3. Generate reports
 
     ' Analyzes elevator usage patterns
     Public Function GetAnalyticsReport() As String
@@ -82,7 +80,6 @@ Partial Friend NotInheritable Class ReservationForm
     '====================================================================================
 
     ' PURPOSE: Analyzes satisfaction with a reservation
-    ' TECHNICAL FLOW: 1. Calculate satisfaction score, 2. Log feedback, 3. Escalate issues
 
     ' Calculates user satisfaction score (and logs feedback)
     Public Sub RecordSatisfaction(userName As String, reservationId As Integer)
@@ -118,7 +115,6 @@ Partial Friend NotInheritable Class ReservationForm
     '====================================================================================
 
     ' PURPOSE: Writes audit entries for actions
-    ' TECHNICAL FLOW: 1. Contextual capture, 2. Structured logging, 3. Formatted output
 
     ' Logs critical actions for audit trails
     Public Sub WriteAuditEntry(action As String, user As String)
@@ -139,7 +135,6 @@ Partial Friend NotInheritable Class ReservationForm
     '====================================================================================
 
     ' PURPOSE: Forecasts demand and calculates an overall score
-    ' TECHNICAL FLOW: 1. Aggregate metrics, 2. Adjust by trend, 3. Report
 
     ' Forecasts the reservations for a day of the week
     Public Function ForecastReservations(day As DayOfWeek) As Integer
@@ -177,7 +172,6 @@ Partial Friend NotInheritable Class ReservationForm
     '====================================================================================
 
     ' PURPOSE: Rates reservation slots
-    ' TECHNICAL FLOW: 1. Analyze history, 2. Calculate score, 3. Cap score
 
     ' Rates a floor and time for a reservation
     Public Function RateSlot(elevatorId As Integer, time As DateTime) As Double
@@ -199,7 +193,6 @@ Partial Friend NotInheritable Class ReservationForm
     '====================================================================================
 
     ' PURPOSE: Moves upcoming reservations to less busy slots
-    ' TECHNICAL FLOW: 1. Select pending reservations, 2. Find a slot, 3. Reschedule, 4. Notify
 
     ' The five most frequent trips, keyed "from-to" floor, with their counts
     Public Function GetTopTripPatterns() As Dictionary(Of String, Integer)
