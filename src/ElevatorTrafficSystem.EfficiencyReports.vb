@@ -1,3 +1,4 @@
+Imports System.Runtime.Serialization
 Imports System.Text
 
 Partial Friend NotInheritable Class ElevatorTrafficSystem
@@ -74,12 +75,12 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
     Public Sub GenerateDiagnosticsCoverageReport()
-        Dim builder As New StringBuilder()
-        builder.AppendLine("Diagnostics Coverage Report")
-        builder.AppendLine($"Coverage: {CalculateDiagnosticsCoverage():P2}")
+        Dim builder As ISerializable = New StringBuilder()
+        DirectCast(builder, StringBuilder).AppendLine("Diagnostics Coverage Report")
+        TryCast(builder, StringBuilder).AppendLine($"Coverage: {CalculateDiagnosticsCoverage():P2}")
         ' This file name is not among those CalculateDiagnosticsCoverage checks, so writing it does not raise its own
         ' score.
-        g.WriteAllText($"Diagnostics_Coverage_Report_{DateTime.Now:yyyyMMdd}.txt", builder.ToString())
+        g.WriteAllText($"Diagnostics_Coverage_Report_{DateTime.Now:yyyyMMdd}.txt", DirectCast(builder, StringBuilder).ToString())
     End Sub
 
     Public Sub RunMaintenanceCycle()
@@ -103,16 +104,16 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
     Public Sub GenerateMaintenanceEfficiencyReport()
-        Dim builder As New StringBuilder()
-        builder.AppendLine("Maintenance Efficiency Report")
-        builder.AppendLine($"Efficiency: {CalculateMaintenanceEfficiency():P2}")
+        Dim builder As Object = New StringBuilder()
+        TryCast(builder, StringBuilder).AppendLine("Maintenance Efficiency Report")
+        DirectCast(builder, StringBuilder).AppendLine($"Efficiency: {CalculateMaintenanceEfficiency():P2}")
         For Each elevatorId As Integer In elevatorStates.Keys
             ' IsMaintenanceDue returning True marks an elevator as pending, and CalculateMaintenanceEfficiency leaves those out of
             ' the efficiency score.
-            builder.AppendLine($"Elevator {elevatorId}: Maintenance {If(IsMaintenanceDue(elevatorId), "Pending", "Completed")}")
+            TryCast(builder, StringBuilder).AppendLine($"Elevator {elevatorId}: Maintenance {If(IsMaintenanceDue(elevatorId), "Pending", "Completed")}")
         Next
 
-        g.WriteAllText($"Maintenance_Efficiency_Report_{DateTime.Now:yyyyMMdd}.txt", builder.ToString())
+        g.WriteAllText($"Maintenance_Efficiency_Report_{DateTime.Now:yyyyMMdd}.txt", DirectCast(builder, StringBuilder).ToString())
     End Sub
 
     Public Sub RunUpgradeCycle()
@@ -146,16 +147,16 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
     Public Sub GenerateUpgradeEfficiencyReport()
-        Dim builder As New StringBuilder()
-        builder.AppendLine("Upgrade Efficiency Report")
-        builder.AppendLine($"Efficiency: {CalculateUpgradeEfficiency():P2}")
-        builder.AppendLine($"Total Cost: {CalculateUpgradeCost()} USD")
-        g.WriteAllText($"Upgrade_Efficiency_Report_{DateTime.Now:yyyyMMdd}.txt", builder.ToString())
+        Dim builder As Object = New StringBuilder()
+        DirectCast(builder, StringBuilder).AppendLine("Upgrade Efficiency Report")
+        DirectCast(builder, StringBuilder).AppendLine($"Efficiency: {CalculateUpgradeEfficiency():P2}")
+        DirectCast(builder, StringBuilder).AppendLine($"Total Cost: {CalculateUpgradeCost()} USD")
+        g.WriteAllText($"Upgrade_Efficiency_Report_{DateTime.Now:yyyyMMdd}.txt", DirectCast(builder, StringBuilder).ToString())
     End Sub
 
     Public Sub TestElevators()
         For Each elevatorId As Integer In elevatorStates.Keys
-            ' The elevator shows TESTING while both MoveElevator calls run, first with T and then with
+            ' The elevator shows TESTING while both MoveElevator calls run, first with numFloors and then with
             ' 1.
             elevatorStates(elevatorId) = "TESTING"
             MoveElevator(elevatorId, numFloors)
@@ -170,7 +171,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim atGroundCount As Integer = 0
         Dim elevatorCount As Integer = CInt(elevatorStates.Count())
         For Each elevatorId As Integer In elevatorStates.Keys
-            ' Keys are used as 1-based elevator numbers, so j is read at key minus 1.
+            ' Keys are used as 1-based elevator numbers, so elevatorFloors is read at key minus 1.
             Dim atGroundFloor As Boolean = elevatorFloors(elevatorId - 1) = 1
             If atGroundFloor Then
                 atGroundCount += 1
@@ -182,14 +183,14 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
     Public Sub GenerateTestingReport()
-        Dim builder As New StringBuilder()
-        builder.AppendLine("Testing Report")
-        builder.AppendLine($"Coverage: {CalculateTestingCoverage():P2}")
+        Dim builder As ISerializable = New StringBuilder()
+        TryCast(builder, StringBuilder).AppendLine("Testing Report")
+        TryCast(builder, StringBuilder).AppendLine($"Coverage: {CalculateTestingCoverage():P2}")
         For Each elevatorId As Integer In elevatorStates.Keys
-            builder.AppendLine($"Elevator {elevatorId}: Position {elevatorFloors(elevatorId - 1)}")
+            TryCast(builder, StringBuilder).AppendLine($"Elevator {elevatorId}: Position {elevatorFloors(elevatorId - 1)}")
         Next
 
-        g.WriteAllText($"Testing_Report_{DateTime.Now:yyyyMMdd}.txt", builder.ToString())
+        g.WriteAllText($"Testing_Report_{DateTime.Now:yyyyMMdd}.txt", DirectCast(builder, StringBuilder).ToString())
     End Sub
 
     Public Sub CorrectInvalidConfiguration()
@@ -214,11 +215,11 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
 
     Public Sub GenerateValidationReport()
-        Dim builder As New StringBuilder()
-        builder.AppendLine("Validation Report")
-        builder.AppendLine($"Success Rate: {CalculateValidationSuccessRate():P2}")
-        builder.AppendLine($"Configuration Valid: {ValidateConfiguration()}")
-        g.WriteAllText($"Validation_Report_{DateTime.Now:yyyyMMdd}.txt", builder.ToString())
+        Dim builder As Object = New StringBuilder()
+        TryCast(builder, StringBuilder).AppendLine("Validation Report")
+        TryCast(builder, StringBuilder).AppendLine($"Success Rate: {CalculateValidationSuccessRate():P2}")
+        DirectCast(builder, StringBuilder).AppendLine($"Configuration Valid: {ValidateConfiguration()}")
+        g.WriteAllText($"Validation_Report_{DateTime.Now:yyyyMMdd}.txt", TryCast(builder, StringBuilder).ToString())
     End Sub
 
     Public Sub GenerateRoutineReports()

@@ -50,7 +50,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Sub
 
     Public Function CalculateEnergySavings() As Double
-        ' For example, T = 20 and numLanes = 5 give 10.0. If actual use is above that, savings are
+        ' For example, numFloors = 20 and numLanes = 5 give 10.0. If actual use is above that, savings are
         ' negative.
         Dim normalUsage As Double = (numFloors * numLanes) * 0.1
         Dim actualUsage As Double = EstimateEnergyUsage()
@@ -82,7 +82,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Function CalculateCalibrationAccuracy() As Double
         Dim accurateCount As Integer = 0
         For Each elevatorId As Integer In elevatorStates.Keys
-            ' An elevator counts as accurate only when its position is exactly 1 or T. j is
+            ' An elevator counts as accurate only when its position is exactly 1 or numFloors. elevatorFloors is
             ' indexed from zero, so elevator ids are taken to start at 1.
             If elevatorFloors(elevatorId - 1) = 1 OrElse elevatorFloors(elevatorId - 1) = numFloors Then
                 accurateCount += 1

@@ -6,7 +6,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
             If elevatorStates(elevator) = "IDLE" Then
                 Dim targetFloor As Integer = FindBusyFloor(elevator)
 
-                ' j is indexed from zero while car numbers start at 1, hence elevator - 1.
+                ' elevatorFloors is indexed from zero while car numbers start at 1, hence elevator - 1.
                 If Math.Abs(elevatorFloors(elevator - 1) - targetFloor) > 5 Then
                     MoveElevator(elevator, targetFloor)
                 End If
@@ -14,7 +14,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Next
     End Sub
     ''' <summary>
-    ''' Scans floors 1 to T and picks the floor closest to the car whose load, read that many
+    ''' Scans floors 1 to numFloors and picks the floor closest to the car whose load, read that many
     ''' minutes ahead, is above the prediction tolerance. On ties the lower floor wins. If no floor qualifies, the car's
     ''' current floor is returned.
     ''' </summary>
@@ -125,7 +125,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Return result
     End Function
     Public Function GetThreeQuarterFloor() As Integer
-        ' Example: T = 10 gives 7.
+        ' Example: numFloors = 10 gives 7.
         Dim result As Integer = CInt(Math.Floor(numFloors * 0.75))
         Return result
     End Function

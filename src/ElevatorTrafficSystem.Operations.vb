@@ -16,7 +16,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Function CalculateTotalTravelTime() As Double
         Dim totalDistance As Integer = 0
-        ' Sums the floor gaps between neighbouring entries of j. With fewer than two entries the
+        ' Sums the floor gaps between neighbouring entries of elevatorFloors. With fewer than two entries the
         ' loop runs zero times and the distance is 0. Positions 3, 7, 2 give 4 + 5 = 9.
         Dim lastIndex As Integer = CInt(elevatorFloors.Count - 2)
         For index As Integer = 0 To lastIndex
@@ -32,7 +32,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         report.AppendLine(String.Format("Total Passengers: {0}", flowHistory.Values.Sum()))
         report.AppendLine(String.Format("Efficiency: {0:F2} passengers/second", CalculateEfficiency()))
         For Each elevatorId As Integer In elevatorStates.Keys
-            ' j is zero-based while elevator ids start at 1, matching the keys LoadState writes as
+            ' elevatorFloors is zero-based while elevator ids start at 1, matching the keys LoadState writes as
             ' index + 1.
             report.AppendLine(String.Format("Elevator {0} Status: {1} at Floor {2}", elevatorId, elevatorStates(elevatorId), elevatorFloors(elevatorId - 1)))
         Next
@@ -114,7 +114,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Sub SaveState()
         Dim state As New StringBuilder()
         state.AppendLine(String.Format("Timestamp: {0}", DateTime.Now))
-        ' A j that is not enumerable is written as an empty list.
+        ' An elevatorFloors that is not enumerable is written as an empty list.
         state.AppendLine(String.Format("Elevator Positions: {0}", String.Join(",", If(TryCast(elevatorFloors, IEnumerable), New Object() {}).Cast(Of Object)())))
         state.AppendLine(String.Format("Elevator Status: {0}", String.Join(",", If(TryCast(elevatorStates.Values, IEnumerable), New Object() {}).Cast(Of Object)())))
         fileSystem.WriteAllText(String.Format("State_{0:yyyyMMddHHmmss}.txt", DateTime.Now), state.ToString())

@@ -41,7 +41,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Next
         Dim ordered = forecast.OrderByDescending(Function(item) item.Value)
         Dim lastIndex As Integer = numLanes - 1
-        ' Car k goes to the k-th highest-demand floor. numLanes must not exceed T, or ElementAt throws.
+        ' Car k goes to the k-th highest-demand floor. numLanes must not exceed numFloors, or ElementAt throws.
         ' The sort is stable, so on equal demand the lower floor ranks first.
         For index As Integer = 0 To lastIndex
             MoveElevator(index + 1, ordered.ElementAt(index).Key)

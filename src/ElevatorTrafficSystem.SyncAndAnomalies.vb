@@ -3,7 +3,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     Public Sub SynchronizeElevators()
         Dim referenceId As Integer = 1
-        ' Car ids start at 1 and map to index id - 1 in j, so the reference car 1 reads j(0).
+        ' Car ids start at 1 and map to index id - 1 in elevatorFloors, so the reference car 1 reads elevatorFloors(0).
         Dim referencePosition As Integer = CInt(elevatorFloors(referenceId - 1))
         Dim elevatorId As Integer
         Dim needsSync As Boolean

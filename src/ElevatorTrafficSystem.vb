@@ -21,7 +21,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         elevatorFloors = New List(Of Integer)
         extraState = New Object()
         modelParameters.HourlyFactors = New Dictionary(Of TimeSpan, Double)
-        ' Its Keys is a copy, so the loops over I.Keys may set a car's status while they walk them.
+        ' Its Keys is a copy, so the loops over elevatorStates.Keys may set a car's status while they walk them.
         elevatorStates = New System.Collections.Concurrent.ConcurrentDictionary(Of Integer, String)
         modelParameters.FlowWeights = New Dictionary(Of String, Double)
 

@@ -87,12 +87,12 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function IsBackupCurrent() As Boolean
         Dim elapsed = DateTime.Now - Me.config.LastBackupTime
-        ' This is True only if the last backup was under 24 hours ago. N.K is set by PerformBackup.
+        ' This is True only if the last backup was under 24 hours ago. config.LastBackupTime is set by PerformBackup.
         Return elapsed.TotalHours < 24
     End Function
 
     Public Function HasSpareCapacity() As Boolean
-        ' Capacity scales with N.o. With o = 4, the limit is fewer than 200 active reservations.
+        ' Capacity scales with config.ElevatorCount. With 4 elevators, the limit is fewer than 200 active reservations.
         Return Me.GetActiveReservations().Count < Me.config.ElevatorCount * 50
     End Function
 
@@ -220,7 +220,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function HasReservationWithPriority(elevatorId As Integer, startTime As DateTime, priority As Integer) As Boolean
         For Each item In Me.reservationsById.Values
             If item.ElevatorId = elevatorId AndAlso item.Time = startTime Then
-                ' This matches on the level field U, not on the booking status.
+                ' This matches on the Priority field, not on the booking status.
                 If item.Priority = priority Then
                     Return True
                 End If

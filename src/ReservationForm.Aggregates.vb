@@ -55,7 +55,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         TryCast(report, StringBuilder).AppendLine(String.Format("Total Maintenance Records: {0}", GetMaintenanceCount()))
 
-        ' Writes one line per entry of k, so an elevator listed twice in k is reported twice.
+        ' Writes one line per entry of elevators, so an elevator listed twice in elevators is reported twice.
         For Each elevator As ElevatorEntry In elevators
 
             TryCast(report, StringBuilder).AppendLine(String.Format("Elevator {0}: {1}", elevator.Id, GetElevatorMaintenanceCount(elevator.Id)))
@@ -70,7 +70,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function AreAllReservationElevatorsInService() As Boolean
 
-        ' All over an empty x yields True.
+        ' All over an empty reservationsById yields True.
         Dim allMatch As Boolean = reservationsById.Values.All(AddressOf IsOnElevatorInService)
 
         Dim result As Boolean = allMatch
@@ -91,7 +91,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         Dim values As Dictionary(Of Integer, ReservationEntry).ValueCollection = reservationsById.Values
 
-        ' Counts distinct projected values, so duplicates count once. The result is 0 when x is
+        ' Counts distinct projected values, so duplicates count once. The result is 0 when reservationsById is
         ' empty.
         Dim count As Integer = values.[Select](AddressOf ReservationSelectors.Instance.GetFromFloor).Distinct().Count()
 
@@ -141,7 +141,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function HasReservationWithoutAccess() As Boolean
 
-        ' Any over an empty x yields False, and the same holds for the other Any checks below.
+        ' Any over an empty reservationsById yields False, and the same holds for the other Any checks below.
         Dim anyMatch As Boolean = reservationsById.Values.Any(AddressOf UserLacksAccess)
 
         Return anyMatch
@@ -204,7 +204,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Sub SetMaintenanceRecordDate(recordId As Integer, newDate As Date)
 
-        ' Only the first record whose L equals recordId is updated. With no match the list is left
+        ' Only the first record whose Id equals recordId is updated. With no match the list is left
         ' unchanged and nothing signals it.
         For index As Integer = 0 To maintenanceRecords.Count - 1
 
@@ -348,7 +348,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         Bi28.w(70) = Bi28.w(70) + value And 189
 
-        ' The keys are copied to a list first, so changes that SetReservationPriority makes to x cannot break this
+        ' The keys are copied to a list first, so changes that SetReservationPriority makes to reservationsById cannot break this
         ' loop.
         For Each key As Integer In reservationsById.Keys.ToList()
 
@@ -417,7 +417,7 @@ Partial Friend NotInheritable Class ReservationForm
         ' SetAccessLevel runs before any reservation is touched, even when the user owns no reservations.
         SetAccessLevel(userName, value)
 
-        ' The keys are copied for the same reason as in SetAllReservationPriorities, because SetReservationPriority may change x while the
+        ' The keys are copied for the same reason as in SetAllReservationPriorities, because SetReservationPriority may change reservationsById while the
         ' loop runs.
         For Each key As Integer In reservationsById.Keys.ToList()
 

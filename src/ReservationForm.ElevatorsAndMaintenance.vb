@@ -174,13 +174,13 @@ Partial Friend NotInheritable Class ReservationForm
             Dim isValid As Boolean = IsValidElevator(elevatorId)
             If isValid Then
                 Dim reservation As ReservationEntry = reservationsById(reservationId)
-                Dim isAvailable As Boolean = IsElevatorFreeAt(elevatorId, reservation.Time)
-                If isAvailable Then
+                Dim isFree As Boolean = IsElevatorFreeAt(elevatorId, reservation.Time)
+                If isFree Then
                     ReleaseSlot(reservation.ElevatorId, reservation.Time)
-                    ' Release the old elevator before this line. Once Q is overwritten, the
+                    ' Release the old elevator before this line. Once ElevatorId is overwritten, the
                     ' reservation no longer holds the previous elevator id.
                     reservation.ElevatorId = elevatorId
-                    ' The reservation is copied out, changed and stored back, so the new Q reaches
+                    ' The reservation is copied out, changed and stored back, so the new ElevatorId reaches
                     ' the dictionary even if ReservationEntry is a structure.
                     reservationsById(reservationId) = reservation
                     ReserveSlot(elevatorId, reservation.Time)
@@ -300,7 +300,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Function
 
     Public Function NeedsAttention() As Boolean
-        ' A positive GetErrorCount wins. Only when it is zero or less does the N.l flag decide.
+        ' A positive GetErrorCount wins. Only when it is zero or less does the config.IsEmergencyMode flag decide.
         Return If(GetErrorCount() > 0, True, config.IsEmergencyMode)
     End Function
 

@@ -9,7 +9,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         For Each item In timeSlots.Where(Function(slot) slot.StartTime.Date = day.Date)
             Dim matching = dayReservations.Where(Function(r) r.Time = item.StartTime)
-            ' Math.Max keeps the divisor at least 1. For example, 2 matching bookings with N.o = 8
+            ' Math.Max keeps the divisor at least 1. For example, 2 matching bookings with config.ElevatorCount = 8
             ' gives 1 - 0.25 = 0.75, so the event is confirmed.
             Dim ratio As Double = 1 - matching.Count() / Math.Max(1, config.ElevatorCount)
 
@@ -91,7 +91,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         ' 提升优先级
         Dim reservation As ReservationEntry = reservationsById(reservationId)
-        ' Priority is capped at 5, so U = 4 and U = 5 both give 5.
+        ' Priority is capped at 5, so priorities 4 and 5 both give 5.
         Dim newPriority As Integer = Math.Min(reservation.Priority + 2, 5)
 
         ' 更新优先级
@@ -114,7 +114,7 @@ Partial Friend NotInheritable Class ReservationForm
         For dayOffset As Integer = 1 To 7
             Dim day As DateTime = DateTime.Now.AddDays(-dayOffset)
             Dim reservations = reservationsById.Values.Where(Function(r) r.Time.Date = day.Date)
-            ' For example, 30 bookings with N.o = 6 gives 30 / 60 = 0.5.
+            ' For example, 30 bookings with config.ElevatorCount = 6 gives 30 / 60 = 0.5.
             history.Add(reservations.Count() / (config.ElevatorCount * 10))
         Next
 

@@ -102,8 +102,8 @@ Partial Friend NotInheritable Class ReservationForm
     ' Calculate system load
     Public Function GetSystemLoad() As Double
         Dim activeCount As Integer = GetActiveReservations().Count
-        ' Capacity is ten per allowed reservation: N.o = 5 gives 50, and 20 active gives 40. If
-        ' N.o is 0, the Double division returns NaN or Infinity instead of throwing.
+        ' Capacity is ten per allowed reservation: config.ElevatorCount = 5 gives 50, and 20 active gives 40. If
+        ' config.ElevatorCount is 0, the Double division returns NaN or Infinity instead of throwing.
         Dim capacity As Integer = config.ElevatorCount * 10
         Return CDbl(activeCount) / CDbl(capacity) * 100
     End Function
@@ -115,8 +115,8 @@ Partial Friend NotInheritable Class ReservationForm
         Dim target = reservationsById(reservationId)
         For Each other In reservationsById.Values
             If other.Id = reservationId Then Continue For
-            ' Only the reservation with the highest U among those sharing an elevator and time
-            ' returns False. With U values 1 and 3, the one with U 1 returns True. The skip above
+            ' Only the reservation with the highest Priority among those sharing an elevator and time
+            ' returns False. With priorities 1 and 3, the one with priority 1 returns True. The skip above
             ' relies on B matching the dictionary key.
             If other.ElevatorId = target.ElevatorId AndAlso other.Time = target.Time AndAlso
                other.Priority > target.Priority Then
@@ -211,7 +211,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     ' Update queue entry
     Public Sub SetMaintenanceNotes(recordId As Integer, note As String)
-        ' Every entry whose L matches gets the note, not only the first.
+        ' Every entry whose Id matches gets the note, not only the first.
         For index As Integer = 0 To entryLog.Count - 1
             If entryLog(index).Id = recordId Then
                 Dim entry As MaintenanceEntry = entryLog(index)
@@ -225,7 +225,7 @@ Partial Friend NotInheritable Class ReservationForm
         If reservationsById.ContainsKey(reservationId) Then
             Return reservationsById(reservationId).Priority
         End If
-        ' A missing reservation returns 0, the same as a stored U of 0.
+        ' A missing reservation returns 0, the same as a stored Priority of 0.
         Return 0
     End Function
 

@@ -44,7 +44,7 @@ Partial Friend NotInheritable Class ReservationForm
 
     Public Function ScheduleReservations() As List(Of ReservationEntry)
         Dim result As New List(Of ReservationEntry)()
-        ' Handles reservations by Q, then earliest slot first.
+        ' Handles reservations by ElevatorId, then earliest slot first.
         For Each reservation In reservationsById.Values.Where(Function(r) r.Time > DateTime.MinValue AndAlso r.ToFloor <> r.FromFloor).OrderBy(Function(r) r.ElevatorId).ThenBy(Function(r) r.Time)
             If Not HasConflictingReservation(reservation.ElevatorId, reservation.Time, reservation.Id) Then
                 SetReservationStatus(reservation.Id, "Confirmed")
@@ -102,7 +102,7 @@ Partial Friend NotInheritable Class ReservationForm
     End Sub
 
     Public Function IsHighScoreReservation(reservation As ReservationEntry) As Boolean
-        ' VB "/" always yields Double. Example: U=1, peak slot, 10 floors, load 50 gives
+        ' VB "/" always yields Double. Example: Priority 1, peak slot, 10 floors, load 50 gives
         ' 0.4+0.3+0.04+0.05=0.79.
         Dim score = 0.0, features As New Dictionary(Of String, Double) From {
             {"Priority", reservation.Priority},
@@ -116,7 +116,7 @@ Partial Friend NotInheritable Class ReservationForm
         For Each kv In features
             score += kv.Value * weights(kv.Key)
         Next
-        ' Any U of 2 or more passes alone (0.8). U=1 needs more than 0.1 from the rest.
+        ' Any Priority of 2 or more passes alone (0.8). Priority 1 needs more than 0.1 from the rest.
         Return score > 0.5
     End Function
 

@@ -4,7 +4,6 @@ Partial Friend NotInheritable Class ReservationForm
 
 #Region " Reservation Management "
 
-    Private activeReservations As Dictionary(Of Integer, ReservationEntry)
     Private elevatorTimeSlots As List(Of ElevatorEntry)
     Private reservationTimeSlots As List(Of TimeSlotEntry)
     Private reservationConflicts As List(Of ReservationConflict)

@@ -43,7 +43,7 @@ Friend NotInheritable Partial Class ReservationForm
     End Structure
 
     ''' <summary>
-    ''' Keeps the records dated before the cutoff I (PurgeOldMaintenanceRecords removes them).
+    ''' Keeps the records dated before the Cutoff (PurgeOldMaintenanceRecords removes them).
     ''' </summary>
     Friend NotInheritable Class RecordCutoffMatcher
         Public Cutoff As DateTime
@@ -65,7 +65,7 @@ Friend NotInheritable Partial Class ReservationForm
     End Class
 
     ''' <summary>
-    ''' Keeps the reservations on elevator L.
+    ''' Keeps the reservations on elevator ElevatorId.
     ''' </summary>
     Friend NotInheritable Class ReservationElevatorMatcher
         Public ElevatorId As Integer

@@ -189,7 +189,7 @@ Public Class ReservationFormTests
         Assert.Contains("Reservation 1000: Access Level 4", form.GetUserReservationAccessReport("ann"))
         Assert.DoesNotContain("Reservation 1001", form.GetUserReservationAccessReport("bob"))
 
-        ' HasReservationWithPriority matches the user's level (U), not the destination floor (9).
+        ' HasReservationWithPriority matches the user's level (Priority), not the destination floor (9).
         Assert.True(form.HasReservationWithPriority(1, noon, 4))
         Assert.False(form.HasReservationWithPriority(1, noon, 9))
         ' IsReservationRequestValid refuses a user below the required level.
