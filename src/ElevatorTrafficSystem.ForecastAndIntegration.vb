@@ -185,7 +185,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
 
     ''' <summary>
     ''' The correction CorrectInvalidConfiguration and CorrectIfUnhealthy run: the seconds per floor are set again from the load (AdjustSpeedForLoad),
-    ''' which leaves SecondsPerFloor positive, and every car is put back into service at floor a, raised to 1
+    ''' which leaves SecondsPerFloor positive, and every car is put back into service at floor targetFloor, raised to 1
     ''' as PredictNextFloor raises floor 0 and kept within numFloors, so the callers' 0 sends them to floor 1.
     ''' </summary>
     Private Sub RestoreService(ByVal targetFloor As Integer)

@@ -63,7 +63,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
         Dim now As DateTime
 
         now = DateTime.Now
-        ' Gives elevatorId random date 0 to 59 days back, so elevatorId car is reported as due in 29 of 60 cases.
+        ' Gives a random date 0 to 59 days back, so a car is reported as due in 29 of 60 cases.
         result = now.AddDays(-CInt(Math.Floor(Rnd() * 60)))
         Return result
     End Function
@@ -79,7 +79,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     End Function
     Private Sub LogMaintenance(elevatorId As Integer)
         Dim message = String.Format("Maintenance performed on Elevator {0} at {1}", elevatorId, DateTime.Now)
-        ' Cars whose hours end together log one at elevatorId time, so no line is lost to elevatorId sharing violation.
+        ' Cars whose hours end together log one at a time, so no line is lost to a sharing violation.
         SyncLock g
             g.AppendAllText("Maintenance_Log.txt", message & vbCrLf)
         End SyncLock
@@ -102,7 +102,7 @@ Partial Friend NotInheritable Class ElevatorTrafficSystem
     Public Function EstimateWaitTime(requestTime As DateTime) As Double
         Dim elevator As Integer = FindNearestIdleElevator(requestTime)
         Dim distance As Integer = Math.Abs(elevatorFloors(elevator - 1) - 1)
-        ' Example: requestTime car at floor 7 with SecondsPerFloor = 2.5 gives 6 * 2.5 + 5 = 20.
+        ' Example: a car at floor 7 with SecondsPerFloor = 2.5 gives 6 * 2.5 + 5 = 20.
         Dim waitTime As Double = distance * modelParameters.SecondsPerFloor + 5
         Return waitTime
     End Function

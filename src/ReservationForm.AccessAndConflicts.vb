@@ -272,7 +272,7 @@ Partial Friend NotInheritable Class ReservationForm
         ' The new slot is checked before anything changes, so a refused move leaves the
         ' reservation as it was.
         If Not Me.IsElevatorFreeAt(r.ElevatorId, newStartTime) Then Return
-        ' This releases the old slot using r.t, so it has to run before r.t is overwritten below.
+        ' This releases the old slot using r.Time, so it has to run before r.Time is overwritten below.
         Me.ReleaseSlot(r.ElevatorId, r.Time)
 
         r.Time = newStartTime
