@@ -134,7 +134,7 @@ Partial Friend NotInheritable Class ReservationForm
             If matchesElevator Then
                 Dim sameDay = slot.StartTime.Date = day.Date
 
-                If sameDay AndAlso slot.IsFree Then
+                If sameDay AndAlso slot.IsAvailable Then
                     slots.Add(slot.StartTime)
                 End If
             End If

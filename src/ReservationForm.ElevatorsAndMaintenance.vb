@@ -174,8 +174,8 @@ Partial Friend NotInheritable Class ReservationForm
             Dim isValid As Boolean = IsValidElevator(elevatorId)
             If isValid Then
                 Dim reservation As ReservationEntry = reservationsById(reservationId)
-                Dim isFree As Boolean = IsElevatorFreeAt(elevatorId, reservation.Time)
-                If isFree Then
+                Dim isAvailable As Boolean = IsElevatorFreeAt(elevatorId, reservation.Time)
+                If isAvailable Then
                     ReleaseSlot(reservation.ElevatorId, reservation.Time)
                     ' Release the old elevator before this line. Once ElevatorId is overwritten, the
                     ' reservation no longer holds the previous elevator id.

@@ -15,7 +15,7 @@ Partial Friend NotInheritable Class ReservationForm
 
             If ratio > 0.5 Then
                 Dim confirmedEvent As TimeSlotEntry = item
-                confirmedEvent.IsFree = True
+                confirmedEvent.IsAvailable = True
                 confirmed.Add(confirmedEvent)
             End If
         Next

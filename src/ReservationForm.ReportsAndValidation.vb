@@ -43,7 +43,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function IsSlotTaken(elevatorId As Integer, slotTime As DateTime) As Boolean
         For Each slot In timeSlots
             ' Only slots with v unset count, and the slot time must match exactly.
-            If slot.ElevatorId = elevatorId AndAlso slot.StartTime = slotTime AndAlso Not slot.IsFree Then
+            If slot.ElevatorId = elevatorId AndAlso slot.StartTime = slotTime AndAlso Not slot.IsAvailable Then
                 Return True
             End If
         Next

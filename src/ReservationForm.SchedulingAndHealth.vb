@@ -95,7 +95,7 @@ Partial Friend NotInheritable Class ReservationForm
         For Each item In timeSlots.ToList()
             Dim updated = item
             updated.EndTime = item.StartTime.AddMinutes(15 * factor)
-            updated.IsFree = IsElevatorFreeAt(item.ElevatorId, item.StartTime)
+            updated.IsAvailable = IsElevatorFreeAt(item.ElevatorId, item.StartTime)
             timeSlots(timeSlots.IndexOf(item)) = updated
         Next
         LogMessage($"Adaptive scheduling applied with factor {factor}")

@@ -10,7 +10,7 @@ Partial Friend NotInheritable Class ReservationForm
 
         For Each item As TimeSlotEntry In timeSlots
 
-            If Not item.IsFree Then
+            If Not item.IsAvailable Then
                 text.AppendLine($"Slot {item.StartTime:HH:mm} - Elevator {item.ElevatorId}: Occupied")
             End If
         Next
@@ -109,7 +109,7 @@ Partial Friend NotInheritable Class ReservationForm
         Dim occupiedCount As Integer = 0
 
         For Each item As TimeSlotEntry In timeSlots
-            If item.ElevatorId = elevatorId AndAlso Not item.IsFree Then
+            If item.ElevatorId = elevatorId AndAlso Not item.IsAvailable Then
                 occupiedCount += 1
             End If
         Next

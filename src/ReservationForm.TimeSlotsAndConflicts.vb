@@ -173,7 +173,7 @@ Partial Friend NotInheritable Class ReservationForm
     Public Function NextAvailableTimeSlot(startTime As DateTime, elevatorId As Integer, targetFloor As Integer) As DateTime
         ' Find the next available time slot that does not conflict with existing reservations
         Dim freeTimeSlots = timeSlots.Where(
-        Function(ts) ts.StartTime > startTime AndAlso ts.IsFree)
+        Function(ts) ts.StartTime > startTime AndAlso ts.IsAvailable)
 
         Dim bestTimeSlot As TimeSlotEntry = Nothing
         Dim bestScore As Double = Double.MaxValue ' Lower score is better

@@ -29,8 +29,8 @@ Friend NotInheritable Partial Class ReservationForm
 
     Public Structure ElevatorEntry
         Public Id As Integer
-        Public OperatingStart As DateTime
-        Public OperatingEnd As DateTime
+        Public StartTime As DateTime
+        Public EndTime As DateTime
         Public IsUnderMaintenance As Boolean
         Public CurrentFloor As Integer
     End Structure
@@ -38,7 +38,7 @@ Friend NotInheritable Partial Class ReservationForm
     Public Structure TimeSlotEntry
         Public StartTime As DateTime
         Public EndTime As DateTime
-        Public IsFree As Boolean
+        Public IsAvailable As Boolean
         Public ElevatorId As Integer
     End Structure
 

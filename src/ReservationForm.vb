@@ -61,8 +61,8 @@ Partial Friend NotInheritable Class ReservationForm
         For elevatorNumber As Integer = 1 To clinicConfig.ElevatorCount
             Dim elevator As New ElevatorEntry
             elevator.Id = elevatorNumber
-            elevator.OperatingStart = Date.Today.AddHours(6)
-            elevator.OperatingEnd = Date.Today.AddHours(22)
+            elevator.StartTime = Date.Today.AddHours(6)
+            elevator.EndTime = Date.Today.AddHours(22)
             elevator.IsUnderMaintenance = False
             elevator.CurrentFloor = 1
             timeBlocks.Add(elevator)
@@ -78,7 +78,7 @@ Partial Friend NotInheritable Class ReservationForm
                 Dim slot As New TimeSlotEntry
                 slot.StartTime = today.AddHours(hour).AddMinutes(minute)
                 slot.EndTime = slot.StartTime.AddMinutes(15)
-                slot.IsFree = True
+                slot.IsAvailable = True
                 slot.ElevatorId = 0
                 appointmentSlots.Add(slot)
             Next
@@ -90,7 +90,7 @@ Partial Friend NotInheritable Class ReservationForm
                 Dim eveningSlot As New TimeSlotEntry
                 eveningSlot.StartTime = today.AddHours(eveningHour).AddMinutes(eveningMinute)
                 eveningSlot.EndTime = eveningSlot.StartTime.AddMinutes(15)
-                eveningSlot.IsFree = True
+                eveningSlot.IsAvailable = True
                 eveningSlot.ElevatorId = 0
                 appointmentSlots.Add(eveningSlot)
             Next
@@ -167,7 +167,7 @@ Partial Friend NotInheritable Class ReservationForm
         Next
 
         For Each slot As TimeSlotEntry In appointmentSlots
-            If slot.ElevatorId = elevatorId AndAlso slot.StartTime = time AndAlso Not slot.IsFree Then
+            If slot.ElevatorId = elevatorId AndAlso slot.StartTime = time AndAlso Not slot.IsAvailable Then
                 Return False
             End If
         Next
@@ -217,7 +217,7 @@ Partial Friend NotInheritable Class ReservationForm
             ' such slot. A time between slot starts reserves nothing.
             If appointmentSlots(index).StartTime = time AndAlso appointmentSlots(index).ElevatorId = 0 Then
                 slot = appointmentSlots(index)
-                slot.IsFree = False
+                slot.IsAvailable = False
                 slot.ElevatorId = elevatorId
                 appointmentSlots(index) = slot
                 Exit For
@@ -244,7 +244,7 @@ Partial Friend NotInheritable Class ReservationForm
         For index As Integer = 0 To appointmentSlots.Count - 1
             If appointmentSlots(index).StartTime = time AndAlso appointmentSlots(index).ElevatorId = elevatorId Then
                 slot = appointmentSlots(index)
-                slot.IsFree = True
+                slot.IsAvailable = True
                 ' Resetting ElevatorId to 0 lets ReserveSlot take this slot again.
                 slot.ElevatorId = 0
                 appointmentSlots(index) = slot
