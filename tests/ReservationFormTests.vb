@@ -6,10 +6,10 @@ Public Class ReservationFormTests
     Private ReadOnly noon As Date = Date.Today.AddDays(1).AddHours(12)
 
     Private Shared Function Start() As ReservationForm
-        Dim system As New ReservationForm()
-        system.InitializeSystem()
-        system.Login("admin", "<ADMIN_PASSWORD>")
-        Return system
+        Dim form As New ReservationForm()
+        form.InitializeSystem()
+        form.Login("admin", "<ADMIN_PASSWORD>")
+        Return form
     End Function
 
     <Fact>

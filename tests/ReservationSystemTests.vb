@@ -60,9 +60,9 @@ Public Class ReservationSystemTests
     <Fact>
     Public Sub BuildReservationSummariesNamesGuestFloorAndSeason()
         Dim list = New List(Of newtry.Reservation) From {R(1, "Ann", 3, #7/1/2030#), R(2, "Bob", 1, #1/1/2030#)}
-        Dim system = Make(10, {1}).BuildReservationSummaries(list)
-        Assert.Equal("Ann | Floor 3 | High season", system(1))
-        Assert.Equal("Bob | Floor 1 | Regular season", system(2))
+        Dim summaries = Make(10, {1}).BuildReservationSummaries(list)
+        Assert.Equal("Ann | Floor 3 | High season", summaries(1))
+        Assert.Equal("Bob | Floor 1 | Regular season", summaries(2))
     End Sub
 
     <Fact>
@@ -75,9 +75,9 @@ Public Class ReservationSystemTests
     <Fact>
     Public Sub GetVisitorStatisticsCountsEachGuestsReservationsUnderTheFirstFloor()
         Dim d = DateTime.Today
-        Dim system = Make(10, {1}, R(1, "Bob", 4, d), R(2, "Ann", 3, d), R(3, "Ann", 5, d), R(4, "Bob", 6, d), R(5, "Ann", 7, d)).GetVisitorStatistics()
-        Assert.Equal({"Ann_3", "Bob_4"}, system.Keys.ToArray())
-        Assert.Equal({3, 2}, system.Values.ToArray())
+        Dim statistics = Make(10, {1}, R(1, "Bob", 4, d), R(2, "Ann", 3, d), R(3, "Ann", 5, d), R(4, "Bob", 6, d), R(5, "Ann", 7, d)).GetVisitorStatistics()
+        Assert.Equal({"Ann_3", "Bob_4"}, statistics.Keys.ToArray())
+        Assert.Equal({3, 2}, statistics.Values.ToArray())
     End Sub
 
 End Class

@@ -1,7 +1,7 @@
 Namespace Global.newtry
 
 ''' <summary>
-''' A class, not a Structure: MoveReservationToFloor and UpdateEvacuationPriority change the stored
+''' A class, not a Structure: BalanceFloorLoad and UpdateEvacuationPriority change the stored
 ''' reservation in place while the jobs enumerate Reservations.Values.
 ''' </summary>
 Friend NotInheritable Class Reservation

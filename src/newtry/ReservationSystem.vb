@@ -56,7 +56,7 @@ Partial Friend NotInheritable Class ReservationSystem
         For Each res In floorGuests.OrderBy(Function(r) r.Floor).ThenBy(Function(r) r.CheckInDate)
             ' Guests on floors without an exit are left out of the sequence and keep their
             ' priority.
-            If GetFloorScheduleCount(res.Floor) > 0 Then
+            If GetFloorExitCount(res.Floor) > 0 Then
                 evacuationSequence.Add(res)
                 UpdateEvacuationPriority(res.ReservationID, res.Priority + 2)
             End If
@@ -84,8 +84,8 @@ Partial Friend NotInheritable Class ReservationSystem
                     ' once it drops to 1.2 times average.
                     floorLoads(res.Floor) -= 1
                     floorLoads(leastOccupied) += 1
-                    ' This comes after the counts, which read res.Floor: MoveReservationToFloor changes it.
-                    MoveReservationToFloor(res.ReservationID, leastOccupied)
+                    ' This comes after the counts, which read res.Floor: BalanceFloorLoad changes it.
+                    BalanceFloorLoad(res.ReservationID, leastOccupied)
                 End If
             End If
         Next
@@ -145,7 +145,7 @@ Partial Friend NotInheritable Class ReservationSystem
         Return Reservations.Values.Where(Function(r) r.CheckInDate <= DateTime.Now)
     End Function
     ' Each schedule of a floor is a way out of it; a floor with no schedule has none.
-    Public Function GetFloorScheduleCount(floor As Integer) As Integer
+    Public Function GetFloorExitCount(floor As Integer) As Integer
         Return floorSchedules.Where(Function(schedule) schedule.FloorNumber = floor).Count()
     End Function
     Public Sub UpdateEvacuationPriority(reservationId As Integer, priority As Integer)
@@ -154,7 +154,7 @@ Partial Friend NotInheritable Class ReservationSystem
     Public Sub LogAction(message As String)
         reservationHistory.Add(New ReservationHistoryEntry With {.Time = DateTime.Now, .Message = message})
     End Sub
-    Public Sub MoveReservationToFloor(reservationId As Integer, floor As Integer)
+    Public Sub BalanceFloorLoad(reservationId As Integer, floor As Integer)
         Reservations(reservationId).Floor = floor
     End Sub
 End Class
